@@ -1,0 +1,70 @@
+Imports System.Net
+Imports System.IO
+Imports System.Text
+
+''' <summary>A browser session against the running program (http://127.0.0.1:8080/, started by start.sh): GET a page, post back its form.</summary>
+Public Class WebApp
+    Public Const BaseUrl As String = "http://127.0.0.1:8080/"
+    Public Cookies As New CookieContainer()
+    Public LastHtml As String = ""
+    Public LastUrl As String = ""
+
+    Public Function [Get](path As String) As String
+        Return Send("GET", path, Nothing)
+    End Function
+
+    ''' <summary>Posts back the last page's form: its hidden and given fields, plus the named button or an __EVENTTARGET.</summary>
+    Public Function PostBack(fields As Dictionary(Of String, String), Optional button As String = Nothing, Optional eventTarget As String = "", Optional eventArgument As String = "") As String
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(LastHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
+            Dim n = Attr(m.Value, "name")
+            If n <> "" Then form(n) = WebUtility.HtmlDecode(Attr(m.Value, "value"))
+        Next
+        form("__EVENTTARGET") = eventTarget
+        form("__EVENTARGUMENT") = eventArgument
+        If fields IsNot Nothing Then
+            For Each kv In fields
+                form(kv.Key) = kv.Value
+            Next
+        End If
+        If button IsNot Nothing Then form(button) = "x"
+        Dim body = String.Join("&", form.Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(If(kv.Value, ""))))
+        Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(LastHtml, "<form[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
+        Dim target = New Uri(New Uri(LastUrl), action).ToString()
+        Return Send("POST", target, body)
+    End Function
+
+    Private Shared Function Attr(tag As String, name As String) As String
+        Dim m = Regex.Match(tag, "\b" & name & "=""([^""]*)""", RegexOptions.IgnoreCase)
+        Return If(m.Success, m.Groups(1).Value, "")
+    End Function
+
+    Private Function Send(method As String, path As String, body As String) As String
+        Dim url = If(path.StartsWith("http"), path, BaseUrl & path.TrimStart("/"c))
+        Dim req = CType(WebRequest.Create(url), HttpWebRequest)
+        req.Method = method
+        req.CookieContainer = Cookies
+        req.AllowAutoRedirect = True
+        req.Timeout = 120000
+        If body IsNot Nothing Then
+            req.ContentType = "application/x-www-form-urlencoded"
+            Dim bytes = Encoding.UTF8.GetBytes(body)
+            Using s = req.GetRequestStream()
+                s.Write(bytes, 0, bytes.Length)
+            End Using
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using resp
+            LastUrl = resp.ResponseUri.ToString()
+            Using r As New StreamReader(resp.GetResponseStream())
+                LastHtml = r.ReadToEnd()
+            End Using
+        End Using
+        Return LastHtml
+    End Function
+End Class
