@@ -163,7 +163,7 @@ L1:
                 ' Times are stripped before counting, so the count is whole calendar days.
                 ' Example: 23:00 on 3 Mar to 01:00 on 4 Mar gives days = 1, and the event appears
                 ' on both dates.
-                days = CInt(DateDiff(DateInterval.Day, CDate(Format(dStartDate, "d MMM yyyy")), CDate(Format(dEndDate, "d MMM yyyy")), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
+                days = CInt(DateDiff(DateInterval.Day, CDate(Format(dStartDate, "d MMM yyyy")), CDate(Format(dEndDate, "d MMM yyyy")), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
 
                 For j = 0 To days
                     dtCheckDate = DateAdd(DateInterval.Day, j, dStartDate)

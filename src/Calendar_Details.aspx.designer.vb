@@ -299,7 +299,7 @@ Partial Public Class CalendarDetails
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrOpenFile As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrOpenFile As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''rteComments control.

@@ -31,6 +31,9 @@ Public Module CtcComms
       ''' Default security model where a record will be visible to both the CurrentRole & Participants.
       ''' </summary>
       ParticipantNTarget
+      ''' <summary>Names the calendar pages pass on the "view another person" path: the default model.</summary>
+      Submission = ParticipantNTarget : FullCheck = ParticipantNTarget : CommonCal = ParticipantNTarget : FullActivityList = ParticipantNTarget : Role = ParticipantNTarget
+      EmployeeOrg = ParticipantNTarget : Manager = ParticipantNTarget : CurUserHasAccessToRoleTeamMember = ParticipantNTarget : ExclusiveToMan_OrOwnerOrRecip = ParticipantNTarget
     End Enum
 
     Enum DateFilterType
@@ -73,6 +76,9 @@ Public Module CtcComms
       ''' </summary>
       CustomTaskUpcoming
 
+      ''' <summary>Names the calendar pages pass on the "view another person" path: the calendar default (GetCompleteEventCRList2's).</summary>
+      ApplytoBoth = TgtNEndDtNULLStart : WhereStarts = TgtNEndDtNULLStart : Full = TgtNEndDtNULLStart : EventDate = TgtNEndDtNULLStart : TargetDate = TgtNEndDtNULLStart
+      CreatedDate = TgtNEndDtNULLStart : Schedule_Management = TgtNEndDtNULLStart : LessThanOrIsNullByDay = TgtNEndDtNULLStart : [Default] = TgtNEndDtNULLStart
     End Enum
 
     ''' <summary>
@@ -1670,11 +1676,11 @@ Public Module CtcComms
     ''' equal to IgnoreIntVal, and dates equal to IgnoreDateVal are left out. Returns False when
     ''' Edit permission is missing or nothing was updated.
     ''' </summary>
-    Function TempUpdCR(TempCID As Integer, OTempCID As Integer, Medium As String, Subject As String, Message As String, URL As String, Direction As String,
-                              ProjectID As String, Job As String, Amount As Double, Misc As String,
-                              InfoID As Integer, FileID As Integer, ReportID As Integer, OStatus As String,
-                              RoleTag As String, FilterCond As String, FilterRoleTag As String, FromAddress As String, BCCAddress As String,
-                              TargetDate As DateTime, EndDate As DateTime, ActualStartDate As DateTime, ActualEndDate As DateTime, Category As String,
+    Function TempUpdCR(TempCID As Integer, Optional OTempCID As Integer = -1, Optional Medium As String = Nothing, Optional Subject As String = Nothing, Optional Message As String = Nothing, Optional URL As String = Nothing, Optional Direction As String = Nothing,
+                              Optional ProjectID As String = Nothing, Optional Job As String = Nothing, Optional Amount As Double = -1, Optional Misc As String = Nothing,
+                              Optional InfoID As Integer = -1, Optional FileID As Integer = -1, Optional ReportID As Integer = -1, Optional OStatus As String = Nothing,
+                              Optional RoleTag As String = Nothing, Optional FilterCond As String = Nothing, Optional FilterRoleTag As String = Nothing, Optional FromAddress As String = Nothing, Optional BCCAddress As String = Nothing,
+                              Optional TargetDate As DateTime = IgnoreDate, Optional EndDate As DateTime = IgnoreDate, Optional ActualStartDate As DateTime = IgnoreDate, Optional ActualEndDate As DateTime = IgnoreDate, Optional Category As String = Nothing,
                               Optional ByRef ErrMsg As String = "", Optional ByVal IgnoreIntVal As Integer = -1, Optional ByVal IgnoreDateVal As DateTime = IgnoreDate) As Boolean
       If Not CheckTempPermission(TempCID, draraVel.Permission.Edit) Then
         ErrMsg &= "You do not have the correct permissions to edit this record (" & TempCID & ")"

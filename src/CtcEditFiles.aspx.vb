@@ -9,7 +9,7 @@ Public Class CtcEditFiles
 #Region "Private variables"
     Private GroupID As String
 #End Region
-    Protected WithEvents ifrmViewFolders As System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrmViewFolders As System.Web.UI.HtmlControls.HtmlGenericControl
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' GroupID is read through NZInt with 0 as the fallback and then stored in a String field.
         GroupID = NZInt(Request.QueryString("GroupID"), 0)

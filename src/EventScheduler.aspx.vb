@@ -50,7 +50,7 @@ Public Class EventScheduler
     Protected WithEvents rbnReportURL As System.Web.UI.WebControls.RadioButton
     Protected WithEvents txtReportURL As System.Web.UI.WebControls.TextBox
     Protected WithEvents ddlReport As System.Web.UI.WebControls.DropDownList
-    Protected WithEvents frmPreview As System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents frmPreview As System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents txtMsg As System.Web.UI.WebControls.TextBox
     Protected WithEvents pnSchedule As System.Web.UI.WebControls.Panel
     Protected WithEvents rbnMS As System.Web.UI.WebControls.RadioButton

@@ -16,7 +16,7 @@ Partial Public Class FBSearch
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrSearch As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrSearch As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''ifrResult control.
@@ -25,7 +25,7 @@ Partial Public Class FBSearch
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrResult As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrResult As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''hBp control.

@@ -58,7 +58,7 @@ Public Class GroupProfile
         qafImgPhoto.InfoID = iCtcGroups.GetGroupInfoID(GroupID)
         qafImgPhoto.ImageUrl = Session("SkinPath") & "/images/draraVel/NoPhoto.gif"
         If qafImgPhoto.InfoID > 0 Then
-            qafImgPhoto.AttachmentReplacesFileID = KBAPI.SearchForFileInNugget(qafImgPhoto.InfoID, "Photo", "gif,jpg,jpeg,png,bmp", ",", "")
+            qafImgPhoto.AttachmentReplacesFileID = iKnowledgeBase.KBAPI.SearchForFileInNugget(qafImgPhoto.InfoID, "Photo", "gif,jpg,jpeg,png,bmp", ",", "")
             If qafImgPhoto.AttachmentReplacesFileID > 0 Then
                 qafImgPhoto.Text = "Click to replace the photo"
                 qafImgPhoto.ImageUrl = Request.ApplicationPath & "/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & qafImgPhoto.AttachmentReplacesFileID

@@ -388,7 +388,7 @@ SkipDelBtn:
 
             lblCurrentRole.Text = RoleName
             ' Preselects the chosen role in the assign dropdown.
-            AssignDDL(RoleName, ddlRoles, False, "", 0, True)
+            AssignDDLValue(RoleName, ddlRoles, False, "", 0, True)
 
             ' Must run before LoadPersonsInRole, which sets the delete column's visibility from
             ' these flags.
@@ -425,7 +425,7 @@ SkipDelBtn:
         ViewState("RoleName") = RoleName
 
         lblCurrentRole.Text = "Everyone"
-        AssignDDL("", ddlRoles, False, "", 0, True)
+        AssignDDLValue("", ddlRoles, False, "", 0, True)
         RefreshCurRolePermissions()
         LoadPersonsInRole()
     End Sub

@@ -313,7 +313,7 @@ Public Class GroupRoles2
 
             Me.lblCurrentRole.Text = Me.RoleName
 
-            AssignDDL(RoleName, ddlRoles, False, "", 0, True)
+            AssignDDLValue(RoleName, ddlRoles, False, "", 0, True)
 
             ' Must run after RoleName changes, or the remove/request flags belong to the old role.
             RefreshCurRolePermissions()
@@ -344,7 +344,7 @@ Public Class GroupRoles2
         Me.ViewState("TagName") = Me.TagName
         Me.ViewState("RoleName") = Me.RoleName
         Me.lblCurrentRole.Text = "Everyone"
-        Me.AssignDDL("", Me.ddlRoles, False, "", 0, True)
+        AssignDDLValue("", Me.ddlRoles, False, "", 0, True)
         Me.RefreshCurRolePermissions()
         Me.LoadPersonsInRole()
     End Sub

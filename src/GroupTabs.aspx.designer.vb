@@ -47,7 +47,7 @@ Partial Public Class GroupTabs
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrViewer As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrViewer As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''hdICName control.

@@ -1758,7 +1758,7 @@ ErrHandler:
         Dim Country As String = NZStr(Data.Country, "")
         Dim PostalCode As String = NZStr(Data.PostalCode, "")
 
-        GetAddressFromCountryPostalCode(Country, PostalCode, Address1, Address2, Address3, Address4)
+        GetAddressFromCountryPostalCode(Country, PostalCode, Address1, Address2, Address3, Address4, "")
         ModuleLog("Address information are: " & Address1 & ", " & Address2 & ", " & Address3 & ", " & Address4, SeverityLvl.ErrorNotify, False)
         vCT = New ExpandoObject()
         vCT.AddrP1 = NZStr(Address1, "")

@@ -205,7 +205,7 @@ Partial Public Class LabelsPrinting
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents frmLabels As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents frmLabels As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''hFileName control.

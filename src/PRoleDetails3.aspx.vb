@@ -434,7 +434,7 @@ Partial Class PRoleDetails3
     Private Sub DoUpdateContactInfo(ByVal iRoleID As Integer)
         Dim iReturnCode As Integer
 
-        iReturnCode = UpdateContactInfo2(CInt(ViewState!CIID), iRoleID, , , , , lblError.Text)
+        iReturnCode = UpdateContactInfo2(CInt(ViewState!CIID), iRoleID, Nothing, Nothing, Nothing, Nothing, lblError.Text)
         If iReturnCode > 0 Then
             ClientScript.RegisterClientScriptBlock(Me.GetType(), "Anything", "<script>if (window.opener && !window.opener.closed) { if (window.opener.document.getElementById('hRefresh') != null) {window.opener.document.getElementById('hRefresh').value=1;window.opener.document.forms[0].submit(); }} else {alert('unable to postback');}</script>")
             ViewState.Remove("CIID")

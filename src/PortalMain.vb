@@ -26,7 +26,7 @@ Module PortalMain
         Return AES.Decrypt(Data)
     End Function
 
-    Friend Function SendVerificationEmail(LoginID As Integer, ByRef EmailSentTo As String, ByRef ErrMsg As String) As Boolean
+    Friend Function SendVerificationEmail(LoginID As Integer, Optional ByRef EmailSentTo As String = "", Optional ByRef ErrMsg As String = "") As Boolean
         Dim RST As DataTable = Nothing
         If ExecSQLDR("SELECT NameUsed,EmailUsed,IDUsed,PasswordUsed FROM tblSecTmpSignup WHERE Status='Pending' AND ExpiryDate>=GETDATE() AND LoginID=" & LoginID, RST) > 0 Then
             Dim MsgBody As String = ""

@@ -79,7 +79,7 @@ Partial Public Class Profile
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifProfile As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifProfile As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''lblError control.

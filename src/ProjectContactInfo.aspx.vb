@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports IGWebAppSecure
 Imports iControls
-Imports iControls.DGPaging
+Imports draraVel.DGPaging
 Imports System.Web.UI.WebControls
 
 Partial Public Class ProjectContactInfo

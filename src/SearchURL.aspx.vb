@@ -30,7 +30,7 @@ Public Class SearchURL
         Dim RID As Integer = NZInt(MP.hMasterRID.Value, 0)
         If RID > 0 Then
             Dim dupMsg As String = ""
-            Dim cnt As Integer = draraVel.UpdatePersonRoleContact2(RID, Nothing, Nothing, Nothing, Nothing, Nothing, txtName.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, txtEmail.Text, Nothing, Nothing, Nothing, Nothing, dupMsg)
+            Dim cnt As Integer = draraVel.UpdatePersonRoleContact2(RID, Nothing, Nothing, Nothing, Nothing, Nothing, txtName.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, txtEmail.Text, Nothing, Nothing, Nothing, Nothing, dupMsg)
             ' Zero rows changed counts as refused and shows dupMsg.
             If cnt > 0 Then
                 MP.SelectRole(RID)

@@ -263,7 +263,7 @@ Partial Public Class SngContact
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents frmPreview As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents frmPreview As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''txtMsg control.

@@ -367,7 +367,7 @@ Partial Public Class TaskDetails
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrOpenFile As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrOpenFile As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''rteComments control.

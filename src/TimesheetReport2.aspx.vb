@@ -99,7 +99,7 @@ Public Class TimesheetReport2
             Dim diff As Integer
             ' The duration is taken in whole minutes. For example, 95 minutes shows as 1.6 hours
             ' and 2 started hours.
-            diff = DateDiff(DateInterval.Minute, NZDate(e.Item.DataItem("TargetDate"), Nothing), NZDate(e.Item.DataItem("EndDate"), Nothing), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+            diff = DateDiff(DateInterval.Minute, NZDate(e.Item.DataItem("TargetDate"), Nothing), NZDate(e.Item.DataItem("EndDate"), Nothing), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
             ' Totals add up per-row values that were already rounded. Three 20-minute entries give
             ' 0.9 hours and 3 started hours, not 1.0 and 1.
             TotalHrs += Math.Round(diff / 60, 1)
@@ -136,10 +136,10 @@ Public Class TimesheetReport2
                 dtStartDate.SelectedDate = "1 " & Format(Today, "MMM yyyy")
                 ' One month after the first, less one day, gives the last day of the month for any
                 ' month length.
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, dtStartDate.SelectedDate))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CDate(dtStartDate.SelectedDate)))
             Case "LM"
-                dtStartDate.SelectedDate = DateAdd(DateInterval.Month, -1, "1 " & Format(Today, "MMM yyyy"))
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, dtStartDate.SelectedDate))
+                dtStartDate.SelectedDate = DateAdd(DateInterval.Month, -1, CDate("1 " & Format(Today, "MMM yyyy")))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CDate(dtStartDate.SelectedDate)))
             Case "Q"
                 dtStartDate.SelectedDate = FirstDayOfQuarter(Today)
                 dtEndDate.SelectedDate = LastDayOfQuarter(dtStartDate.SelectedDate)
@@ -150,10 +150,10 @@ Public Class TimesheetReport2
                 dtEndDate.SelectedDate = LastDayOfQuarter(dtStartDate.SelectedDate)
             Case "Y"
                 dtStartDate.SelectedDate = "1 Jan " & Format(Today, "yyyy")
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, dtStartDate.SelectedDate))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, CDate(dtStartDate.SelectedDate)))
             Case "LY"
-                dtStartDate.SelectedDate = DateAdd(DateInterval.Year, -1, "1 Jan " & Format(Today, "yyyy"))
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, dtStartDate.SelectedDate))
+                dtStartDate.SelectedDate = DateAdd(DateInterval.Year, -1, CDate("1 Jan " & Format(Today, "yyyy")))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, CDate(dtStartDate.SelectedDate)))
         End Select
 
         If SetDDLSelectedValue Then ddlQuickPeriodSelect.SelectedValue = QuickSelectInterval

@@ -270,13 +270,13 @@ Public Class Timesheet_Log2
     End Sub
 
     Private Sub btnPrev_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPrev.Click
-        dtDate.SelectedDate = DateAdd(DateInterval.Day, -1, dtDate.SelectedDate)
+        dtDate.SelectedDate = DateAdd(DateInterval.Day, -1, CDate(dtDate.SelectedDate))
 
         LoadData()
     End Sub
 
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
-        dtDate.SelectedDate = DateAdd(DateInterval.Day, 1, dtDate.SelectedDate)
+        dtDate.SelectedDate = DateAdd(DateInterval.Day, 1, CDate(dtDate.SelectedDate))
 
         LoadData()
     End Sub

@@ -65,7 +65,7 @@ Partial Public Class TimesheetReportRMS
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents txtNewRecipient As Global.draraVelPickerACTB
+    Protected WithEvents txtNewRecipient As Global.draraVel.draraVelPickerACTB
 
     '''<summary>
     '''txtPNewRecipient control.
@@ -74,7 +74,7 @@ Partial Public Class TimesheetReportRMS
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents txtPNewRecipient As Global.draraVelPickerACTB
+    Protected WithEvents txtPNewRecipient As Global.draraVel.draraVelPickerACTB
 
     '''<summary>
     '''txtProjectPicker control.

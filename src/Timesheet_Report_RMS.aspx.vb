@@ -100,10 +100,10 @@ Public Class TimesheetReportRMS
                 dtStartDate.SelectedDate = "1 " + Format(Today, "MMM yyyy")
                 ' Start plus one month less one day gives the month's last day, e.g. 1 Feb gives
                 ' 28 or 29 Feb.
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, dtStartDate.SelectedDate))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CDate(dtStartDate.SelectedDate)))
             Case "LM"
-                dtStartDate.SelectedDate = DateAdd(DateInterval.Month, -1, "1 " + Format(Today, "MMM yyyy"))
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, dtStartDate.SelectedDate))
+                dtStartDate.SelectedDate = DateAdd(DateInterval.Month, -1, CDate("1 " + Format(Today, "MMM yyyy")))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CDate(dtStartDate.SelectedDate)))
             Case "Q"
                 dtStartDate.SelectedDate = FirstDayOfQuarter(Today)
                 dtEndDate.SelectedDate = LastDayOfQuarter(dtStartDate.SelectedDate)
@@ -114,10 +114,10 @@ Public Class TimesheetReportRMS
                 dtEndDate.SelectedDate = LastDayOfQuarter(dtStartDate.SelectedDate)
             Case "Y"
                 dtStartDate.SelectedDate = "1 Jan " + Format(Today, "yyyy")
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, dtStartDate.SelectedDate))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, CDate(dtStartDate.SelectedDate)))
             Case "LY"
-                dtStartDate.SelectedDate = DateAdd(DateInterval.Year, -1, "1 Jan " + Format(Today, "yyyy"))
-                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, dtStartDate.SelectedDate))
+                dtStartDate.SelectedDate = DateAdd(DateInterval.Year, -1, CDate("1 Jan " + Format(Today, "yyyy")))
+                dtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Year, 1, CDate(dtStartDate.SelectedDate)))
 
         End Select
 

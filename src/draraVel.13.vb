@@ -125,7 +125,7 @@ Partial Public Module draraVel
         _AddRolesTagFields = ExecSQLNonQuery(SQL)
     End Function
 
-    Private Function _AddNewTags(ByVal TagName As String, ByVal DispOrder As Integer, ByVal TemplateID As String, ByRef strError As String) As Integer
+    Private Function _AddNewTags(ByVal TagName As String, ByVal DispOrder As Integer, Optional ByVal TemplateID As String = "Default", Optional ByRef strError As String = "") As Integer
         ' The IF guards only the INSERT. The EXEC after the semicolon always runs, so the
         ' tag's security mods are rebuilt even when the tag already exists and the insert is
         ' skipped.

@@ -259,6 +259,7 @@ ErrHandler:
     Edit = 2
     ViewDetail = 3
     View = 4
+    Allow = Edit 'the grant the add-organisation page lists tags and fields by (its twins use 2)
   End Enum
 
   Public Enum PermissionType As Integer
@@ -267,6 +268,8 @@ ErrHandler:
     Person = 2
     TagName = 3
     Tab = 4
+    'permission levels some pages take from here: View and Read list, FullControl gives CanEdit
+    View = Permission.View : Read = Permission.View : FullControl = Permission.Edit
   End Enum
 
   Public Enum PersonRoleContactReturn As Integer
@@ -284,6 +287,7 @@ ErrHandler:
   Public Enum SingleContactReturn As Integer
     ContactID = 0
     ContactInfoID = 1
+    Identity = ContactInfoID : CID_CIID = ContactInfoID 'callers keep the result as the CIID
   End Enum
 
   Public Enum SpecialEmailPermission As Integer

@@ -90,7 +90,7 @@ Partial Public Module draraVel
         Return AddRoleTags2(RoleID, TagName, True, True, strError)
     End Function
 
-    Public Function AddRoleTags(ByVal RoleID As Integer, ByVal TagName As String, ByVal RecalcPersonData As Boolean, Optional ByRef strError As String = Nothing) As Integer
+    Public Function AddRoleTags(ByVal RoleID As Integer, ByVal TagName As String, ByVal RecalcPersonData As Boolean, ByRef strError As String) As Integer
         Return AddRoleTags2(RoleID, TagName, RecalcPersonData, True, strError)
     End Function
 

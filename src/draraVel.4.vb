@@ -19,7 +19,7 @@ Partial Public Module draraVel
             strError = strError & "You do not have sufficient permission to view this person information.<br>"
         End If
     End Sub
-    Public Function GetRoleData(ByVal RoleID As Integer, ByVal FieldName As String, Optional ByVal MatchCond As iControls.draraVelPickerTextBox.Matching = iControls.draraVelPickerTextBox.Matching.ExactMatch, Optional ByVal AutoWildCard As Boolean = False) As String
+    Public Function GetRoleData(ByVal RoleID As Integer, ByVal FieldName As String, Optional ByVal MatchCond As draraVelPickerTextBox.Matching = draraVelPickerTextBox.Matching.ExactMatch, Optional ByVal AutoWildCard As Boolean = False) As String
         Return _GetRoleData(RoleID, FieldName, MatchCond, AutoWildCard)
     End Function
 
@@ -27,10 +27,10 @@ Partial Public Module draraVel
     ''' The current login is passed to GetRoleID unchanged, without the NZInt wrapping used by
     ''' the permission checks in this module.
     ''' </summary>
-    Public Function GetCurrentRoleID(ByVal PickRoleType As iControls.draraVelPickerTextBox.PickerType) As Integer
+    Public Function GetCurrentRoleID(ByVal PickRoleType As draraVelPickerTextBox.PickerType) As Integer
         Return GetRoleID(GetCurrentLoginID, PickRoleType)
     End Function
-    Public Function GetRoleID(ByVal LoginID As Integer, ByVal PickRoleType As iControls.draraVelPickerTextBox.PickerType) As Integer
+    Public Function GetRoleID(ByVal LoginID As Integer, ByVal PickRoleType As draraVelPickerTextBox.PickerType) As Integer
         Return _GetRoleID(LoginID, PickRoleType)
     End Function
 

@@ -290,7 +290,7 @@ Partial Public Class PRoleDetails2
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents grouproles As Global.draraVelPickerGroupRole
+    Protected WithEvents grouproles As Global.draraVel.draraVelPickerGroupRole
 
     '''<summary>
     '''btnsaveroles control.

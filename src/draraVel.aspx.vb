@@ -494,7 +494,7 @@ Partial Class PRoleDetails2
 
     Private Sub qafFiles_OnChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles qafFiles.OnInfoIDChange
         If qafFiles.InfoID = -1 Then Exit Sub
-        If UpdateRoleContact2(ViewState("RID"), fileid:=qafFiles.InfoID, sError:=lblError.Text) > 0 Then
+        If UpdateRoleContact2(ViewState("RID"), InfoID:=qafFiles.InfoID, strError:=lblError.Text) > 0 Then
             Dim dt As New DataTable
             GetNuggetFilesDT(qafFiles.InfoID, dt)
             Dim sFiles As String = ""

@@ -131,12 +131,12 @@ Partial Public Module draraVel
                                               ByVal TemplateFilename As String,
                                               ByRef Tokens() As String,
                                               ByRef TokenContent() As String,
-                                              ByRef PrePendContent As String,
-                                              ByRef AppendContent As String,
-                                              ByVal FromEmail As String,
-                                              ByVal ToEmail As String,
-                                              ByVal CcEmail As String,
-                                              ByVal BccEmail As String,
+                                              Optional ByRef PrePendContent As String = "",
+                                              Optional ByRef AppendContent As String = "",
+                                              Optional ByVal FromEmail As String = "",
+                                              Optional ByVal ToEmail As String = "",
+                                              Optional ByVal CcEmail As String = "",
+                                              Optional ByVal BccEmail As String = "",
                                               Optional ByVal LogToRoleID As Integer = -1,
                                               Optional ByRef ResultMsg As String = "") As Boolean
 

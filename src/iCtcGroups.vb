@@ -1090,6 +1090,8 @@ Public Module iCtcGroups
         PartOfGroup = 2
         Leader = 4
         SysAdmin = 8
+        None = 0 'no flag (CreateGroupRole2's default)
+        All = -1 'no bitmask filter (GetGroupRoleNames' default)
     End Enum
 
 End Module

@@ -373,7 +373,7 @@ Public Module modPhotoUpdate
         Return (ChkCtr > 0)
     End Function
 
-    Private Sub AddInsertField(ByRef FieldSQL As String, ByRef ValueSQL As String, ByRef FieldData As Object, ByRef FieldName As String, _
+    Friend Sub AddInsertField(ByRef FieldSQL As String, ByRef ValueSQL As String, ByRef FieldData As Object, ByRef FieldName As String, _
                                Optional ByVal DataType As DBType = DBType.DBStringN, Optional ByVal MaxLen As Integer = -1)
         If Not CheckNothing(FieldData, DataType) Then
             ' The ", " separator is added only when the list already has an entry.

@@ -1,0 +1,88 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.AddNewPerson2" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<html>
+<head runat="server"><title>AddNewPerson2</title></head>
+<body>
+<form id="Form1" runat="server">
+    <ic:iDropDownList ID="ddlTemplateID" runat="server"></ic:iDropDownList>
+    <asp:RadioButtonList ID="rblTitle" runat="server"></asp:RadioButtonList>
+    <asp:TextBox ID="txtLastName" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtFirstName" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtMiddleName" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtOtherName" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtSuffix" runat="server"></asp:TextBox>
+    <asp:CustomValidator ID="cvName" runat="server"></asp:CustomValidator>
+    <asp:TextBox ID="txtDisplayName" runat="server"></asp:TextBox>
+    <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
+    <asp:LinkButton ID="lbnODetails" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnPDetails" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnLDetails" runat="server"></asp:LinkButton>
+    <asp:Panel ID="pnODetails" runat="server"></asp:Panel>
+    <asp:CustomValidator ID="cvOrganisation" runat="server"></asp:CustomValidator>
+    <asp:TextBox ID="txtOrganisation" runat="server"></asp:TextBox>
+    <dv:draraVelPickerTextBox ID="txtRoleID" runat="server"></dv:draraVelPickerTextBox>
+    <asp:TextBox ID="txtDesignation" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtDepartment" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPostalCode" runat="server"></asp:TextBox>
+    <ic:iDropDownList ID="ddlCountry" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtHouseNo" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtUnitNo" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtCity" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtStreet" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtState" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtBuilding" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtTel1" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtFax" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtTel2" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revEmail" runat="server" ControlToValidate="txtEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtEmail" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revWebsite" runat="server" ControlToValidate="txtWebsite" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtWebsite" runat="server"></asp:TextBox>
+    <asp:Panel ID="pnPDetails" runat="server"></asp:Panel>
+    <asp:TextBox ID="txtID" runat="server"></asp:TextBox>
+    <asp:Label ID="LblEntityKeyType" runat="server"></asp:Label>
+    <asp:RadioButtonList ID="rblSex" runat="server"></asp:RadioButtonList>
+    <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
+    <asp:CustomValidator ID="cvBirthday" runat="server"></asp:CustomValidator>
+    <asp:DropDownList ID="ddlBirthdayDD" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlBirthdayMM" runat="server"></asp:DropDownList>
+    <asp:TextBox ID="txtBirthdayYY" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPPostalCode" runat="server"></asp:TextBox>
+    <ic:iDropDownList ID="ddlPCountry" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtPHouseNo" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPUnitNo" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPCity" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPStreet" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPState" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPBuilding" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPTel1" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPFax" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPTel2" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPMobile" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revPEmail" runat="server" ControlToValidate="txtPEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtPEmail" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revPWebsite" runat="server" ControlToValidate="txtPWebsite" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtPWebsite" runat="server"></asp:TextBox>
+    <asp:Panel ID="pnLDetails" runat="server"></asp:Panel>
+    <asp:CheckBox ID="cbxLogin" runat="server"></asp:CheckBox>
+    <asp:TextBox ID="txtUsername" runat="server"></asp:TextBox>
+    <asp:CompareValidator ID="cvPwd" runat="server" ControlToValidate="txtPwd" Display="Dynamic" Operator="DataTypeCheck" Type="String"></asp:CompareValidator>
+    <asp:TextBox ID="txtPwd" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtCfmPwd" runat="server"></asp:TextBox>
+    <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
+    <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
+    <asp:DataGrid ID="dgcontactgroup" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgField" runat="server"></asp:DataGrid>
+    <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
+    <asp:Button ID="btnSave" runat="server"></asp:Button>
+    <asp:Button ID="btnClose" runat="server"></asp:Button>
+    <asp:DataGrid ID="dgDupRec" runat="server"></asp:DataGrid>
+    <asp:Button ID="btnCancel" runat="server"></asp:Button>
+    <asp:Button ID="btnSaveAnyway" runat="server"></asp:Button>
+    <asp:TextBox ID="txtAddress" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPAddress" runat="server"></asp:TextBox>
+</form>
+</body>
+</html>

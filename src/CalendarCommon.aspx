@@ -1,0 +1,22 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.CalendarCommon" %>
+<%@ Register TagPrefix="dp" Namespace="DayPilot.Web.Ui" Assembly="DayPilot" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
+<html>
+<head runat="server"><title>CalendarCommon</title></head>
+<body>
+<form id="Form1" runat="server">
+    <ic:ScrollMem ID="ScrollMem1" runat="server"></ic:ScrollMem>
+    <asp:Literal ID="litScope" runat="server"></asp:Literal>
+    <asp:Label ID="lblDate" runat="server"></asp:Label>
+    <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
+    <igs:RedirectLinkButton ID="rblAddEvent" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbPrint" runat="server"></igs:RedirectLinkButton>
+    <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
+    <input type="hidden" id="hRID" runat="server" />
+    <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
+    <dp:DayPilotCalendar ID="CALdisplay" runat="server"></dp:DayPilotCalendar>
+</form>
+</body>
+</html>

@@ -1,0 +1,23 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.CalendarCommonM" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
+<html>
+<head runat="server"><title>CalendarCommonM</title></head>
+<body>
+<form id="Form1" runat="server">
+    <asp:DropDownList ID="ddlTaskFilter2" runat="server"></asp:DropDownList>
+    <ic:ScrollMem ID="ScrollMem1" runat="server"></ic:ScrollMem>
+    <asp:Literal ID="litScope" runat="server"></asp:Literal>
+    <asp:Label ID="lblDate" runat="server"></asp:Label>
+    <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
+    <igs:RedirectLinkButton ID="rblAddEvent" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbPrint" runat="server"></igs:RedirectLinkButton>
+    <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
+    <input type="hidden" id="hRID" runat="server" />
+    <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
+    <table><tr><td id="TD1" runat="server"></td></tr></table>
+    <asp:Repeater ID="rptMonthView" runat="server"></asp:Repeater>
+</form>
+</body>
+</html>

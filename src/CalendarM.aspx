@@ -1,0 +1,27 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.CalendarM" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
+<html>
+<head runat="server"><title>CalendarM</title></head>
+<body>
+<form id="Form1" runat="server">
+    <ic:ScrollMem ID="ScrollMem1" runat="server"></ic:ScrollMem>
+    <asp:Literal ID="litScope" runat="server"></asp:Literal>
+    <asp:Label ID="lblDate" runat="server"></asp:Label>
+    <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
+    <asp:Literal ID="litAddEvent" runat="server"></asp:Literal>
+    <igs:RedirectLinkButton ID="rlbPrint" runat="server"></igs:RedirectLinkButton>
+    <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
+    <input type="hidden" id="hRID" runat="server" />
+    <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
+    <table><tr><td id="TD1" runat="server"></td></tr></table>
+    <asp:Repeater ID="rptMonthView" runat="server"></asp:Repeater>
+    <table><tr><td id="TDTaskBar" runat="server"></td></tr></table>
+    <asp:DropDownList ID="ddlTaskFilter" runat="server"></asp:DropDownList>
+    <asp:Literal ID="litAddTask" runat="server"></asp:Literal>
+    <asp:DataGrid ID="dgTasks" runat="server"></asp:DataGrid>
+    <asp:DropDownList ID="ddlTaskFilter2" runat="server"></asp:DropDownList>
+</form>
+</body>
+</html>

@@ -1,0 +1,21 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.Calendar_AddReminders" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<html>
+<head runat="server"><title>Calendar_AddReminders</title></head>
+<body>
+<form id="Form1" runat="server">
+    <ic:iDropDownList ID="iddlRecipient" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtTimeMeasure" runat="server"></asp:TextBox>
+    <ic:iDropDownList ID="iddUnits" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlMethod" runat="server"></ic:iDropDownList>
+    <asp:Label ID="lblReminderMsg" runat="server"></asp:Label>
+    <asp:TextBox ID="txtReminderMsg" runat="server"></asp:TextBox>
+    <asp:Button ID="btnAddRemind" runat="server"></asp:Button>
+    <asp:Button ID="btnCancel" runat="server"></asp:Button>
+    <input type="hidden" id="hDate" runat="server" />
+    <asp:Label ID="lblErrMsg" runat="server"></asp:Label>
+    <input type="hidden" id="hSbj" runat="server" />
+    <input type="hidden" id="hMsg" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,35 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.ContactInfo3" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="pdp" Namespace="PeterBlum.PetersDatePackage" Assembly="PeterBlum.PetersDatePackage" %>
+<%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
+<html>
+<head runat="server"><title>ContactInfo3</title></head>
+<body>
+<form id="Form1" runat="server">
+    <telerik:RadStyleSheetManager ID="RadStyleSheetManager1" runat="server"></telerik:RadStyleSheetManager>
+    <telerik:RadScriptBlock ID="RadScriptBlock1" runat="server"></telerik:RadScriptBlock>
+    <telerik:RadScriptManager ID="RadScriptManager1" runat="server"></telerik:RadScriptManager>
+    <asp:TextBox ID="txtSearch" runat="server"></asp:TextBox>
+    <ic:iDropDownList ID="ddlCategory" runat="server"></ic:iDropDownList>
+    <pdp:DateTextBox ID="dtbStart" runat="server"></pdp:DateTextBox>
+    <pdp:DateTextBox ID="dtbEnd" runat="server"></pdp:DateTextBox>
+    <asp:Button ID="btnFilter" runat="server"></asp:Button>
+    <asp:Button ID="btnShowAll" runat="server"></asp:Button>
+    <pdp:CS_Calendar ID="CSprevContacts" runat="server"></pdp:CS_Calendar>
+    <pdp:SpecialDates ID="SDprevContacts" runat="server"></pdp:SpecialDates>
+    <asp:Label ID="lblHeading" runat="server"></asp:Label>
+    <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>
+    <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
+    <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
+    <asp:Label ID="lblResultCount" runat="server"></asp:Label>
+    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:Literal ID="litPreviousContacts" runat="server"></asp:Literal>
+    <asp:Label ID="lblNoContact" runat="server"></asp:Label>
+    <input type="hidden" id="hShowAll" runat="server" />
+    <input type="hidden" id="hRefresh" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,80 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.EventScheduler" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="kb" Namespace="iKnowledgeBase" Assembly="iKnowledgeBase" %>
+<%@ Register TagPrefix="pdp" Namespace="PeterBlum.PetersDatePackage" Assembly="PeterBlum.PetersDatePackage" %>
+<html>
+<head runat="server"><title>EventScheduler</title></head>
+<body>
+<form id="Form1" runat="server">
+    <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
+    <asp:Label ID="lblError" runat="server"></asp:Label>
+    <asp:Label ID="lblSL" runat="server"></asp:Label>
+    <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
+    <asp:LinkButton ID="lbnMsg" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnSchedule" runat="server"></asp:LinkButton>
+    <asp:Panel ID="pnMsg" runat="server"></asp:Panel>
+    <asp:Label ID="lblInfo" runat="server"></asp:Label>
+    <asp:Literal ID="litType" runat="server"></asp:Literal>
+    <ic:iDropDownList ID="ddlType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlTagNames" runat="server"></ic:iDropDownList>
+    <asp:DropDownList ID="ddlCond" runat="server"></asp:DropDownList>
+    <ic:iDropDownList ID="ddlFilterTagNames" runat="server"></ic:iDropDownList>
+    <asp:RequiredFieldValidator ID="rfSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
+    <table><tr id="trEAddName" runat="server"><td></td></tr></table>
+    <asp:TextBox ID="txtSenderName" runat="server"></asp:TextBox>
+    <table><tr id="trEAdd" runat="server"><td></td></tr></table>
+    <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:TextBox ID="txtReplyAdd" runat="server"></asp:TextBox>
+    <asp:Label ID="lblSvcIndex" runat="server"></asp:Label>
+    <ic:iDropDownList ID="iddlSvcIndex" runat="server"></ic:iDropDownList>
+    <table><tr><td id="tdMsg" runat="server"></td></tr></table>
+    <asp:LinkButton ID="lbnPreview" runat="server"></asp:LinkButton>
+    <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RequiredFieldValidator ID="rfvKBURL" runat="server" ControlToValidate="txtKBURL" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfvReportURL" runat="server" ControlToValidate="txtReportURL" Display="Dynamic"></asp:RequiredFieldValidator>
+    <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
+    <asp:RadioButton ID="rbnExURL" runat="server"></asp:RadioButton>
+    <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
+    <asp:RadioButton ID="rbnKBURL" runat="server"></asp:RadioButton>
+    <asp:TextBox ID="txtKBURL" runat="server"></asp:TextBox>
+    <kb:RichTextAttachFile ID="rtaEdit" runat="server"></kb:RichTextAttachFile>
+    <asp:RadioButton ID="rbnReportURL" runat="server"></asp:RadioButton>
+    <asp:TextBox ID="txtReportURL" runat="server"></asp:TextBox>
+    <asp:DropDownList ID="ddlReport" runat="server"></asp:DropDownList>
+    <div id="frmPreview" runat="server"></div>
+    <asp:TextBox ID="txtMsg" runat="server"></asp:TextBox>
+    <asp:Panel ID="pnSchedule" runat="server"></asp:Panel>
+    <asp:RadioButton ID="rbnMS" runat="server"></asp:RadioButton>
+    <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
+    <pdp:TimeOfDayTextBox ID="txtTargetTime" runat="server" xDateTextBoxID="txtTargetDate"></pdp:TimeOfDayTextBox>
+    <asp:RadioButton ID="rbnEV" runat="server"></asp:RadioButton>
+    <pdp:DateTextBox ID="txtDateFrom" runat="server"></pdp:DateTextBox>
+    <pdp:TimeOfDayTextBox ID="txtTimeFrom" runat="server"></pdp:TimeOfDayTextBox>
+    <pdp:DateTextBox ID="txtDateTo" runat="server"></pdp:DateTextBox>
+    <pdp:TimeOfDayTextBox ID="txtTimeTo" runat="server"></pdp:TimeOfDayTextBox>
+    <ic:iDropDownList ID="ddlERepType" runat="server"></ic:iDropDownList>
+    <asp:RadioButton ID="rbnFSD" runat="server"></asp:RadioButton>
+    <asp:Label ID="lblFSD" runat="server"></asp:Label>
+    <asp:RadioButton ID="rbnFED" runat="server"></asp:RadioButton>
+    <ic:iDropDownList ID="ddlSpecialDates" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtDateMod" runat="server"></asp:TextBox>
+    <asp:DropDownList ID="ddlDateMod" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlBeforeAfter" runat="server"></asp:DropDownList>
+    <asp:CustomValidator ID="cvDateMod" runat="server"></asp:CustomValidator>
+    <ic:SingleClickConfirmationButton ID="btnSend" runat="server"></ic:SingleClickConfirmationButton>
+    <input type="button" id="Test" runat="server" />
+    <asp:Label ID="lblTestMsg" runat="server"></asp:Label>
+    <asp:TextBox ID="txtTestRecipient" runat="server"></asp:TextBox>
+    <asp:RequiredFieldValidator ID="rfTestRecipient" runat="server" ControlToValidate="hSTabLink" Display="Dynamic"></asp:RequiredFieldValidator>
+    <ic:SingleClickButton ID="btnTest" runat="server"></ic:SingleClickButton>
+    <input type="hidden" id="hSTabLink" runat="server" />
+    <input type="hidden" id="hUnseen" runat="server" />
+    <input type="hidden" id="hType" runat="server" />
+    <asp:Literal ID="litPKey" runat="server"></asp:Literal>
+</form>
+</body>
+</html>

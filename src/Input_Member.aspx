@@ -1,0 +1,21 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.Input_Member" MasterPageFile="~/FBSearch1.Master" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
+    <div id="divInfo" runat="server"></div>
+    <asp:Label ID="lblError" runat="server"></asp:Label>
+    <asp:Label ID="lblInfo" runat="server"></asp:Label>
+    <div id="divBody" runat="server"></div>
+    <asp:TextBox ID="txtSurname" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtGivenName" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtChristianName" runat="server"></asp:TextBox>
+    <asp:RadioButtonList ID="rblGender" runat="server"></asp:RadioButtonList>
+    <asp:DropDownList ID="ddlBDDay" runat="server"></asp:DropDownList>
+    <ic:iDropDownList ID="iddlBDMonth" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtBDYear" runat="server"></asp:TextBox>
+    <ic:iRadioButtonList ID="irblAgeBracker" runat="server"></ic:iRadioButtonList>
+    <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtHome" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtOffice" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtEmail" runat="server"></asp:TextBox>
+    <ic:iCheckBoxList ID="icblInvolvement" runat="server"></ic:iCheckBoxList>
+</asp:Content>

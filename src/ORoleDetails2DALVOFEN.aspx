@@ -1,0 +1,60 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.ORoleDetails2DALVOFEN" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="kb" Namespace="iKnowledgeBase" Assembly="iKnowledgeBase" %>
+<html>
+<head runat="server"><title>ORoleDetails2DALVOFEN</title></head>
+<body>
+<form id="Form1" runat="server">
+    <input type="hidden" id="hMobileChange" runat="server" />
+    <input type="hidden" id="hRefresh" runat="server" />
+    <input type="hidden" id="hHaveChanged" runat="server" />
+    <input type="hidden" id="hScript" runat="server" />
+    <input type="hidden" id="hOrgChanged" runat="server" />
+    <input type="hidden" id="hRoleID" runat="server" />
+    <input type="hidden" id="hChangeLog" runat="server" />
+    <asp:Label ID="lblError" runat="server"></asp:Label>
+    <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
+    <div id="PersonOrg" runat="server"></div>
+    <asp:Label ID="lblOrg" runat="server"></asp:Label>
+    <ic:iDropDownList ID="ddlOrganisations" runat="server"></ic:iDropDownList>
+    <div id="DDDiv" runat="server"></div>
+    <asp:TextBox ID="txtDesignation" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtDepartment" runat="server"></asp:TextBox>
+    <div id="OrgType" runat="server"></div>
+    <asp:Label ID="lblOrgType" runat="server"></asp:Label>
+    <ic:iDropDownList ID="ddlOrgTypes" runat="server"></ic:iDropDownList>
+    <asp:CheckBox ID="DefaultRole" runat="server"></asp:CheckBox>
+    <asp:TextBox ID="txtPostalCode" runat="server"></asp:TextBox>
+    <ic:iDropDownList ID="ddlCountry" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtAddrP1" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtCity" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtAddrP2" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtState" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtAddrP3" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtTel1" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtFax" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtTel2" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
+    <asp:Label ID="spnEWF" runat="server"></asp:Label>
+    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtEmail1" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtEmail2" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtWebsite1" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtWebsite2" runat="server"></asp:TextBox>
+    <table><tr id="trFiles" runat="server"><td></td></tr></table>
+    <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>
+    <asp:Label ID="lblContactGroups" runat="server"></asp:Label>
+    <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
+    <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
+    <asp:DataGrid ID="dgTag" runat="server"></asp:DataGrid>
+    <input type="reset" id="btnRevert" runat="server" />
+    <asp:Button ID="btnSave" runat="server"></asp:Button>
+    <table><tr><td id="pnField" runat="server"></td></tr></table>
+    <asp:Panel ID="pnFieldGrid" runat="server"></asp:Panel>
+</form>
+</body>
+</html>

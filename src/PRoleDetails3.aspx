@@ -1,0 +1,53 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.PRoleDetails3" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
+<%@ Register TagPrefix="kb" Namespace="iKnowledgeBase" Assembly="iKnowledgeBase" %>
+<html>
+<head runat="server"><title>PRoleDetails3</title></head>
+<body>
+<form id="Form1" runat="server">
+    <asp:ScriptManager ID="ScriptManager1" runat="server" />
+    <input type="hidden" id="hMobileChange" runat="server" />
+    <input type="hidden" id="hRefresh" runat="server" />
+    <input type="hidden" id="hHaveChanged" runat="server" />
+    <input type="hidden" id="hScript" runat="server" />
+    <input type="hidden" id="hChangeLog" runat="server" />
+    <asp:Label ID="lblError" runat="server"></asp:Label>
+    <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
+    <asp:TextBox ID="txtPostalCode" runat="server"></asp:TextBox>
+    <ic:iDropDownList ID="ddlCountry" runat="server"></ic:iDropDownList>
+    <asp:TextBox ID="txtAddrP1" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtAddrP2" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtCity" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtAddrP3" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtState" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtAddrP4" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtTel1" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtFax" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtTel2" runat="server"></asp:TextBox>
+    <igs:RedirectImageButton ID="ibnQuickSMS" runat="server"></igs:RedirectImageButton>
+    <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtEmail1" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtEmail2" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtWebsite1" runat="server"></asp:TextBox>
+    <asp:RegularExpressionValidator ID="revWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:TextBox ID="txtWebsite2" runat="server"></asp:TextBox>
+    <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>
+    <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
+    <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
+    <asp:DataGrid ID="dgTag" runat="server"></asp:DataGrid>
+    <input type="reset" id="btnRevert" runat="server" />
+    <asp:Button ID="btnSave" runat="server"></asp:Button>
+    <table><tr><td id="pnField" runat="server"></td></tr></table>
+    <asp:DataGrid ID="dgField" runat="server"></asp:DataGrid>
+    <asp:Button ID="btnFieldRevert" runat="server"></asp:Button>
+    <asp:Button ID="btnFieldSave" runat="server"></asp:Button>
+    <igs:RedirectButton ID="rbnAddField" runat="server"></igs:RedirectButton>
+    <asp:Panel ID="pnFieldGrid" runat="server"></asp:Panel>
+</form>
+</body>
+</html>

@@ -1,0 +1,55 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.SngContact" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="kb" Namespace="iKnowledgeBase" Assembly="iKnowledgeBase" %>
+<%@ Register TagPrefix="pdp" Namespace="PeterBlum.PetersDatePackage" Assembly="PeterBlum.PetersDatePackage" %>
+<html>
+<head runat="server"><title>SngContact</title></head>
+<body>
+<form id="Form1" runat="server">
+    <input type="hidden" id="hSTabLink" runat="server" />
+    <asp:Label ID="lblError" runat="server"></asp:Label>
+    <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
+    <asp:Label ID="lblName" runat="server"></asp:Label>
+    <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
+    <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnReminder" runat="server"></asp:LinkButton>
+    <asp:Panel ID="pnMain" runat="server"></asp:Panel>
+    <ic:iDropDownList ID="ddlType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlOrganisation" runat="server"></ic:iDropDownList>
+    <asp:DropDownList ID="ddlContactedVia" runat="server"></asp:DropDownList>
+    <asp:RequiredFieldValidator ID="rfSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
+    <table><tr id="trEAdd" runat="server"><td></td></tr></table>
+    <asp:Label ID="lblReplyAdd" runat="server"></asp:Label>
+    <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:TextBox ID="txtReplyAdd" runat="server"></asp:TextBox>
+    <table><tr><td id="tdMsg" runat="server"></td></tr></table>
+    <asp:Label ID="lblTxtMsg" runat="server"></asp:Label>
+    <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
+    <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
+    <asp:LinkButton ID="lbnPreview" runat="server"></asp:LinkButton>
+    <kb:RichTextAttachFile ID="rtaEdit" runat="server"></kb:RichTextAttachFile>
+    <div id="frmPreview" runat="server"></div>
+    <asp:TextBox ID="txtMsg" runat="server"></asp:TextBox>
+    <asp:Label ID="lblTargetDate" runat="server"></asp:Label>
+    <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
+    <pdp:TimeOfDayTextBox ID="txtTargetTime" runat="server" xDateTextBoxID="txtTargetDate"></pdp:TimeOfDayTextBox>
+    <ic:SingleClickButton ID="btnSend" runat="server"></ic:SingleClickButton>
+    <asp:Button ID="btnClose" runat="server"></asp:Button>
+    <asp:Panel ID="pnReminder" runat="server"></asp:Panel>
+    <asp:DataGrid ID="dgReminders" runat="server"></asp:DataGrid>
+    <dv:draraVelPickerTextBox ID="txtRoleID" runat="server"></dv:draraVelPickerTextBox>
+    <asp:DropDownList ID="ddlRemindVia" runat="server"></asp:DropDownList>
+    <pdp:DateTextBox ID="txtReminderDate" runat="server"></pdp:DateTextBox>
+    <pdp:TimeOfDayTextBox ID="txtReminderTime" runat="server" xDateTextBoxID="txtReminderDate"></pdp:TimeOfDayTextBox>
+    <asp:TextBox ID="txtReminderMessage" runat="server"></asp:TextBox>
+    <ic:SingleClickButton ID="btnNewReminder" runat="server"></ic:SingleClickButton>
+    <asp:TextBox ID="txtReminderMassage" runat="server"></asp:TextBox>
+</form>
+</body>
+</html>

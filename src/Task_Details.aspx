@@ -1,0 +1,72 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.TaskDetails" %>
+<%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
+<%@ Register TagPrefix="kb" Namespace="iKnowledgeBase" Assembly="iKnowledgeBase" %>
+<%@ Register TagPrefix="pj" Namespace="iProject" Assembly="iProject" %>
+<%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
+<html>
+<head runat="server"><title>TaskDetails</title></head>
+<body>
+<form id="Form1" runat="server">
+    <asp:Label ID="lblErrorMsg" runat="server"></asp:Label>
+    <asp:Literal ID="litCatURLS" runat="server"></asp:Literal>
+    <asp:ScriptManager ID="ScriptManager1" runat="server" />
+    <asp:Label ID="lblErrMsg" runat="server"></asp:Label>
+    <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
+    <input type="hidden" id="hSTabLink" runat="server" />
+    <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnApptDetails" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnFiles" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnSec" runat="server"></asp:LinkButton>
+    <div id="divEventDetails" runat="server"></div>
+    <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
+    <asp:Label ID="lblErrSubject" runat="server"></asp:Label>
+    <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
+    <table id="tblTaskDatesEdit" runat="server"><tr><td></td></tr></table>
+    <ic:iDropDownList ID="iddlStatus" runat="server"></ic:iDropDownList>
+    <telerik:RadDateTimePicker ID="dtToBeginOnDate" runat="server"></telerik:RadDateTimePicker>
+    <input type="hidden" id="hfldBeginOnDateFlag" runat="server" />
+    <telerik:RadDateTimePicker ID="dtDueDate" runat="server"></telerik:RadDateTimePicker>
+    <input type="hidden" id="hfldDueDateFlag" runat="server" />
+    <telerik:RadDateTimePicker ID="dtStartDate" runat="server"></telerik:RadDateTimePicker>
+    <telerik:RadDateTimePicker ID="dtEndDate" runat="server"></telerik:RadDateTimePicker>
+    <table id="tblTaskDatesView" runat="server"><tr><td></td></tr></table>
+    <asp:Label ID="lblStatus" runat="server"></asp:Label>
+    <asp:Label ID="lblToBeginDate" runat="server"></asp:Label>
+    <asp:Label ID="lblDueDate" runat="server"></asp:Label>
+    <asp:Label ID="lblStartDate" runat="server"></asp:Label>
+    <asp:Label ID="lblEndDate" runat="server"></asp:Label>
+    <ic:iDropDownList ID="iddlCategory" runat="server"></ic:iDropDownList>
+    <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
+    <asp:TextBox ID="txtRecipient" runat="server"></asp:TextBox>
+    <input type="hidden" id="hRecipients" runat="server" />
+    <asp:Literal ID="litAddAttendee" runat="server"></asp:Literal>
+    <dv:draraVelPickerACTB ID="txtNewRecipient" runat="server"></dv:draraVelPickerACTB>
+    <input type="hidden" id="hShowRecp" runat="server" />
+    <asp:DataGrid ID="dgRecipients" runat="server"></asp:DataGrid>
+    <asp:Label ID="lblReminder" runat="server"></asp:Label>
+    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server"></igs:RedirectLinkButton>
+    <asp:DataGrid ID="dgReminders" runat="server"></asp:DataGrid>
+    <div id="divMoreDetails" runat="server"></div>
+    <div id="ifrOpenFile" runat="server"></div>
+    <kb:RichTextEditCtrl ID="rteComments" runat="server"></kb:RichTextEditCtrl>
+    <input type="hidden" id="hInfoID" runat="server" />
+    <div id="divEventFiles" runat="server"></div>
+    <asp:Label ID="lblEventAttach" runat="server"></asp:Label>
+    <asp:RadioButtonList ID="rdolstFileFilter" runat="server"></asp:RadioButtonList>
+    <kb:QuickAttachFile ID="qafAdd" runat="server"></kb:QuickAttachFile>
+    <asp:DataGrid ID="dgFiles" runat="server"></asp:DataGrid>
+    <asp:Label ID="lblNoAttachments" runat="server"></asp:Label>
+    <div id="divEventSec" runat="server"></div>
+    <asp:DataGrid ID="dgSecurity" runat="server"></asp:DataGrid>
+    <asp:Button ID="btnDuplicate" runat="server"></asp:Button>
+    <div id="divCmdBtns" runat="server"></div>
+    <ic:SingleClickButton ID="btnSaveDetails" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnCancel" runat="server"></ic:SingleClickButton>
+    <asp:Label ID="Seperator" runat="server"></asp:Label>
+    <ic:SingleClickConfirmationButton ID="btnDeleteEvent" runat="server"></ic:SingleClickConfirmationButton>
+    <input type="button" id="btnClose" runat="server" />
+</form>
+</body>
+</html>
