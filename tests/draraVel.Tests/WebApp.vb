@@ -5,9 +5,32 @@ Imports System.Text
 ''' <summary>A browser session against the running program (http://127.0.0.1:8080/, started by start.sh): GET a page, post back its form.</summary>
 Public Class WebApp
     Public Const BaseUrl As String = "http://127.0.0.1:8080/"
+    Public Const ConnStr As String = "Data Source=127.0.0.1,1433;Initial Catalog=draraVel;User ID=sa;Password=draraVel;Encrypt=False"
+    Public Const AdminUser As String = "admin"
+    Public Const AdminPassword As String = "admin123"
     Public Cookies As New CookieContainer()
     Public LastHtml As String = ""
     Public LastUrl As String = ""
+
+    ''' <summary>Signs in at PortalLogin.aspx, as a user does; the session cookie stays in this WebApp.</summary>
+    Public Function Login(Optional user As String = AdminUser, Optional password As String = AdminPassword) As WebApp
+        [Get]("PortalLogin.aspx")
+        PostBack(New Dictionary(Of String, String) From {{"txtID", user}, {"txtPwd", password}}, "btnLogin")
+        Return Me
+    End Function
+
+    ''' <summary>Reads the program's database (the SQL Server stand-in) to check what a job wrote.</summary>
+    Public Shared Function Query(sql As String, ParamArray args() As Object) As System.Data.DataTable
+        Using cn As New System.Data.SqlClient.SqlConnection(ConnStr), cmd As New System.Data.SqlClient.SqlCommand(sql, cn)
+            For i = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, If(args(i), DBNull.Value))
+            Next
+            Dim dt As New System.Data.DataTable()
+            cn.Open()
+            dt.Load(cmd.ExecuteReader())
+            Return dt
+        End Using
+    End Function
 
     Public Function [Get](path As String) As String
         Return Send("GET", path, Nothing)
