@@ -22,7 +22,7 @@
     <asp:TextBox ID="txtSearch2" runat="server"></asp:TextBox>
     <ic:iDropDownList ID="ddlSTagsFilter" runat="server"></ic:iDropDownList>
     <asp:DropDownList ID="ddlSKeyFilter" runat="server"></asp:DropDownList>
-    <asp:RadioButtonList ID="rblSearchOptions" runat="server"></asp:RadioButtonList>
+    <asp:RadioButtonList ID="rblSearchOptions" runat="server"><asp:ListItem Value="1" Selected="True">New search</asp:ListItem><asp:ListItem Value="2">Search within results</asp:ListItem></asp:RadioButtonList>
     <asp:Button ID="btnSearch" runat="server"></asp:Button>
     <input type="hidden" id="hCSID" runat="server" />
     <input type="hidden" id="hCLID" runat="server" />

@@ -25,7 +25,7 @@
     <ic:iDropDownList ID="ddlGroups" runat="server"></ic:iDropDownList>
     <dv:draraVelPickerGRTB ID="grtbGroups" runat="server"></dv:draraVelPickerGRTB>
     <asp:CheckBox ID="cbxIncludeSubgroups" runat="server"></asp:CheckBox>
-    <asp:DropDownList ID="ddlGroupDepth" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlGroupDepth" runat="server"><asp:ListItem Value="&gt;= 0">All levels</asp:ListItem><asp:ListItem Value="&lt;= 1">1 level</asp:ListItem><asp:ListItem Value="&lt;= 2">2 levels</asp:ListItem></asp:DropDownList>
     <ic:iDropDownList ID="ddlTagNames" runat="server"></ic:iDropDownList>
     <asp:CheckBox ID="cbxGroupLeaders" runat="server"></asp:CheckBox>
     <asp:CheckBox ID="cbxGroupMembers" runat="server"></asp:CheckBox>
@@ -44,7 +44,7 @@
     <asp:CheckBox ID="chkNotAttend" runat="server"></asp:CheckBox>
     <ic:iDropDownList ID="ddlNotAttendAchievements" runat="server"></ic:iDropDownList>
     <asp:Button ID="btnSearch" runat="server"></asp:Button>
-    <asp:RadioButtonList ID="rblSearchOptions" runat="server"></asp:RadioButtonList>
+    <asp:RadioButtonList ID="rblSearchOptions" runat="server"><asp:ListItem Value="1" Selected="True">New search</asp:ListItem><asp:ListItem Value="2">Search within results</asp:ListItem></asp:RadioButtonList>
     <ic:SingleClickConfirmationButton ID="btnClearSL" runat="server"></ic:SingleClickConfirmationButton>
     <asp:Button ID="btnViewSL" runat="server"></asp:Button>
     <igs:RedirectButton ID="btnMsgSL" runat="server"></igs:RedirectButton>

@@ -1,10 +1,12 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.SearchResult_CCS" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
+<%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
 <html>
 <head runat="server"><title>SearchResult_CCS</title></head>
 <body>
 <form id="Form1" runat="server">
     <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>
-    <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="True"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblIndividualResultCount" runat="server"></asp:Label>
     <asp:Label ID="lblOrganisationResultCount" runat="server"></asp:Label>
@@ -12,8 +14,22 @@
     <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
-    <asp:DropDownList ID="ddlExport" runat="server"></asp:DropDownList>
-    <asp:DataGrid ID="dgResult" runat="server"></asp:DataGrid>
+    <asp:DropDownList ID="ddlExport" runat="server" AutoPostBack="True"><asp:ListItem Value=""> - Export To Excel (XLSX) - </asp:ListItem></asp:DropDownList>
+    <asp:DataGrid ID="dgResult" runat="server" AutoGenerateColumns="False" AllowSorting="True" DataKeyField="RoleID">
+        <Columns>
+            <asp:BoundColumn DataField="DisplayName" HeaderText="Name" SortExpression="DisplayName"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Organisation" HeaderText="Organisation" SortExpression="Organisation"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Designation" HeaderText="Designation"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Email1" HeaderText="Email" SortExpression="Email1"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Tel1" HeaderText="Tel"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Mobile" HeaderText="Mobile"></asp:BoundColumn>
+            <asp:TemplateColumn HeaderText="SL"><ItemTemplate><asp:CheckBox ID="cbxSL" runat="server" AutoPostBack="True" Checked='<%# Convert.ToBoolean(Eval("SL")) %>'></asp:CheckBox></ItemTemplate></asp:TemplateColumn>
+            <asp:TemplateColumn><ItemTemplate>
+            <igs:RedirectLinkButton ID="lbnDispName" runat="server" Text='<%# Eval("DisplayName") %>' URL='<%# "ParticularsSummary.aspx?PID=" + Eval("PersonID") %>'></igs:RedirectLinkButton>
+            <igs:RedirectLinkButton ID="lbnEdit" runat="server" Text="Edit" URL='<%# "SingleContact.aspx?PID=" + Eval("PersonID") %>'></igs:RedirectLinkButton>
+            </ItemTemplate></asp:TemplateColumn>
+        </Columns>
+    </asp:DataGrid>
     <asp:Label ID="lblError" runat="server"></asp:Label>
 </form>
 </body>
