@@ -3,8 +3,8 @@
 <head runat="server"><title>FBSearch</title></head>
 <body>
 <form id="form1" runat="server">
-    <div id="ifrSearch" runat="server"></div>
-    <div id="ifrResult" runat="server"></div>
+    <iframe id="ifrSearch" name="ifrSearch" runat="server"></iframe>
+    <iframe id="ifrResult" name="ifrResult" runat="server"></iframe>
     <input type="hidden" id="hBp" runat="server" />
 </form>
 </body>
