@@ -174,4 +174,42 @@ Public Class SearchTests
         Assert.Contains("forms[0][""t1""].value = 'After " & rid & ",'", app.LastHtml)
         Assert.Equal("After " & rid, WebApp.Query("SELECT P.DisplayName FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE R.RoleID = @p0", rid).Rows(0)(0))
     End Sub
+    <Fact>
+    Public Sub S27_S29_LSPickerSearchesAndAutoPicksTheSingleHit()
+        Dim app = New WebApp().Login(), name = "Lspick " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        app.Get("LSPicker.aspx?bp=LSResult.aspx&type=0&cid=LS")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlSearch1", NameField}, {"txtSearch1", name}, {"ddlSTagsFilter", "-1"}}, "btnSearch")
+        Dim csid = CInt(Regex.Match(app.LastHtml, "&csid=(\d+)'").Groups(1).Value)
+        Assert.Equal({rid}, StepRoles(csid))
+        Dim html = app.Get("LSResult.aspx?bp=LSResult.aspx&type=0&tid=t1&hid=h1&lid=l1&csid=" & csid)
+        Assert.Contains("forms[0]['t1'].value = '" & name & "'", html)
+        Assert.Contains("forms[0]['h1'].value = '" & rid & "'", html)
+    End Sub
+
+    <Fact>
+    Public Sub S28_LSPickerListsContactsByInitialLetter()
+        Dim app = New WebApp().Login(), name = "Qlist " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        app.Get("LSPicker.aspx?bp=LSResult.aspx&type=0&cid=LS")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlLKeyFilter", "Q"}, {"ddlLTagsFilter", "-1"}}, Nothing, "ddlLKeyFilter")
+        Assert.Contains("&csid=-2'", app.LastHtml)
+        Assert.Contains(rid, StepRoles(-1))
+    End Sub
+
+    <Fact>
+    Public Sub S35_MobileSearchListsMatchesOrAsksForCriteria()
+        Dim app = New WebApp().Login(), name = "Mobi " & Uid()
+        AddContact(app, name, Uid() & "@example.org")
+        app.Get("MobileSearch.aspx")
+        Assert.Contains(">" & name & "<", app.PostBack(New Dictionary(Of String, String) From {{"txtName", name}}, "btnSearch"))
+        Assert.Contains("No results meet your criteria", app.PostBack(New Dictionary(Of String, String) From {{"txtName", "zz" & Uid()}}, "btnSearch"))
+    End Sub
+
+    <Fact>
+    Public Sub S36_S37_JSONSearchListsLookupsAndRefusesAnEmptySearch()
+        Dim app = New WebApp().Login()
+        Assert.Contains("""Orientation""", app.Get("JSONSearch.ashx?Action=getachievements"))
+        Assert.Contains("Nothing to search.", app.Get("JSONSearch.ashx?Action=search"))
+    End Sub
 End Class
