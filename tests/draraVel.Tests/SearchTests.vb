@@ -212,4 +212,13 @@ Public Class SearchTests
         Assert.Contains("""Orientation""", app.Get("JSONSearch.ashx?Action=getachievements"))
         Assert.Contains("Nothing to search.", app.Get("JSONSearch.ashx?Action=search"))
     End Sub
+    <Fact>
+    Public Sub S38_S39_EntityPickerAnswersTypeAheadAndDescription()
+        Using wc As New System.Net.WebClient()
+            wc.Headers("Content-Type") = "application/json; charset=utf-8"
+            Assert.Contains("{""Text"":""Administrator (1)"",""Value"":""1""}", wc.UploadString(WebApp.BaseUrl & "EntityPicker.asmx/GetAllRolesActive", "{""context"":{""Text"":""Admin"",""NumberOfItems"":0}}"))
+            wc.Headers("Content-Type") = "application/json; charset=utf-8"
+            Assert.Equal("{""d"":""Administrator (1)""}", wc.UploadString(WebApp.BaseUrl & "EntityPicker.asmx/GetDescription", "{""RoleID"":1}"))
+        End Using
+    End Sub
 End Class
