@@ -16,7 +16,9 @@
     <input type="hidden" id="hRID" runat="server" />
     <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
     <table><tr><td id="TD1" runat="server"></td></tr></table>
-    <asp:Repeater ID="rptMonthView" runat="server"></asp:Repeater>
+    <asp:Repeater ID="rptMonthView" runat="server"><HeaderTemplate><table class="MonthView"><tr></HeaderTemplate>
+        <ItemTemplate><td class="CurMonth<%# Eval("CurMonth") %>" title="<%# Eval("DateRef") %>"><b><%# Eval("DateDisp") %></b><br /><%# Eval("Events") %></td><%# Container.ItemIndex % 7 == 6 ? "</tr><tr>" : "" %></ItemTemplate>
+        <FooterTemplate></tr></table></FooterTemplate></asp:Repeater>
     <asp:DropDownList ID="ddlTaskFilter2" runat="server"></asp:DropDownList>
 </form>
 </body>

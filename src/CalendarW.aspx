@@ -37,13 +37,28 @@
     <asp:Literal ID="litSunAdd" runat="server"></asp:Literal>
     <asp:Literal ID="litSunDate" runat="server"></asp:Literal>
     <asp:Literal ID="litSunSchd" runat="server"></asp:Literal>
-    <asp:DropDownList ID="ddlTaskFilter" runat="server"></asp:DropDownList>
-    <ic:iDropDownList ID="ddlFilterBy" runat="server"></ic:iDropDownList>
-    <asp:DropDownList ID="ddlSortby" runat="server"></asp:DropDownList>
-    <asp:DropDownList ID="ddlSortDir" runat="server"></asp:DropDownList>
-    <asp:LinkButton ID="lbnTaskFilter" runat="server"></asp:LinkButton>
+    <asp:DropDownList ID="ddlTaskFilter" runat="server">
+        <asp:ListItem Value="P">Pending</asp:ListItem>
+        <asp:ListItem Value="C">Completed</asp:ListItem>
+        <asp:ListItem Value="-X">All except cancelled</asp:ListItem>
+    </asp:DropDownList>
+    <ic:iDropDownList ID="ddlFilterBy" runat="server" DataTextField="Category" DataValueField="CategoryID" SQLString="SELECT CategoryID, Category FROM tblCtcCategories WHERE Scope = 'T' ORDER BY SortOrder"></ic:iDropDownList>
+    <asp:DropDownList ID="ddlSortby" runat="server">
+        <asp:ListItem Value="tblCtcContact.EndDate">Due date</asp:ListItem>
+        <asp:ListItem Value="tblCtcContact.TargetDate">Begin-on date</asp:ListItem>
+    </asp:DropDownList>
+    <asp:DropDownList ID="ddlSortDir" runat="server">
+        <asp:ListItem Value=" ASC">Ascending</asp:ListItem>
+        <asp:ListItem Value=" DESC">Descending</asp:ListItem>
+    </asp:DropDownList>
+    <asp:LinkButton ID="lbnTaskFilter" runat="server" Text="Filter"></asp:LinkButton>
     <asp:Literal ID="litAddTask" runat="server"></asp:Literal>
-    <asp:DataGrid ID="dgTasks" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgTasks" runat="server" AutoGenerateColumns="false" ShowFooter="true"><Columns>
+        <asp:BoundColumn HeaderText="Task" />
+        <asp:BoundColumn DataField="TargetDate" HeaderText="Begin on" DataFormatString="{0:d MMM yyyy}" />
+        <asp:BoundColumn DataField="EndDate" HeaderText="Due" DataFormatString="{0:d MMM yyyy}" />
+        <asp:BoundColumn DataField="OStatus" HeaderText="Status" />
+    </Columns></asp:DataGrid>
 </form>
 </body>
 </html>

@@ -719,8 +719,8 @@ VEnd:
                         , txtProjectPicker.ProjectID _
                         , CStr(IIf(Len(txtProjectPicker.ProjectID) > 0, NZStr(Request.QueryString("Job"), ""), Nothing)) _
                         , iddlStatus.SelectedValue _
-                        , dtStartDate.SelectedDate _
-                        , dtEndDate.SelectedDate _
+                        , NZDate(dtStartDate.SelectedDate) _
+                        , NZDate(dtEndDate.SelectedDate) _
                         , qafAdd.InfoID _
                         , lblErrMsg.Text) Then
 

@@ -35,10 +35,21 @@
     <asp:Literal ID="litAddAttendee" runat="server"></asp:Literal>
     <dv:draraVelPickerACTB ID="txtNewRecipient" runat="server"></dv:draraVelPickerACTB>
     <input type="hidden" id="hShowRecp" runat="server" />
-    <asp:DataGrid ID="dgRecipients" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgRecipients" runat="server" AutoGenerateColumns="false"><Columns>
+        <asp:BoundColumn DataField="DisplayName" HeaderText="Name" />
+        <asp:BoundColumn DataField="Organisation" HeaderText="Organisation" />
+        <asp:BoundColumn DataField="Department" HeaderText="Department" />
+        <asp:BoundColumn DataField="Designation" HeaderText="Designation" />
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnRepDelete" runat="server" CommandName="Remove" Text="Remove" /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <asp:Label ID="lblReminder" runat="server"></asp:Label>
     <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server"></igs:RedirectLinkButton>
-    <asp:DataGrid ID="dgReminders" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false"><Columns>
+        <asp:BoundColumn DataField="Medium" HeaderText="Method" />
+        <asp:BoundColumn DataField="Misc" HeaderText="Recipient" />
+        <asp:BoundColumn DataField="TargetDate" HeaderText="When" />
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbtnDelete" runat="server" CommandName="DeleteReminder" Text="Delete" /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <div id="divMoreDetails" runat="server"></div>
     <div id="ifrOpenFile" runat="server"></div>
     <kb:RichTextEditCtrl ID="rteComments" runat="server"></kb:RichTextEditCtrl>
@@ -46,7 +57,15 @@
     <asp:Label ID="lblEventAttach" runat="server"></asp:Label>
     <asp:RadioButtonList ID="rdolstFileFilter" runat="server"></asp:RadioButtonList>
     <kb:QuickAttachFile ID="qafAdd" runat="server"></kb:QuickAttachFile>
-    <asp:DataGrid ID="dgFiles" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgFiles" runat="server" AutoGenerateColumns="false"><Columns>
+        <asp:BoundColumn DataField="FileName" HeaderText="File" />
+        <asp:BoundColumn DataField="Details" HeaderText="Details" />
+        <asp:BoundColumn DataField="ULDate" HeaderText="Uploaded" />
+        <asp:BoundColumn DataField="UploadedBy" HeaderText="By" />
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton runat="server" CommandName="Download" CommandArgument='<%# Eval("FileID") %>' Text="Download" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton runat="server" CommandName="Delete" CommandArgument='<%# Eval("FileID") %>' Text="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><kb:QuickAttachFile ID="qafUpdate" runat="server" /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <asp:Label ID="lblNoAttachments" runat="server"></asp:Label>
     <div id="divEventReg" runat="server"></div>
     <telerik:RadDateTimePicker ID="dtValidFrom" runat="server"></telerik:RadDateTimePicker>
@@ -59,7 +78,10 @@
     <asp:Label ID="lblStartRepeatDate" runat="server"></asp:Label>
     <input type="hidden" id="hSelected" runat="server" />
     <div id="divEventSec" runat="server"></div>
-    <asp:DataGrid ID="dgSecurity" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgSecurity" runat="server" AutoGenerateColumns="false" DataKeyField="Permission"><Columns>
+        <asp:BoundColumn DataField="Description" HeaderText="Permission" />
+        <asp:TemplateColumn><ItemTemplate><igs:TargetPickerTextBox ID="txtTarget" runat="server" Text='<%# Eval("Target") %>' /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <asp:RadioButtonList ID="rdolstFollowupInterval" runat="server"></asp:RadioButtonList>
     <input type="button" id="btnFollowupOpts" runat="server" />
     <asp:Button ID="btnFollowUp" runat="server"></asp:Button>

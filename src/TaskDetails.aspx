@@ -24,7 +24,7 @@
     <asp:Label ID="lblErrSubject" runat="server"></asp:Label>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <table id="tblTaskDatesEdit" runat="server"><tr><td></td></tr></table>
-    <ic:iDropDownList ID="iddlStatus" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlStatus" runat="server" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Status' ORDER BY DispOrder"></ic:iDropDownList>
     <telerik:RadDateTimePicker ID="dtToBeginOnDate" runat="server"></telerik:RadDateTimePicker>
     <input type="hidden" id="hfldBeginOnDateFlag" runat="server" />
     <telerik:RadDateTimePicker ID="dtDueDate" runat="server"></telerik:RadDateTimePicker>
@@ -44,10 +44,21 @@
     <asp:Literal ID="litAddAttendee" runat="server"></asp:Literal>
     <dv:draraVelPickerACTB ID="txtNewRecipient" runat="server"></dv:draraVelPickerACTB>
     <input type="hidden" id="hShowRecp" runat="server" />
-    <asp:DataGrid ID="dgRecipients" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgRecipients" runat="server" AutoGenerateColumns="false"><Columns>
+        <asp:BoundColumn DataField="DisplayName" HeaderText="Name" />
+        <asp:BoundColumn DataField="Organisation" HeaderText="Organisation" />
+        <asp:BoundColumn DataField="Department" HeaderText="Department" />
+        <asp:BoundColumn DataField="Designation" HeaderText="Designation" />
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnRepDelete" runat="server" CommandName="Remove" Text="Remove" /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <asp:Label ID="lblReminder" runat="server"></asp:Label>
     <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server"></igs:RedirectLinkButton>
-    <asp:DataGrid ID="dgReminders" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false"><Columns>
+        <asp:BoundColumn DataField="Medium" HeaderText="Method" />
+        <asp:BoundColumn DataField="Misc" HeaderText="Recipient" />
+        <asp:BoundColumn DataField="TargetDate" HeaderText="When" />
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbtnDelete" runat="server" CommandName="DeleteReminder" Text="Delete" /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <div id="divMoreDetails" runat="server"></div>
     <div id="ifrOpenFile" runat="server"></div>
     <kb:RichTextEditCtrl ID="rteComments" runat="server"></kb:RichTextEditCtrl>
@@ -56,10 +67,21 @@
     <asp:Label ID="lblEventAttach" runat="server"></asp:Label>
     <asp:RadioButtonList ID="rdolstFileFilter" runat="server"></asp:RadioButtonList>
     <kb:QuickAttachFile ID="qafAdd" runat="server"></kb:QuickAttachFile>
-    <asp:DataGrid ID="dgFiles" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgFiles" runat="server" AutoGenerateColumns="false"><Columns>
+        <asp:BoundColumn DataField="FileName" HeaderText="File" />
+        <asp:BoundColumn DataField="Details" HeaderText="Details" />
+        <asp:BoundColumn DataField="ULDate" HeaderText="Uploaded" />
+        <asp:BoundColumn DataField="UploadedBy" HeaderText="By" />
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton runat="server" CommandName="Download" CommandArgument='<%# Eval("FileID") %>' Text="Download" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:LinkButton runat="server" CommandName="Delete" CommandArgument='<%# Eval("FileID") %>' Text="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><kb:QuickAttachFile ID="qafUpdate" runat="server" /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <asp:Label ID="lblNoAttachments" runat="server"></asp:Label>
     <div id="divEventSec" runat="server"></div>
-    <asp:DataGrid ID="dgSecurity" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgSecurity" runat="server" AutoGenerateColumns="false" DataKeyField="Permission"><Columns>
+        <asp:BoundColumn DataField="Description" HeaderText="Permission" />
+        <asp:TemplateColumn><ItemTemplate><igs:TargetPickerTextBox ID="txtTarget" runat="server" Text='<%# Eval("Target") %>' /></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <asp:Button ID="btnDuplicate" runat="server"></asp:Button>
     <div id="divCmdBtns" runat="server"></div>
     <ic:SingleClickButton ID="btnSaveDetails" runat="server"></ic:SingleClickButton>
