@@ -15,7 +15,7 @@
     <asp:Panel ID="pnMsg" runat="server"></asp:Panel>
     <asp:Label ID="lblInfo" runat="server"></asp:Label>
     <asp:Literal ID="litType" runat="server"></asp:Literal>
-    <ic:iDropDownList ID="ddlType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlType" runat="server" DataValueField="DispOrder" DataTextField="Description" SQLString="SELECT DispOrder, Description FROM tblCtcLookup WHERE LookupCat = 'MassSend' ORDER BY DispOrder"></ic:iDropDownList>
     <ic:iDropDownList ID="ddlTagNames" runat="server"></ic:iDropDownList>
     <asp:DropDownList ID="ddlCond" runat="server"></asp:DropDownList>
     <ic:iDropDownList ID="ddlFilterTagNames" runat="server"></ic:iDropDownList>
@@ -56,11 +56,11 @@
     <pdp:TimeOfDayTextBox ID="txtTimeFrom" runat="server"></pdp:TimeOfDayTextBox>
     <pdp:DateTextBox ID="txtDateTo" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtTimeTo" runat="server"></pdp:TimeOfDayTextBox>
-    <ic:iDropDownList ID="ddlERepType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlERepType" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Frequency' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:RadioButton ID="rbnFSD" runat="server"></asp:RadioButton>
     <asp:Label ID="lblFSD" runat="server"></asp:Label>
     <asp:RadioButton ID="rbnFED" runat="server"></asp:RadioButton>
-    <ic:iDropDownList ID="ddlSpecialDates" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlSpecialDates" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'SpecialDateEvents' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:TextBox ID="txtDateMod" runat="server"></asp:TextBox>
     <asp:DropDownList ID="ddlDateMod" runat="server"></asp:DropDownList>
     <asp:DropDownList ID="ddlBeforeAfter" runat="server"></asp:DropDownList>
@@ -69,7 +69,7 @@
     <input type="button" id="Test" runat="server" />
     <asp:Label ID="lblTestMsg" runat="server"></asp:Label>
     <asp:TextBox ID="txtTestRecipient" runat="server"></asp:TextBox>
-    <asp:RequiredFieldValidator ID="rfTestRecipient" runat="server" ControlToValidate="hSTabLink" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfTestRecipient" runat="server" ControlToValidate="txtTestRecipient" Display="Dynamic"></asp:RequiredFieldValidator>
     <ic:SingleClickButton ID="btnTest" runat="server"></ic:SingleClickButton>
     <input type="hidden" id="hSTabLink" runat="server" />
     <input type="hidden" id="hUnseen" runat="server" />

@@ -140,4 +140,13 @@ Public Class CalendarTests
         app.PostBack(New Dictionary(Of String, String) From {{"chkPost", "on"}, {"chkPending", "on"}}, "btnExportPost")
         Assert.Equal("Processed", WebApp.Query("SELECT Status FROM tblCtc_MiscBirthdayGreetings WHERE EntityID=@p0", pid).Rows(0)(0))
     End Sub
+    <Fact>
+    Public Sub K30_K31_SchedulerOpensForEmailAndTestSendLandsAsMail()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Sched test")
+        Assert.Contains("Test Send Email", app.Get("EventScheduler.aspx?MS=Email"))
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"rtaEdit$txt", "Hello"}, {"txtTestRecipient", "cal-test@example.com"}, {"txtReplyAdd", "me@example.com"}}, "btnTest")
+        Assert.Contains("is being sent successfully to cal-test@example.com", html)
+        Assert.Contains(IO.Directory.GetFiles("/tmp/draraVel/mail", "*.eml"), Function(f) IO.File.ReadAllText(f).Contains(subj))
+    End Sub
 End Class
