@@ -1,5 +1,6 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.AddNewPerson" %>
 <%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
+<%@ Register TagPrefix="pdp" Namespace="PeterBlum.PetersDatePackage" Assembly="PeterBlum.PetersDatePackage" %>
 <%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
 <html>
 <head runat="server"><title>AddNewPerson</title></head>
@@ -43,11 +44,11 @@
     <asp:Panel ID="pnPDetails" runat="server"></asp:Panel>
     <asp:TextBox ID="txtID" runat="server"></asp:TextBox>
     <asp:Label ID="LblEntityKeyType" runat="server"></asp:Label>
-    <asp:RadioButtonList ID="rblSex" runat="server"></asp:RadioButtonList>
+    <asp:RadioButtonList ID="rblSex" runat="server"><asp:ListItem Value="M">Male</asp:ListItem><asp:ListItem Value="F">Female</asp:ListItem></asp:RadioButtonList>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <asp:CustomValidator ID="cvBirthday" runat="server"></asp:CustomValidator>
-    <asp:DropDownList ID="ddlBirthdayDD" runat="server"></asp:DropDownList>
-    <asp:DropDownList ID="ddlBirthdayMM" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlBirthdayDD" runat="server"><asp:ListItem Value="">Day</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem><asp:ListItem>5</asp:ListItem><asp:ListItem>6</asp:ListItem><asp:ListItem>7</asp:ListItem><asp:ListItem>8</asp:ListItem><asp:ListItem>9</asp:ListItem><asp:ListItem>10</asp:ListItem><asp:ListItem>11</asp:ListItem><asp:ListItem>12</asp:ListItem><asp:ListItem>13</asp:ListItem><asp:ListItem>14</asp:ListItem><asp:ListItem>15</asp:ListItem><asp:ListItem>16</asp:ListItem><asp:ListItem>17</asp:ListItem><asp:ListItem>18</asp:ListItem><asp:ListItem>19</asp:ListItem><asp:ListItem>20</asp:ListItem><asp:ListItem>21</asp:ListItem><asp:ListItem>22</asp:ListItem><asp:ListItem>23</asp:ListItem><asp:ListItem>24</asp:ListItem><asp:ListItem>25</asp:ListItem><asp:ListItem>26</asp:ListItem><asp:ListItem>27</asp:ListItem><asp:ListItem>28</asp:ListItem><asp:ListItem>29</asp:ListItem><asp:ListItem>30</asp:ListItem><asp:ListItem>31</asp:ListItem></asp:DropDownList>
+    <asp:DropDownList ID="ddlBirthdayMM" runat="server"><asp:ListItem Value="">Month</asp:ListItem><asp:ListItem Value="1">Jan</asp:ListItem><asp:ListItem Value="2">Feb</asp:ListItem><asp:ListItem Value="3">Mar</asp:ListItem><asp:ListItem Value="4">Apr</asp:ListItem><asp:ListItem Value="5">May</asp:ListItem><asp:ListItem Value="6">Jun</asp:ListItem><asp:ListItem Value="7">Jul</asp:ListItem><asp:ListItem Value="8">Aug</asp:ListItem><asp:ListItem Value="9">Sep</asp:ListItem><asp:ListItem Value="10">Oct</asp:ListItem><asp:ListItem Value="11">Nov</asp:ListItem><asp:ListItem Value="12">Dec</asp:ListItem></asp:DropDownList>
     <asp:TextBox ID="txtBirthdayYY" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPPostalCode" runat="server"></asp:TextBox>
     <ic:iDropDownList ID="ddlPCountry" runat="server"></ic:iDropDownList>
@@ -71,16 +72,31 @@
     <asp:CompareValidator ID="cvPwd" runat="server" ControlToValidate="txtPwd" Display="Dynamic" Operator="DataTypeCheck" Type="String"></asp:CompareValidator>
     <asp:TextBox ID="txtPwd" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtCfmPwd" runat="server"></asp:TextBox>
-    <asp:DataGrid ID="dgField" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName"><Columns>
+        <asp:BoundColumn DataField="FieldName"></asp:BoundColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:TextBox ID="txtTxt" runat="server"></asp:TextBox><pdp:DateTextBox ID="txtDte" runat="server"></pdp:DateTextBox><asp:DropDownList ID="ddllv" runat="server"></asp:DropDownList></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
     <asp:Button ID="btnSave" runat="server"></asp:Button>
     <asp:Button ID="btnClose" runat="server"></asp:Button>
-    <asp:DataGrid ID="dgTags" runat="server"></asp:DataGrid>
-    <asp:DataGrid ID="dgDupRec" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgTags" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxTag" runat="server"></asp:CheckBox></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
+    <asp:DataGrid ID="dgDupRec" runat="server" AutoGenerateColumns="False" DataKeyField="RoleID"><Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxPick" runat="server" AutoPostBack="True"></asp:CheckBox><input type="hidden" id="hDispName" runat="server" value='<%# Eval("DisplayName") %>' /><input type="hidden" id="hLoginID" runat="server" value='<%# Eval("LoginID") %>' /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:Literal ID="litDispName" runat="server"></asp:Literal></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="Organisation"></asp:BoundColumn>
+        <asp:BoundColumn DataField="DND"></asp:BoundColumn>
+        <asp:BoundColumn DataField="Contact"></asp:BoundColumn>
+        <asp:BoundColumn DataField="Email"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
     <asp:Button ID="btnCancel" runat="server"></asp:Button>
     <asp:Button ID="btnSaveAnyway" runat="server"></asp:Button>
     <asp:TextBox ID="txtAddress" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPAddress" runat="server"></asp:TextBox>
 </form>
+<script type="text/javascript">function checkGroups() { return true; } function SetLogin() { }</script>
 </body>
 </html>

@@ -78,7 +78,7 @@ Public Class PersonDetails
         Dim strID As String
         Dim strDisplayName As String
         Dim strModifyDate As String = ""
-        Dim intLID As Integer
+        Dim intLID As String = ""
         Dim strCreatedBy As String = ""
         Dim strModiBy As String = ""
         Dim dtModifyDate As Date
@@ -99,7 +99,7 @@ Public Class PersonDetails
 
         qafImgPhoto.InfoID = GetPersonInfoID(iPersonID)
 
-        GetPersonDetails2(iPersonID, strTitle, strFirstName, strMiddleName, strLastName, strSuffix, strDisplayName, strSex, strBirthdayDD, strBirthdayMM, strBirthdayYY, strRemarks, strCreatedBy, strModiBy, dtModifyDate, strModifyDate, intLID, strOtherName, strID, strIDCode, lblError.Text)
+        GetPersonDetails2(iPersonID, strTitle, strFirstName, strMiddleName, strLastName, strSuffix, strDisplayName, strSex, strBirthdayDD, strBirthdayMM, strBirthdayYY, strRemarks, intLID, strCreatedBy, strModifyDate, strModiBy, dtModifyDate, strOtherName, strID, strIDCode, lblError.Text)
 
         'Reload textboxes in case fail assignment dropdown
         txtID.Text = strID

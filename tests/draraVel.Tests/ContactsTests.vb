@@ -1,0 +1,99 @@
+Public Class ContactsTests
+    Private Shared Function Uniq() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    Private Shared Function Scalar(sql As String, ParamArray args() As Object) As Object
+        Dim dt = WebApp.Query(sql, args)
+        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
+    End Function
+
+    ''' <summary>Adds a person through AddNewPerson.aspx and returns the new PersonID.</summary>
+    Private Shared Function AddPerson(app As WebApp, name As String, Optional org As String = "") As Integer
+        app.Get("AddNewPerson.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}, {"txtOrganisation", org}}, "btnSave")
+        Return CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", name))
+    End Function
+
+    <Fact>
+    Public Sub C04_AddNewPersonSavesPersonRolesFieldAndGroup()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        app.Get("AddNewPerson.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {
+            {"txtDisplayName", "Alice " & u}, {"txtFirstName", "Alice"}, {"txtLastName", u}, {"rblSex", "F"},
+            {"txtPMobile", "9" & u.GetHashCode().ToString().Substring(1, 7)}, {"txtPEmail", u & "@example.com"},
+            {"txtOrganisation", "Acme " & u}, {"txtDesignation", "CEO"},
+            {"dgField$ctl04$txtTxt", "note " & u}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
+        Assert.Contains("Record successfully saved.", html)
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND Sex = 'F'", "Alice " & u))
+        Dim roles = WebApp.Query("SELECT RoleID, Organisation, Email1 FROM tblCtcRoles WHERE PersonID = @p0 ORDER BY RoleID", pid)
+        Assert.Equal(2, roles.Rows.Count)
+        Assert.Equal(u & "@example.com", roles.Rows(0)("Email1"))
+        Assert.Equal("Acme " & u, roles.Rows(1)("Organisation"))
+        ' Fields and groups go on the last role made: the organisation role.
+        Assert.Equal("note " & u, Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Notes'", roles.Rows(1)("RoleID")))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", roles.Rows(1)("RoleID"))))
+    End Sub
+
+    <Fact>
+    Public Sub C05_DuplicatePersonIsListedAndPickedForTheOpener()
+        Dim app = New WebApp().Login()
+        Dim name = "Dup " & Uniq()
+        Dim pid = AddPerson(app, name)
+        app.Get("AddNewPerson.aspx?Tid=txtTo&hid=hTo&lid=hLid")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}, "btnSave")
+        Assert.Contains("ParticularsSummary.aspx?PID=" & pid, html)
+        Assert.Contains("btnSaveAnyway", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"dgDupRec$ctl01$cbxPick", "on"}}, Nothing, "dgDupRec$ctl01$cbxPick")
+        Assert.Contains("[""txtTo""].value = '" & name & ", Personal'", html)
+        Assert.Contains("window.close()", html)
+        ' Save Anyway still creates the second person.
+        app.Get("AddNewPerson.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}, "btnSave")
+        Assert.Contains("Record successfully saved.", app.PostBack(Nothing, "btnSaveAnyway"))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE DisplayName = @p0", name)))
+    End Sub
+
+    <Fact>
+    Public Sub C04_OrganisationDetailsWithoutOrganisationAndFutureBirthYearAreRefused()
+        Dim app = New WebApp().Login()
+        Dim name = "Bad " & Uniq()
+        app.Get("AddNewPerson.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtDesignation", "CEO"}, {"txtBirthdayYY", "2999"}}, "btnSave")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE DisplayName = @p0", name)))
+    End Sub
+
+    <Fact>
+    Public Sub C01_AddNewOrganisationSavesItsThreeRoles()
+        Dim app = New WebApp().Login()
+        Dim org = "Globex " & Uniq()
+        app.Get("AddNewOrg.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {
+            {"txtOrganisation", org}, {"txtMEmail", "info@example.com"}, {"txtSCity", "Ship City"}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
+        Assert.Contains("Record successfully saved.", html)
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
+        Dim roles = WebApp.Query("SELECT RoleID, Organisation, Email1, City FROM tblCtcRoles WHERE PersonID = @p0 ORDER BY RoleID", pid)
+        Assert.Equal({"Main", "Ship To", "Bill To"}, roles.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r("Organisation"))).ToArray())
+        Assert.Equal("Ship City", roles.Rows(1)("City"))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", roles.Rows(0)("RoleID"))))
+    End Sub
+
+    <Fact>
+    Public Sub C11_PersonDetailsSavesParticularsAndRejectsAFutureYear()
+        Dim app = New WebApp().Login()
+        Dim name = "Pd " & Uniq()
+        Dim pid = AddPerson(app, name)
+        Assert.Contains(name, app.Get("PersonDetails.aspx?PID=" & pid))
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name & " B"}, {"rblSex", "M"}, {"ddlBirthdayMM", "3"}, {"txtBirthdayYY", "1990"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Dim row = WebApp.Query("SELECT Sex, BirthdayMM, BirthdayYY FROM tblCtcPersons WHERE PersonID = @p0", pid).Rows(0)
+        Assert.Equal("M", row("Sex"))
+        Assert.Equal(1990, CInt(row("BirthdayYY")))
+        ' Once modified, the page still opens and shows the age.
+        Assert.Contains("Current Age:", app.Get("PersonDetails.aspx?PID=" & pid))
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtBirthdayYY", "2999"}}, "btnSave")
+        Assert.Contains("WOW! You actually can predict", html)
+        Assert.Equal(1990, CInt(Scalar("SELECT BirthdayYY FROM tblCtcPersons WHERE PersonID = @p0", pid)))
+    End Sub
+End Class
