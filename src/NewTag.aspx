@@ -3,8 +3,12 @@
 <head runat="server"><title>NewTag</title></head>
 <body>
 <form id="Form1" runat="server">
-    <asp:DataGrid ID="dgTags" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgTags" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxTag" runat="server"></asp:CheckBox></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
     <asp:Button ID="btnAddTag" runat="server"></asp:Button>
 </form>
+<script type="text/javascript">function btnAddTagClick() { return true; }</script>
 </body>
 </html>

@@ -9,7 +9,7 @@
 <form id="Form1" runat="server">
     <asp:ScriptManager ID="ScriptManager1" runat="server" />
     <input type="hidden" id="hMobileChange" runat="server" />
-    <input type="hidden" id="hRefresh" runat="server" />
+    <input type="hidden" id="hRefresh" runat="server" value="0" />
     <input type="hidden" id="hHaveChanged" runat="server" />
     <input type="hidden" id="hScript" runat="server" />
     <input type="hidden" id="hOrgChanged" runat="server" />

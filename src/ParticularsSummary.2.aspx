@@ -4,7 +4,7 @@
 <head runat="server"><title>ParticularsSummary</title></head>
 <body>
 <form id="Form1" runat="server">
-    <input type="hidden" id="hRefresh" runat="server" />
+    <input type="hidden" id="hRefresh" runat="server" value="0" />
     <asp:Panel ID="pnInfoSummary" runat="server"></asp:Panel>
     <input type="hidden" id="hCtrlCount" runat="server" />
     <igs:RedirectButton ID="rbnEditContact" runat="server"></igs:RedirectButton>

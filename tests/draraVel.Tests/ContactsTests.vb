@@ -96,4 +96,41 @@ Public Class ContactsTests
         Assert.Contains("WOW! You actually can predict", html)
         Assert.Equal(1990, CInt(Scalar("SELECT BirthdayYY FROM tblCtcPersons WHERE PersonID = @p0", pid)))
     End Sub
+
+    <Fact>
+    Public Sub C15_PersonalContactDetailsAreSaved()
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "Pr " & Uniq())
+        app.Get("PRoleDetails.aspx?PID=" & pid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtAddress", "1 Main St"}, {"txtCity", "Springfield"}, {"txtMobile", "98765432"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Dim row = WebApp.Query("SELECT Address, City, Mobile FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation IS NULL", pid).Rows(0)
+        Assert.Equal("Springfield", row("City"))
+        Assert.Equal("98765432", row("Mobile"))
+    End Sub
+
+    <Fact>
+    Public Sub C26_C27_C16_FieldsAndGroupsAddedInPopupsAreEditedAndRemovedOnTheRole()
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "Fg " & Uniq())
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0", pid))
+        ' NewField lists Date Joined, Membership Type, Notes, NRIC.
+        app.Get("NewField.aspx?RoleID=" & rid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"dgField$ctl01$txtDte", "5 Jan 2020"}, {"dgField$ctl04$txtTxt", "s1234567d"}}, "btnAddField")
+        Assert.Contains("hRefresh').value = 1", html)
+        Assert.Equal("S1234567D", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'NRIC'", rid))
+        ' NewTag lists the masked group names and stores the real one.
+        Assert.Contains("draraVel (Admin)", app.Get("NewTag.aspx?RoleID=" & rid))
+        app.PostBack(New Dictionary(Of String, String) From {{"dgTags$ctl02$cbxTag", "on"}}, "btnAddTag")
+        Assert.Equal("ORG1 (Admin)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", rid))
+        ' On PRoleDetails: a wrong NRIC check letter is refused, then the field and the group are removed.
+        app.Get("PRoleDetails.aspx?PID=" & pid)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"dgField$ctl02$txtTxt", "S1234567A"}}, "btnFieldSave")
+        Assert.Contains("Invalid NRIC Data Type(NRIC/FIN expected).", html)
+        Assert.Equal("S1234567D", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'NRIC'", rid))
+        app.PostBack(Nothing, Nothing, "dgField$ctl01$ctl01")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Date Joined'", rid)))
+        app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+    End Sub
 End Class
