@@ -12,22 +12,22 @@
     <input type="hidden" id="hRefresh" runat="server" value="0" />
     <input type="hidden" id="hHaveChanged" runat="server" />
     <input type="hidden" id="hScript" runat="server" />
-    <input type="hidden" id="hOrgChanged" runat="server" />
+    <input type="hidden" id="hOrgChanged" runat="server" value="0" />
     <input type="hidden" id="hRoleID" runat="server" />
     <input type="hidden" id="hChangeLog" runat="server" />
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
     <div id="PersonOrg" runat="server"></div>
     <asp:Label ID="lblOrg" runat="server"></asp:Label>
-    <ic:iDropDownList ID="ddlOrganisations" runat="server"></ic:iDropDownList>
-    <asp:RequiredFieldValidator ID="rfOrganisation" runat="server" ControlToValidate="txtOrganisation" Display="Dynamic"></asp:RequiredFieldValidator>
+    <ic:iDropDownList ID="ddlOrganisations" runat="server" AutoPostBack="True"></ic:iDropDownList>
+    <asp:RequiredFieldValidator ID="rfOrganisation" runat="server" ControlToValidate="txtOrganisation" ErrorMessage="Organisation is required" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtOrganisation" runat="server"></asp:TextBox>
     <dv:draraVelPickerTextBox ID="txtRoleID" runat="server"></dv:draraVelPickerTextBox>
     <asp:TextBox ID="txtDesignation" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtDepartment" runat="server"></asp:TextBox>
     <div id="OrgType" runat="server"></div>
     <asp:Label ID="lblOrgType" runat="server"></asp:Label>
-    <ic:iDropDownList ID="ddlOrgTypes" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlOrgTypes" runat="server" AutoPostBack="True"></ic:iDropDownList>
     <asp:CheckBox ID="cbxUpdateAll" runat="server"></asp:CheckBox>
     <asp:TextBox ID="txtPostalCode" runat="server"></asp:TextBox>
     <ic:iDropDownList ID="ddlCountry" runat="server"></ic:iDropDownList>
@@ -43,9 +43,9 @@
     <igs:RedirectImageButton ID="ibnQuickSMS" runat="server"></igs:RedirectImageButton>
     <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
     <asp:Label ID="spnEWF" runat="server"></asp:Label>
-    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1" ErrorMessage="Invalid e-mail." Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtEmail1" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail2" ErrorMessage="Invalid e-mail." Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtEmail2" runat="server"></asp:TextBox>
     <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtWebsite1" runat="server"></asp:TextBox>

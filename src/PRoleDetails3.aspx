@@ -28,9 +28,9 @@
     <asp:TextBox ID="txtTel2" runat="server"></asp:TextBox>
     <igs:RedirectImageButton ID="ibnQuickSMS" runat="server"></igs:RedirectImageButton>
     <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1" ErrorMessage="Invalid e-mail." Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtEmail1" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail1" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail2" ErrorMessage="Invalid e-mail." Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtEmail2" runat="server"></asp:TextBox>
     <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtWebsite1" runat="server"></asp:TextBox>

@@ -1,11 +1,14 @@
-<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.MobileParticularsSummary" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.ParticularsSummary" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
 <html>
-<head runat="server"><title>MobileParticularsSummary</title></head>
+<head runat="server"><title>ParticularsSummary</title></head>
 <body>
 <form id="Form1" runat="server">
-    <asp:Literal ID="litScript" runat="server"></asp:Literal>
-    <asp:Literal ID="litDisplayName" runat="server"></asp:Literal>
-    <asp:Literal ID="litResult" runat="server"></asp:Literal>
+    <input type="hidden" id="hRefresh" runat="server" value="0" />
+    <asp:Panel ID="pnInfoSummary" runat="server"></asp:Panel>
+    <input type="hidden" id="hCtrlCount" runat="server" />
+    <igs:RedirectButton ID="rbnEditContact" runat="server"></igs:RedirectButton>
+    <igs:RedirectButton ID="rbnContactInfo" runat="server"></igs:RedirectButton>
 </form>
 </body>
 </html>

@@ -9,7 +9,7 @@ SELECT R.RoleID, R.PersonID, P.LoginID, P.EntityType, P.EntityKey, P.EntityKeyTy
        R.Address, R.AddrP1, R.AddrP2, R.AddrP3, R.AddrP4, R.AddrP5, R.City, R.State, R.Country, R.PostalCode,
        R.Tel1, R.Tel2, R.Fax, R.Mobile, R.Email1, R.Email2, R.Email1 AS Email, R.Website1, R.Website2, R.InfoID,
        CASE WHEN LEN(ISNULL(R.Organisation, '')) = 0 THEN 0 ELSE 1 END AS IsOrganisationRole,
-       R.CreatedBy, R.CreatedDate, R.ModifiedBy, R.ModifiedDate
+       R.CreatedBy, R.CreatedDate, R.ModifiedBy, R.ModifiedDate, P.DisplayName AS Name
 FROM tblCtcRoles R
 INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID
 GO

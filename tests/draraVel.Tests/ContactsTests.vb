@@ -133,4 +133,39 @@ Public Class ContactsTests
         app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
     End Sub
+
+    <Fact>
+    Public Sub C20_C21_OrganisationRoleIsEditedAddedAndDeleted()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Or " & u, "Acme " & u)
+        app.Get("ORoleDetails.aspx?PID=" & pid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDesignation", "CTO"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Assert.Equal("CTO", Scalar("SELECT Designation FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u))
+        ' A new role needs an organisation; a bad e-mail is refused too.
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlOrganisations", "-1"}}, Nothing, "ddlOrganisations")
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", ""}, {"txtEmail1", "no-mail"}}, "btnSave")
+        Assert.Contains("Organisation is required", html)
+        Assert.Contains("Invalid e-mail.", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", "Initech " & u}, {"txtEmail1", ""}, {"hOrgChanged", "1"}}, "btnSave")
+        Assert.Contains("New organisation record added successfully.", html)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Initech " & u)))
+        Assert.Contains("Record deleted successfully.", app.PostBack(Nothing, "btnDeleteRole"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Initech " & u)))
+    End Sub
+
+    <Fact>
+    Public Sub C33_C34_SummariesShowEachRole()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Sm " & u, "Acme " & u)
+        Dim html = app.Get("ParticularsSummary.aspx?PID=" & pid)
+        Assert.Contains("Sm " & u, html)
+        Assert.Contains("Acme " & u, html)
+        html = app.Get("MobileParticularsSummary.aspx?PID=" & pid)
+        Assert.Contains("data-role=""listview""", html)
+        Assert.Contains("Last Name: Sm " & u, html)
+        Assert.Contains("Could not find person (PersonID 0).", app.Get("MobileParticularsSummary.aspx?PID=0"))
+    End Sub
 End Class
