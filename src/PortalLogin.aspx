@@ -6,7 +6,7 @@
 <form id="formLogin" runat="server">
     <ic:SkinResource ID="sr1" runat="server"></ic:SkinResource>
     <asp:TextBox ID="txtID" runat="server"></asp:TextBox>
-    <asp:TextBox ID="txtPwd" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtPwd" runat="server" TextMode="Password"></asp:TextBox>
     <asp:Button ID="btnLogin" runat="server"></asp:Button>
     <asp:Label ID="lblStatus" runat="server"></asp:Label>
     <asp:Label ID="Label1" runat="server"></asp:Label>

@@ -11,7 +11,7 @@ Public Class SignupVerificationNotice
         lblResend.Text = ""
         ' Without a reserved login there is nothing to resend.
         If ReservedLoginID <= 0 Then
-            Response.Redirect("Signup.aspx")
+            Response.Redirect("Signup2.aspx")
         End If
     End Sub
 

@@ -124,6 +124,7 @@ Partial Public Module draraVel
                                Optional ByRef ResultMsg As String = "") As Boolean
         ' The reverse path is the settings' SMTPEmailAddr only when the settings' AutoReversePath
         ' is set. Otherwise it is empty. The module field AutoReversePath is not read here.
+        If DefaultEmailSettings Is Nothing Then InitModule("")
         Return _SendEmail5(Subject, Message, FromEmail, ToEmail, CcEmail, BccEmail, DefaultEmailSettings.SMTPSvr, DefaultEmailSettings.SMTPUser, DefaultEmailSettings.SMTPPwd, DefaultEmailSettings.SMTPSvrPort, DefaultEmailSettings.SMTPAuth, IIf(DefaultEmailSettings.AutoReversePath, DefaultEmailSettings.SMTPEmailAddr, ""), DefaultEmailSettings.POPSvr, LogToRoleID, "", ResultMsg)
     End Function
 
