@@ -165,10 +165,10 @@ Public Class TimesheetReport2
 
         Dim sFilt As String
         Dim sAdditFilt As String
-        ' "%" from "Any" matches every category that is not NULL. Entries with no category are
-        ' added only when the selected value is empty.
+        ' "%" from "Any" matches every category that is not NULL; the IS NULL clause adds the
+        ' entries with no category.
         sFilt = "(tcc.Category LIKE " & SQLQuotes(iddlFilterBy.SelectedValue, DBType.DBStringN) &
-                IIf(iddlFilterBy.SelectedValue = "", " OR tcc.Category IS NULL", "") & ") " &
+                IIf(iddlFilterBy.SelectedValue = "%", " OR tcc.Category IS NULL", "") & ") " &
                 "AND tcc.Medium = 'Calendar' " &
                 "AND tcc.TargetDate <= " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, Nothing)), DBType.DBDate) & " " &
                 "AND tcc.EndDate >= " & SQLQuotes(dtStartDate.SelectedDate, DBType.DBDate)

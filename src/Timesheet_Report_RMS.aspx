@@ -11,7 +11,7 @@
     <ic:iDropDownList ID="iddlFilterBy" runat="server"></ic:iDropDownList>
     <telerik:RadDatePicker ID="dtStartDate" runat="server"></telerik:RadDatePicker>
     <telerik:RadDatePicker ID="dtEndDate" runat="server"></telerik:RadDatePicker>
-    <asp:DropDownList ID="ddlQuickPeriodSelect" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlQuickPeriodSelect" runat="server" AutoPostBack="true"><asp:ListItem Value="">(period)</asp:ListItem><asp:ListItem Value="M">This month</asp:ListItem><asp:ListItem Value="LM">Last month</asp:ListItem><asp:ListItem Value="Q">This quarter</asp:ListItem><asp:ListItem Value="LQ">Last quarter</asp:ListItem><asp:ListItem Value="Y">This year</asp:ListItem><asp:ListItem Value="LY">Last year</asp:ListItem></asp:DropDownList>
     <dv:draraVelPickerACTB ID="txtNewRecipient" runat="server"></dv:draraVelPickerACTB>
     <dv:draraVelPickerACTB ID="txtPNewRecipient" runat="server"></dv:draraVelPickerACTB>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>

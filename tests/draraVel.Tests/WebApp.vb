@@ -84,10 +84,15 @@ Public Class WebApp
         End Try
         Using resp
             LastUrl = resp.ResponseUri.ToString()
-            Using r As New StreamReader(resp.GetResponseStream())
-                LastHtml = r.ReadToEnd()
+            Using ms As New MemoryStream()
+                resp.GetResponseStream().CopyTo(ms)
+                LastBytes = ms.ToArray()
             End Using
+            LastHtml = Encoding.UTF8.GetString(LastBytes)
         End Using
         Return LastHtml
     End Function
+
+    ''' <summary>The last response's body as bytes (a downloaded file).</summary>
+    Public LastBytes As Byte() = {}
 End Class

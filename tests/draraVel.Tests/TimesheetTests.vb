@@ -1,0 +1,144 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Net
+Imports Xunit
+
+''' <summary>Timesheet jobs T07–T15: log one day's entries, report them on screen, export them.</summary>
+Public Class TimesheetTests
+
+    Private Shared Function U() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>The __doPostBack targets of the page's links, in order.</summary>
+    Private Shared Function Links(html As String) As List(Of String)
+        Return Regex.Matches(html, "__doPostBack\(&#39;([^&]+)&#39;").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
+    End Function
+
+    ''' <summary>The links of the grid row showing Subject: Edit, Delete.</summary>
+    Private Shared Function RowLinks(html As String, subject As String) As List(Of String)
+        Return Links(html.Substring(html.IndexOf(subject & "</span>")))
+    End Function
+
+    ''' <summary>Fills the grid's edit row (whatever its prefix) and clicks its Save link.</summary>
+    Private Shared Sub SaveEditRow(w As WebApp, fields As Dictionary(Of String, String))
+        Dim prefix = Regex.Match(w.LastHtml, "name=""(dgTimesheet\$ctl\d+\$)tmStart""").Groups(1).Value
+        Dim f = fields.ToDictionary(Function(kv) prefix & kv.Key, Function(kv) kv.Value)
+        w.PostBack(f, Nothing, Links(w.LastHtml).First(Function(l) l.StartsWith(prefix)))
+    End Sub
+
+    ''' <summary>Logs an entry for the admin on the day shown (today, or Days earlier via btnPrev).</summary>
+    Private Shared Function LogEntry(w As WebApp, subject As String, fromTime As String, toTime As String, Optional days As Integer = 0) As Integer
+        w.Get("Timesheet_Log.aspx")
+        For i = 1 To days
+            w.PostBack(Nothing, "btnPrev")
+        Next
+        SaveEditRow(w, New Dictionary(Of String, String) From {{"tmStart", fromTime}, {"tmEnd", toTime}, {"txtTitle", subject}, {"txtDetails", "Details " & subject}, {"ddlCategory", "2"}})
+        Return CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subject).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub T07_LogEditAndDeleteADaysEntry()
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        w.Get("Timesheet_Log.aspx")
+        SaveEditRow(w, New Dictionary(Of String, String) From {{"tmStart", ""}, {"tmEnd", "10:00"}, {"txtTitle", "X" & t}})
+        Assert.Contains("'From' and 'To' time is required", w.LastHtml)
+
+        Dim cid = LogEntry(w, "W" & t, "11:00", "09:30")          ' given the wrong way round: swapped
+        Dim row = WebApp.Query("SELECT TargetDate, EndDate, Category, Medium, OStatus FROM tblCtcContact WHERE ContactID = @p0", cid).Rows(0)
+        Assert.Equal(Today.AddHours(9.5), CDate(row("TargetDate")))
+        Assert.Equal(Today.AddHours(11), CDate(row("EndDate")))
+        Assert.Equal("Calendar", row("Medium"))
+        Assert.Equal(1, WebApp.Query("SELECT 1 FROM tblCtcContactInfo WHERE ContactID = @p0 AND RoleID = 1 AND Status = 'P'", cid).Rows.Count)
+        Assert.Contains("09:30 - 11:00", w.LastHtml)
+
+        Dim edit = RowLinks(w.LastHtml, "W" & t)(0)
+        w.PostBack(Nothing, Nothing, edit)
+        Assert.Contains("value=""W" & t & """", w.LastHtml)          ' the edit row shows the entry
+        SaveEditRow(w, New Dictionary(Of String, String) From {{"tmStart", "13:00"}, {"tmEnd", "14:15"}, {"txtTitle", "E" & t}, {"txtDetails", "changed"}, {"ddlCategory", "3"}})
+        row = WebApp.Query("SELECT Subject, EndDate, Category FROM tblCtcContact WHERE ContactID = @p0", cid).Rows(0)
+        Assert.Equal("E" & t, row("Subject"))
+        Assert.Equal(Today.AddHours(14.25), CDate(row("EndDate")))
+        Assert.Equal(3, CInt(row("Category")))
+
+        w.PostBack(Nothing, Nothing, RowLinks(w.LastHtml, "E" & t)(1))   ' Delete
+        Assert.NotEqual("P", WebApp.Query("SELECT OStatus FROM tblCtcContact WHERE ContactID = @p0", cid).Rows(0)(0))
+        Assert.DoesNotContain("E" & t, w.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub T08_LogWithCompanyTakesTheTitleFromTheDetails()
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        w.Get("Timesheet_Log2.aspx")
+        Assert.Contains(">NA</option>", w.LastHtml)                    ' admin has no organisation role
+        SaveEditRow(w, New Dictionary(Of String, String) From {{"tmStart", "08:00"}, {"tmEnd", "08:45"}, {"ddlCompany", "1"}, {"txtTitle", ""}, {"txtDetails", "Visit " & t}, {"ddlCategory", "1"}})
+        Dim row = WebApp.Query("SELECT C.Subject, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Message = @p0", "Visit " & t).Rows(0)
+        Assert.Equal("Visit " & t, row("Subject"))
+        Assert.Equal(1, CInt(row("RoleID")))
+        Assert.Contains("Visit " & t, w.LastHtml)
+    End Sub
+
+    Private Shared Sub ShowReport(w As WebApp, page As String)
+        w.Get(page)
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"dtStartDate", Today.AddDays(-1).ToString("yyyy-MM-dd")}, {"dtEndDate", Today.ToString("yyyy-MM-dd")}}, "btnShow")
+    End Sub
+
+    <Theory>
+    <InlineData("TimesheetReport.aspx")>
+    <InlineData("TimesheetReport2.aspx")>
+    Public Sub T09_T10_T11_T12_T13_ReportShowsTwoDaysAndExportsThemAsXls(page As String)
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        LogEntry(w, "A" & t, "09:00", "10:30")
+        LogEntry(w, "B" & t, "14:00", "14:20", 1)
+        ShowReport(w, page)
+        Assert.Contains("A" & t, w.LastHtml)
+        Assert.Contains("B" & t, w.LastHtml)
+        Assert.Matches("A" & t & "</td><td>Details A" & t & "</td><td>[^<]+</td><td>[^<]+</td><td>Administrator</td><td>1\.5</td><td> ?2</td>", w.LastHtml)
+        Assert.Matches("B" & t & "</td>.*?<td>0\.3</td><td> ?1</td>", w.LastHtml)
+        ' a category filter leaves out the other categories
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "3"}}, "btnShow")
+        Assert.DoesNotContain("A" & t, w.LastHtml)
+
+        ShowReport(w, page)
+        w.PostBack(Nothing, Nothing, "lbnExportToExcel")
+        Assert.EndsWith("/TimesheetReportExport.aspx", w.LastUrl)
+        Assert.Contains("A" & t, w.LastHtml)
+        Assert.Contains("B" & t, w.LastHtml)
+        w.Get("TimesheetReportExport.aspx")                          ' the stored report is used once
+        Assert.DoesNotContain("A" & t, w.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub T09_AnyCategoryAlsoListsEntriesWithoutOne()
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        Dim cid = LogEntry(w, "N" & t, "07:00", "07:30")
+        WebApp.Query("UPDATE tblCtcContact SET Category = NULL WHERE ContactID = @p0", cid)
+        ShowReport(w, "TimesheetReport.aspx")
+        Assert.Contains("N" & t, w.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub T14_T15_RmsReportTotalsAndExportsXlsx()
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        LogEntry(w, "R" & t, "09:00", "10:30")
+        Dim p = "PJ" & t
+        WebApp.Query("INSERT INTO tblPJTProjects (ProjectID, Title) VALUES (@p0, @p1)", p, "Proj " & t)
+        WebApp.Query("UPDATE tblCtcContact SET ProjectID = @p0 WHERE Subject = @p1", p, "R" & t)
+        w.Get("Timesheet_Report_RMS.aspx")
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"txtProjectPicker", p}}, "btnShow")
+        Assert.Contains("R" & t, w.LastHtml)
+        Assert.Contains("Total Duration: 1.50 Hrs / Part Thereof: 2 Hrs", w.LastHtml)
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"txtProjectPicker", p}}, Nothing, "lbnExportToExcel")
+        Using zip As New ZipArchive(New MemoryStream(w.LastBytes))
+            Dim text = String.Join("", zip.Entries.Where(Function(e) e.FullName.StartsWith("xl/")).Select(Function(e) New StreamReader(e.Open()).ReadToEnd()))
+            Assert.Contains("R" & t, text)
+            Assert.Contains("Proj " & t, text)
+        End Using
+    End Sub
+
+End Class
