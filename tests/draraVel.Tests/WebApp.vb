@@ -84,9 +84,11 @@ Public Class WebApp
         End Try
         Using resp
             LastUrl = resp.ResponseUri.ToString()
-            Using r As New StreamReader(resp.GetResponseStream())
-                LastHtml = r.ReadToEnd()
+            Using ms As New MemoryStream()
+                resp.GetResponseStream().CopyTo(ms)
+                LastBytes = ms.ToArray()
             End Using
+            LastHtml = Encoding.UTF8.GetString(LastBytes)
         End Using
         Return LastHtml
     End Function
@@ -106,4 +108,7 @@ Public Class WebApp
             Return wc.UploadData(New Uri(New Uri(LastUrl), action), Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(kv.Value)))))
         End Using
     End Function
+
+    ''' <summary>The last response's body as bytes (a downloaded file).</summary>
+    Public LastBytes As Byte() = {}
 End Class
