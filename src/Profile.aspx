@@ -3,14 +3,15 @@
 <head runat="server"><title>Profile</title></head>
 <body>
 <form id="form1" runat="server">
-    <asp:LinkButton ID="lbnUpdate" runat="server"></asp:LinkButton>
-    <asp:Label ID="lblName" runat="server"></asp:Label>
+    <asp:Label ID="lblName" runat="server"></asp:Label> Name
     <asp:TextBox ID="txtName" runat="server"></asp:TextBox>
-    <asp:TextBox ID="txtDescription" runat="server"></asp:TextBox>
-    <asp:TextBox ID="txtType" runat="server"></asp:TextBox>
-    <asp:Label ID="lblLeaders" runat="server"></asp:Label>
-    <asp:TextBox ID="txtLeaders" runat="server"></asp:TextBox>
-    <div id="ifProfile" runat="server"></div>
+    Description <asp:TextBox ID="txtDescription" runat="server" TextMode="MultiLine"></asp:TextBox>
+    Type <asp:TextBox ID="txtType" runat="server" ReadOnly="true"></asp:TextBox>
+    <asp:Label ID="lblLeaders" runat="server"></asp:Label> Leaders
+    <asp:TextBox ID="txtLeaders" runat="server" ReadOnly="true"></asp:TextBox>
+    <asp:LinkButton ID="lbnUpdate" runat="server" Text="Update"></asp:LinkButton>
+    <iframe id="ifProfile" runat="server" width="100%" height="400" frameborder="0"></iframe>
+    <script type="text/javascript">var f = document.getElementById('ifProfile'); if (f) f.src = 'GroupProfile.aspx' + location.search;</script>
     <asp:Label ID="lblError" runat="server"></asp:Label>
 </form>
 </body>
