@@ -109,7 +109,8 @@ Public Module modData
     End Function
 
     ''' <summary>
-    ''' Runs SQL that returns no rows and gives the number of rows affected; 0 on error (message
+    ''' Runs SQL that returns no rows and gives the number of rows affected (-1, as SqlClient gives it,
+    ''' when no statement of the batch changed rows, e.g. a skipped IF); 0 on error (message
     ''' appended to ErrMsg and logged, or the exception passed on when RaiseError is set).
     ''' </summary>
     Public Function ExecSQLNonQuery(ByVal SQL As String, Optional ByVal Timeout As Integer = DefaultTimeout, Optional ByVal RaiseError As Boolean = False, Optional ByRef ErrMsg As String = "") As Integer
@@ -117,7 +118,7 @@ Public Module modData
             Using Conn As New SqlConnection(ConnStr), Cmd As New SqlCommand(SQL, Conn)
                 Cmd.CommandTimeout = Timeout
                 Conn.Open()
-                Return Math.Max(Cmd.ExecuteNonQuery(), 0)
+                Return Cmd.ExecuteNonQuery()
             End Using
         Catch ex As Exception
             SQLError("ExecSQLNonQuery", SQL, ex, RaiseError, ErrMsg)
