@@ -221,8 +221,8 @@ Public Class GroupComms
 
             strSenderAdd = Trim(txtReplyAdd.Text) & "|" & Trim(txtSenderName.Text)
 
-            ' CID now holds the new contact's ID, not the loaded message's.
-            Me.ViewState("CID") = draraVel.CreateContact2(NZStr(GetCurrentLoginID, ""),
+            ' The test message is a contact of its own; CID keeps the loaded message's ID for Send.
+            Dim TestCID As Integer = draraVel.CreateContact2(NZStr(GetCurrentLoginID, ""),
                                                           Nothing,
                                                           Nothing,
                                                           Nothing,
@@ -248,7 +248,7 @@ Public Class GroupComms
             ' One row is inserted per address returned by the database split of the test list.
             ' Every row gets the current user's RoleID and status 'P'.
             strSQLTestSend = "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status,ContactedVia) " & _
-                                 "SELECT " & Me.ViewState("CID") & "," & _
+                                 "SELECT " & TestCID & "," & _
                                  NZInt(draraVel.GetRoleID(GetCurrentLoginID(), draraVelPickerTextBox.PickerType.PickPerson), 0) & ", 'P' , " & _
                                  "EmailAddress FROM [dbo].[fnCtc_GetMultipleEmailAddress](" & NZStr(SQLQuotes2(txtTestSend.Text, DBType.DBStringN), "") & ",',')"
 

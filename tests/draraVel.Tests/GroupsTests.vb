@@ -1,0 +1,202 @@
+Public Class GroupsTests
+    ''' <summary>Creates a Team under the group ParentID through SubGroup.aspx with its Leader (the admin) and Member roles; returns its GroupID.</summary>
+    Private Shared Function NewTeam(app As WebApp, name As String, Optional parentID As Integer = 1) As Integer
+        app.Get("SubGroup.aspx?GroupID=" & parentID)
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}}, Nothing, "ddlGroupType")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}, {"txtName", name}, {"txtDesc", "About " & name},
+                     {"dgRoles$ctl02$chkCreate", "on"}, {"dgRoles$ctl04$chkCreate", "on"}}, "btnSave")
+        Return CInt(WebApp.Query("SELECT GroupID FROM tblCtcGroups WHERE GroupName = @p0", name).Rows(0)(0))
+    End Function
+
+    Private Shared Function Uniq(prefix As String) As String
+        Return prefix & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>A contact (person with one role) made in the database for a test; returns its RoleID.</summary>
+    Private Shared Function NewPerson(name As String) As Integer
+        Dim pid = WebApp.Query("INSERT INTO tblCtcPersons (EntityType, FirstName, DisplayName) VALUES ('I', @p0, @p0); SELECT SCOPE_IDENTITY()", name).Rows(0)(0)
+        Return CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, Status) VALUES (@p0, @p1, 'A'); SELECT SCOPE_IDENTITY()", pid, name.Replace(" ", "") & "@example.com").Rows(0)(0))
+    End Function
+
+    ''' <summary>The __doPostBack target of the link (ID ending in idSuffix) whose text is linkText.</summary>
+    Private Shared Function Target(html As String, idSuffix As String, linkText As String) As String
+        Return Regex.Match(html, "__doPostBack\(&#39;([^&]*\$" & idSuffix & ")&#39;,&#39;&#39;\)"">" & Regex.Escape(linkText) & "<").Groups(1).Value
+    End Function
+
+    <Fact>
+    Public Sub G19_CreateSubGroupStoresGroupLinkRolesAndLeader()
+        Dim app = New WebApp().Login()
+        Dim name = Uniq("Team")
+        Dim id = NewTeam(app, name)
+        Assert.Contains("alert('Team:" & name & " has been created')", app.LastHtml)
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroupHierarchy WHERE ParentGroupID = 1 AND ChildGroupID = @p0", id).Rows(0)(0))
+        Dim roles = WebApp.Query("SELECT RoleName FROM tblCtcGroupRoles WHERE GroupID = @p0 ORDER BY RoleName", id)
+        Assert.Equal({"Leader", "Member"}, roles.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON GR.TagName = RT.TagName WHERE GR.GroupID = @p0 AND GR.RoleName = 'Leader' AND RT.RoleID = 1", id).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub G19_MissingNameOrLeaderShowsTheMessage()
+        Dim app = New WebApp().Login()
+        app.Get("SubGroup.aspx?GroupID=1")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}}, Nothing, "ddlGroupType")
+        Assert.Contains("Name is required", app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}, {"txtName", ""}}, "btnSave"))
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}, {"txtName", Uniq("NoLeader")}, {"dgRoles$ctl02$chkCreate", "on"},
+                                {"dgRoles$ctl02$actbDef$actb", ""}, {"dgRoles$ctl02$actbDef$actb$hfld", ""}}, "btnSave")
+        Assert.Contains("Leader is required", html)
+        Assert.DoesNotContain("has been created", html)
+    End Sub
+
+    <Fact>
+    Public Sub G02_G03_RelatedGroupsShowsParentChildrenAndRefreshes()
+        Dim app = New WebApp().Login()
+        Dim parentName = Uniq("Parent")
+        Dim parent = NewTeam(app, parentName)
+        Dim html = app.Get("RelatedGroups.aspx?GroupID=" & parent)
+        Assert.Contains("draraVel", html)
+        Assert.Contains("SubGroup.aspx?GroupID=" & parent, html)
+        Dim child = Uniq("Child")
+        Dim other As New WebApp() With {.Cookies = app.Cookies}
+        NewTeam(other, child, parent)
+        Assert.DoesNotContain(child, app.LastHtml)
+        html = app.PostBack(Nothing, Nothing, "__Page", "MyCustomArgument")
+        Assert.Contains(child, html)
+        Assert.Contains(">Administrator<", html)
+    End Sub
+
+    <Fact>
+    Public Sub G01_ProfileShowsAndUpdatesTheGroup()
+        Dim app = New WebApp().Login()
+        Dim id = NewTeam(app, Uniq("Prof"))
+        Assert.Contains("Administrator; ", app.Get("Profile.aspx?GroupID=" & id))
+        Dim newName = Uniq("Renamed")
+        Assert.Contains("alert('Team Profile updated')", app.PostBack(New Dictionary(Of String, String) From {{"txtName", newName}, {"txtDescription", "New text"}}, Nothing, "lbnUpdate"))
+        Assert.Equal(newName, WebApp.Query("SELECT GroupName FROM tblCtcGroups WHERE GroupID = @p0", id).Rows(0)(0))
+        Assert.Contains("You do not have permission to view this page!", app.Get("Profile.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub G16_G17_TreeShowsGroupsAndMovesDelinksDeletes()
+        Dim app = New WebApp().Login()
+        Dim a = Uniq("TreeA"), b = Uniq("TreeB")
+        Dim idA = NewTeam(app, a), idB = NewTeam(app, b)
+        Dim html = app.Get("GroupTree.aspx")
+        Dim path = Function(v As Integer) Regex.Match(app.LastHtml, "data-path=""([0-9_]+)"" data-value=""" & v & """").Groups(1).Value
+        Assert.Contains("data-text=""" & a & """", html)
+        app.PostBack(Nothing, Nothing, "rtvGroups", "drop|" & path(idB) & "|" & path(idA))
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroupHierarchy WHERE ParentGroupID = @p0 AND ChildGroupID = @p1", idA, idB).Rows(0)(0))
+        app.PostBack(New Dictionary(Of String, String) From {{"rtvGroups", path(idB)}}, Nothing, "lbnDelink")
+        Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroupHierarchy WHERE ChildGroupID = @p0", idB).Rows(0)(0))
+        Assert.Contains("Permissions have been rebuilt.", app.PostBack(Nothing, Nothing, "lbnRebuild"))
+        ' B is a root now but still has its leader, so spCtc_DeleteGroup refuses; after the leader goes it is deleted.
+        WebApp.Query("DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT TagName FROM tblCtcGroupRoles WHERE GroupID = @p0)", idB)
+        app.Get("GroupTree.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"rtvGroups", path(idB)}}, Nothing, "lbnDelete")
+        Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroups WHERE GroupID = @p0", idB).Rows(0)(0))
+        Assert.DoesNotContain(b, app.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub G16_TreeStateIsKeptInTheCookie()
+        Dim app = New WebApp().Login()
+        app.Get("GroupTree.aspx?EPN=|1|&LSN=1")
+        Assert.Contains("id=""hExpandedNodes"" type=""hidden"" value=""|1|""", app.Get("GroupTree.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub G18_G09_SearchOpensTheResultListOfGroupsRolesPeople()
+        Dim app = New WebApp().Login()
+        Dim name = Uniq("Findme")
+        NewTeam(app, name)
+        app.Get("GroupTree.aspx")
+        Dim fields As New Dictionary(Of String, String) From {{"txtSearch", name}, {"cblFields$0", "on"}}
+        Dim sid = Regex.Match(app.PostBack(fields, "btnSearch"), "iFrNav\(""GroupResult.aspx\?SID=(\d+)""\)").Groups(1).Value
+        Assert.NotEqual("", sid)
+        Dim html = app.Get("GroupResult.aspx?SID=" & sid)
+        Assert.Contains(name, html)
+        Assert.Contains(">Leader<", html)
+        app.Get("GroupTree.aspx")
+        fields("txtSearch") = Uniq("Nothing")
+        Assert.Contains("No result found.", app.PostBack(fields, "btnSearch"))
+        Assert.Contains("No matching records found.", app.Get("GroupResult.aspx?SID=0"))
+    End Sub
+
+    <Fact>
+    Public Sub G10_G11_G12_BrowseAssignRemoveAndDeleteRoles()
+        Dim app = New WebApp().Login()
+        Dim id = NewTeam(app, Uniq("Roles"))
+        Dim person = Uniq("Pat")
+        Dim rid = NewPerson(person)
+        Dim html = app.Get("GroupRoles.aspx?GroupID=" & id)
+        Assert.Contains("AddRoles.aspx?GID=" & id, html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$actb", person}, {"txtRoleID$actb$hfld", CStr(rid)}, {"ddlRoles", "Member"}}, "btnAssign")
+        Assert.Contains("Assigned to role successfully.", html)
+        Assert.Contains(">" & person & "<", html)
+        html = app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member"))
+        Assert.Contains("id=""lblCurrentRole"">Member<", html)
+        Assert.Contains("Please confirm action: Remove (" & person & " from Member)", html)
+        Assert.Contains("Cannot delete group role record as it is in use", app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member").Replace("lnkRoleName", "lbnDelRole")))
+        html = app.Get("GroupRoles.aspx?GroupID=" & id)
+        html = app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member"))
+        html = app.PostBack(Nothing, Nothing, Regex.Match(html, "dgRoles\$ctl\d+\$cmdDel").Value)
+        Assert.Contains(person & " has been removed from role: Member.", html)
+        Assert.Contains("Member has been deleted.", app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member").Replace("lnkRoleName", "lbnDelRole")))
+        Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroupRoles WHERE GroupID = @p0 AND RoleName = 'Member'", id).Rows(0)(0))
+        Assert.Contains("You do not have permission to view this page.", app.Get("GroupRoles.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub G13_RemovalNeedsAReasonWhichIsLogged()
+        Dim app = New WebApp().Login()
+        Dim id = NewTeam(app, Uniq("Roles2"))
+        Dim person = Uniq("Sam")
+        Dim rid = NewPerson(person)
+        app.Get("GroupRoles2.aspx?GroupID=" & id)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$actb", person}, {"txtRoleID$actb$hfld", CStr(rid)}, {"ddlRoles", "Member"}}, "btnAssign")
+        html = app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member"))
+        Assert.Contains("RemoveGroupRole(" & rid & ",", html)
+        Dim arg = rid & "•" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("Member")) & "•"
+        Assert.Contains("alert('Please provide the removal reason to remove person from role.')", app.PostBack(Nothing, Nothing, "GroupRoleRemove", arg & " "))
+        Assert.Contains("Remove from role: Member successful.", app.PostBack(Nothing, Nothing, "GroupRoleRemove", arg & "Moved away"))
+        Assert.Equal("Moved away", WebApp.Query("SELECT Reason FROM tblCtcRoleTagsLog WHERE RoleID = @p0 AND Action = 'Remove'", rid).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub G04_G05_TestSendThenSendQueuesTheGroupMessage()
+        Dim app = New WebApp().Login()
+        app.Get("InitModule.ashx")
+        Dim id = NewTeam(app, Uniq("Mail"))
+        Dim member = Uniq("Mo")
+        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) SELECT @p0, TagName FROM tblCtcGroupRoles WHERE GroupID = @p1 AND RoleName = 'Member'", NewPerson(member), id)
+        Dim subject = Uniq("News")
+        app.Get("GroupComms.aspx?GroupID=" & id)
+        Dim f As New Dictionary(Of String, String) From {{"MsgSrc", "rbnExURL"}, {"txtSubject", subject}, {"txtSenderName", "Boss"}, {"txtTestSend", "t1@example.com,t2@example.com"}}
+        Assert.Contains("There are 0 contacts.", app.PostBack(f, "btnSend"))
+        Assert.Contains("alert('Message Sent')", app.PostBack(f, "btnTestSend"))
+        Dim test = WebApp.Query("SELECT CI.ContactedVia FROM tblCtcContactInfo CI INNER JOIN tblCtcContact C ON C.ContactID = CI.ContactID WHERE C.Subject = @p0 ORDER BY CI.ContactedVia", subject)
+        Assert.Equal({"t1@example.com", "t2@example.com"}, test.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        f("cblGroupRoleName$1") = "Member"
+        Assert.Contains("alert('Your request is being processed')", app.PostBack(f, "btnSend"))
+        Dim sent = WebApp.Query("SELECT C.FromAddress, C.RecCount, CI.ContactedVia, CI.Status FROM tblCtcContactInfo CI INNER JOIN tblCtcContact C ON C.ContactID = CI.ContactID WHERE C.Subject = @p0 AND C.RecCount < 0", subject)
+        Assert.Equal(1, sent.Rows.Count)
+        Assert.Equal("admin@draravel.local|Boss", sent.Rows(0)("FromAddress"))
+        Assert.Equal(member.Replace(" ", "") & "@example.com", sent.Rows(0)("ContactedVia"))
+    End Sub
+
+    <Fact>
+    Public Sub G06_ReopenIsReadOnlyDuplicateIsEditable()
+        Dim app = New WebApp().Login()
+        app.Get("InitModule.ashx")
+        Dim subject = Uniq("Old")
+        Dim cid = WebApp.Query("INSERT INTO tblCtcContact (Subject, FromAddress, Medium, RecCount) VALUES (@p0, 'r@example.com|Ann', 'Email', -1); SELECT SCOPE_IDENTITY()", subject).Rows(0)(0)
+        Dim html = app.Get("GroupComms.aspx?GroupID=1&CID=" & cid)
+        Assert.Contains("This message cannot be edited.", html)
+        Assert.DoesNotContain("name=""btnSend""", html)
+        html = app.Get("GroupComms.aspx?GroupID=1&DCID=" & cid)
+        Assert.Contains("value=""" & subject & """", html)
+        Assert.Contains("value=""Ann""", html)
+        Assert.Contains("name=""btnSend""", html)
+        Assert.Contains("Contact record not found.", app.Get("GroupComms.aspx?GroupID=1&CID=99999999"))
+        Assert.Contains("Missing GroupID - cannot continue.", app.Get("GroupComms.aspx"))
+    End Sub
+End Class
