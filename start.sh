@@ -10,7 +10,7 @@ export MONO_IOMAP=all
 mkdir -p "$RUN" /tmp/draraVel/mail /tmp/draraVel/log
 
 stop() {
-  for p in nginx fastcgi sqlserver; do
+  for p in nginx fastcgi commsservice sqlserver; do
     [ -f "$RUN/$p.pid" ] && kill "$(cat "$RUN/$p.pid")" 2>/dev/null
     rm -f "$RUN/$p.pid"
   done
@@ -29,6 +29,10 @@ if [ -f "$SQLPROJ" ]; then
   dotnet "$SQLDLL" --port 1433 --db "$RUN/draraVel.db" --schema "$ROOT/src/App_Data" > "$RUN/sqlserver.log" 2>&1 &
   echo $! > "$RUN/sqlserver.pid"
 fi
+COMMSEXE="$ROOT/stubs/CommsService/bin/Debug/net48/CommsService.exe"   # stand-in for the comms service (UDP PING/WAKE)
+[ -f "$COMMSEXE" ] && [ -z "$(find "$ROOT/stubs/CommsService" -name '*.vb' -newer "$COMMSEXE" | head -1)" ] || dotnet build "$ROOT/stubs/CommsService/CommsService.vbproj" -nologo -v:q || exit 1
+mono "$COMMSEXE" > "$RUN/commsservice.log" 2>&1 &
+echo $! > "$RUN/commsservice.pid"
 fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 > "$RUN/fastcgi.log" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" "$ROOT/host/nginx.conf.in" > "$RUN/nginx.conf"
@@ -39,6 +43,7 @@ for i in $(seq 1 120); do
   curl -sf -o /dev/null "http://127.0.0.1:8080/PleaseWait.aspx" && break
   sleep 1
 done
+curl -s -o /dev/null "http://127.0.0.1:8080/InitModule.ashx"   # loads the module's settings (InitModule), as the host did at start
 echo "draraVel is at http://127.0.0.1:8080/ (logs in $RUN)"
 if [ "${1:-}" = --detach ]; then exit 0; fi
 trap 'stop; exit 0' INT TERM

@@ -7,18 +7,18 @@
 <body>
 <form id="Form1" runat="server">
     <asp:TextBox ID="txtSearch" runat="server"></asp:TextBox>
-    <ic:iDropDownList ID="ddlFilter" runat="server"></ic:iDropDownList>
-    <ic:iDropDownList ID="ddlCategory" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlFilter" runat="server" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Medium' ORDER BY LookupID"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlCategory" runat="server" SQLString="SELECT Category, Category FROM tblCtcCategories ORDER BY SortOrder, Category"></ic:iDropDownList>
     <pdp:DateTextBox ID="dtbStart" runat="server"></pdp:DateTextBox>
     <pdp:DateTextBox ID="dtbEnd" runat="server"></pdp:DateTextBox>
-    <asp:Button ID="btnFilter" runat="server"></asp:Button>
-    <asp:Button ID="btnShowAll" runat="server"></asp:Button>
+    <asp:Button ID="btnFilter" runat="server" Text="Filter"></asp:Button>
+    <asp:Button ID="btnShowAll" runat="server" Text="Show All"></asp:Button>
     <pdp:CS_Calendar ID="CSprevContacts" runat="server"></pdp:CS_Calendar>
     <pdp:SpecialDates ID="SDprevContacts" runat="server"></pdp:SpecialDates>
     <asp:Label ID="lblHeading" runat="server"></asp:Label>
-    <igs:RedirectButton ID="btnNewContact" runat="server"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnNewContact" runat="server" Text="New Contact" IsPopup="true" URL="SngContact.aspx?PID="></igs:RedirectButton>
     <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>
-    <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
     <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>

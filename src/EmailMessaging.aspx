@@ -7,9 +7,9 @@
     <input type="hidden" id="TestOnly" runat="server" />
     <asp:Label ID="lblStatus" runat="server"></asp:Label>
     <asp:Panel ID="PnlAll" runat="server"></asp:Panel>
-    <asp:DropDownList ID="ddlTemplate" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlTemplate" runat="server" AutoPostBack="true" DataSourceID="dsTemplates" DataTextField="Description" DataValueField="EmailTemplateID" AppendDataBoundItems="true"><asp:ListItem Value="0">-- Select a template --</asp:ListItem></asp:DropDownList>
     <asp:Label ID="lblSendStatus" runat="server"></asp:Label>
-    <asp:SqlDataSource ID="dsTemplates" runat="server" />
+    <asp:SqlDataSource ID="dsTemplates" runat="server" SelectCommand="SELECT EmailTemplateID, Description FROM tblCtc_MiscEmailTemplates ORDER BY Description" />
     <asp:Panel ID="pnlItems" runat="server"></asp:Panel>
     <asp:TextBox ID="Description" runat="server"></asp:TextBox>
     <asp:Label ID="CriteriaLbl_Date1" runat="server"></asp:Label>
@@ -35,18 +35,18 @@
     <asp:Label ID="CriteriaLbl_ExclEmail" runat="server"></asp:Label>
     <asp:TextBox ID="Criteria_ExclEmail" runat="server"></asp:TextBox>
     <asp:CheckBox ID="Criteria_RemoveDuplicates" runat="server"></asp:CheckBox>
-    <ic:SingleClickConfirmationButton ID="btnRecalc" runat="server"></ic:SingleClickConfirmationButton>
-    <ic:SingleClickConfirmationButton ID="btnExportAll" runat="server"></ic:SingleClickConfirmationButton>
-    <asp:LinkButton ID="lbnRefresh" runat="server"></asp:LinkButton>
-    <ic:SingleClickConfirmationButton ID="btnExclude" runat="server"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnRecalc" runat="server" Text="Recalculate" ConfirmationMessage="Recalculate the recipient list?"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnExportAll" runat="server" Text="Export All" ConfirmationMessage="Export all recipients?"></ic:SingleClickConfirmationButton>
+    <asp:LinkButton ID="lbnRefresh" runat="server" Text="Refresh"></asp:LinkButton>
+    <ic:SingleClickConfirmationButton ID="btnExclude" runat="server" Text="Exclude" ConfirmationMessage="Exclude the people in the uploaded file?"></ic:SingleClickConfirmationButton>
     <asp:FileUpload ID="FU" runat="server"></asp:FileUpload>
-    <asp:Button ID="btnNext" runat="server"></asp:Button>
+    <asp:Button ID="btnNext" runat="server" Text="Next"></asp:Button>
     <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PreviousPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
     <asp:Label ID="lblNoRecords" runat="server"></asp:Label>

@@ -1,4 +1,5 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.RecipientList" %>
+<%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
 <html>
 <head runat="server"><title>RecipientList</title></head>
 <body>
@@ -11,7 +12,13 @@
     <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
-    <asp:DataGrid ID="dgRecipient" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgRecipient" runat="server" AutoGenerateColumns="false" AllowSorting="true" DataKeyField="RoleID">
+        <Columns>
+            <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnDispName" runat="server" Text="View"></igs:RedirectLinkButton></ItemTemplate></asp:TemplateColumn>
+            <asp:BoundColumn DataField="DisplayName" HeaderText="Name" SortExpression="DisplayName"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Organisation" HeaderText="Organisation" SortExpression="Organisation"></asp:BoundColumn>
+        </Columns>
+    </asp:DataGrid>
     <asp:Label ID="lblError" runat="server"></asp:Label>
 </form>
 </body>

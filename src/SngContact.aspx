@@ -15,36 +15,55 @@
     <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
     <asp:LinkButton ID="lbnReminder" runat="server"></asp:LinkButton>
     <asp:Panel ID="pnMain" runat="server"></asp:Panel>
-    <ic:iDropDownList ID="ddlType" runat="server"></ic:iDropDownList>
-    <ic:iDropDownList ID="ddlOrganisation" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlType" runat="server" AutoPostBack="true" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Medium' ORDER BY LookupID"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlOrganisation" runat="server" AutoPostBack="true"></ic:iDropDownList>
     <asp:DropDownList ID="ddlContactedVia" runat="server"></asp:DropDownList>
-    <asp:RequiredFieldValidator ID="rfSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic" ErrorMessage="Subject is required."></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
     <table><tr id="trEAdd" runat="server"><td></td></tr></table>
     <asp:Label ID="lblReplyAdd" runat="server"></asp:Label>
-    <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
-    <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ValidationExpression="[^@\s|]+@[^@\s|]+\.[^@\s|]+(\|.*)?" ErrorMessage="Reply address is not a valid e-mail address."></asp:RegularExpressionValidator>
+    <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ErrorMessage="Reply address is required."></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtReplyAdd" runat="server"></asp:TextBox>
     <table><tr><td id="tdMsg" runat="server"></td></tr></table>
     <asp:Label ID="lblTxtMsg" runat="server"></asp:Label>
-    <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
-    <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
-    <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtMsg" Display="Dynamic" ErrorMessage="Message is required."></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ErrorMessage="Message URL is required."></asp:RequiredFieldValidator>
+    <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression="(https?://|/).*" ErrorMessage="Message URL must start with http://, https:// or /."></asp:RegularExpressionValidator>
     <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
     <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
     <asp:LinkButton ID="lbnPreview" runat="server"></asp:LinkButton>
     <kb:RichTextAttachFile ID="rtaEdit" runat="server"></kb:RichTextAttachFile>
     <div id="frmPreview" runat="server"></div>
-    <asp:TextBox ID="txtMsg" runat="server"></asp:TextBox>
+    <asp:TextBox ID="txtMsg" runat="server" TextMode="MultiLine"></asp:TextBox>
     <asp:Label ID="lblTargetDate" runat="server"></asp:Label>
     <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtTargetTime" runat="server" xDateTextBoxID="txtTargetDate"></pdp:TimeOfDayTextBox>
     <ic:SingleClickButton ID="btnSend" runat="server"></ic:SingleClickButton>
     <asp:Button ID="btnClose" runat="server"></asp:Button>
     <asp:Panel ID="pnReminder" runat="server"></asp:Panel>
-    <asp:DataGrid ID="dgReminders" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false" DataKeyField="Index">
+        <Columns>
+            <asp:BoundColumn DataField="DisplayName" HeaderText="Remind"></asp:BoundColumn>
+            <asp:BoundColumn DataField="TargetDate" HeaderText="On" DataFormatString="{0:d MMM yyyy HH:mm}"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Medium" HeaderText="Via"></asp:BoundColumn>
+            <asp:BoundColumn DataField="Message" HeaderText="Message"></asp:BoundColumn>
+            <asp:TemplateColumn><ItemTemplate>
+                <pdp:DateTextBox ID="txtRemindDate" runat="server"></pdp:DateTextBox>
+                <pdp:TimeOfDayTextBox ID="txtRemindTime" runat="server" xDateTextBoxID="txtRemindDate"></pdp:TimeOfDayTextBox>
+                <img id="imgRemind" runat="server" alt="" />
+                <asp:DropDownList ID="ddlVia" runat="server"><asp:ListItem>Email</asp:ListItem><asp:ListItem>SMS</asp:ListItem></asp:DropDownList>
+                <asp:TextBox ID="txtReminderMsg" runat="server"></asp:TextBox>
+            </ItemTemplate></asp:TemplateColumn>
+            <asp:ButtonColumn CommandName="Edit" Text="Edit"></asp:ButtonColumn>
+            <asp:ButtonColumn CommandName="Update" Text="Update"></asp:ButtonColumn>
+            <asp:ButtonColumn CommandName="Cancel" Text="Cancel"></asp:ButtonColumn>
+            <asp:ButtonColumn CommandName="Duplicate" Text="Duplicate"></asp:ButtonColumn>
+            <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
+        </Columns>
+    </asp:DataGrid>
     <dv:draraVelPickerTextBox ID="txtRoleID" runat="server"></dv:draraVelPickerTextBox>
-    <asp:DropDownList ID="ddlRemindVia" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlRemindVia" runat="server"><asp:ListItem>Email</asp:ListItem><asp:ListItem>SMS</asp:ListItem></asp:DropDownList>
     <pdp:DateTextBox ID="txtReminderDate" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtReminderTime" runat="server" xDateTextBoxID="txtReminderDate"></pdp:TimeOfDayTextBox>
     <asp:TextBox ID="txtReminderMessage" runat="server"></asp:TextBox>

@@ -322,7 +322,7 @@ Public Class SngContact
             Dim strDate As String = CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "", Format(IIf(txtTargetTime.xIsEmpty, txtTargetDate.xDate, txtTargetTime.xDateTime), "d MMM yyyy HH:mm")), String)
             Dim strStatus As String = CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "P", "C"), String)
             Dim strRemark As String = lblError.Text
-            Dim bIgnoreRecCount As Boolean = CBool(ddlContactedVia.SelectedValue)
+            Dim bIgnoreRecCount As String = ddlContactedVia.SelectedValue
             Dim strInfoID As String = NZStr(rtaEdit.InfoID)
             Dim strFileID As String = NZStr(rtaEdit.FileID)
             UpdateSingleContact2(draraVelInfoID, Nothing, Nothing, Nothing, Nothing, strTargetDate, strFromAddress, strSubject, strMessage, strMedium, strURL, Nothing, strDirection, Nothing, strPersonID, strDate, strStatus, strRemark, bIgnoreRecCount, Nothing, strInfoID, strFileID, Nothing, Nothing, Nothing, strError)

@@ -180,6 +180,21 @@ Partial Public Module draraVel
         UpdateSingleContact2 = RetVar
     End Function
 
+    ' The same with the contacted-via address given (SngContact passes the chosen address).
+    Public Function UpdateSingleContact2(ByVal ContactInfoID As Integer, ByVal ContactPersonLoginID As String, ByVal RoleTag As String, ByVal FilterCond As String, ByVal FilterRoleTag As String, _
+        ByVal TargetDate As String, ByVal FromAddress As String, ByVal Subject As String, ByVal Message As String, ByVal Medium As String, ByVal URL As String, ByVal Misc As String, ByVal Direction As String, _
+        ByVal BCCAddress As String, ByVal RoleID As String, ByVal ContactDate As String, ByVal Status As String, ByVal Remarks As String, ByVal ContactedVia As String, _
+        ByVal Amount As String, ByVal InfoID As String, ByVal FileID As String, ByVal OContactID As String, ByVal strProjectID As String, ByVal TemplateID As String, ByRef strError As String) As Integer
+        If Not HaveContactInfoPermission(ContactInfoID, draraVel.Permission.Edit) Then
+            strError = strError & "You do not have sufficient permission to update this communication record.<br>"
+            Return 0
+        ElseIf (Not TemplateID Is Nothing) AndAlso (Not HaveTemplatePermission(TemplateID, draraVel.Permission.Edit, draraVel.PermissionType.Contact)) Then
+            strError = strError & "You do not have sufficient permissin to use that security template.<br>"
+            Return 0
+        End If
+        Return _UpdateSingleContact(ContactInfoID, ContactPersonLoginID, RoleTag, FilterCond, FilterRoleTag, TargetDate, FromAddress, Subject, Message, Medium, URL, Misc, Direction, BCCAddress, RoleID, ContactDate, Status, Remarks, ContactedVia, Amount, InfoID, FileID, OContactID, strProjectID, TemplateID, strError)
+    End Function
+
     Public Function UpdateContact2(ByVal ContactID As Integer, ByVal ContactPersonLoginID As String, ByVal RoleTag As String, ByVal FilterCond As String, ByVal FilterRoleTag As String, _
         ByVal TargetDate As String, ByVal FromAddress As String, ByVal Subject As String, ByVal Message As String, _
         ByVal Medium As String, ByVal URL As String, ByVal Misc As String, ByVal Direction As String, _

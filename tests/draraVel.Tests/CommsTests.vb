@@ -1,0 +1,302 @@
+Imports System.Data
+Imports System.IO
+Imports System.Net
+
+Public Class CommsTests
+
+    ''' <summary>A person with one role (the default role), optionally tagged; returns (PersonID, RoleID).</summary>
+    Private Shared Function NewPerson(name As String, Optional email As String = Nothing, Optional mobile As String = Nothing, Optional tag As String = Nothing) As Tuple(Of Integer, Integer)
+        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName, FirstName) VALUES (@p0, @p0); SELECT CAST(SCOPE_IDENTITY() AS int)", name).Rows(0)(0))
+        Dim rid = CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, Mobile) VALUES (@p0, @p1, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", pid, email, mobile).Rows(0)(0))
+        WebApp.Query("UPDATE tblCtcPersons SET DefaultRoleID = @p0 WHERE PersonID = @p1; SELECT 1", rid, pid)
+        If tag IsNot Nothing Then WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1); SELECT 1", rid, tag)
+        Return Tuple.Create(pid, rid)
+    End Function
+
+    Private Shared Function Uid() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    Private Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i = 0 To kv.Length - 1 Step 2
+            d(kv(i)) = kv(i + 1)
+        Next
+        Return d
+    End Function
+
+    ''' <summary>The contact info rows of the newest contact with this subject.</summary>
+    Private Shared Function Sent(subject As String) As DataTable
+        Return WebApp.Query("SELECT C.ContactID, C.Medium, C.Message, C.FromAddress, CI.ContactInfoID, CI.RoleID, CI.Status, CI.ContactedVia FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Subject = @p0 ORDER BY CI.ContactInfoID", subject)
+    End Function
+
+    ''' <summary>Raw request without following redirects: (status, body, Location).</summary>
+    Private Shared Function Raw(method As String, path As String, Optional contentType As String = Nothing, Optional body As String = Nothing) As Tuple(Of Integer, String, String)
+        Dim req = CType(WebRequest.Create(If(path.StartsWith("http"), path, WebApp.BaseUrl & path)), HttpWebRequest)
+        req.Method = method
+        req.AllowAutoRedirect = False
+        If body IsNot Nothing Then
+            req.ContentType = contentType
+            Using w As New StreamWriter(req.GetRequestStream())
+                w.Write(body)
+            End Using
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using resp
+            Using r As New StreamReader(resp.GetResponseStream())
+                Return Tuple.Create(CInt(resp.StatusCode), r.ReadToEnd(), resp.Headers("Location"))
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>The public view link of a sent message, as Message.aspx logs it when a wrong code is given.</summary>
+    Private Shared Function MessageLink(ciid As Integer) As String
+        Raw("GET", "Message.aspx?CIID=" & ciid & "&SC=wrong")
+        Dim log = File.ReadAllText("/tmp/draraVel/log/draraVel_" & Now.ToString("yyyyMMdd") & ".log")
+        Return Regex.Matches(log, "Message\.aspx\?CIID=" & ciid & "&SC=\w+").Cast(Of Match)().Last().Value
+    End Function
+
+    <Fact>
+    Public Sub M01_SendSmsToAPersonQueuesItForTheService()
+        Dim p = NewPerson("Sms " & Uid(), Nothing, "91230001")
+        Dim subj = "SMS " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SngContact.aspx?PID=" & p.Item1)
+        Assert.Contains("91230001", app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType"))
+        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello there"), "btnSend")
+        Dim r = Sent(subj).Rows(0)
+        Assert.Equal({"SMS", "Hello there", "P", "91230001", CStr(p.Item2)}, {r("Medium"), r("Message"), r("Status"), r("ContactedVia"), CStr(r("RoleID"))})
+    End Sub
+
+    <Fact>
+    Public Sub M01_WithoutSubjectOrValidReplyAddressNothingIsStored()
+        Dim p = NewPerson("Mail " & Uid(), "m@example.com")
+        Dim app = New WebApp().Login()
+        app.Get("SngContact.aspx?PID=" & p.Item1)
+        Dim html = app.PostBack(F("ddlType", "Email", "txtSubject", "", "txtReplyAdd", "not-an-address", "txtUrlMsg", "http://example.com/"), "btnSend")
+        Assert.Contains("Subject is required.", html)
+        Assert.Contains("Reply address is not a valid e-mail address.", html)
+        Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcContactInfo CI INNER JOIN tblCtcRoles R ON R.RoleID = CI.RoleID WHERE R.PersonID = @p0", p.Item1).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub M02_EditAnEmailRecordKeepsTheChosenAddressAndCloseReleasesIt()
+        Dim p = NewPerson("Mail " & Uid(), "edit@example.com")
+        Dim subj = "Mail " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SngContact.aspx?PID=" & p.Item1)
+        app.PostBack(F("ddlType", "Email", "txtSubject", subj, "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/a"), "btnSend")
+        Dim ciid = CInt(Sent(subj).Rows(0)("ContactInfoID"))
+        Assert.Contains("value=""Update""", app.Get("SingleContact.aspx?PID=" & p.Item1 & "&CIID=" & ciid))
+        Assert.Equal("E", Sent(subj).Rows(0)("Status"))
+        app.PostBack(F("txtSubject", subj & " v2", "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/b"), "btnSend")
+        Dim r = Sent(subj & " v2").Rows(0)
+        Assert.Equal({"edit@example.com", "P"}, {r("ContactedVia"), r("Status")})
+        app.PostBack(Nothing, "btnClose")
+        Assert.Equal("P", Sent(subj & " v2").Rows(0)("Status"))
+    End Sub
+
+    <Fact>
+    Public Sub M05_M27_PublicMessageLinkShowsTheTextAndCountsLinkClicks()
+        Dim p = NewPerson("Link " & Uid(), Nothing, "91230002")
+        Dim app = New WebApp().Login()
+        app.Get("QuickSMS.aspx?RID=" & p.Item2)
+        app.PostBack(F("txtMobile", "91230002", "txtMsg", "see <a href=""http://example.com/z"">here</a>"), "btnSend")
+        Dim ciid = CInt(WebApp.Query("SELECT MAX(ContactInfoID) FROM tblCtcContactInfo WHERE RoleID = @p0", p.Item2).Rows(0)(0))
+        Assert.Contains("The message you are trying to access is not available.", New WebApp().Get("Message.aspx?CIID=" & ciid & "&SC=wrong"))
+        Dim html = New WebApp().Get(MessageLink(ciid))
+        Assert.Contains("here</a>", html)
+        Dim redirect = Regex.Match(html, "href=""([^""]*RedirectMe\.aspx\?SC=\w+)""").Groups(1).Value
+        Dim res = Raw("GET", redirect)
+        Assert.Equal(302, res.Item1)
+        Assert.Equal("http://example.com/z", res.Item3)
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtcURLCountRoles WHERE RoleID = @p0", p.Item2).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub M06_HistoryListsTheCommunicationWithItsViewLink()
+        Dim p = NewPerson("Hist " & Uid(), Nothing, "91230003")
+        Dim subj = "Hist " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SngContact.aspx?PID=" & p.Item1)
+        app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType")
+        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "body"), "btnSend")
+        Dim ciid = Sent(subj).Rows(0)("ContactInfoID")
+        Dim html = app.Get("draraVel/Contacts/ContactInfo.aspx?PID=" & p.Item1)
+        Assert.Contains("Subject: " & subj & " (SMS)", html)
+        Assert.Contains("SingleContact.aspx?PID=" & p.Item1 & "&amp;CIID=" & ciid, html)
+        Assert.Contains("No records found.", app.Get("ContactInfo.aspx?PID=" & NewPerson("Empty " & Uid()).Item1))
+    End Sub
+
+    ''' <summary>Step 1 of the template wizard (template 2: members of a contact group) for the tag.</summary>
+    Private Shared Function Step1(app As WebApp, kind As String, tag As String) As String
+        app.Get(kind & "Messaging.aspx?TemplateID=2")
+        Return app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnRecalc")
+    End Function
+
+    <Fact>
+    Public Sub M11_M13_M14_M15_TemplateEmailToAGroupIsQueuedPerRecipient()
+        Dim tag = "grp" & Uid()
+        Dim a = NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
+        NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
+        NewPerson("Nomail " & tag, Nothing, Nothing, tag)
+        Dim app = New WebApp().Login()
+        Dim html = Step1(app, "Email", tag)
+        Assert.Contains("EmailMessaging info recalculated!", html)
+        Assert.Contains("anna." & tag & "@example.com", html)
+        Assert.DoesNotContain("Nomail " & tag, html)
+        app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnNext")
+        Dim subj = "News " & tag
+        Dim step2 = F("FromEmail", "news@example.com", "FromName", "News", "Subject", subj, "CommHistLog", "Hist " & tag, "MsgBody", "Dear {{Person.PrintedName}}", "TestEmail", "t." & tag & "@example.com")
+        Assert.Contains("Test email sent to t." & tag & "@example.com!", app.PostBack(step2, "btnTestSend"))
+        Assert.Equal("Hist " & tag, WebApp.Query("SELECT CommHistLog FROM tblCtc_MiscEmailTemplates WHERE EmailTemplateID = 2").Rows(0)(0))
+        Dim test = Sent(subj).Rows(0)
+        Assert.Equal({"t." & tag & "@example.com", "P"}, {test("ContactedVia"), test("Status")})
+        Assert.Contains("No of persons: 2", app.PostBack(step2, "btnSendEmail"))
+        Try
+            Assert.Contains("Currently sending " & subj, app.PostBack(F("EmailConfirm", "EMAIL"), "btnSendEmail"))
+            Dim rows = Sent(subj)
+            Assert.Equal(3, rows.Rows.Count)
+            Assert.Equal("news@example.com|News", rows.Rows(1)("FromAddress"))
+            Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CInt(r("RoleID")) = a.Item2 AndAlso CStr(r("ContactedVia")) = "anna." & tag & "@example.com" AndAlso CStr(r("Status")) = "P")
+        Finally ' the comms service would send them; mark them done so step 1 is not blocked for other tests
+            WebApp.Query("UPDATE tblCtcContactInfo SET Status = 'C' WHERE ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0); SELECT 1", subj)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub M11_EmptyGroupWarnsAndNoTemplateAsksForOne()
+        Dim app = New WebApp().Login()
+        Assert.Contains("Warning - criteria did not result in any records!", Step1(app, "Email", "none" & Uid()))
+        Assert.Contains("Please select a template before proceeding!", app.Get("EmailMessaging.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub M16_M18_M19_M20_TemplateSmsToAGroupIsQueuedPerMobile()
+        Dim tag = "sms" & Uid()
+        NewPerson("Cara " & tag, Nothing, "81000001", tag)
+        Dim d = NewPerson("Dan " & tag, Nothing, "82345678", tag)
+        Dim app = New WebApp().Login()
+        Assert.Contains("SMSMessaging info recalculated!", Step1(app, "SMS", tag))
+        app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnNext")
+        Dim hist = "Hist " & tag
+        Dim step2 = F("FromSMS", "draraVel", "CommHistLog", hist, "MsgBody", "Hi {{Person.FullName}}", "TestMobile", "89990000")
+        Assert.Contains("Test SMS sent to 89990000!", app.PostBack(step2, "btnTestSend"))
+        Assert.Equal("89990000", Sent(hist & "_Test").Rows(0)("ContactedVia"))
+        Assert.Contains("No of persons: 2", app.PostBack(step2, "btnSendSMS"))
+        Try
+            Assert.Contains("Currently sending " & hist, app.PostBack(F("SMSConfirm", "SMS"), "btnSendSMS"))
+            Dim rows = Sent(hist)
+            Assert.Equal(2, rows.Rows.Count)
+            Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CStr(r("ContactedVia")) = "82345678" AndAlso CStr(r("Status")) = "P")
+        Finally
+            WebApp.Query("UPDATE tblCtcContactInfo SET Status = 'C' WHERE ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0); SELECT 1", hist)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub M21_SmsSchedulerSendsToTheShortlist()
+        Dim p = NewPerson("Short " & Uid(), Nothing, "83456789")
+        WebApp.Query("INSERT INTO tblCtcShortlist (LoginID, RoleID, SearchID) VALUES (1, @p0, 0); SELECT 1", p.Item2)
+        Dim subj = "SL " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SMSScheduler.aspx")
+        Dim html = app.PostBack(F("rblType", "rbnshortlist", "txtSubject", subj, "txtmsg", "to the shortlist"), "btnSend")
+        Assert.Contains("Your request is being processed.", html)
+        Assert.Contains(Sent(subj).Rows.Cast(Of DataRow), Function(r) CInt(r("RoleID")) = p.Item2 AndAlso CStr(r("ContactedVia")) = "83456789" AndAlso CStr(r("Status")) = "P")
+        WebApp.Query("DELETE FROM tblCtcShortlist WHERE RoleID = @p0; SELECT 1", p.Item2)
+    End Sub
+
+    <Fact>
+    Public Sub M22_SmsSchedulerTestSendGoesToEachTypedNumber()
+        Dim subj = "TS " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SMSScheduler.aspx")
+        Assert.Contains("alert('Message Sent')", app.PostBack(F("txtSubject", subj, "txtmsg", "test", "txtTestSend", "81230000,81230001"), "btnTestSend"))
+        Assert.Equal({"81230000", "81230001"}, Sent(subj).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ContactedVia"))).ToArray())
+        app.Get("SMSScheduler.aspx")
+        Assert.Contains("alert('Please key in a valid mobile number')", app.PostBack(F("txtSubject", subj, "txtmsg", "test", "txtTestSend", ""), "btnTestSend"))
+    End Sub
+
+    <Fact>
+    Public Sub M24_M31_QuickSmsQueuesTheMessageAndWakesTheSmsService()
+        Dim p = NewPerson("Quick " & Uid(), Nothing, "+65 9123-4000")
+        Dim app = New WebApp().Login()
+        Assert.Contains("value=""+6591234000""", app.Get("draraVel/Contacts/QuickSMS.aspx?RID=" & p.Item2))
+        Dim msg = "quick " & Uid()
+        Assert.Contains("Message is queued for sending.", app.PostBack(F("txtMobile", "+6591234000", "txtMsg", msg), "btnSend"))
+        Dim r = WebApp.Query("SELECT CI.Status, CI.ContactedVia, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Message = @p0", msg).Rows(0)
+        Assert.Equal({"P", "+6591234000", CStr(p.Item2)}, {r(0), r(1), CStr(r(2))})
+        Threading.Thread.Sleep(300)
+        Assert.Contains("SMSSvcConfig1 WAKE", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")))
+        app.Get("QuickSMS.aspx?RID=" & p.Item2)
+        Assert.Contains("Message is required.", app.PostBack(F("txtMobile", "+6591234000", "txtMsg", ""), "btnSend"))
+    End Sub
+
+    <Fact>
+    Public Sub M25_QuickSmsSavesTheTypedMobileOntoTheRole()
+        Dim p = NewPerson("Mob " & Uid(), Nothing, "81112222")
+        Dim app = New WebApp().Login()
+        app.Get("QuickSMS.aspx?RID=" & p.Item2)
+        Assert.Contains("hRefresh", app.PostBack(F("txtMobile", "87776666"), Nothing, "lbnUpdate"))
+        Assert.Equal("87776666", WebApp.Query("SELECT Mobile FROM tblCtcRoles WHERE RoleID = @p0", p.Item2).Rows(0)(0))
+        Assert.DoesNotContain("lbnUpdate", app.Get("QuickSMS.aspx?Mobile=81112222"))
+    End Sub
+
+    <Fact>
+    Public Sub M26_RecipientListShowsTheTaggedPeopleFilteredByASecondTag()
+        Dim tag = "rl" & Uid()
+        NewPerson("Eve " & tag, Nothing, Nothing, tag)
+        Dim f = NewPerson("Fay " & tag, Nothing, Nothing, tag)
+        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1); SELECT 1", f.Item2, tag & "x")
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("Page_RecipientList.aspx?tn=" & tag)
+        Assert.Contains("Eve " & tag, html)
+        Assert.Contains("Fay " & tag, html)
+        html = app.Get("Page_RecipientList.aspx?tn=" & tag & "&ftn=" & tag & "x&fc=NOT%20IN")
+        Assert.Contains("Eve " & tag, html)
+        Assert.DoesNotContain("Fay " & tag, html)
+    End Sub
+
+    ''' <summary>A queued e-mail to a new person: its ContactInfoID.</summary>
+    Private Shared Function QueuedEmail() As Integer
+        Dim p = NewPerson("Hook " & Uid(), "hook@example.com")
+        Dim c = CInt(WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium, OStatus, RecCount) VALUES ('hook', 'Email', 'P', 1); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
+        Return CInt(WebApp.Query("INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactedVia) VALUES (@p0, @p1, 'P', 'hook@example.com'); SELECT CAST(SCOPE_IDENTITY() AS int)", c, p.Item2).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub M28_MandrillEventsAreAppliedAndAWrongKeyIsRefused()
+        Dim ciid = QueuedEmail()
+        Dim ev = "[{""event"":""hard_bounce"",""_id"":""m" & ciid & """,""ts"":1700000000,""msg"":{""email"":""hook@example.com"",""subject"":""hook"",""sender"":""a@example.com"",""state"":""bounced"",""metadata"":{""CIID"":""" & ciid & """,""EmailTo"":""hook@example.com""}}}]"
+        Dim res = Raw("POST", "Email_Mandrill.ashx?Key=draravel-mandrill-key", "application/x-www-form-urlencoded", "mandrill_events=" & Uri.EscapeDataString(ev))
+        Assert.Equal({"200", "OK"}, {CStr(res.Item1), res.Item2})
+        Assert.Equal("F", WebApp.Query("SELECT Status FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid).Rows(0)(0))
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtcEmailEvents WHERE Source = 'Mandrill' AND ContactInfoID = @p0 AND EventType = 'hard_bounce'", ciid).Rows(0)(0))
+        Assert.Equal(420, Raw("POST", "Email_Mandrill.ashx", "application/x-www-form-urlencoded", "mandrill_events=" & Uri.EscapeDataString(ev)).Item1)
+        Assert.Equal(420, Raw("POST", "Email_Mandrill.ashx?Key=wrong", "application/x-www-form-urlencoded", "mandrill_events=" & Uri.EscapeDataString(ev)).Item1)
+    End Sub
+
+    <Fact>
+    Public Sub M29_SendGridDeliveredEventCompletesTheRecipient()
+        Dim ciid = QueuedEmail()
+        Dim ev = "[{""event"":""delivered"",""email"":""hook@example.com"",""timestamp"":1700000001,""smtp-id"":""<x@y>"",""sg_message_id"":""sg" & ciid & """,""CIID"":""" & ciid & """,""EmailTo"":""hook@example.com""}]"
+        Assert.Equal("OK", Raw("POST", "Email_SendGrid.ashx?Key=draravel-sendgrid-key", "application/json", ev).Item2)
+        Assert.Equal("C", WebApp.Query("SELECT Status FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid).Rows(0)(0))
+        Assert.Equal(420, Raw("POST", "Email_SendGrid.ashx?Key=wrong", "application/json", ev).Item1)
+    End Sub
+
+    <Fact>
+    Public Sub M32_OpenPixelIsAGifAndCountsTheOpen()
+        Dim ciid = QueuedEmail()
+        Dim res = Raw("GET", "Img.ashx?CIID=" & ciid & "&Ref=news")
+        Assert.Equal(200, res.Item1)
+        Assert.StartsWith("GIF89a", res.Item2)
+        Assert.Equal(1, WebApp.Query("SELECT OpenCount FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid).Rows(0)(0))
+    End Sub
+End Class
