@@ -299,4 +299,20 @@ Public Class CommsTests
         Assert.StartsWith("GIF89a", res.Item2)
         Assert.Equal(1, WebApp.Query("SELECT OpenCount FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid).Rows(0)(0))
     End Sub
+    <Fact>
+    Public Sub M23_FormEmailMailsTheFilledTemplate()
+        Dim u = Uid()
+        Dim tpl = "/tmp/draraVel/formemail_" & u & ".htm"
+        File.WriteAllText(tpl, "Baby {{BabyName}} registered by {{Username}}")
+        For Each kv In F("Subject", "Birth " & u, "FromEmail", "form@example.com", "ToEmail", "reg." & u & "@example.com", "TemplateFilePath", tpl, "SuccessMsg", "Thank you " & u)
+            WebApp.Query("INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (@p0, @p1, @p2, 0); SELECT 1", "FormEmail_" & u, kv.Key, kv.Value)
+        Next
+        Dim app = New WebApp().Login()
+        app.Get("FormEmail.aspx")
+        Assert.Contains("Thank you " & u, app.PostBack(F("EmailTemplateID", u, "BabyName", "Zoe"), "Submit"))
+        Dim eml = Directory.GetFiles("/tmp/draraVel/mail", "*.eml").Select(Function(x) File.ReadAllText(x)).Single(Function(t) t.Contains("Subject: Birth " & u))
+        Assert.Contains("To: reg." & u & "@example.com", eml)
+        Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(eml.Substring(eml.IndexOf(vbCrLf & vbCrLf)).Trim()))
+        Assert.Equal("Baby Zoe registered by admin", body)
+    End Sub
 End Class
