@@ -120,8 +120,10 @@ Public Class ContactsTests
         Assert.Contains("hRefresh').value = 1", html)
         Assert.Equal("S1234567D", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'NRIC'", rid))
         ' NewTag lists the masked group names and stores the real one.
-        Assert.Contains("draraVel (Admin)", app.Get("NewTag.aspx?RoleID=" & rid))
-        app.PostBack(New Dictionary(Of String, String) From {{"dgTags$ctl02$cbxTag", "on"}}, "btnAddTag")
+        Dim tags = app.Get("NewTag.aspx?RoleID=" & rid)
+        Assert.Contains("draraVel (Admin)", tags)
+        Dim box = Regex.Match(tags, "name=""(dgTags\$ctl\d+\$cbxTag)""(?:(?!<tr).)*ORG1 \(Admin\)", RegexOptions.Singleline).Groups(1).Value
+        app.PostBack(New Dictionary(Of String, String) From {{box, "on"}}, "btnAddTag")
         Assert.Equal("ORG1 (Admin)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", rid))
         ' On PRoleDetails: a wrong NRIC check letter is refused, then the field and the group are removed.
         app.Get("PRoleDetails.aspx?PID=" & pid)
