@@ -196,7 +196,7 @@ Module draraVel2
             IIf(Suffix Is Nothing, "", ", Suffix = " & IIf(Suffix = "", "NULL", SQLQuotes2(Suffix, DBType.DBStringN))) & _
             IIf(DisplayName Is Nothing, "", ", DisplayName = " & IIf(DisplayName = "", "NULL", SQLQuotes2(DisplayName, DBType.DBStringN))) & _
             IIf(OtherName Is Nothing, "", ", OtherName = " & IIf(OtherName = "", "NULL", SQLQuotes2(OtherName, DBType.DBStringN))) & _
-            IIf(EntityKey Is Nothing, "", IIf(EntityKey.Contains("**"), "", ", EntityKey = " & SQLQuotes2(EntityKey, DBType.DBStringN))) & _
+            If(EntityKey Is Nothing, "", IIf(EntityKey.Contains("**"), "", ", EntityKey = " & SQLQuotes2(EntityKey, DBType.DBStringN))) & _
             IIf(EntityKeyType Is Nothing, "", ", EntityKeyType = " & SQLQuotes2(EntityKeyType, DBType.DBStringN)) & _
             IIf(Remarks Is Nothing, "", ", Remarks = " & IIf(Remarks = "", "NULL", SQLQuotes2(Remarks, DBType.DBStringN))) & _
             IIf(Sex Is Nothing, "", ", Sex = " & IIf(Sex = "", "NULL", SQLQuotes2(Sex, DBType.DBStringN))) & _

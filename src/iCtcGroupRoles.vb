@@ -5,7 +5,7 @@ Module iCtcGroupRoles
         'retrieves permissions for Group Role Page. 
         'IMPORTANT*** : JavaScript uses same cache for GroupRolePg, dataview checkbox
         Dim CacheKey As String = String.Concat(PersonID, "|", GroupID) 'cache msg is pipe delimited
-        Dim CacheKey2 As String = String.Concat(PersonID, "|", GroupID, "|B") 'cache msg is pipe delimited
+        Dim CacheKey2 As String = String.Concat(PersonID, "|", GroupID & "|B") 'cache msg is pipe delimited
 
         CanViewGroup = False
         CanAddGroupRole = False

@@ -25,7 +25,14 @@ Public Module modTokens
     ''' </summary>
     Public Function GetFileTextAndProcessTokens(ByVal TemplateFilename As String, ByVal Tokens() As String, ByVal TokenContent() As String, ByVal PrePendContent As String, ByVal AppendContent As String, ByRef ResultMsg As String) As String
         Dim FileName As String = Replace(NZStr(TemplateFilename, ""), "\", Path.DirectorySeparatorChar)
-        If Not Path.IsPathRooted(FileName) Then FileName = Path.Combine(HttpRuntime.AppDomainAppPath, "Templates", FileName)
+        If Not Path.IsPathRooted(FileName) Then
+            Dim Root As String = Path.Combine(HttpRuntime.AppDomainAppPath, "Templates")
+            FileName = Path.Combine(Root, FileName)
+            ' The callers name folders in any case ("draravel", "draraVel"), as on Windows.
+            If Not File.Exists(FileName) AndAlso Directory.Exists(Root) Then
+                FileName = If(Directory.GetFiles(Root, "*", SearchOption.AllDirectories).FirstOrDefault(Function(f) String.Equals(f, FileName, StringComparison.OrdinalIgnoreCase)), FileName)
+            End If
+        End If
         Dim Text As String
         Try
             Text = File.ReadAllText(FileName)

@@ -90,4 +90,9 @@ Public Class WebApp
         End Using
         Return LastHtml
     End Function
+
+    ''' <summary>Calls JSON.ashx?Action=... with the JSON in the form field "data", as the pages' scripts do; returns the reply.</summary>
+    Public Function Json(action As String, data As String) As String
+        Return Send("POST", "JSON.ashx?Action=" & action, "data=" & Uri.EscapeDataString(data))
+    End Function
 End Class
