@@ -122,7 +122,7 @@ Public Class ContactsTests
         ' NewTag lists the masked group names and stores the real one.
         Dim tags = app.Get("NewTag.aspx?RoleID=" & rid)
         Assert.Contains("draraVel (Admin)", tags)
-        Dim box = Regex.Match(tags, "name=""(dgTags\$ctl\d+\$cbxTag)""(?:(?!<tr).)*ORG1 \(Admin\)", RegexOptions.Singleline).Groups(1).Value
+        Dim box = Regex.Match(tags, "name=""(dgTags\$ctl\d+\$cbxTag)""(?:(?!<tr).)*draraVel \(Admin\)<", RegexOptions.Singleline).Groups(1).Value
         app.PostBack(New Dictionary(Of String, String) From {{box, "on"}}, "btnAddTag")
         Assert.Equal("ORG1 (Admin)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", rid))
         ' On PRoleDetails: a wrong NRIC check letter is refused, then the field and the group are removed.
