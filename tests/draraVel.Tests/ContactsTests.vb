@@ -15,16 +15,22 @@ Public Class ContactsTests
         Return CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", name))
     End Function
 
+    ''' <summary>The posted name of a control in the grid row that shows the given text (other tests add fields and groups).</summary>
+    Private Shared Function InRow(html As String, grid As String, control As String, text As String) As String
+        Return Regex.Matches(html, "<tr.*?</tr>", RegexOptions.Singleline).Cast(Of Match)().Where(Function(r) r.Value.Contains(text)).
+            Select(Function(r) Regex.Match(r.Value, "name=""(" & grid & "\$ctl\d+\$" & control & ")""").Groups(1).Value).First(Function(n) n <> "")
+    End Function
+
     <Fact>
     Public Sub C04_AddNewPersonSavesPersonRolesFieldAndGroup()
         Dim app = New WebApp().Login()
         Dim u = Uniq()
-        app.Get("AddNewPerson.aspx")
+        Dim notes = InRow(app.Get("AddNewPerson.aspx"), "dgField", "txtTxt", ">Notes<")
         Dim html = app.PostBack(New Dictionary(Of String, String) From {
             {"txtDisplayName", "Alice " & u}, {"txtFirstName", "Alice"}, {"txtLastName", u}, {"rblSex", "F"},
             {"txtPMobile", "9" & u.GetHashCode().ToString().Substring(1, 7)}, {"txtPEmail", u & "@example.com"},
             {"txtOrganisation", "Acme " & u}, {"txtDesignation", "CEO"},
-            {"dgField$ctl04$txtTxt", "note " & u}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
+            {notes, "note " & u}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
         Assert.Contains("Record successfully saved.", html)
         Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND Sex = 'F'", "Alice " & u))
         Dim roles = WebApp.Query("SELECT RoleID, Organisation, Email1 FROM tblCtcRoles WHERE PersonID = @p0 ORDER BY RoleID", pid)
@@ -115,15 +121,14 @@ Public Class ContactsTests
         Dim pid = AddPerson(app, "Fg " & Uniq())
         Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0", pid))
         ' NewField lists Date Joined, Membership Type, Notes, NRIC.
-        app.Get("NewField.aspx?RoleID=" & rid)
-        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"dgField$ctl01$txtDte", "5 Jan 2020"}, {"dgField$ctl04$txtTxt", "s1234567d"}}, "btnAddField")
+        Dim fields = app.Get("NewField.aspx?RoleID=" & rid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{InRow(fields, "dgField", "txtDte", ">Date Joined<"), "5 Jan 2020"}, {InRow(fields, "dgField", "txtTxt", ">NRIC<"), "s1234567d"}}, "btnAddField")
         Assert.Contains("hRefresh').value = 1", html)
         Assert.Equal("S1234567D", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'NRIC'", rid))
         ' NewTag lists the masked group names and stores the real one.
         Dim tags = app.Get("NewTag.aspx?RoleID=" & rid)
         Assert.Contains("draraVel (Admin)", tags)
-        Dim box = Regex.Match(tags, "name=""(dgTags\$ctl\d+\$cbxTag)""(?:(?!<tr).)*draraVel \(Admin\)<", RegexOptions.Singleline).Groups(1).Value
-        app.PostBack(New Dictionary(Of String, String) From {{box, "on"}}, "btnAddTag")
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(tags, "dgTags", "cbxTag", ">draraVel (Admin)<"), "on"}}, "btnAddTag")
         Assert.Equal("ORG1 (Admin)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", rid))
         ' On PRoleDetails: a wrong NRIC check letter is refused, then the field and the group are removed.
         app.Get("PRoleDetails.aspx?PID=" & pid)
