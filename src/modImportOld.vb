@@ -23,8 +23,8 @@ Module modImportOld
         Dim SuccessCount As Integer = 0
         Dim ErrorCount As Integer = 0
         Dim MyExcelConn As OleDb.OleDbConnection = Nothing
-        Dim MyExcelCmd As System.Data.OleDb.OleDbCommand = Nothing
-        Dim MyExcelDA As System.Data.OleDb.OleDbDataAdapter = Nothing
+        Dim MyExcelCmd As OleDb.OleDbCommand = Nothing
+        Dim MyExcelDA As OleDb.OleDbDataAdapter = Nothing
         Dim IsSheetToImport As Boolean = False
 
         Try
@@ -99,8 +99,8 @@ Module modImportOld
                             End If
 
                             If IsSheetToImport Then
-                                MyExcelCmd = New System.Data.OleDb.OleDbCommand("SELECT * FROM [" & SheetName & "]", MyExcelConn)
-                                MyExcelDA = New System.Data.OleDb.OleDbDataAdapter(MyExcelCmd)
+                                MyExcelCmd = New OleDb.OleDbCommand("SELECT * FROM [" & SheetName & "]", MyExcelConn)
+                                MyExcelDA = New OleDb.OleDbDataAdapter(MyExcelCmd)
                                 ' Each sheet gets its own table (Tbl1, Tbl2, ...) in the DataSet,
                                 ' so one Fill never adds to an earlier sheet's rows.
                                 TableIndex += 1
@@ -189,8 +189,8 @@ Module modImportOld
         Dim SqlTxt As String = ""
         Dim ExcelConnStr As String = ""
         Dim MyExcelConn As OleDb.OleDbConnection = Nothing
-        Dim MyExcelCmd As System.Data.OleDb.OleDbCommand = Nothing
-        Dim MyExcelDA As System.Data.OleDb.OleDbDataAdapter = Nothing
+        Dim MyExcelCmd As OleDb.OleDbCommand = Nothing
+        Dim MyExcelDA As OleDb.OleDbDataAdapter = Nothing
         Dim InsertLi As String = ""
         Dim InsertSql As String = ""
 
@@ -227,8 +227,8 @@ Module modImportOld
                         SheetName = modData.NZStr(drSheet("TABLE_NAME"), "")
                         If SheetName.EndsWith("$") Or SheetName.EndsWith("$'") Then
                             SqlTxt = "SELECT * FROM [" & SheetName & "]"
-                            MyExcelCmd = New System.Data.OleDb.OleDbCommand(SqlTxt, MyExcelConn)
-                            MyExcelDA = New System.Data.OleDb.OleDbDataAdapter(MyExcelCmd)
+                            MyExcelCmd = New OleDb.OleDbCommand(SqlTxt, MyExcelConn)
+                            MyExcelDA = New OleDb.OleDbDataAdapter(MyExcelCmd)
                             TableIndex += 1
 
                             'Combine all imported Sheets with matching Sheet pattern

@@ -374,7 +374,9 @@ CREATE TABLE tblCtcIEMaps (
     Type nvarchar(5) NULL DEFAULT 'B',
     FieldCount int NULL DEFAULT 0,
     CreatedBy int NULL,
-    CreatedDate datetime NULL DEFAULT GETDATE()
+    CreatedDate datetime NULL DEFAULT GETDATE(),
+    ModifiedBy int NULL,
+    ModifiedDate datetime NULL
 )
 GO
 CREATE TABLE tblCtcIEMapFields (

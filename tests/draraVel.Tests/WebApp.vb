@@ -90,4 +90,57 @@ Public Class WebApp
         End Using
         Return LastHtml
     End Function
+
+    ''' <summary>Posts back the last page's form as multipart/form-data with one file (an upload), plus its hidden and given fields and the button.</summary>
+    Public Function PostBackFile(fields As Dictionary(Of String, String), button As String, fileField As String, fileName As String, content As Byte()) As String
+        Dim form As New Dictionary(Of String, String) From {{"__EVENTTARGET", ""}, {"__EVENTARGUMENT", ""}, {button, "x"}}
+        For Each m As Match In Regex.Matches(LastHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
+            If Attr(m.Value, "name") <> "" Then form(Attr(m.Value, "name")) = WebUtility.HtmlDecode(Attr(m.Value, "value"))
+        Next
+        If fields IsNot Nothing Then fields.ToList().ForEach(Sub(kv) form(kv.Key) = kv.Value)
+        Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(LastHtml, "<form[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
+        Return Encoding.UTF8.GetString(PostFile(New Uri(New Uri(LastUrl), action).ToString(), form, fileField, fileName, content))
+    End Function
+
+    ''' <summary>Posts multipart/form-data to path: the fields plus one file. Returns the response body; LastHtml holds it as text.</summary>
+    Public Function PostFile(path As String, fields As Dictionary(Of String, String), fileField As String, fileName As String, content As Byte()) As Byte()
+        Dim b = "----draraVel" & Guid.NewGuid().ToString("N")
+        Dim sb As New StringBuilder()
+        For Each kv In fields
+            sb.Append("--" & b & vbCrLf & "Content-Disposition: form-data; name=""" & kv.Key & """" & vbCrLf & vbCrLf & kv.Value & vbCrLf)
+        Next
+        sb.Append("--" & b & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
+        Dim body = Encoding.UTF8.GetBytes(sb.ToString()).Concat(content).Concat(Encoding.UTF8.GetBytes(vbCrLf & "--" & b & "--" & vbCrLf)).ToArray()
+        Return Download(path, body, "multipart/form-data; boundary=" & b)
+    End Function
+
+    Public LastContentType As String = ""
+
+    ''' <summary>GETs (or, with a body, POSTs) path and returns the raw response bytes (a file, PDF, image); LastContentType holds its type.</summary>
+    Public Function Download(path As String, Optional body As Byte() = Nothing, Optional contentType As String = "application/x-www-form-urlencoded") As Byte()
+        Dim req = CType(WebRequest.Create(If(path.StartsWith("http"), path, BaseUrl & path.TrimStart("/"c))), HttpWebRequest)
+        req.CookieContainer = Cookies
+        req.Timeout = 120000
+        If body IsNot Nothing Then
+            req.Method = "POST"
+            req.ContentType = contentType
+            Using s = req.GetRequestStream()
+                s.Write(body, 0, body.Length)
+            End Using
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using resp
+            Dim ms As New MemoryStream()
+            resp.GetResponseStream().CopyTo(ms)
+            LastUrl = resp.ResponseUri.ToString()
+            LastContentType = resp.ContentType
+            LastHtml = Encoding.UTF8.GetString(ms.ToArray())
+            Return ms.ToArray()
+        End Using
+    End Function
 End Class

@@ -1,0 +1,175 @@
+Imports System.IO
+Imports ClosedXML.Excel
+
+Public Class ImportExportTests
+    Private Const PersonMap As String = "FirstName=003|tblCtcPersons|FirstName|100&LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200&ContactGroup=999|tblCtcRoleTags|TagName|300"
+
+    Private Shared Function Tag() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>Saves a new map on IEMaps as its Save button does (the page's script fills hMapName and hNewMapsValue); returns its MapID.</summary>
+    Private Shared Function NewMap(app As WebApp, name As String, fields As String, Optional type As String = "B") As Integer
+        app.Get("IEMaps.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", "-1"}, {"ddlMapTypes", type}, {"hMapName", name}, {"hNewMapsValue", fields}}, "btnSave")
+        Return CInt(WebApp.Query("SELECT MapID FROM tblCtcIEMaps WHERE MapName = @p0", name).Rows(0)(0))
+    End Function
+
+    Private Shared Function Workbook(ParamArray rows()() As Object) As Byte()
+        Using wb As New XLWorkbook(), ms As New MemoryStream()
+            Dim ws = wb.Worksheets.Add("People")
+            For r = 0 To rows.Length - 1
+                For c = 0 To rows(r).Length - 1
+                    ws.Cell(r + 1, c + 1).Value = rows(r)(c)
+                Next
+            Next
+            wb.SaveAs(ms)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub I03_NewMapStoresItsFieldsInOrder()
+        Dim app = New WebApp().Login(), name = "Map " & Tag()
+        Dim id = NewMap(app, name, PersonMap & "&Skip=")
+        Assert.Equal(5, CInt(WebApp.Query("SELECT FieldCount FROM tblCtcIEMaps WHERE MapID = @p0", id).Rows(0)(0)))
+        Dim f = WebApp.Query("SELECT Alias, FieldName, Length, IsKey FROM tblCtcIEMapFields WHERE MapID = @p0 ORDER BY FieldOrder", id)
+        Assert.Equal({"FirstName", "LastName", "Email1", "ContactGroup", ""}, f.Rows.Cast(Of System.Data.DataRow).Select(Function(r) If(TypeOf r(0) Is DBNull, "", CStr(r(0)))).ToArray())
+        Assert.Equal(200, CInt(f.Rows(2)("Length")))
+        ' the page reloads the new map into its list
+        Assert.Contains("<option selected=""selected"" value=""" & id & """>" & name & "</option>", app.LastHtml)
+        Assert.Contains("Email1", app.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub I03_SameMapNameTwiceIsRefused()
+        Dim app = New WebApp().Login(), name = "Map " & Tag()
+        NewMap(app, name, PersonMap)
+        app.Get("IEMaps.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", "-1"}, {"hMapName", name}, {"hNewMapsValue", PersonMap}}, "btnSave")
+        Assert.Contains("Map name already existed.", html)
+        Assert.Equal(1, WebApp.Query("SELECT MapID FROM tblCtcIEMaps WHERE MapName = @p0", name).Rows.Count)
+        app.Get("IEMaps.aspx")
+        Assert.Contains("Map name required.", app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", "-1"}, {"hMapName", ""}}, "btnSave"))
+    End Sub
+
+    <Fact>
+    Public Sub I03_EditingAMapTrimsAndRenamesItsFields()
+        Dim app = New WebApp().Login()
+        Dim id = NewMap(app, "Map " & Tag(), PersonMap)
+        app.Get("IEMaps.aspx?DVAL=" & id)
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", "Email1* » Mail=048|tblCtcRoles|Email1|200&FirstName=003|tblCtcPersons|FirstName|100"}}, "btnSave")
+        Dim f = WebApp.Query("SELECT Alias, Header, IsKey FROM tblCtcIEMapFields WHERE MapID = @p0 ORDER BY FieldOrder", id)
+        Assert.Equal(2, f.Rows.Count)
+        Assert.Equal("Email1", f.Rows(0)("Alias"))
+        Assert.Equal("Mail", f.Rows(0)("Header"))
+        Assert.True(CBool(f.Rows(0)("IsKey")))
+        Assert.Equal(2, CInt(WebApp.Query("SELECT FieldCount FROM tblCtcIEMaps WHERE MapID = @p0", id).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub I04_AdvancedOpensMapSettingsForTheMap()
+        Dim app = New WebApp().Login()
+        Dim id = NewMap(app, "Map " & Tag(), PersonMap)
+        app.Get("IEMaps.aspx?DVAL=" & id)
+        Assert.Contains("MapSettings.aspx?MapID=" & id, app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}}, "btnRealias"))
+    End Sub
+
+    <Fact>
+    Public Sub I05_MapSettingsSavesHeadersAndKeys()
+        Dim app = New WebApp().Login()
+        Dim id = NewMap(app, "Map " & Tag(), PersonMap)
+        Dim html = app.Get("MapSettings.aspx?MapID=" & id)
+        Assert.Contains("LastName", html)
+        Dim names = Regex.Matches(html, "name=""(dgMapFields[^""]*txtHeader)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
+        Assert.Equal(4, names.Count)
+        Dim fields As New Dictionary(Of String, String) From {{names(0), "Given name"}, {names(2).Replace("txtHeader", "cbxIsKey"), "on"}}
+        app.PostBack(fields, "btnUpdate")
+        Dim f = WebApp.Query("SELECT Header, IsKey FROM tblCtcIEMapFields WHERE MapID = @p0 ORDER BY FieldOrder", id)
+        Assert.Equal("Given name", f.Rows(0)("Header"))
+        Assert.True(TypeOf f.Rows(1)("Header") Is DBNull)
+        Assert.True(CBool(f.Rows(2)("IsKey")))
+        Assert.False(CBool(f.Rows(0)("IsKey")))
+        Assert.Contains("value=""Given name""", app.LastHtml)
+    End Sub
+
+    ''' <summary>Uploads a file on ImportContacts and imports its first sheet through the map; returns the page.</summary>
+    Private Shared Function Import(app As WebApp, mapId As Integer, fileName As String, content As Byte(), sheet As String) As String
+        app.Get("ImportContacts.aspx")
+        app.PostBackFile(Nothing, "btnImport", "CSVChooser", fileName, content)
+        Assert.Contains(">" & sheet & "</option>", app.LastHtml)
+        Return app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", mapId.ToString()}, {"ddlSheetName", sheet}}, "btnImportNow")
+    End Function
+
+    <Fact>
+    Public Sub I01_UploadPreviewsTheSheet()
+        Dim app = New WebApp().Login(), t = Tag()
+        app.Get("ImportContacts.aspx")
+        Dim html = app.PostBackFile(Nothing, "btnImport", "CSVChooser", "p.xlsx", Workbook({"First", "Last"}, {"Ann", "Lee" & t}, {"Bob", "Tan" & t}))
+        Assert.Contains("People$", html)
+        Assert.Contains("Lee" & t, html)
+        Assert.Contains("Import [People$] Now", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"ddlMaxRows", "10"}}, Nothing, "ddlMaxRows")
+        Assert.Contains("Tan" & t, html)
+        html = app.PostBack(Nothing, "btnClearImport")
+        Assert.Contains("CSVChooser", html)
+        Assert.DoesNotContain("Tan" & t, html)
+    End Sub
+
+    <Fact>
+    Public Sub I01_ABadFileIsRefused()
+        Dim app = New WebApp().Login()
+        app.Get("ImportContacts.aspx")
+        Assert.Contains("alert('Invalid import file uploaded.", app.PostBackFile(Nothing, "btnImport", "CSVChooser", "p.xls", {&HD0, &HCF, 0, 0, 1, 2}))
+    End Sub
+
+    <Fact>
+    Public Sub I02_ImportCreatesTaggedContactsThenMergesByKey()
+        Dim app = New WebApp().Login(), t = Tag(), name = "Import " & t
+        Dim id = NewMap(app, name, PersonMap)
+        Dim html = Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Grp" & t}), "People$")
+        Assert.Contains("Contacts are Imported Successfully.", html)
+        Dim p = WebApp.Query("SELECT p.PersonID, p.DisplayName, r.RoleID FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
+        Assert.Equal(1, p.Rows.Count)
+        Assert.Equal("Ann Lee" & t, p.Rows(0)("DisplayName"))
+        Dim tags = WebApp.Query("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0 ORDER BY TagName", p.Rows(0)("RoleID"))
+        Assert.Equal({"Grp" & t, name}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        ' with the e-mail as key, a second import updates the same person
+        app.Get("IEMaps.aspx?DVAL=" & id)
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", PersonMap.Replace("Email1=", "Email1*=")}}, "btnSave")
+        Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test," & vbCrLf), "Sheet1$")
+        Dim again = WebApp.Query("SELECT p.PersonID, p.LastName FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
+        Assert.Equal(1, again.Rows.Count)
+        Assert.Equal(p.Rows(0)("PersonID"), again.Rows(0)("PersonID"))
+        Assert.Equal("Wong" & t, again.Rows(0)("LastName"))
+    End Sub
+
+    <Fact>
+    Public Sub I02_ImportNeedsAMapOfTheSheetsWidth()
+        Dim app = New WebApp().Login(), t = Tag()
+        Dim id = NewMap(app, "Import " & t, PersonMap)
+        Dim html = Import(app, id, "p.xlsx", Workbook({"First", "Last"}, {"Ann", "Short" & t}), "People$")
+        Assert.Contains("Import file have lesser fields then the selected import map.", html)
+        Assert.Contains("Please select an import map.", app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", "-1"}}, "btnImportNow"))
+        Assert.Equal(0, WebApp.Query("SELECT PersonID FROM tblCtcPersons WHERE LastName = @p0", "Short" & t).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub I06_ExportWritesTheTaggedContactsThroughTheMap()
+        Dim app = New WebApp().Login(), t = Tag()
+        Dim id = NewMap(app, "Import " & t, PersonMap)
+        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Grp" & t}, {"Bob", "Tan" & t, "bob" & t & "@x.test", "Grp" & t}), "People$")
+        Dim outMap = NewMap(app, "Export " & t, "LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200", "E")
+        app.Get("ExportContacts.aspx")
+        Assert.Contains(">Grp" & t & "</option>", app.LastHtml)
+        Dim csv = app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "Grp" & t}, {"ddlExportType", "CSV"}}, "btnExport")
+        Assert.Contains("download.aspx", app.LastUrl)
+        Assert.Equal({"LastName,Email1", "Lee" & t & ",ann" & t & "@x.test", "Tan" & t & ",bob" & t & "@x.test"}, csv.Trim().Replace(vbCr, "").Split(vbLf))
+        ' the stored query serves one download only
+        Assert.DoesNotContain("Lee" & t, app.Get(app.LastUrl.Substring(WebApp.BaseUrl.Length)))
+        app.Get("ExportContacts.aspx")
+        Dim xml = app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "Grp" & t}, {"ddlExportType", "XML"}}, "btnExport")
+        Assert.Contains("<WebERP>", xml)
+        Assert.Contains("<Email1>bob" & t & "@x.test</Email1>", xml)
+    End Sub
+End Class
