@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 Imports System.IO
 Imports ClosedXML.Excel
 
@@ -171,5 +172,49 @@ Public Class ImportExportTests
         Dim xml = app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "Grp" & t}, {"ddlExportType", "XML"}}, "btnExport")
         Assert.Contains("<WebERP>", xml)
         Assert.Contains("<Email1>bob" & t & "@x.test</Email1>", xml)
+    End Sub
+
+    Private Shared Function PdfText(pdf As Byte()) As String
+        Dim f = Path.GetTempFileName()
+        File.WriteAllBytes(f, pdf)
+        Dim p = Process.Start(New ProcessStartInfo("pdftotext", "-layout " & f & " -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim text = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        File.Delete(f)
+        Return text
+    End Function
+
+    Private Shared ReadOnly LabelFields As New Dictionary(Of String, String) From {{"ddlPageSize", "0"}, {"ddlOrientation", "0"}, {"txtMTop", "36"}, {"txtMLeft", "14"}, {"txtWidth", "189"}, {"txtHeight", "72"}, {"txtFontSize", "9"}, {"txtHPad", "6"}, {"txtVPad", "6"}, {"cbxBorder", "on"}, {"txtRows", "10"}, {"txtCols", "3"}, {"txtHSpace", "9"}, {"txtVSpace", "0"}}
+
+    <Fact>
+    Public Sub I10_LabelLayoutIsSavedAndBecomesTheDefault()
+        Dim app = New WebApp().Login(), name = "Layout " & Tag()
+        app.Get("LabelsPrinting.aspx")
+        Dim fields = New Dictionary(Of String, String)(LabelFields) From {{"hFileName", name}}
+        app.PostBack(fields, "btnSaveSettings")
+        Dim layout = name & "|0|0|0|36|14|189|72|9|6|6|-1|10|3|9|0"
+        Assert.Equal(layout, WebApp.Query("SELECT Description FROM tblCtcLookup WHERE LookupCat = 'LabelsSettings' AND LookupKey = @p0", name).Rows(0)(0))
+        fields("txtRows") = "7"
+        app.PostBack(fields, "btnSaveSettings")
+        Assert.Equal(layout.Replace("|10|3|", "|7|3|"), WebApp.Query("SELECT Description FROM tblCtcLookup WHERE LookupCat = 'LabelsSettings' AND LookupKey = @p0", name).Rows(0)(0))
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlSettings", layout.Replace("|10|3|", "|7|3|")}}, Nothing, "lbnSetDefault")
+        Assert.Equal(name, app.Cookies.GetCookies(New Uri(WebApp.BaseUrl))("draraVel1").Value.Replace("PLS=", "").Replace("+", " "))
+        Assert.Matches("<option selected=""selected"" value=""[^""]*"">" & name & "</option>", app.Get("LabelsPrinting.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub I11_LabelsPdfHoldsTheTaggedAddresses()
+        Dim app = New WebApp().Login(), t = Tag()
+        Dim id = NewMap(app, "Labels " & t, "FirstName=003|tblCtcPersons|FirstName|100&LastName=005|tblCtcPersons|LastName|200&AddrP1=036|tblCtcRoles|AddrP1|200&City=040|tblCtcRoles|City|100&ContactGroup=999|tblCtcRoleTags|TagName|300")
+        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Street", "City", "Group"}, {"Ann", "Lee" & t, "1 High Street", "Springfield", "Lbl" & t}, {"Bob", "Tan" & t, "2 Low Road", "Shelbyville", "Lbl" & t}), "People$")
+        Assert.Contains(">Lbl" & t & "</option>", app.Get("LabelsPrinting.aspx"))
+        Assert.Contains("LabelsPDF.ashx", app.LastHtml)
+        Dim pdf = app.Download("LabelsPDF.ashx?tags=Lbl" & t & "&s=" & Uri.EscapeDataString("New|0|0|0|36|14|189|72|9|6|6|1|10|3|9|0"))
+        Assert.Equal("application/pdf", app.LastContentType)
+        Dim text = PdfText(pdf)
+        Assert.Contains("Ann Lee" & t, text)
+        Assert.Contains("1 High Street", text)
+        Assert.Contains("Shelbyville", text)
+        Assert.Contains("No Address Recipient Found!", PdfText(app.Download("LabelsPDF.ashx?tags=None" & t & "&s=" & Uri.EscapeDataString("New|0|0|0|36|14|189|72|9|6|6|1|10|3|9|0"))))
     End Sub
 End Class
