@@ -129,6 +129,8 @@ Public Module modJSON
         Dim d As New Dictionary(Of String, Object)
         d("d") = Reply
         Dim Response As HttpResponse = HttpContext.Current.Response
+        ' After Response.End (an error handler catching its ThreadAbort) .NET has already sent the response; Mono has not, so nothing more goes out.
+        If (Threading.Thread.CurrentThread.ThreadState And Threading.ThreadState.AbortRequested) <> 0 Then Exit Sub
         If ClearResponse Then Response.Clear()
         Response.ContentType = "application/json"
         Response.ContentEncoding = Encoding.UTF8

@@ -463,12 +463,12 @@ Public Module modPhotoUpdate
         ' "000001234", then "000\001\234\", and the caller appends "1234567.jpg".
         Dim Nesting As String = Format(FileID \ 1000, InfoIDDirFmt)
         For i As Short = 1 To 3
-            ' The backslashes go in at positions 3, 7 and 11. Each earlier backslash shifts the
+            ' The separators go in at positions 3, 7 and 11. Each earlier separator shifts the
             ' next slot by one, and the last one lands at the end of the 11-character string,
             ' leaving a trailing separator.
-            Nesting = Nesting.Insert(i * 3 + i - 1, "\")
+            Nesting = Nesting.Insert(i * 3 + i - 1, Path.DirectorySeparatorChar)
         Next
-        If WithFileRootDir Then Nesting = GetFileRootDir() & "\" & Nesting
+        If WithFileRootDir Then Nesting = GetFileRootDir() & Path.DirectorySeparatorChar & Nesting
         Return Nesting
     End Function
 

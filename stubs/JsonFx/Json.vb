@@ -11,6 +11,7 @@ Namespace JsonFx.Json
 
     Public Class JsonReader
         Public Function Read(input As String) As Object
+            If String.IsNullOrEmpty(input) Then Return Nothing   ' no JSON text (e.g. a plain file upload) reads as null
             Dim ser As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
             Return ToDynamic(ser.DeserializeObject(input))
         End Function

@@ -217,4 +217,59 @@ Public Class ImportExportTests
         Assert.Contains("Shelbyville", text)
         Assert.Contains("No Address Recipient Found!", PdfText(app.Download("LabelsPDF.ashx?tags=None" & t & "&s=" & Uri.EscapeDataString("New|0|0|0|36|14|189|72|9|6|6|1|10|3|9|0"))))
     End Sub
+
+    ''' <summary>A 2x2 PNG made with System.Drawing.</summary>
+    Private Shared Function Png() As Byte()
+        Using bmp As New System.Drawing.Bitmap(2, 2), ms As New MemoryStream()
+            bmp.SetPixel(0, 0, System.Drawing.Color.Red)
+            bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>Uploads a file through FileHandler.ashx as the page script does; returns the temp name (guid.ext).</summary>
+    Private Shared Function Upload(app As WebApp, fileName As String, content As Byte()) As String
+        app.PostFile("FileHandler.ashx?Action=FileUpload", New Dictionary(Of String, String), "file", fileName, content)
+        Assert.Contains("""RetMsg"":""File uploaded successfully.""", app.LastHtml)
+        Return Regex.Match(app.LastHtml, """RetData"":""([^""]+)""").Groups(1).Value
+    End Function
+
+    <Fact>
+    Public Sub I19_I20_I21_TempFileIsUploadedPreviewedAndDeleted()
+        Dim app = New WebApp().Login(), img = Png()
+        Dim fn = Upload(app, "me.png", img)
+        Assert.Matches("^[0-9a-f-]{36}\.png$", fn)
+        Assert.Equal(img, app.Download("FileHandler.ashx?Action=DownloadFileGUID&fn=" & fn))
+        Assert.Equal("image/png", app.LastContentType)
+        ' only images are previewed
+        Dim txt = Upload(app, "notes.txt", Text.Encoding.UTF8.GetBytes("secret"))
+        Assert.Empty(app.Download("FileHandler.ashx?Action=DownloadFileGUID&fn=" & txt))
+        Dim del = Function(name As String) Text.Encoding.UTF8.GetString(app.Download("FileHandler.ashx?Action=DeleteFile", Text.Encoding.UTF8.GetBytes("data=" & Uri.EscapeDataString("{""FileName"":""" & name & """}"))))
+        Assert.Contains("File has been deleted successfully.", del(fn))
+        Assert.Contains("File does not exists.", del(fn))
+        Assert.Empty(app.Download("FileHandler.ashx?Action=DownloadFileGUID&fn=" & fn))
+    End Sub
+
+    <Fact>
+    Public Sub I16_I17_I18_TempUploadBecomesThePersonsPhoto()
+        Dim app = New WebApp().Login(), t = Tag()
+        Dim id = NewMap(app, "Photo " & t, PersonMap)
+        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Pat", "Photo" & t, "pat" & t & "@x.test", ""}), "People$")
+        Dim pid = CInt(WebApp.Query("SELECT PersonID FROM tblCtcPersons WHERE LastName = @p0", "Photo" & t).Rows(0)(0))
+        Dim img = Png(), guid = Upload(app, "me.png", img).Replace(".png", "")
+        Assert.Equal(img, app.Download("Photo.ashx?Action=entityphoto&TmpImgGUID=" & guid))
+        app.Download("Photo.ashx?Action=assignphoto&PID=" & pid & "&TmpImgGUID=" & guid)
+        Assert.Contains("""RetVal"":-1", app.LastHtml)
+        Dim f = WebApp.Query("SELECT u.FileName, u.FilePath, u.FileInfo FROM tblKBUploadFiles u INNER JOIN tblKBNuggetFiles nf ON nf.FileID = u.FileID INNER JOIN tblCtcRoles r ON r.InfoID = nf.InfoID WHERE r.PersonID = @p0", pid)
+        Assert.Equal("Photo.png", f.Rows(0)("FileName"))
+        Assert.Equal(img, File.ReadAllBytes(CStr(f.Rows(0)("FilePath"))))
+        Assert.True(File.Exists(CStr(f.Rows(0)("FilePath")).Replace(".png", "t.png")), "thumbnail")
+        Assert.Equal(img.Length & ";2;2", f.Rows(0)("FileInfo"))
+        Assert.Equal(img, app.Download("Photo.ashx?Action=entityphoto&PID=" & pid))
+        ' the temp upload is gone, so assigning it again fails with the handler's message
+        app.Download("Photo.ashx?Action=assignphoto&PID=" & pid & "&TmpImgGUID=" & guid)
+        Assert.Contains("TmpImgGUID error", app.LastHtml)
+        app.Download("Photo.ashx?Action=assignphoto&PID=" & pid)
+        Assert.Contains("Invalid or missing PID / TmpImgGUID", app.LastHtml)
+    End Sub
 End Class
