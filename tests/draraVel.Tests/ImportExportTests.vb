@@ -272,4 +272,11 @@ Public Class ImportExportTests
         app.Download("Photo.ashx?Action=assignphoto&PID=" & pid)
         Assert.Contains("Invalid or missing PID / TmpImgGUID", app.LastHtml)
     End Sub
+
+    <Fact>
+    Public Sub I08_I09_EmptyDownloadPagesServe()
+        Dim app = New WebApp().Login()
+        Assert.Contains("<title>", app.Get("DownloadDisplay.aspx"))
+        Assert.Contains("<title>", app.Get("DownloadMaster.aspx"))
+    End Sub
 End Class
