@@ -8,6 +8,7 @@ ROOT=$(cd "$(dirname "$0")" && pwd)
 RUN="$ROOT/.run"
 export MONO_IOMAP=all
 mkdir -p "$RUN" /tmp/draraVel/mail /tmp/draraVel/log
+mkdir -p /tmp/draraVel/import   # ImptPath (tblCtcLookup AppSettings): the import page keeps each login's upload there
 
 stop() {
   for p in nginx fastcgi commsservice sqlserver; do
