@@ -175,4 +175,47 @@ Public Class ContactsTests
         Assert.Contains("Last Name: Sm " & u, html)
         Assert.Contains("Could not find person (PersonID 0).", app.Get("MobileParticularsSummary.aspx?PID=0"))
     End Sub
+
+    <Fact>
+    Public Sub C28_C30_NewGroupOpensItsDetailsPageWhereFieldsAreLinked()
+        Dim app = New WebApp().Login()
+        Dim g = "Grp " & Uniq()
+        app.Get("EditTagName.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "7"}}, "btnSave")
+        Assert.Equal(7, CInt(Scalar("SELECT DispOrder FROM tblCtcTagNames WHERE TagName = @p0", g)))
+        ' The admin holds Security on the new group, so its details page (Admin=1) opens.
+        Assert.Contains("EditTagNameDetails.aspx?TN=", app.LastUrl)
+        Assert.Contains(g, html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgFieldNames", "cbxField", ">Notes<"), "on"}}, "btnSave")
+        Assert.Contains("Contact Group Updated Successfully", html)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTagFieldNames WHERE TagName = @p0 AND FieldName = 'Notes'", g)))
+    End Sub
+
+    <Fact>
+    Public Sub C29_GroupDisplayOrderIsChanged()
+        Dim app = New WebApp().Login()
+        Dim g = "Grp " & Uniq()
+        app.Get("EditTagName.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "3"}}, "btnSave")
+        app.Get("EditTagName.aspx?TN=" & Uri.EscapeDataString(g) & "&DO=3")
+        Assert.Contains("Contact Group Updated Successfully", app.PostBack(New Dictionary(Of String, String) From {{"txtDispOrder", "9"}}, "btnSave"))
+        Assert.Equal(9, CInt(Scalar("SELECT DispOrder FROM tblCtcTagNames WHERE TagName = @p0", g)))
+    End Sub
+
+    <Fact>
+    Public Sub C31_C32_TemplateIsSavedAsNewNameUpdatedAndDeleted()
+        Dim app = New WebApp().Login()
+        Dim t = "Tpl" & Uniq()
+        app.Get("TemplateSecurity.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"ddlSecType", "TagName"}}, Nothing, "ddlSecType")
+        Assert.Contains(">Security<", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"hNewTemplateName", t}, {InRow(html, "dgPermission", "txtTarget", ">Security<"), "u{bob}"}}, "btnSaveAsTemplate")
+        Assert.Contains(t & " Saved Successfully", html)
+        ' Each lower permission gets the higher one's target appended.
+        Assert.Equal("*;u{bob}", Scalar("SELECT Target FROM tblCtcTemplateSecurity WHERE TemplateID = @p0 AND Type = 'TagName' AND Permission = 2", t))
+        html = app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgPermission", "txtTarget", ">Edit<"), "u{carl}"}}, "btnSaveTemplate")
+        Assert.Equal("u{carl};u{bob}", Scalar("SELECT Target FROM tblCtcTemplateSecurity WHERE TemplateID = @p0 AND Type = 'TagName' AND Permission = 2", t))
+        Assert.Contains("is deleted successfully", app.PostBack(Nothing, "btnDeleteTemplate"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTemplateSecurity WHERE TemplateID = @p0", t)))
+    End Sub
 End Class
