@@ -1,6 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="draraVel.AddNewOrg2" %>
 <%@ Register TagPrefix="dv" Namespace="draraVel" Assembly="draraVel" %>
 <%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
+<%@ Register TagPrefix="pdp" Namespace="PeterBlum.PetersDatePackage" Assembly="PeterBlum.PetersDatePackage" %>
 <html>
 <head runat="server"><title>AddNewOrg2</title></head>
 <body>
@@ -68,16 +69,31 @@
     <asp:TextBox ID="txtCfmPwd" runat="server"></asp:TextBox>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
     <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
-    <asp:DataGrid ID="dgcontactgroup" runat="server"></asp:DataGrid>
-    <asp:DataGrid ID="dgField" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgcontactgroup" runat="server" AutoGenerateColumns="False" DataKeyField="cltagnames"><Columns>
+        <asp:BoundColumn DataField="clgrouproles"></asp:BoundColumn>
+        <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
+    </Columns></asp:DataGrid>
+    <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName"><Columns>
+        <asp:BoundColumn DataField="FieldName"></asp:BoundColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:TextBox ID="txtTxt" runat="server"></asp:TextBox><pdp:DateTextBox ID="txtDte" runat="server"></pdp:DateTextBox><asp:DropDownList ID="ddllv" runat="server"></asp:DropDownList></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
     <asp:Button ID="btnSave" runat="server"></asp:Button>
     <asp:Button ID="btnClose" runat="server"></asp:Button>
-    <asp:DataGrid ID="dgDupRec" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgDupRec" runat="server" AutoGenerateColumns="False" DataKeyField="RoleID"><Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxPick" runat="server" AutoPostBack="True"></asp:CheckBox><input type="hidden" id="hDispName" runat="server" value='<%# Eval("DisplayName") %>' /><input type="hidden" id="hLoginID" runat="server" value='<%# Eval("LoginID") %>' /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:Literal ID="litDispName" runat="server"></asp:Literal></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="Organisation"></asp:BoundColumn>
+        <asp:BoundColumn DataField="DND"></asp:BoundColumn>
+        <asp:BoundColumn DataField="Contact"></asp:BoundColumn>
+        <asp:BoundColumn DataField="Email"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
     <asp:Button ID="btnCancel" runat="server"></asp:Button>
     <asp:Button ID="btnSaveAnyway" runat="server"></asp:Button>
     <asp:TextBox ID="txtAddress" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPAddress" runat="server"></asp:TextBox>
 </form>
+<script type="text/javascript">function checkGroups() { return true; } function SetLogin() { }</script>
 </body>
 </html>

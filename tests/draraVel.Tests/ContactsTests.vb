@@ -218,4 +218,107 @@ Public Class ContactsTests
         Assert.Contains("is deleted successfully", app.PostBack(Nothing, "btnDeleteTemplate"))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTemplateSecurity WHERE TemplateID = @p0", t)))
     End Sub
+
+    <Fact>
+    Public Sub C12_PhotoIsUploadedToThePersonalRoleAndShownAgain()
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "Ph " & Uniq())
+        app.Get("PersonDetails.aspx?PID=" & pid)
+        Dim png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP4//8/AAX+Av6n1qS2AAAAAElFTkSuQmCC")
+        app.PostBackFile(Nothing, "qafImgPhoto$btnUpload", "qafImgPhoto$file", "me.png", png)
+        Dim info = CInt(Scalar("SELECT InfoID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation IS NULL", pid))
+        Assert.True(info > 0)
+        Dim html = app.Get("PersonDetails.aspx?PID=" & pid)
+        Dim src = Regex.Match(html, "iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx\?fileid=(\d+)")
+        Assert.True(src.Success)
+        ' The thumbnail of the stored photo comes back as an image.
+        Assert.True(app.Download(src.Value).Length > 0)
+        Assert.StartsWith("image/", app.LastContentType)
+    End Sub
+
+    <Theory>
+    <InlineData("ORoleDetails.aspx")>
+    <InlineData("ORoleDetails2.aspx")>
+    Public Sub C22_C24_FieldAndGroupOnAnOrganisationRoleAreEditedAndRemoved(page As String)
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Og " & u, "Acme " & u)
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u))
+        Dim html = app.Get("NewField.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "hello"}}, "btnAddField")
+        html = app.Get("NewTag.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgTags", "cbxTag", ">draraVel (Admin)<"), "on"}}, "btnAddTag")
+        html = app.Get(page & "?PID=" & pid & "&RID=" & rid)
+        Assert.Contains("draraVel (Admin)", html)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "bye"}}, "btnFieldSave")
+        Assert.Equal("bye", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Notes'", rid))
+        app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+    End Sub
+
+    <Fact>
+    Public Sub C23_C24_SplitAddressIsSavedAndARoleIsAddedAndDeleted()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Os " & u, "Acme " & u)
+        app.Get("ORoleDetails2.aspx?PID=" & pid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtAddrP1", "10"}, {"txtAddrP2", "Main Rd"}, {"txtAddrP4", "Tower"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Dim row = WebApp.Query("SELECT AddrP1, AddrP2, AddrP4 FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u).Rows(0)
+        Assert.Equal({"10", "Main Rd", "Tower"}, {row(0), row(1), row(2)})
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlOrganisations", "-1"}}, Nothing, "ddlOrganisations")
+        Assert.Contains("Organisation is required", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", ""}}, "btnSave"))
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", "Initech " & u}, {"hOrgChanged", "1"}}, "btnSave")
+        Assert.Contains("New organisation record added successfully.", html)
+        Assert.Contains("Record deleted successfully.", app.PostBack(Nothing, "btnDeleteRole"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Initech " & u)))
+    End Sub
+
+    <Fact>
+    Public Sub C25_RoleIsEditedAndMadeTheDefault()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Od " & u, "Acme " & u)
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u))
+        Assert.NotEqual(rid, CInt(Scalar("SELECT DefaultRoleID FROM tblCtcPersons WHERE PersonID = @p0", pid)))
+        app.Get("ORoleDetails2DALVOFEN.aspx?PID=" & pid & "&RID=" & rid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDesignation", "Boss"}, {"DefaultRole", "on"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Assert.Equal("Boss", Scalar("SELECT Designation FROM tblCtcRoles WHERE RoleID = @p0", rid))
+        Assert.Equal(rid, CInt(Scalar("SELECT DefaultRoleID FROM tblCtcPersons WHERE PersonID = @p0", pid)))
+    End Sub
+
+    ''' <summary>Picks a contact group in the group-role picker and adds it to the page's list (btnsaveroles).</summary>
+    Private Shared Function AddGroup(app As WebApp, label As String, tag As String) As String
+        Return app.PostBack(New Dictionary(Of String, String) From {{"grouproles$actb", label}, {"grouproles$actb$hfld", tag}}, "btnsaveroles")
+    End Function
+
+    <Fact>
+    Public Sub C03_AddNewOrg2SavesThreeRolesWithThePickedGroup()
+        Dim app = New WebApp().Login()
+        Dim org = "Glx " & Uniq()
+        app.Get("AddNewOrg2.aspx")
+        AddGroup(app, "draraVel (Member)", "ORG1 (Member)")
+        Assert.Contains("Record successfully saved.", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}, {"txtSCity", "Ship City"}}, "btnSave"))
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
+        Dim main = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = 'Main'", pid))
+        Assert.Equal("ORG1 (Member)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", main))
+        Assert.Equal("Ship City", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = 'Ship To'", pid))
+    End Sub
+
+    <Fact>
+    Public Sub C06_AddNewPerson2AddsPickedGroupsAndTheGroupsDefaultRole()
+        Dim app = New WebApp().Login()
+        Dim name = "Np " & Uniq()
+        app.Get("AddNewPerson2.aspx")
+        AddGroup(app, "draraVel (Admin)", "ORG1 (Admin)")
+        AddGroup(app, "draraVel (Leader)", "ORG1 (Leader)")
+        ' This list holds only the groups picked on this page: the first row's Delete drops Admin.
+        app.PostBack(Nothing, Nothing, "dgcontactgroup$ctl01$ctl00")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}, "btnSave")
+        Assert.Contains("Record successfully saved.", html)
+        ' The Leader role's bitmask has bit 2, so the person joins the group's default role (Member) too.
+        Dim tags = WebApp.Query("SELECT T.TagName FROM tblCtcRoleTags T INNER JOIN tblCtcRoles R ON R.RoleID = T.RoleID INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName = @p0 ORDER BY T.TagName", name)
+        Assert.Equal({"ORG1 (Leader)", "ORG1 (Member)"}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
 End Class
