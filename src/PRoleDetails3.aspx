@@ -3,6 +3,7 @@
 <%@ Register TagPrefix="ic" Namespace="iControls" Assembly="iControls" %>
 <%@ Register TagPrefix="igs" Namespace="IGWebAppSecure" Assembly="IGWebAppSecure" %>
 <%@ Register TagPrefix="kb" Namespace="iKnowledgeBase" Assembly="iKnowledgeBase" %>
+<%@ Register TagPrefix="tk" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
 <html>
 <head runat="server"><title>PRoleDetails3</title></head>
 <body>
@@ -39,15 +40,24 @@
     <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
     <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
-    <asp:DataGrid ID="dgTag" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
+        <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
+        <asp:TemplateColumn><ItemTemplate><ic:ConfirmationLinkButton ID="btnDelete" runat="server" Text="Delete"></ic:ConfirmationLinkButton></ItemTemplate></asp:TemplateColumn>
+    </Columns></asp:DataGrid>
     <input type="reset" id="btnRevert" runat="server" />
     <asp:Button ID="btnSave" runat="server"></asp:Button>
     <table><tr><td id="pnField" runat="server"></td></tr></table>
-    <asp:DataGrid ID="dgField" runat="server"></asp:DataGrid>
+    <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName"><Columns>
+        <asp:BoundColumn DataField="FieldName"></asp:BoundColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:Label ID="lblData" runat="server" Visible='<%# !(Eval("CanEdit").ToString() != "") %>'></asp:Label><asp:TextBox ID="txtTxt" runat="server" Visible='<%# Eval("CanEdit").ToString() != "" && Eval("FieldType").ToString() != "1" && Eval("FieldType").ToString() != "6" %>'></asp:TextBox><tk:RadDatePicker ID="txtDte" runat="server" Visible='<%# Eval("CanEdit").ToString() != "" && Eval("FieldType").ToString() == "1" %>'></tk:RadDatePicker><asp:PlaceHolder runat="server" Visible='<%# Eval("CanEdit").ToString() != "" && Eval("FieldType").ToString() == "6" %>'><asp:DropDownList ID="ddllv" runat="server"></asp:DropDownList></asp:PlaceHolder></ItemTemplate></asp:TemplateColumn>
+        <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
+        <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
+    </Columns></asp:DataGrid>
     <asp:Button ID="btnFieldRevert" runat="server"></asp:Button>
     <asp:Button ID="btnFieldSave" runat="server"></asp:Button>
     <igs:RedirectButton ID="rbnAddField" runat="server"></igs:RedirectButton>
     <asp:Panel ID="pnFieldGrid" runat="server"></asp:Panel>
 </form>
+<script type="text/javascript">function RemoveRoleTag(tag) { var r = prompt('Reason for removing the person from this role:', ''); if (r == null) return false; __doPostBack('RoleTagRemove', tag + '\u2022' + r); return false; }</script>
 </body>
 </html>

@@ -321,4 +321,60 @@ Public Class ContactsTests
         Dim tags = WebApp.Query("SELECT T.TagName FROM tblCtcRoleTags T INNER JOIN tblCtcRoles R ON R.RoleID = T.RoleID INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName = @p0 ORDER BY T.TagName", name)
         Assert.Equal({"ORG1 (Leader)", "ORG1 (Member)"}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub C13_C14_OrganisationParticularsAreSaved()
+        Dim app = New WebApp().Login()
+        Dim org = "Gx " & Uniq()
+        app.Get("AddNewOrg.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}}, "btnSave")
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", org))
+        app.Get("OrganisationDetails.aspx?PID=" & pid)
+        Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", org & " Ltd"}, {"txtRemarks", "rem"}}, "btnSave"))
+        Assert.Equal("rem", Scalar("SELECT Remarks FROM tblCtcPersons WHERE PersonID = @p0 AND DisplayName = @p1", pid, org & " Ltd"))
+        app.Get("OrganisationDetailsDALVOFEN.aspx?PID=" & pid)
+        Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtLastName", org & " Co"}, {"txtID", "UEN" & pid}}, "btnSave"))
+        Dim row = WebApp.Query("SELECT LastName, EntityKey FROM tblCtcPersons WHERE PersonID = @p0", pid).Rows(0)
+        Assert.Equal({org & " Co", "UEN" & pid}, {row(0), row(1)})
+    End Sub
+
+    <Fact>
+    Public Sub C17_UnmatchedMessageIsLinkedToThePersonWithItsNumber()
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "Tl " & Uniq())
+        Dim ciid = CInt(WebApp.Query("INSERT INTO tblCtcContactInfo (ContactID, Status) VALUES (1, 'P'); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
+        Assert.Contains("value=""61234567"" name=""txtTel1""", app.Get("PRoleDetails.aspx?PID=" & pid & "&Tel=61234567&CIID=" & ciid))
+        Assert.Contains("hRefresh').value=1", app.PostBack(Nothing, "btnSave"))
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Tel1 = '61234567'", pid))
+        Assert.Equal(rid, CInt(Scalar("SELECT RoleID FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid)))
+    End Sub
+
+    <Theory>
+    <InlineData("PRoleDetails3.aspx")>
+    <InlineData("draraVel.aspx")>
+    Public Sub C18_C19_C37_C38_SplitAddressFieldAndGroupOnThePersonalRole(page As String)
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "P3 " & Uniq())
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0", pid))
+        Dim html = app.Get("NewField.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "hello"}}, "btnAddField")
+        html = app.Get("NewTag.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgTags", "cbxTag", ">draraVel (Admin)<"), "on"}}, "btnAddTag")
+        app.Get(page & "?PID=" & pid)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtAddrP1", "5"}, {"txtAddrP2", "Elm St"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Assert.Equal("Elm St", Scalar("SELECT AddrP2 FROM tblCtcRoles WHERE RoleID = @p0", rid))
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "bye"}}, "btnFieldSave")
+        Assert.Equal("bye", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Notes'", rid))
+        If page = "PRoleDetails3.aspx" Then
+            ' Removing a group asks for a reason (RemoveRoleTag posts the tag in base64 and the reason).
+            Dim tag = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("ORG1 (Admin)"))
+            Assert.Contains("Please provide the removal reason", app.PostBack(Nothing, Nothing, "RoleTagRemove", tag & ChrW(&H2022) & " "))
+            Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+            app.PostBack(Nothing, Nothing, "RoleTagRemove", tag & ChrW(&H2022) & "moved away")
+        Else
+            app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
+        End If
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+    End Sub
 End Class
