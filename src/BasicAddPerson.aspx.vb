@@ -70,11 +70,11 @@ Partial Public Class BasicAddPerson
         FullName = modData.NZStr(txtLastName.Text, "") & IIf(Len(txtFirstName.Text) > 0, " " & txtFirstName.Text, " " & txtMiddleName.Text)
         email = IIf(rbtnMale.Checked = True, "M", "F")
 
-        iStatus = CreatePersonTempContact2(Nothing, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, Nothing, FullName, Nothing, ddlBirthdayDD.SelectedValue, ddlBirthdayMM.SelectedValue, CStr(by), Nothing, Nothing, "Default", txtPWD)
+        iStatus = CreatePersonTempContact2(Nothing, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, Nothing, FullName, email, ddlBirthdayDD.SelectedValue, ddlBirthdayMM.SelectedValue, CStr(by), Nothing, Nothing, "Default", txtPWD)
 
         Dim iRetStatus As Integer = 0
         ' The person ID returned above is passed in as the first argument of the role record.
-        iRetStatus = CreateRoleTempContact2(iStatus, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, txtPTel1.Text, txtPTel1.Text, Nothing, txtPMobile.Text, txtPEmail.Text, Nothing, Nothing, Nothing, Nothing, txtPWD)
+        iRetStatus = CreateRoleTempContact2(iStatus, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, txtPTel1.Text, txtPTel2.Text, Nothing, txtPMobile.Text, txtPEmail.Text, Nothing, Nothing, Nothing, Nothing, txtPWD)
 
         TempPersonID = iStatus
         TempRoleID = iRetStatus
@@ -125,7 +125,13 @@ Partial Public Class BasicAddPerson
     End Function
 
     Private Sub DoInsert()
-
+        ' No duplicate: the person and the personal role go straight into the real tables, with the
+        ' values DoInsertTemp stores; then the parent closes the form as after Save Anyway.
+        Dim FullName As String = modData.NZStr(txtLastName.Text, "") & IIf(Len(txtFirstName.Text) > 0, " " & txtFirstName.Text, " " & txtMiddleName.Text)
+        Dim by As String = IIf(txtBirthdayYY.Text = "Year", Nothing, txtBirthdayYY.Text)
+        If CreatePersonRoleContact2(Nothing, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, Nothing, FullName, IIf(rbtnMale.Checked, "M", "F"), ddlBirthdayDD.SelectedValue, ddlBirthdayMM.SelectedValue, by, Nothing, Nothing, "Default", Nothing, Nothing, Nothing, Nothing, Nothing, txtPTel1.Text, txtPTel2.Text, Nothing, txtPMobile.Text, txtPEmail.Text, Nothing, Nothing, Nothing, Nothing, lblError.Text) > 0 Then
+            ClientScript.RegisterClientScriptBlock(Me.GetType, "Saved", "<script>alert('Succefully Save');parent.doCancel();</script>")
+        End If
     End Sub
 
     Function GetAge(ByVal Birthdate As Date, Optional ByVal AsOf As Date = #1/1/1700#) As String

@@ -377,4 +377,55 @@ Public Class ContactsTests
         End If
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
     End Sub
+
+    <Fact>
+    Public Sub C10_ContactHomeOffersNewContactAndNewOrganisation()
+        Dim html = New WebApp().Login().Get("ContactHome.aspx")
+        Assert.Contains("window.open(&#39;AddNewPerson.aspx&#39;", html)
+        Assert.Contains("window.open(&#39;AddNewOrg.aspx&#39;", html)
+        Assert.Contains("<iframe id=""ifrContent""", html)
+    End Sub
+
+    ''' <summary>Quick-adds a person on BasicAddPerson.aspx; returns the page's answer.</summary>
+    Private Shared Function BasicAdd(app As WebApp, last As String, sex As String, mobile As String, Optional tel2 As String = "") As String
+        app.Get("BasicAddPerson.aspx")
+        Return app.PostBack(New Dictionary(Of String, String) From {{"txtLastName", last}, {"txtFirstName", "Al"}, {"Sex", sex}, {"txtPMobile", mobile}, {"txtPTel2", tel2}}, "btnSave")
+    End Function
+
+    <Fact>
+    Public Sub C07_QuickAddSavesANewPersonOrHandsDuplicatesToTheParent()
+        Dim app = New WebApp().Login()
+        Dim last = "Ba" & Uniq()
+        Dim mobile = "8" & CStr(Math.Abs(last.GetHashCode()) Mod 10000000).PadLeft(7, "0"c)
+        ' No gender: the code's own message.
+        Assert.Contains("Gender Required", BasicAdd(app, last, Nothing, mobile))
+        Assert.Contains("parent.doCancel()", BasicAdd(app, last, "rbtnMale", mobile))
+        Assert.Equal("M", Scalar("SELECT P.Sex FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE P.LastName = @p0 AND R.Mobile = @p1", last, mobile))
+        Assert.Contains("parent.showDuplicates()", BasicAdd(app, last, "rbtnFemale", mobile))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+    End Sub
+
+    <Fact>
+    Public Sub C08_C09_DuplicatesOfAQuickAddArePickedSavedAnywayOrCancelled()
+        Dim app = New WebApp().Login()
+        Dim last = "Bd" & Uniq()
+        Dim mobile = "9" & CStr(Math.Abs(last.GetHashCode()) Mod 10000000).PadLeft(7, "0"c)
+        BasicAdd(app, last, "rbtnMale", mobile)
+        BasicAdd(app, last, "rbtnFemale", mobile, "61112222")
+        Dim html = app.Get("BasicDuplicateCheck.aspx?Tid=txtTo&hid=hTo&lid=hLid")
+        Assert.Contains(last & " Al (", html)
+        Dim pick = InRow(html, "dgDupRec", "cbxPick", last & " Al (")
+        Assert.Contains("['txtTo'].value = '" & last & " Al", app.PostBack(New Dictionary(Of String, String) From {{pick, "on"}}, Nothing, pick))
+        ' Save Anyway keeps the second entry, with its gender and second phone.
+        app.Get("BasicDuplicateCheck.aspx")
+        Assert.Contains("Succefully Save", app.PostBack(Nothing, "btnSaveAnyway"))
+        Assert.Equal("61112222", Scalar("SELECT R.Tel2 FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE P.LastName = @p0 AND P.Sex = 'F'", last))
+        ' Cancel removes the temporary entry.
+        BasicAdd(app, last, "rbtnFemale", mobile)
+        Dim temp = app.Cookies.GetCookies(New Uri(WebApp.BaseUrl))("TempPersonID").Value
+        app.Get("BasicDuplicateCheck.aspx")
+        app.PostBack(Nothing, "btnCancel")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTempPersons WHERE PersonID = @p0", CInt(temp))))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+    End Sub
 End Class
