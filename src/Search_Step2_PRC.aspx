@@ -9,7 +9,7 @@
     <asp:TextBox ID="txtSurname" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtGivenName" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtChristianName" runat="server"></asp:TextBox>
-    <asp:RadioButtonList ID="rblGender" runat="server"></asp:RadioButtonList>
+    <asp:RadioButtonList ID="rblGender" runat="server"><asp:ListItem Value="M">Male</asp:ListItem><asp:ListItem Value="F">Female</asp:ListItem></asp:RadioButtonList>
     <asp:TextBox ID="txtNRIC" runat="server"></asp:TextBox>
     <asp:DropDownList ID="ddlBDDay" runat="server"></asp:DropDownList>
     <ic:iDropDownList ID="iddlBDMonth" runat="server"></ic:iDropDownList>
@@ -19,12 +19,13 @@
     <asp:TextBox ID="txtOffice" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtEmail" runat="server"></asp:TextBox>
     <ic:iCheckBoxList ID="icblInvolvement" runat="server"></ic:iCheckBoxList>
-    <asp:CheckBox ID="cbPreBeliever" runat="server"></asp:CheckBox>
-    <asp:CheckBox ID="cbSeeker" runat="server"></asp:CheckBox>
-    <asp:CheckBox ID="cbPRC" runat="server"></asp:CheckBox>
+    <asp:CheckBox ID="cbPreBeliever" runat="server" Text="Pre-believer"></asp:CheckBox>
+    <asp:CheckBox ID="cbSeeker" runat="server" Text="Seeker"></asp:CheckBox>
+    <asp:CheckBox ID="cbPRC" runat="server" Text="PRC"></asp:CheckBox>
     <pdp:DateTextBox ID="dtePRCDate" runat="server"></pdp:DateTextBox>
-    <asp:CheckBox ID="cbNuture" runat="server"></asp:CheckBox>
-    <asp:CheckBox ID="cbNotContact" runat="server"></asp:CheckBox>
+    <asp:CheckBox ID="cbNuture" runat="server" Text="Nurture"></asp:CheckBox>
+    <asp:CheckBox ID="cbNotContact" runat="server" Text="Not Contact"></asp:CheckBox>
     <ic:iDropDownList ID="iddlContactPerson" runat="server"></ic:iDropDownList>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
+    <script type="text/javascript">function CheckAge() { }</script>
 </asp:Content>

@@ -72,7 +72,29 @@ Public Class Input_PRC
     End Sub
 
     Private Function CheckDuplicate() As Integer
-
+        ' As Input_Member's check: this login's likely duplicates go into tblCtcTempDup, each role with
+        ' the weight of its best match (mobile 400, e-mail 350, all three names 300, home/office 250,
+        ' two of the names 200). Returns the number of roles written.
+        ClearDupRec()
+        Dim Sql As String = "INSERT INTO tblCtcTempDup (LoginID, RoleID, DispOrder) SELECT @L, RoleID, MAX(W) FROM (" &
+            "SELECT RoleID, 400 AS W FROM vwCtcPRoles WHERE @M <> '' AND Mobile = @M UNION ALL " &
+            "SELECT RoleID, 350 FROM vwCtcPRoles WHERE @E <> '' AND (Email1 = @E OR Email2 = @E) UNION ALL " &
+            "SELECT RoleID, 300 FROM vwCtcPRoles WHERE @F <> '' AND @S <> '' AND @C <> '' AND FirstName = @F AND LastName = @S AND MiddleName = @C UNION ALL " &
+            "SELECT RoleID, 250 FROM vwCtcPRoles WHERE (@H <> '' AND Tel1 = @H) OR (@O <> '' AND Tel2 = @O) UNION ALL " &
+            "SELECT RoleID, 200 FROM vwCtcPRoles WHERE (@S <> '' AND ((FirstName = @F AND LastName = @S) OR (MiddleName = @C AND LastName = @S))) OR (@F <> '' AND FirstName = @F AND MiddleName = @C)" &
+            ") D GROUP BY RoleID"
+        Using Conn As New System.Data.SqlClient.SqlConnection(ConnStr), Cmd As New System.Data.SqlClient.SqlCommand(Sql, Conn)
+            Cmd.Parameters.AddWithValue("@L", NZInt(GetCurrentLoginID(), 0))
+            Cmd.Parameters.AddWithValue("@M", CleanPhoneNumbers(txtMobile.Text))
+            Cmd.Parameters.AddWithValue("@E", Trim(txtEmail.Text))
+            Cmd.Parameters.AddWithValue("@F", Trim(txtGivenName.Text))
+            Cmd.Parameters.AddWithValue("@S", Trim(txtSurname.Text))
+            Cmd.Parameters.AddWithValue("@C", Trim(txtChristianName.Text))
+            Cmd.Parameters.AddWithValue("@H", CleanPhoneNumbers(txtHome.Text))
+            Cmd.Parameters.AddWithValue("@O", CleanPhoneNumbers(txtOffice.Text))
+            Conn.Open()
+            Return Cmd.ExecuteNonQuery()
+        End Using
     End Function
 
     ''' <summary>

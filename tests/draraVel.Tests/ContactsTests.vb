@@ -428,4 +428,34 @@ Public Class ContactsTests
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTempPersons WHERE PersonID = @p0", CInt(temp))))
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
     End Sub
+
+    ''' <summary>A unique surname of letters only (the member forms refuse digits in names).</summary>
+    Private Shared Function Letters() As String
+        Return New String(Uniq().Select(Function(c) ChrW(AscW("a"c) + Convert.ToInt32(c.ToString(), 16))).ToArray())
+    End Function
+
+    Private Const P As String = "ctl00$ContentPlaceHolder1$"
+
+    <Theory>
+    <InlineData("Input_Member.aspx")>
+    <InlineData("Search_Step2_PRC.aspx")>
+    Public Sub C35_C36_MemberIsQuickAddedThenFoundAsADuplicate(page As String)
+        Dim app = New WebApp().Login()
+        Dim last = "Im" & Letters()
+        Dim form As New Dictionary(Of String, String) From {{P & "txtSurname", last}, {P & "txtGivenName", "Bo"}, {P & "rblGender", "F"}, {P & "ddlBDDay", "5"},
+            {P & "iddlBDMonth", "3"}, {P & "txtBDYear", "1990"}, {P & "txtMobile", "12a"}, {P & "icblInvolvement$1", "Choir"}}
+        app.Get(page & "?GroupID=1")
+        Assert.Contains("Mobile N", app.PostBack(form, "ctl00$btnSearch"))
+        form(P & "txtMobile") = "9" & CStr(Math.Abs(last.GetHashCode()) Mod 10000000).PadLeft(7, "0"c)
+        Dim html = app.PostBack(form, "ctl00$btnSearch")
+        Dim rid = CInt(Scalar("SELECT R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.LastName = @p0 AND P.Sex = 'F' AND R.Mobile = @p1", last, form(P & "txtMobile")))
+        ' The new role goes back to the picker; the involvement ticked is stored.
+        Assert.Contains(".value = '" & rid & "';", html)
+        Assert.Equal("True", Scalar("SELECT ItemValue FROM tblAttPersonDetails WHERE RoleID = @p0 AND ItemKey = 'Choir'", rid))
+        ' The same person again: the duplicate list is shown instead of a second add.
+        app.Get(page & "?GroupID=1")
+        Assert.Contains("showResult();", app.PostBack(form, "ctl00$btnSearch"))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+        Assert.Equal(400, CInt(Scalar("SELECT DispOrder FROM tblCtcTempDup WHERE RoleID = @p0", rid)))
+    End Sub
 End Class
