@@ -150,6 +150,7 @@ CREATE PROCEDURE dbo.spCtc_Rebuild_TagNamesSecurityMod
     @Rebuild bit = 0
 AS
 BEGIN
+    SET NOCOUNT ON  -- its caller (_AddNewTags) reads -1 rows as "the tag already exists"
     IF LEN(ISNULL(@TagName, '')) > 0 AND EXISTS (SELECT 1 FROM tblCtcTagNames WHERE TagName = @TagName)
        AND NOT EXISTS (SELECT 1 FROM tblCtcTagNamesSecurity WHERE TagName = @TagName)
     BEGIN

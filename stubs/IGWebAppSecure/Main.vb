@@ -2,7 +2,8 @@
 ' The sign-in service. Logins are rows of tblSecLogins (LoginID, Username, Password, DispName, Status,
 ' Mobile); Password holds "PBKDF2$<iterations>$<salt base64>$<hash base64>" (see HashPassword).
 ' Status: A = active (may sign in), V = pending verification, D = disabled, E = external.
-' The signed-in login lives in the ASP.NET session. Security tables (tblCtc*Security) hold in Target
+' The signed-in login lives in the ASP.NET session (and, for handlers without session state, in the
+' application cache under the session-id cookie). Security tables (tblCtc*Security) hold in Target
 ' a ";"-separated list of entries: "*" (every signed-in login), "u{username}" (a login) or
 ' "c{username}" (the creator, filled in by the program's GenCreatorParserSQL).
 Imports System.Security.Cryptography
@@ -40,6 +41,12 @@ Namespace IGWebAppSecure
         ''' <summary>The signed-in LoginID, or -1 when nobody is signed in.</summary>
         Public Function GetCurrentLoginID() As Integer
             Dim S = Session()
+            If S Is Nothing AndAlso HttpContext.Current IsNot Nothing Then
+                ' A handler without session state: the login kept for the request's session-id cookie.
+                Dim C As HttpCookie = HttpContext.Current.Request.Cookies("ASP.NET_SessionId")
+                Dim ID As Object = If(C Is Nothing, Nothing, HttpRuntime.Cache(KeyPrefix & "sid_" & C.Value))
+                Return If(ID Is Nothing, NotLoggedIn, CInt(ID))
+            End If
             If S Is Nothing OrElse S(SesLoginID) Is Nothing Then Return NotLoggedIn
             Return CInt(S(SesLoginID))
         End Function
@@ -62,6 +69,7 @@ Namespace IGWebAppSecure
             If Row Is Nothing Then Return False
             Dim S = Session()
             S(SesLoginID) = LoginID
+            HttpRuntime.Cache.Insert(KeyPrefix & "sid_" & S.SessionID, LoginID, Nothing, Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(S.Timeout))
             S(SesUsername) = CStr(Row("Username"))
             S(SesDispName) = If(TypeOf Row("DispName") Is DBNull, "", CStr(Row("DispName")))
             Dim Cond As String = GenerateRecipientQueryStringForLoginID(LoginID, "Target")
@@ -127,6 +135,7 @@ Namespace IGWebAppSecure
         Public Sub LogoutUser()
             Dim S = Session()
             If S Is Nothing Then Exit Sub
+            HttpRuntime.Cache.Remove(KeyPrefix & "sid_" & S.SessionID)
             S.Clear()
             S.Abandon()
         End Sub
@@ -193,6 +202,7 @@ Namespace IGWebAppSecure
             Dim Prev As Integer = CInt(S(SesImpPrev))
             S.Remove(SesImpPrev)
             If Not (Prev > 0 AndAlso SetSessionLogin(Prev)) Then
+                HttpRuntime.Cache.Remove(KeyPrefix & "sid_" & S.SessionID)
                 For Each K As String In New String() {SesLoginID, SesUsername, SesDispName, "recipientstring", "RecipientString"}
                     S.Remove(K)
                 Next

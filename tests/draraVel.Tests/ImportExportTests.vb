@@ -138,7 +138,8 @@ Public Class ImportExportTests
         ' with the e-mail as key, a second import updates the same person
         app.Get("IEMaps.aspx?DVAL=" & id)
         app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", PersonMap.Replace("Email1=", "Email1*=")}}, "btnSave")
-        Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test," & vbCrLf), "Sheet1$")
+        html = Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test," & vbCrLf), "Sheet1$")
+        Assert.Contains("Could not add as TagName (" & name & ") already exists.", html)
         Dim again = WebApp.Query("SELECT p.PersonID, p.LastName FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
         Assert.Equal(1, again.Rows.Count)
         Assert.Equal(p.Rows(0)("PersonID"), again.Rows(0)("PersonID"))
@@ -279,4 +280,50 @@ Public Class ImportExportTests
         Assert.Contains("<title>", app.Get("DownloadDisplay.aspx"))
         Assert.Contains("<title>", app.Get("DownloadMaster.aspx"))
     End Sub
+    <Fact>
+    Public Sub I07_DownloadServesTheStoredQueryAsEachFileType()
+        Dim app = New WebApp().Login(), t = Tag()
+        Dim id = NewMap(app, "Import " & t, PersonMap)
+        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Dl" & t}), "People$")
+        Dim outMap = NewMap(app, "Out " & t, "LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200", "E")
+        Dim export = Function(type As String)
+                         app.Get("ExportContacts.aspx")
+                         Return app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "Dl" & t}, {"ddlExportType", type}}, "btnExport")
+                     End Function
+        Assert.Equal("LastName" & vbTab & "Email1" & vbLf & "Lee" & t & vbTab & "ann" & t & "@x.test", export("TSV").Trim().Replace(vbCr, ""))
+        Assert.Equal("attachment; filename*=UTF-8''Out%20" & t & ".tab", app.LastHeaders("Content-Disposition"))
+        Assert.Matches("<td>Lee" & t & "</td>\s*<td>ann" & t & "@x.test</td>", export("XLS"))
+        Assert.Equal("application/vnd.ms-excel", app.LastHeaders("Content-Type"))
+        Assert.EndsWith(".xls", app.LastHeaders("Content-Disposition"))
+        Assert.Matches("<td>Lee" & t & "</td>", export("HTM"))
+        Assert.StartsWith("text/html", app.LastHeaders("Content-Type"))
+    End Sub
+
+    ''' <summary>Stores a scanned document (a PDF file) for ViewPDF.ashx as tblCtcMedDocs holds them; returns its ScanID.</summary>
+    Private Shared Function NewScan(pdf As Byte()) As Integer
+        Dim f = Path.Combine(Path.GetTempPath(), "scan" & Tag() & ".pdf")
+        File.WriteAllBytes(f, pdf)
+        Return CInt(WebApp.Query("INSERT INTO tblCtcMedDocs (FilePath, Description) VALUES (@p0, 'scan'); SELECT SCOPE_IDENTITY()", f).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub I13_SignedInUserViewsTheScannedPdf()
+        Dim app = New WebApp().Login()
+        Dim id = NewScan(app.Download("LabelsPDF.ashx?tags=Scan" & Tag() & "&s=" & Uri.EscapeDataString("New|0|0|0|36|14|189|72|9|6|6|1|10|3|9|0")))
+        Dim pdf = app.Download("ViewPDF.ashx?ScanID=" & id)
+        Assert.Equal("application/pdf", app.LastContentType)
+        Assert.Contains("No Address Recipient Found!", PdfText(pdf))
+        ' the handler has no session: it knows the login by the session cookie, until sign-out
+        Assert.Equal("You do not have access - not logged in", Text.Encoding.UTF8.GetString(New WebApp().Download("ViewPDF.ashx?ScanID=" & id)))
+        app.Get("PortalLogin.aspx")
+        Assert.Equal("You do not have access - not logged in", Text.Encoding.UTF8.GetString(app.Download("ViewPDF.ashx?ScanID=" & id)))
+    End Sub
+
+    <Fact>
+    Public Sub I13_BadOrUnknownScanIdIsRefused()
+        Dim app = New WebApp().Login()
+        Assert.Equal("Invalid parameters", Text.Encoding.UTF8.GetString(app.Download("ViewPDF.ashx?ScanID=x")))
+        Assert.Equal("Invalid parameters 2", Text.Encoding.UTF8.GetString(app.Download("ViewPDF.ashx?ScanID=999999")))
+    End Sub
+
 End Class

@@ -84,6 +84,7 @@ Public Class WebApp
         End Try
         Using resp
             LastUrl = resp.ResponseUri.ToString()
+            LastHeaders = resp.Headers
             Using ms As New MemoryStream()
                 resp.GetResponseStream().CopyTo(ms)
                 LastBytes = ms.ToArray()
@@ -169,4 +170,7 @@ Public Class WebApp
             Return ms.ToArray()
         End Using
     End Function
+
+    ''' <summary>The headers of the last page (Get/PostBack) response, e.g. Content-Type and Content-Disposition of a download.</summary>
+    Public LastHeaders As New WebHeaderCollection()
 End Class
