@@ -230,6 +230,7 @@ Public Class ProjectContactListing
         ' This is appended with a leading AND, so it relies on the generated WHERE clause already
         ' holding a condition.
         objPaging.strWhere &= " AND tblCtcContact.ProjectID = " & SQLQuotes(txtProjectID.ProjectID, DBType.DBStringN)
+        objPaging.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir")
 
         objPaging.strKeyField = "tblCtcContact.ContactID"
 

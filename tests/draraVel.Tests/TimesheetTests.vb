@@ -141,4 +141,101 @@ Public Class TimesheetTests
         End Using
     End Sub
 
+    ''' <summary>A project the admin may see, with one new contact on it; returns the project ID and the contact's name.</summary>
+    Private Shared Function NewProject(ByRef person As String) As String
+        Dim p = "PJ" & U()
+        person = "Attendee " & U()
+        WebApp.Query("INSERT INTO tblPJTProjects (ProjectID, Title) VALUES (@p0, @p0); INSERT INTO tblPJTProjectSecurity (ProjectID, LoginID, Permission) VALUES (@p0, 1, 4)", p)
+        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName, FirstName) VALUES (@p0, @p0); SELECT CAST(SCOPE_IDENTITY() AS int)", person).Rows(0)(0))
+        Dim rid = CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Organisation) VALUES (@p0, N'Acme'); SELECT CAST(SCOPE_IDENTITY() AS int)", pid).Rows(0)(0))
+        WebApp.Query("INSERT INTO tblPJTProjectRoles (ProjectID, RoleID, RoleType) VALUES (@p0, @p1, N'Client'); SELECT 1", p, rid)
+        Return p
+    End Function
+
+    ''' <summary>Records a meeting of the project from PjtContact.aspx; returns its ContactID (0 when none was stored).</summary>
+    Private Shared Function NewMeeting(w As WebApp, p As String, subject As String) As Integer
+        w.Get("Projects/PjtContact.aspx?PJID=" & p & "&M=Mtg")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"txtTargetDate", "20 Dec 2026"}, {"txtTargetTime", "09:30"}}, "btnSend")
+        Dim dt = WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE ProjectID=@p0 AND Subject=@p1", p, subject)
+        Return If(dt.Rows.Count = 1, CInt(dt.Rows(0)(0)), 0)
+    End Function
+
+    <Fact>
+    Public Sub T01_T04_MeetingIsSavedWithTheProjectsAttendeesAndListed()
+        Dim w = New WebApp().Login(), person As String = Nothing
+        Dim p = NewProject(person), subj = "Kickoff " & U()
+        Dim cid = NewMeeting(w, p, subj)
+        Assert.Contains(person, w.LastHtml)
+        Assert.True(cid > 0)
+        Dim row = WebApp.Query("SELECT Medium, TargetDate FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)
+        Assert.Equal("Mtg", row("Medium"))
+        Assert.Equal(New DateTime(2026, 12, 20, 9, 30, 0), CDate(row("TargetDate")))
+        Assert.Equal(1, WebApp.Query("SELECT 1 FROM tblCtcContactInfo CI INNER JOIN vwCtcPRoles R ON R.RoleID=CI.RoleID WHERE CI.ContactID=@p0 AND R.DisplayName=@p1 AND CI.Status='C'", cid, person).Rows.Count)
+        ' edit: the stored meeting opens with its subject and saves a new one
+        w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
+        Assert.Contains("value=""" & subj & """", w.LastHtml)
+        w.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj & " v2"}}, "btnSend")
+        Assert.Equal(subj & " v2", WebApp.Query("SELECT Subject FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)(0))
+        Assert.Contains(subj & " v2", w.Get("Projects/ProjectContactInfo.aspx?PJID=" & p & "&Medium=Mtg"))
+        Assert.Contains("No records found.", w.Get("Projects/ProjectContactInfo.aspx?PJID=" & p & "&Medium=TASK"))
+    End Sub
+
+    <Fact>
+    Public Sub T01_MeetingWithoutSubjectIsNotSaved()
+        Dim w = New WebApp().Login(), person As String = Nothing
+        Dim p = NewProject(person)
+        Assert.Equal(0, NewMeeting(w, p, ""))
+        Assert.Contains("Subject is required.", w.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub T02_T03_ReminderIsSavedForTheAttendeeAndThePrintOpens()
+        Dim w = New WebApp().Login(), person As String = Nothing
+        Dim p = NewProject(person), subj = "Review " & U()
+        Dim cid = NewMeeting(w, p, subj)
+        Dim rid = WebApp.Query("SELECT RoleID FROM vwCtcPRoles WHERE DisplayName=@p0", person).Rows(0)(0).ToString()
+        w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}}, "btnNewReminder")
+        Assert.Contains("Please pick a person to add to reminder.", w.LastHtml)
+        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", person}, {"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}, {"txtReminderMessage", "Bring slides"}}, "btnNewReminder")
+        Assert.Contains("Bring slides", w.LastHtml)
+        w.PostBack(Nothing, "btnSend")
+        Dim r = WebApp.Query("SELECT C.Subject, C.Medium, C.TargetDate, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID=C.ContactID WHERE C.OContactID=@p0", cid).Rows
+        Assert.Equal(1, r.Count)
+        Assert.Equal("Re: " & subj, r(0)("Subject"))
+        Assert.Equal("Email", r(0)("Medium"))
+        Assert.Equal(New DateTime(2026, 12, 19, 8, 0, 0), CDate(r(0)("TargetDate")))
+        Assert.Equal(rid, r(0)("RoleID").ToString())
+        ' T03: Print hands the ProjectContactView page to the print job and sends it back ready to print
+        w.PostBack(Nothing, "btnPrint")
+        Assert.Contains("window.print()", w.LastHtml)
+        Assert.Contains("ProjectContactView.aspx?PJID=" & p & "&amp;CID=" & cid, w.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub T05_ProjectEventsAreListedAndSortByTheClickedColumn()
+        Dim w = New WebApp().Login(), person As String = Nothing
+        Dim p = NewProject(person)
+        For Each s In {"Zeta " & p, "Alpha " & p}
+            WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium, ProjectID, OStatus, TargetDate, EndDate, CreatedDate) VALUES (@p0, N'Calendar', @p1, N'P', @p2, @p2, GETDATE()); " &
+                         "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status) VALUES (SCOPE_IDENTITY(), 1, N'P')", s, p, If(s.StartsWith("Z"), #12/21/2026 10:00#, #12/22/2026 10:00#))
+        Next
+        w.Get("Projects/ProjectContactListing.aspx?PJID=" & p & "&Medium=Calendar")
+        Dim html = w.PostBack(New Dictionary(Of String, String) From {{"ddlShow", "5"}}, "btnRefresh")
+        Assert.True(html.IndexOf("Zeta " & p) < html.IndexOf("Alpha " & p))
+        html = w.PostBack(Nothing, Nothing, "dgContactStatus$ctl00$ctl00")
+        Assert.True(html.IndexOf("Alpha " & p) > 0 AndAlso html.IndexOf("Alpha " & p) < html.IndexOf("Zeta " & p))
+        html = w.PostBack(Nothing, Nothing, "dgContactStatus$ctl00$ctl00")
+        Assert.True(html.IndexOf("Zeta " & p) < html.IndexOf("Alpha " & p))
+    End Sub
+
+    <Fact>
+    Public Sub T06_MeetingViewNeedsProjectPermission()
+        Dim person As String = Nothing
+        Dim p = NewProject(person)
+        Dim q = "Projects/ProjectContactView.aspx?PJID=" & p & "&CID=1&M=Mtg&fn=&iid=0"
+        Assert.Contains("You do not have sufficient permission", New WebApp().Get(q))
+        Assert.DoesNotContain("You do not have sufficient permission", New WebApp().Login().Get(q))
+    End Sub
+
 End Class
