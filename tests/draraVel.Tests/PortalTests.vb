@@ -202,4 +202,44 @@ Public Class PortalTests
         Assert.EndsWith("/MedicHome.aspx", New WebApp().Login("new" & t & "@ex.com", "newpw123").LastUrl)
     End Sub
 
+    <Fact>
+    Public Sub P06_FollowingTheVerificationLinkActivatesTheLoginAndSendsTheWelcomeMail()
+        Dim t = U(), email = "vf" & t & "@ex.com"
+        Dim w As New WebApp()
+        w.Get("Signup2.aspx")
+        w.PostBack(SignupForm(email, t), "btnSignup")
+        Dim link = WebUtility.HtmlDecode(Regex.Match(MailTo(email).Single(), "http://[^""<\s]+/Portal/Signup3Verification\.aspx\?v=[^""<\s]+").Value)
+        Dim v As New WebApp()
+        v.Get(link.Substring(link.IndexOf("/Portal/") + 1) & "x")
+        Assert.Equal("This verification link is not valid or has expired.", Span(v.LastHtml, "lblMessage"))
+        v.Get(link.Substring(link.IndexOf("/Portal/") + 1))
+        Assert.StartsWith("Thank you, your account is verified.", Span(v.LastHtml, "lblMessage"))
+        Dim row = WebApp.Query("SELECT L.Status, S.Status AS SStatus, P.DisplayName, P.LastName, R.Email1, P.DefaultRoleID, R.RoleID FROM tblSecLogins L INNER JOIN tblSecTmpSignup S ON S.LoginID = L.LoginID" &
+                               " INNER JOIN tblCtcPersons P ON P.LoginID = L.LoginID INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE L.Username = @p0", email).Rows
+        Assert.Equal(1, row.Count)
+        Assert.Equal("A", row(0)("Status"))
+        Assert.Equal("Completed", row(0)("SStatus"))
+        Assert.Equal("Lee" & t, row(0)("LastName"))
+        Assert.Equal(email, row(0)("Email1"))
+        Assert.Equal(row(0)("RoleID"), row(0)("DefaultRoleID"))
+        Assert.Contains(MailTo(email, 2), Function(m) m.Contains("Welcome to draraVel") AndAlso m.Contains("Ms Sam"))
+        v.Get(link.Substring(link.IndexOf("/Portal/") + 1))
+        Assert.Equal("This verification link is not valid or has expired.", Span(v.LastHtml, "lblMessage"))
+        v.Get("PortalLogin.aspx")
+        v.PostBack(New Dictionary(Of String, String) From {{"txtID", email}, {"txtPwd", "secret1"}}, "btnLogin")
+        Assert.EndsWith("/MedicHome.aspx", v.LastUrl)
+    End Sub
+
+    <Fact>
+    Public Sub P06_CancelLinkCancelsThePendingSignup()
+        Dim t = U(), email = "vc" & t & "@ex.com"
+        Dim w As New WebApp()
+        w.Get("Signup2.aspx")
+        w.PostBack(SignupForm(email, t), "btnSignup")
+        Dim link = WebUtility.HtmlDecode(Regex.Match(MailTo(email).Single(), "/Portal/Signup3Verification\.aspx\?Cancel=1&(amp;)?v=[^""<\s]+").Value)
+        w.Get(link.Substring(1))
+        Assert.Equal("Your sign-up has been cancelled.", Span(w.LastHtml, "lblMessage"))
+        Assert.Equal("Cancelled", WebApp.Query("SELECT S.Status FROM tblSecTmpSignup S INNER JOIN tblSecLogins L ON L.LoginID = S.LoginID WHERE L.Username = @p0", email).Rows(0)(0))
+    End Sub
+
 End Class
