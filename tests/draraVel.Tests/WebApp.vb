@@ -93,22 +93,6 @@ Public Class WebApp
         End Using
         Return LastHtml
     End Function
-    ''' <summary>Posts back like PostBack (with the given fields and __EVENTTARGET) and returns the raw response body, e.g. a downloaded file.</summary>
-    Public Function PostBackBytes(fields As Dictionary(Of String, String), eventTarget As String) As Byte()
-        Dim form = Regex.Matches(LastHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase).Cast(Of Match)().
-            Where(Function(m) Attr(m.Value, "name") <> "").GroupBy(Function(m) Attr(m.Value, "name")).
-            ToDictionary(Function(g) g.Key, Function(g) WebUtility.HtmlDecode(Attr(g.First().Value, "value")))
-        form("__EVENTTARGET") = eventTarget
-        For Each kv In fields
-            form(kv.Key) = kv.Value
-        Next
-        Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(LastHtml, "<form[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
-        Using wc As New WebClient()
-            wc.Headers(HttpRequestHeader.Cookie) = Cookies.GetCookieHeader(New Uri(BaseUrl))
-            wc.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
-            Return wc.UploadData(New Uri(New Uri(LastUrl), action), Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(kv.Value)))))
-        End Using
-    End Function
 
     ''' <summary>The last response's body as bytes (a downloaded file).</summary>
     Public LastBytes As Byte() = {}
