@@ -856,9 +856,15 @@ Partial Public Class CalendarDetails
 
 #Region " Event Registration "
     Private Sub LoadRegisteredEvent()
+        Dim Att As New CtcAttendanceSetup With {.ContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
+        Att.getRegisteredAttendanceEvent()
+        chkShowAsAttendanceAgenda.Checked = Att.ShowAsEventAttendance : chkLockEventDate.Checked = Att.AttendanceEventDateLock
+        If ddlAttendanceType.Items.FindByValue(NZStr(Att.AttendanceType, "")) IsNot Nothing Then ddlAttendanceType.SelectedValue = Att.AttendanceType
         'Activities to perform on page load
     End Sub
     Private Sub RegisterEvent(ByVal ContactID As Integer)
+        Dim Att As New CtcAttendanceSetup With {.ContactID = ContactID, .ShowAsEventAttendance = chkShowAsAttendanceAgenda.Checked, .AttendanceEventDateLock = chkLockEventDate.Checked, .AttendanceType = ddlAttendanceType.SelectedValue}
+        Att.setAttendanceEvent()
         ' Activities to perform on save
     End Sub
 #End Region

@@ -5,7 +5,7 @@
 <body>
 <form id="Form1" runat="server">
     <ic:SkinResource ID="sr1" runat="server"></ic:SkinResource>
-    <div id="ifrmViewFolders" runat="server"></div>
+    <iframe id="ifrmViewFolders" runat="server" width="100%" height="500" frameborder="0"></iframe>
 </form>
 </body>
 </html>

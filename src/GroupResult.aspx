@@ -18,7 +18,7 @@
             <asp:BoundColumn DataField="GroupName" HeaderText="Group" SortExpression="GroupName" />
             <asp:BoundColumn DataField="RoleName" HeaderText="Role" SortExpression="RoleName" />
             <asp:BoundColumn DataField="DisplayName" HeaderText="Person" SortExpression="DisplayName" />
-            <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnPersonEdit" runat="server" Text="Edit" IsPopup="true" AutoPostBack="false" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
+            <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnPersonEdit" runat="server" Text="Edit" URL='<%# "PersonDetails.aspx?PID=" + Eval("PersonID") %>' PWidth="900" PHeight="600" IsPopup="true" AutoPostBack="false" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
         </Columns>
     </asp:DataGrid>
 </form>

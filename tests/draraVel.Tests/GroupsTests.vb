@@ -199,4 +199,146 @@ Public Class GroupsTests
         Assert.Contains("Contact record not found.", app.Get("GroupComms.aspx?GroupID=1&CID=99999999"))
         Assert.Contains("Missing GroupID - cannot continue.", app.Get("GroupComms.aspx"))
     End Sub
+
+    ''' <summary>A person with a role and, made through LoginDetails by the admin, a (non-admin) login; returns its RoleID.</summary>
+    Private Shared Function NewLogin(user As String) As Integer
+        Dim rid = NewPerson(user)
+        Dim app = New WebApp().Login()
+        app.Get("LoginDetails.aspx?PID=" & CInt(WebApp.Query("SELECT PersonID FROM tblCtcRoles WHERE RoleID = @p0", rid).Rows(0)(0)))
+        Assert.Contains("Login account create successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtUsername2", user}, {"txtPwd2", "pw12345"}, {"txtCfmPwd2", "pw12345"}, {"ddlStatus", "A"}}, "btnSave"))
+        Return rid
+    End Function
+
+    <Fact>
+    Public Sub G07_GroupProfileEditsFieldsAndDataRows()
+        Dim app = New WebApp().Login()
+        Dim id = NewTeam(app, Uniq("GP"))
+        Dim html = app.Get("GroupProfile.aspx?GroupID=" & id)
+        Assert.Contains("disabled=""disabled""", html)
+        Assert.DoesNotContain("name=""btnSave""", html)
+        html = app.PostBack(Nothing, Nothing, "lbnUpdate")
+        Dim desc = Uniq("Desc"), place = Uniq("Hall")
+        html = app.PostBack(New Dictionary(Of String, String) From {{"dgField$ctl02$txtTxt", desc}, {"dgFieldCG$ctl01$ddllvCG", "Friday"}, {"dgFieldCG$ctl02$txtTxtCG", place}}, "btnSave")
+        Assert.Contains("alert('Team Profile updated')", html)
+        Assert.Contains(place, html)
+        Assert.Equal(desc, WebApp.Query("SELECT GroupDescription FROM tblCtcGroups WHERE GroupID = @p0", id).Rows(0)(0))
+        Dim data = WebApp.Query("SELECT FieldName, FieldData FROM tblCtcGroupFieldData WHERE GroupID = @p0 ORDER BY FieldName", id)
+        Assert.Equal({"Meeting Day=Friday", "Meeting Place=" & place}, data.Rows.Cast(Of System.Data.DataRow).Select(Function(r) r(0) & "=" & r(1)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub G08_PhotoUploadIsStoredShownAndReplaced()
+        Dim app = New WebApp().Login()
+        Dim id = NewTeam(app, Uniq("Pic"))
+        Assert.Contains("images/draraVel/NoPhoto.gif", app.Get("GroupProfile.aspx?GroupID=" & id))
+        Dim gif = Convert.FromBase64String("R0lGODlhAQABAIAAAAAAAP///yH5BAEAAAAALAAAAAABAAEAAAICRAEAOw==")
+        app.PostBackFile(Nothing, "qafImgPhoto$btnUpload", "qafImgPhoto$file", "me.gif", gif)
+        Dim info = CInt(WebApp.Query("SELECT InfoID FROM tblCtcGroups WHERE GroupID = @p0", id).Rows(0)(0))
+        Dim file1 = CInt(WebApp.Query("SELECT UF.FileID FROM tblKBNuggetFiles NF INNER JOIN tblKBUploadFiles UF ON UF.FileID = NF.FileID WHERE NF.InfoID = @p0 AND UF.FileName = 'Photo.gif'", info).Rows(0)(0))
+        Dim html = app.Get("GroupProfile.aspx?GroupID=" & id)
+        Assert.Contains("src=""/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & file1 & """", html)
+        Assert.Contains("Click to replace the photo", html)
+        Assert.Equal(gif, app.Download("iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & file1))
+        app.Get("GroupProfile.aspx?GroupID=" & id)
+        html = app.PostBackFile(Nothing, "qafImgPhoto$btnUpload", "qafImgPhoto$file", "new.gif", gif)
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblKBNuggetFiles WHERE InfoID = @p0", info).Rows(0)(0))
+        Assert.DoesNotContain("fileid=" & file1 & """", html)
+    End Sub
+
+    <Fact>
+    Public Sub G14_TabsForMembersSummaryForOthers()
+        Dim app = New WebApp().Login()
+        Dim name = Uniq("Tabs")
+        Dim id = NewTeam(app, name)
+        Dim html = app.Get("GroupTabs.aspx?GroupID=" & id & "&Key=4")
+        Assert.Contains("<li class=""selected""><a href=""/draraVel/Groups/GroupProfile.aspx?GroupID=" & id & "&amp;Key=4""", html)
+        Assert.Contains("f.src='/draraVel/Groups/GroupProfile.aspx?GroupID=" & id & "&Key=4'", html)
+        Dim user = Uniq("tab").Replace(" ", "")
+        NewLogin(user)
+        html = New WebApp().Login(user, "pw12345").Get("GroupTabs.aspx?GroupID=" & id)
+        Assert.Contains("Team: " & name, html)
+        Assert.Contains("<b>Description:</b> About " & name & "<BR><BR><b>Leader:</b> Administrator", html)
+        Assert.DoesNotContain("Members</a>", html)
+    End Sub
+
+    <Fact>
+    Public Sub G15_BackupTabsPageServes()
+        Dim html = New WebApp().Get("GroupTabs.aspx1")
+        Assert.Contains("<form method=""post"" action=""GroupTabs.aspx1""", html)
+    End Sub
+
+    <Fact>
+    Public Sub G20_RebuildRestoresRoleGroupAccessRows()
+        Dim app = New WebApp().Login()
+        Dim id = NewTeam(app, Uniq("RGDA"))
+        Dim count = Function() CInt(WebApp.Query("SELECT COUNT(*) FROM tblCtcRoleGDA WHERE GroupID = @p0", id).Rows(0)(0))
+        Dim before = count()
+        Assert.True(before > 0)
+        WebApp.Query("DELETE FROM tblCtcRoleGDA WHERE GroupID = @p0", id)
+        app.Get("TestBuildRGDA.aspx")
+        Assert.Contains("Process Done", app.PostBack(Nothing, "Button1"))
+        Assert.Equal(before, count())
+    End Sub
+
+    <Fact>
+    Public Sub G22_SharedFilesFrameOpensTheGroupFolder()
+        Dim html = New WebApp().Login().Get("CtcEditFiles.aspx?GroupID=1")
+        Assert.Contains("src=""../iFM/viewFolder.aspx?RootID=\Groups&amp;Path=%5cGeneral&amp;Embed=1""", html)
+    End Sub
+
+    <Fact>
+    Public Sub G12_MemberRequestsRemovalAndLeadersAreMailed()
+        Dim admin = New WebApp().Login()
+        Dim group = Uniq("Req")
+        Dim id = NewTeam(admin, group)
+        Dim user = Uniq("req").Replace(" ", ""), other = Uniq("Oli")
+        Dim rids = {NewLogin(user), NewPerson(other)}
+        For Each r In rids
+            admin.Get("GroupRoles.aspx?GroupID=" & id)
+            Assert.Contains("Assigned to role successfully.", admin.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$actb", "x"}, {"txtRoleID$actb$hfld", CStr(r)}, {"ddlRoles", "Member"}}, "btnAssign"))
+        Next
+        Dim app = New WebApp().Login(user, "pw12345")
+        Dim html = app.Get("GroupRoles.aspx?GroupID=" & id)
+        html = app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member"))
+        Assert.DoesNotContain(">Remove<", html)
+        Dim del = Regex.Match(html, "Request removal \(" & other & " from Member\).*?__doPostBack\(&#39;([^&]*cmdDel)&#39;").Groups(1).Value
+        Assert.Contains("A message has been sent requesting " & other & " to be removed from the role: Member.", app.PostBack(Nothing, Nothing, del))
+        Dim sent = WebApp.Query("SELECT CI.ContactedVia FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Subject = @p0", "Request to remove " & other & " from " & group & " (Member)")
+        Assert.Equal("admin@draravel.local", sent.Rows(0)(0))
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON GR.TagName = RT.TagName WHERE GR.GroupID = @p0 AND RT.RoleID = @p1", id, rids(1)).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub G09_EditLinkOpensThePersonOnlyForGroupEditors()
+        Dim app = New WebApp().Login()
+        Dim name = Uniq("EditLink")
+        Dim id = NewTeam(app, name)
+        app.Get("GroupTree.aspx")
+        Dim sid = Regex.Match(app.PostBack(New Dictionary(Of String, String) From {{"txtSearch", name}, {"cblFields$0", "on"}}, "btnSearch"), "GroupResult.aspx\?SID=(\d+)").Groups(1).Value
+        Assert.Contains("window.open(&#39;PersonDetails.aspx?PID=1&#39;", app.Get("GroupResult.aspx?SID=" & sid))
+        Dim user = Uniq("res").Replace(" ", "")
+        Dim rid = NewLogin(user)
+        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) SELECT @p0, TagName FROM tblCtcGroupRoles WHERE GroupID = @p1 AND RoleName = 'Member'", rid, id)
+        app.Get("TestBuildRGDA.aspx")
+        app.PostBack(Nothing, "Button1")
+        Dim html = New WebApp().Login(user, "pw12345").Get("GroupResult.aspx?SID=" & sid)
+        Assert.Contains(name, html)
+        Assert.Contains("class=""aspNetDisabled"">Edit</a>", html)
+        Assert.DoesNotContain("PersonDetails.aspx?PID=", html)
+    End Sub
+
+    <Fact>
+    Public Sub G21_EventPageStoresAndReloadsItsAttendanceSettings()
+        Dim app = New WebApp().Login()
+        Dim subject = Uniq("Rally")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString("17 Dec 2026 10:00"))
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"dtStart", "17 Dec 2026 10:00"}, {"dtEnd", "17 Dec 2026 11:00"}, {"chkShowAsAttendanceAgenda", "on"}, {"chkLockEventDate", "on"}}, "btnSaveDetails")
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subject).Rows(0)(0))
+        Dim row = WebApp.Query("SELECT AttendanceEvent, AttendanceDateLock FROM tblCtcAttendanceSetUp WHERE ContactID = @p0", cid).Rows(0)
+        Assert.True(CBool(row(0)) AndAlso CBool(row(1)))
+        Dim html = app.Get("CalendarDetails.aspx?CID=" & cid)
+        Assert.Matches("id=""chkShowAsAttendanceAgenda""[^>]*checked=""checked""|checked=""checked""[^>]*id=""chkShowAsAttendanceAgenda""", html)
+        app.PostBack(Nothing, "btnSaveDetails")
+        Assert.False(CBool(WebApp.Query("SELECT AttendanceEvent FROM tblCtcAttendanceSetUp WHERE ContactID = @p0", cid).Rows(0)(0)))
+    End Sub
 End Class
