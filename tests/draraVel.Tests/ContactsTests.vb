@@ -458,4 +458,22 @@ Public Class ContactsTests
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
         Assert.Equal(400, CInt(Scalar("SELECT DispOrder FROM tblCtcTempDup WHERE RoleID = @p0", rid)))
     End Sub
+
+    <Fact>
+    Public Sub C30_GroupRoleNameDepthAndBitmaskAreSaved()
+        Dim app = New WebApp().Login()
+        Dim g = "Grp " & Uniq()
+        app.Get("EditTagName.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "4"}}, "btnSave")
+        Dim gid = CInt(WebApp.Query("INSERT INTO tblCtcGroups (GroupName) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", g).Rows(0)(0))
+        WebApp.Query("INSERT INTO tblCtcGroupRoles (GroupID, RoleName, TagName, GroupRoleBitMask, GroupDepthAccess) VALUES (@p0, 'Helper', @p1, 2, 1)", gid, g)
+        Dim html = app.Get("EditTagName.aspx?TN=" & Uri.EscapeDataString(g) & "&DO=4")
+        Assert.Contains("value=""Helper"" name=""txtRoles""", html)
+        Assert.Contains("checked=""checked"" value=""2""", html)
+        ' The ticked boxes post their values (2 and 4): the stored mask is their sum.
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtRoles", "Helpers"}, {"txtDepth", "3"}, {"chkbitmask$1", "2"}, {"chkbitmask$2", "4"}}, "btnSave")
+        Assert.Contains("Contact Group Updated Successfully", html)
+        Dim row = WebApp.Query("SELECT RoleName, GroupDepthAccess, GroupRoleBitMask FROM tblCtcGroupRoles WHERE TagName = @p0", g).Rows(0)
+        Assert.Equal({"Helpers", "3", "6"}, {CStr(row(0)), CStr(row(1)), CStr(row(2))})
+    End Sub
 End Class
