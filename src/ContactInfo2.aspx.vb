@@ -97,17 +97,17 @@ Public Class ContactInfo2
         ModuleLog("hShowAll.Value" & hShowAll.Value)
         If hShowAll.Value = "1" Then
         Else
-            ModuleLog("Start Date : " & dtbStart.SelectedDate.Value.ToString("dd MMM yyy"))
-            ModuleLog("End Date : " & dtbEnd.SelectedDate.Value.ToString("dd MMM yyy"))
-            If dtbStart.SelectedDate.Value <> DateTime.MinValue And dtbEnd.SelectedDate.Value <> DateTime.MinValue And
-                dtbStart.SelectedDate.Value = dtbEnd.SelectedDate.Value Then
-                dateSQL += " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.SelectedDate.Value.ToString("dd MMM yyy") & "' "
+            ModuleLog("Start Date : " & dtbStart.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy"))
+            ModuleLog("End Date : " & dtbEnd.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy"))
+            If dtbStart.SelectedDate.GetValueOrDefault <> DateTime.MinValue And dtbEnd.SelectedDate.GetValueOrDefault <> DateTime.MinValue And
+                dtbStart.SelectedDate.GetValueOrDefault = dtbEnd.SelectedDate.GetValueOrDefault Then
+                dateSQL += " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy") & "' "
             Else
-                If dtbStart.SelectedDate.Value <> DateTime.MinValue Then
-                    dateSQL += " AND ContactedDate >= '" & dtbStart.SelectedDate.Value.ToString("dd MMM yyy") & "'"
+                If dtbStart.SelectedDate.GetValueOrDefault <> DateTime.MinValue Then
+                    dateSQL += " AND ContactedDate >= '" & dtbStart.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy") & "'"
                 End If
-                If dtbEnd.SelectedDate.Value <> DateTime.MinValue Then
-                    dateSQL += " AND DATEADD(dd,-1,ContactedDate) < '" & dtbEnd.SelectedDate.Value.ToString("dd MMM yyy") & "'"
+                If dtbEnd.SelectedDate.GetValueOrDefault <> DateTime.MinValue Then
+                    dateSQL += " AND DATEADD(dd,-1,ContactedDate) < '" & dtbEnd.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy") & "'"
                 End If
             End If
             If txtSearch.Text <> "" Then
@@ -147,15 +147,15 @@ Public Class ContactInfo2
             SQL += " AND Category = " & SQLQuotes2(CategoryFilter, DBType.DBStringN)
             SQL += " ORDER BY ContactedDate DESC) ORDER BY ContactedDate DESC"
         Else
-            If dtbStart.SelectedDate.Value <> DateTime.MinValue And dtbEnd.SelectedDate.Value <> DateTime.MinValue And
-                dtbStart.SelectedDate.Value = dtbEnd.SelectedDate.Value Then
-                dateSQL += " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.SelectedDate.Value.ToString("dd MMM yyy") & "' "
+            If dtbStart.SelectedDate.GetValueOrDefault <> DateTime.MinValue And dtbEnd.SelectedDate.GetValueOrDefault <> DateTime.MinValue And
+                dtbStart.SelectedDate.GetValueOrDefault = dtbEnd.SelectedDate.GetValueOrDefault Then
+                dateSQL += " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy") & "' "
             Else
-                If dtbStart.SelectedDate.Value <> DateTime.MinValue Then
-                    dateSQL += " AND ContactedDate >= '" & dtbStart.SelectedDate.Value.ToString("dd MMM yyy") & "'"
+                If dtbStart.SelectedDate.GetValueOrDefault <> DateTime.MinValue Then
+                    dateSQL += " AND ContactedDate >= '" & dtbStart.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy") & "'"
                 End If
-                If dtbEnd.SelectedDate.Value <> DateTime.MinValue Then
-                    dateSQL += " AND DATEADD(dd,-1,ContactedDate) < '" & dtbEnd.SelectedDate.Value.ToString("dd MMM yyy") & "'"
+                If dtbEnd.SelectedDate.GetValueOrDefault <> DateTime.MinValue Then
+                    dateSQL += " AND DATEADD(dd,-1,ContactedDate) < '" & dtbEnd.SelectedDate.GetValueOrDefault.ToString("dd MMM yyy") & "'"
                 End If
             End If
             If txtSearch.Text <> "" Then

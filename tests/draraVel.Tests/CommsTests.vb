@@ -315,4 +315,40 @@ Public Class CommsTests
         Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(eml.Substring(eml.IndexOf(vbCrLf & vbCrLf)).Trim()))
         Assert.Equal("Baby Zoe registered by admin", body)
     End Sub
+
+    ''' <summary>A new calendar category and one calendar entry under it for the role on the date; returns the category id.</summary>
+    Private Shared Function Achievement(rid As Integer, subject As String, on_ As Date, Optional cat As Integer = 0) As Integer
+        If cat = 0 Then cat = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES ('E', @p0, @p0, '', 9); SELECT CAST(SCOPE_IDENTITY() AS int)", "Cat " & Uid()).Rows(0)(0))
+        WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Message, Medium, Category, TargetDate) VALUES (1, @p0, 'Done', 'Calendar', @p1, @p2); INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status) VALUES (SCOPE_IDENTITY(), @p3, 'C'); SELECT 1", subject, cat, on_, rid)
+        Return cat
+    End Function
+
+    <Fact>
+    Public Sub M07_AchievementsListShowsAllThenFiltersByDate()
+        Dim p = NewPerson("Ach " & Uid())
+        Dim cat = Achievement(p.Item2, "Old prize", #1/10/2020#)
+        Achievement(p.Item2, "New prize", #6/1/2026#, cat)
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("ContactInfo2.aspx?PID=" & p.Item1 & "&Cat=" & cat)
+        Assert.Contains("Old prize", html)
+        Assert.Contains("New prize", html)
+        html = app.PostBack(F("dtbStart", "1 Jan 2026", "dtbEnd", ""), "btnFilter")
+        Assert.Contains("New prize", html)
+        Assert.DoesNotContain("Old prize", html)
+        Assert.Contains("Old prize", app.PostBack(F("dtbStart", "", "dtbEnd", ""), "btnFilter"))
+    End Sub
+
+    <Fact>
+    Public Sub M08_MyAchievementsListsTheLoginsOwnEntriesAndSearchesText()
+        Dim u = Uid()
+        Dim cat = Achievement(1, "Marathon " & u, Today)
+        Achievement(1, "Chess " & u, Today, cat)
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("ContactInfo3.aspx?Cat=" & cat)
+        Assert.Contains("Marathon " & u, html)
+        html = app.PostBack(F("txtSearch", "Chess"), "btnFilter")
+        Assert.Contains("Chess " & u, html)
+        Assert.DoesNotContain("Marathon " & u, html)
+        Assert.Contains("Marathon " & u, app.PostBack(Nothing, "btnShowAll"))
+    End Sub
 End Class
