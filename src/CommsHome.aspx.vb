@@ -22,6 +22,9 @@ Partial Public Class CommsHome
     End Sub
 
     Private Sub GenStats()
+        GetRecentlyCompleted()
+        GetRecentlyOutstanding()
+        GetRecentlyUpcoming()
 
     End Sub
 

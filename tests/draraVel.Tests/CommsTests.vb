@@ -351,4 +351,19 @@ Public Class CommsTests
         Assert.DoesNotContain("Marathon " & u, html)
         Assert.Contains("Marathon " & u, app.PostBack(Nothing, "btnShowAll"))
     End Sub
+
+    <Fact>
+    Public Sub M09_CommsHomeListsCompletedAndUpcomingMassSends()
+        Dim u = Uid()
+        For Each c In {Tuple.Create("Done " & u, #1/5/2026#, "C"), Tuple.Create("Later " & u, #1/5/2099#, "P")}
+            WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Medium, Direction, RecCount, TargetDate) VALUES (1, @p0, 'Email', 'O', 2, @p1); " &
+                         "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactDate) SELECT SCOPE_IDENTITY(), 1, @p2, @p1 UNION ALL SELECT SCOPE_IDENTITY(), 1, @p2, @p1; SELECT 1", c.Item1, c.Item2, c.Item3)
+        Next
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("CommsHome.aspx")
+        Assert.Contains("Email Done " & u & " (", html)
+        Assert.Contains("Email Later " & u & " (", html)
+        app.PostBack(Nothing, Nothing, "rlbnNewSMS")
+        Assert.Contains("SMSMessaging.aspx", app.LastUrl)
+    End Sub
 End Class
