@@ -384,7 +384,7 @@ Partial Public Class EmailMessaging
         If FU.PostedFile IsNot Nothing Then
             Dim strFilename = FU.PostedFile.FileName
             Dim strExt = System.IO.Path.GetExtension(FU.PostedFile.FileName)
-            Dim strSave As String = "C:\Log\ExcludeEmailList_" & Format(Now(), "yyyyMMddHHmmss") & strExt
+            Dim strSave As String = ImptPath & "\ExcludeEmailList_" & Format(Now(), "yyyyMMddHHmmss") & strExt
             Try
                 FU.PostedFile.SaveAs(strSave)
             Catch ex As Exception

@@ -458,7 +458,7 @@ Public Class SMSMessaging
         If FU.PostedFile IsNot Nothing Then
             Dim File As String = FU.PostedFile.FileName
             Dim Extension As String = Path.GetExtension(FU.PostedFile.FileName)
-            Dim FullName As String = "C:\Log\ExcludeSMSList_" & Format(Now, "yyyyMMddHHmmss") & Extension
+            Dim FullName As String = ImptPath & "\ExcludeSMSList_" & Format(Now, "yyyyMMddHHmmss") & Extension
             ' A save failure is swallowed, and the File.Exists check below then skips the import
             ' without a message.
             Try

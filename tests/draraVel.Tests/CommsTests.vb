@@ -366,4 +366,46 @@ Public Class CommsTests
         app.PostBack(Nothing, Nothing, "rlbnNewSMS")
         Assert.Contains("SMSMessaging.aspx", app.LastUrl)
     End Sub
+
+    ''' <summary>An .xlsx upload with the sheet "Exclude" (the name the page imports) holding ID and one column value.</summary>
+    Private Shared Function ExcludeSheet(col As String, value As String) As Byte()
+        Using wb As New ClosedXML.Excel.XLWorkbook(), ms As New MemoryStream()
+            Dim ws = wb.Worksheets.Add("Exclude")
+            ws.Cell(1, 1).Value = "ID" : ws.Cell(1, 2).Value = col : ws.Cell(2, 1).Value = "0" : ws.Cell(2, 2).SetValue(value)
+            wb.SaveAs(ms)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub M12_ExportListsTheRecipientsAndAnUploadedFileExcludesOne()
+        Dim tag = "exc" & Uid()
+        NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
+        NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
+        Dim app = New WebApp().Login()
+        Step1(app, "Email", tag)
+        Dim csv = app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExportAll")
+        Assert.Contains("anna." & tag & "@example.com", csv)
+        Assert.Contains("ben." & tag & "@example.com", csv)
+        app.Get("EmailMessaging.aspx?TemplateID=2")
+        Dim html = app.PostBackFile(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExclude", "FU", "out.xlsx", ExcludeSheet("EMAIL", "ben." & tag & "@example.com"))
+        Assert.Contains("Excluded 1 records!", html)
+        Assert.Equal({"anna." & tag & "@example.com"}, WebApp.Query("SELECT EMAIL FROM tblCtc_MiscEmail").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub M17_SmsExportListsTheMobilesAndAnUploadedFileExcludesOne()
+        Dim tag = "exs" & Uid()
+        NewPerson("Cara " & tag, Nothing, "81000011", tag)
+        NewPerson("Dan " & tag, Nothing, "82000022", tag)
+        Dim app = New WebApp().Login()
+        Step1(app, "SMS", tag)
+        Dim csv = app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExportAll")
+        Assert.Contains("81000011", csv)
+        Assert.Contains("82000022", csv)
+        app.Get("SMSMessaging.aspx?TemplateID=2")
+        Dim html = app.PostBackFile(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExclude", "FU", "out.xlsx", ExcludeSheet("Mobile", "82000022"))
+        Assert.Contains("Excluded 1 records!", html)
+        Assert.Equal({"81000011"}, WebApp.Query("SELECT Mobile FROM tblCtc_MiscSMS").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
 End Class
