@@ -337,7 +337,7 @@ Partial Public Class EmailMessaging
         Call LoadData(DGPaging.Paging.GotoFirstPage)
     End Sub
 
-    Private Sub PreviousPage_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles PreviousPage.Click
+    Private Sub PreviousPage_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles PrevPage.Click
         Call LoadData(DGPaging.Paging.GotoPrevPage)
     End Sub
 

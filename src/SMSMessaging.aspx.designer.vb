@@ -376,7 +376,7 @@ Partial Public Class SMSMessaging
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents PreviousPage As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents PrevPage As Global.System.Web.UI.WebControls.LinkButton
 
     '''<summary>
     '''NextPage control.

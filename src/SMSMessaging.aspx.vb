@@ -401,7 +401,7 @@ Public Class SMSMessaging
         LoadData(DGPaging.Paging.GotoFirstPage)
     End Sub
 
-    Private Sub PreviousPage_Click(sender As Object, e As EventArgs) Handles PreviousPage.Click
+    Private Sub PreviousPage_Click(sender As Object, e As EventArgs) Handles PrevPage.Click
         LoadData(DGPaging.Paging.GotoPrevPage)
     End Sub
 

@@ -408,4 +408,20 @@ Public Class CommsTests
         Assert.Contains("Excluded 1 records!", html)
         Assert.Equal({"81000011"}, WebApp.Query("SELECT Mobile FROM tblCtc_MiscSMS").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     End Sub
+
+    <Fact>
+    Public Sub M11_M16_RecipientListPagesForwardAndBack()
+        Dim tag = "pg" & Uid()
+        For i = 1 To 12
+            NewPerson(String.Format("P{0:00} {1}", i, tag), "p" & i & "." & tag & "@example.com", "8100" & (1000 + i), tag)
+        Next
+        For Each kind In {"Email", "SMS"}
+            Dim app = New WebApp().Login()
+            Assert.Contains("P01 " & tag, Step1(app, kind, tag))
+            Dim html = app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), Nothing, "NextPage")
+            Assert.Contains("P12 " & tag, html)
+            Assert.DoesNotContain("P01 " & tag, html)
+            Assert.Contains("P01 " & tag, app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), Nothing, "PrevPage"))
+        Next
+    End Sub
 End Class
