@@ -424,4 +424,14 @@ Public Class CommsTests
             Assert.Contains("P01 " & tag, app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), Nothing, "PrevPage"))
         Next
     End Sub
+
+    <Fact>
+    Public Sub M30_WakeEmailServiceReachesTheServiceOnItsConfiguredPort()
+        Dim logFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")
+        Dim wakes = Function() Regex.Matches(File.ReadAllText(logFile), " SvcConfig1 WAKE from 127\.0\.0\.1").Count
+        Dim before = wakes()
+        Assert.Contains("""RetVal"":-1", New WebApp().Login().Json("wakeemailservice", ""))
+        Threading.Thread.Sleep(300)
+        Assert.True(wakes() > before)
+    End Sub
 End Class
