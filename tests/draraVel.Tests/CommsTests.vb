@@ -434,4 +434,35 @@ Public Class CommsTests
         Threading.Thread.Sleep(300)
         Assert.True(wakes() > before)
     End Sub
+
+    ''' <summary>The __doPostBack target of the command link in the grid row holding the text; "" when no row holds it.</summary>
+    Private Shared Function RowCmd(html As String, text As String, cmd As String) As String
+        Dim row = Regex.Matches(html, "<tr[^>]*>(?:(?!</tr>)[\s\S])*</tr>").Cast(Of Match)().FirstOrDefault(Function(m) m.Value.Contains(text))
+        Return If(row Is Nothing, "", Regex.Match(row.Value, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">" & cmd & "<").Groups(1).Value)
+    End Function
+
+    <Fact>
+    Public Sub M03_FollowUpRemindersAreAddedEditedDeletedAndSavedOnSend()
+        Dim p = NewPerson("Rem " & Uid(), Nothing, "91230009")
+        Dim who = NewPerson("Colleague " & Uid())
+        Dim subj = "Remind " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SingleContact.aspx?PID=" & p.Item1)
+        app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType")
+        Dim add = Function(msg As String) app.PostBack(F("ddlType", "SMS", "txtRoleID$hfld", CStr(who.Item2), "txtRoleID$txtDisplay", "Colleague", "txtReminderDate", "20 Dec 2026", "txtReminderTime", "09:00", "ddlRemindVia", "Email", "txtReminderMessage", msg), "btnNewReminder")
+        Assert.Contains("Please pick a person to add to reminder.", app.PostBack(F("ddlType", "SMS", "txtReminderDate", "20 Dec 2026"), "btnNewReminder"))
+        add("Call back")
+        Dim html = add("Drop me")
+        html = app.PostBack(F("ddlType", "SMS"), Nothing, RowCmd(html, "Drop me", "Delete"))
+        Assert.DoesNotContain("Drop me", html)
+        html = app.PostBack(F("ddlType", "SMS"), Nothing, RowCmd(html, "Call back", "Edit"))
+        Dim row = Regex.Match(RowCmd(html, "Call back", "Update"), "^dgReminders\$ctl\d+").Value
+        html = app.PostBack(F("ddlType", "SMS", row & "$txtRemindDate", "21 Dec 2026", row & "$txtRemindTime", "10:30", row & "$ddlVia", "SMS", row & "$txtReminderMsg", "Call back soon"), Nothing, RowCmd(html, "Call back", "Update"))
+        Assert.Contains("21 Dec 2026 10:30", html)
+        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello"), "btnSend")
+        Dim r = WebApp.Query("SELECT C.Medium, C.Message, C.TargetDate, CI.RoleID, C.OContactID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Subject = @p0", "Re: " & subj)
+        Assert.Equal(1, r.Rows.Count)
+        Assert.Equal({"SMS", "Call back soon", "2026-12-21 10:30", CStr(who.Item2), CStr(Sent(subj).Rows(0)("ContactID"))},
+                     {r.Rows(0)(0), r.Rows(0)(1), CDate(r.Rows(0)(2)).ToString("yyyy-MM-dd HH:mm"), CStr(r.Rows(0)(3)), CStr(r.Rows(0)(4))})
+    End Sub
 End Class
