@@ -465,4 +465,24 @@ Public Class CommsTests
         Assert.Equal({"SMS", "Call back soon", "2026-12-21 10:30", CStr(who.Item2), CStr(Sent(subj).Rows(0)("ContactID"))},
                      {r.Rows(0)(0), r.Rows(0)(1), CDate(r.Rows(0)(2)).ToString("yyyy-MM-dd HH:mm"), CStr(r.Rows(0)(3)), CStr(r.Rows(0)(4))})
     End Sub
+
+    <Fact>
+    Public Sub M04_PolledLockKeepsAnotherLoginsCheckoutOffTheRecord()
+        Dim app = New WebApp().Login()
+        Dim ev = Function()
+                     Dim subj = "Locked " & Uid()
+                     app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString("17 Dec 2026 10:00"))
+                     app.PostBack(F("txtSubject", subj, "dtStart", "17 Dec 2026 10:00", "dtEnd", "17 Dec 2026 11:00"), "btnSaveDetails")
+                     Dim id = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subj).Rows(0)(0))
+                     WebApp.Query("INSERT INTO tblCtcTempContact (ContactID, CheckoutID) VALUES (@p0, 999999); SELECT 1", id) ' held by another login
+                     Return id
+                 End Function
+        Dim polled = ev(), lapsed = ev()
+        app.Get("frmCtcLock.aspx?CID=" & polled)
+        Assert.Contains("has been locked by", app.Get("CalendarDetails.aspx?CID=" & polled))
+        Dim html = app.Get("CalendarDetails.aspx?CID=" & lapsed)
+        Assert.DoesNotContain("has been locked by", html)
+        Assert.Contains("RefreshLock(300000, " & lapsed & ")", html)
+        Assert.Contains("'frmCtcLock.aspx?CID=' + cid", html)
+    End Sub
 End Class
