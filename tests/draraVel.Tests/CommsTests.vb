@@ -485,4 +485,13 @@ Public Class CommsTests
         Assert.Contains("RefreshLock(300000, " & lapsed & ")", html)
         Assert.Contains("'frmCtcLock.aspx?CID=' + cid", html)
     End Sub
+
+    <Fact>
+    Public Sub M10_AddMainHostsTheQuickAddFrameAndItsDuplicateSwitch()
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("commsMain.aspx")
+        Assert.Matches("<iframe id=""Mytest_frame"" src=""/BasicAddPerson.aspx""", html)
+        Assert.Contains("function showDuplicates(){document.getElementById('Mytest_frame').src='/BasicDuplicateCheck.aspx';}", html)
+        Assert.Contains("name=""txtLastName""", app.Get("BasicAddPerson.aspx"))
+    End Sub
 End Class
