@@ -494,4 +494,16 @@ Public Class CommsTests
         Assert.Contains("function showDuplicates(){document.getElementById('Mytest_frame').src='/BasicDuplicateCheck.aspx';}", html)
         Assert.Contains("name=""txtLastName""", app.Get("BasicAddPerson.aspx"))
     End Sub
+
+    <Fact>
+    Public Sub M12_UploadWithOtherColumnsIsRefusedAndExcludesNobody()
+        Dim tag = "exw" & Uid()
+        NewPerson("Eve " & tag, "eve." & tag & "@example.com", Nothing, tag)
+        Dim app = New WebApp().Login()
+        Step1(app, "Email", tag)
+        Dim html = app.PostBackFile(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExclude", "FU", "out.xlsx", ExcludeSheet("Mail", "eve." & tag & "@example.com"))
+        Assert.Contains("Columns in the file are not in expected format: ID|EMAIL<", html)
+        Assert.DoesNotContain("Excluded", html)
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtc_MiscEmail WHERE EMAIL = @p0", "eve." & tag & "@example.com").Rows(0)(0))
+    End Sub
 End Class
