@@ -199,13 +199,13 @@ Partial Public Class BirthdayGreetings
     Protected WithEvents FirstPage As Global.System.Web.UI.WebControls.LinkButton
 
     '''<summary>
-    '''PreviousPage control.
+    '''PrevPage control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents PreviousPage As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents PrevPage As Global.System.Web.UI.WebControls.LinkButton
 
     '''<summary>
     '''NextPage control.

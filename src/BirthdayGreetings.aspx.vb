@@ -175,7 +175,7 @@ Err_Handler:
         LoadData(DGPaging.Paging.GotoFirstPage)
     End Sub
 
-    Private Sub PreviousPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PreviousPage.Click
+    Private Sub PreviousPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PrevPage.Click
         LoadData(DGPaging.Paging.GotoPrevPage)
     End Sub
 
