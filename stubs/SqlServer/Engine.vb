@@ -28,6 +28,7 @@ Public Class Frame
   Public ErrNum As Object = 0L
   Public TempTables As New List(Of String)
   Public Text As String
+  Public GotoLabel As String
   Public Function GetVar(n As String) As Var
     Dim v As Var = Nothing
     Vars.TryGetValue(Tr.PName(n), v)
@@ -45,6 +46,7 @@ Public Enum Flow
   Break
   [Continue]
   [Return]
+  [Goto]
 End Enum
 
 ' Passed to a procedure: value, and the caller's variable that receives an OUTPUT parameter.
@@ -176,9 +178,7 @@ Public Class Engine
       Dim script = ParseScript(sql)
       f.Text = sql
       For Each b In script.Batches
-        For Each st In b.Statements
-          If Exec(st, f) = Flow.Return Then Exit For
-        Next
+        RunList(b.Statements, f)
       Next
     Catch ex As Exception
       ReportError(ex, sql)
@@ -434,15 +434,36 @@ Public Class Engine
     Return Not IsNull(v) AndAlso Convert.ToInt64(v) = 1
   End Function
 
+  ' Runs a statement list; a GOTO jumps to its label in this list, or goes up to the list around it.
+  Public Function RunList(sts As IList(Of TSqlStatement), f As Frame, Optional inner As Boolean = False) As Flow
+    Dim i = 0
+    While i < sts.Count
+      Dim r = Exec(sts(i), f)
+      i += 1
+      If r = Flow.Goto Then
+        Dim k = -1
+        For j = 0 To sts.Count - 1
+          Dim l = TryCast(sts(j), LabelStatement)
+          If l IsNot Nothing AndAlso String.Equals(l.Value.TrimEnd(":"c), f.GotoLabel, StringComparison.OrdinalIgnoreCase) Then k = j
+        Next
+        If k < 0 Then
+          If inner Then Return r
+          Throw New SqlError("A GOTO statement references the label '" & f.GotoLabel & "' but the label has not been declared.", 133)
+        End If
+        i = k + 1
+      ElseIf r = Flow.Return OrElse (inner AndAlso r <> Flow.Normal) Then
+        Return r
+      End If
+    End While
+    Return Flow.Normal
+  End Function
+
   ' ---- statements
   Public Function Exec(st As TSqlStatement, f As Frame) As Flow
     Dim name = st.GetType().Name
     Select Case name
       Case "BeginEndBlockStatement"
-        For Each s In DirectCast(st, BeginEndBlockStatement).StatementList.Statements
-          Dim r = Exec(s, f)
-          If r <> Flow.Normal Then Return r
-        Next
+        Return RunList(DirectCast(st, BeginEndBlockStatement).StatementList.Statements, f, True)
       Case "IfStatement"
         Dim i = DirectCast(st, IfStatement)
         If EvalBool(i.Predicate, f) Then
@@ -458,8 +479,12 @@ Public Class Engine
           If guard > 1000000 Then Throw New SqlError("WHILE loop ran too long.", 50000)
           Dim r = Exec(w.Statement, f)
           If r = Flow.Break Then Exit While
-          If r = Flow.Return Then Return r
+          If r = Flow.Return OrElse r = Flow.Goto Then Return r
         End While
+      Case "GoToStatement"
+        f.GotoLabel = DirectCast(st, GoToStatement).LabelName.Value
+        Return Flow.Goto
+      Case "LabelStatement"
       Case "BreakStatement" : Return Flow.Break
       Case "ContinueStatement" : Return Flow.Continue
       Case "ReturnStatement"
@@ -1091,9 +1116,7 @@ Public Class Engine
     BindParams(m, nf, args, f)
     Dim savedNoCount = NoCount
     Try
-      For Each st In m.Statements
-        If Exec(st, nf) = Flow.Return Then Exit For
-      Next
+      RunList(m.Statements, nf)
     Finally
       DropFrameTables(nf)
       NoCount = savedNoCount
@@ -1113,9 +1136,7 @@ Public Class Engine
     Dim nf As New Frame With {.InProc = True, .IsFunc = True, .Depth = 1, .Text = m.Sql}
     BindParams(m, nf, a.Select(Function(v) New ArgVal With {.Value = If(v, DBNull.Value)}).ToList(), Nothing)
     Try
-      For Each st In m.Statements
-        If Exec(st, nf) = Flow.Return Then Exit For
-      Next
+      RunList(m.Statements, nf)
     Finally
       DropFrameTables(nf)
     End Try
