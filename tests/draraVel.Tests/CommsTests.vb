@@ -315,4 +315,195 @@ Public Class CommsTests
         Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(eml.Substring(eml.IndexOf(vbCrLf & vbCrLf)).Trim()))
         Assert.Equal("Baby Zoe registered by admin", body)
     End Sub
+
+    ''' <summary>A new calendar category and one calendar entry under it for the role on the date; returns the category id.</summary>
+    Private Shared Function Achievement(rid As Integer, subject As String, on_ As Date, Optional cat As Integer = 0) As Integer
+        If cat = 0 Then cat = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES ('E', @p0, @p0, '', 9); SELECT CAST(SCOPE_IDENTITY() AS int)", "Cat " & Uid()).Rows(0)(0))
+        WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Message, Medium, Category, TargetDate) VALUES (1, @p0, 'Done', 'Calendar', @p1, @p2); INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status) VALUES (SCOPE_IDENTITY(), @p3, 'C'); SELECT 1", subject, cat, on_, rid)
+        Return cat
+    End Function
+
+    <Fact>
+    Public Sub M07_AchievementsListShowsAllThenFiltersByDate()
+        Dim p = NewPerson("Ach " & Uid())
+        Dim cat = Achievement(p.Item2, "Old prize", #1/10/2020#)
+        Achievement(p.Item2, "New prize", #6/1/2026#, cat)
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("ContactInfo2.aspx?PID=" & p.Item1 & "&Cat=" & cat)
+        Assert.Contains("Old prize", html)
+        Assert.Contains("New prize", html)
+        html = app.PostBack(F("dtbStart", "1 Jan 2026", "dtbEnd", ""), "btnFilter")
+        Assert.Contains("New prize", html)
+        Assert.DoesNotContain("Old prize", html)
+        Assert.Contains("Old prize", app.PostBack(F("dtbStart", "", "dtbEnd", ""), "btnFilter"))
+    End Sub
+
+    <Fact>
+    Public Sub M08_MyAchievementsListsTheLoginsOwnEntriesAndSearchesText()
+        Dim u = Uid()
+        Dim cat = Achievement(1, "Marathon " & u, Today)
+        Achievement(1, "Chess " & u, Today, cat)
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("ContactInfo3.aspx?Cat=" & cat)
+        Assert.Contains("Marathon " & u, html)
+        html = app.PostBack(F("txtSearch", "Chess"), "btnFilter")
+        Assert.Contains("Chess " & u, html)
+        Assert.DoesNotContain("Marathon " & u, html)
+        Assert.Contains("Marathon " & u, app.PostBack(Nothing, "btnShowAll"))
+    End Sub
+
+    <Fact>
+    Public Sub M09_CommsHomeListsCompletedAndUpcomingMassSends()
+        Dim u = Uid()
+        For Each c In {Tuple.Create("Done " & u, #1/5/2026#, "C"), Tuple.Create("Later " & u, #1/5/2099#, "P")}
+            WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Medium, Direction, RecCount, TargetDate) VALUES (1, @p0, 'Email', 'O', 2, @p1); " &
+                         "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactDate) SELECT SCOPE_IDENTITY(), 1, @p2, @p1 UNION ALL SELECT SCOPE_IDENTITY(), 1, @p2, @p1; SELECT 1", c.Item1, c.Item2, c.Item3)
+        Next
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("CommsHome.aspx")
+        Assert.Contains("Email Done " & u & " (", html)
+        Assert.Contains("Email Later " & u & " (", html)
+        app.PostBack(Nothing, Nothing, "rlbnNewSMS")
+        Assert.Contains("SMSMessaging.aspx", app.LastUrl)
+    End Sub
+
+    ''' <summary>An .xlsx upload with the sheet "Exclude" (the name the page imports) holding ID and one column value.</summary>
+    Private Shared Function ExcludeSheet(col As String, value As String) As Byte()
+        Using wb As New ClosedXML.Excel.XLWorkbook(), ms As New MemoryStream()
+            Dim ws = wb.Worksheets.Add("Exclude")
+            ws.Cell(1, 1).Value = "ID" : ws.Cell(1, 2).Value = col : ws.Cell(2, 1).Value = "0" : ws.Cell(2, 2).SetValue(value)
+            wb.SaveAs(ms)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub M12_ExportListsTheRecipientsAndAnUploadedFileExcludesOne()
+        Dim tag = "exc" & Uid()
+        NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
+        NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
+        Dim app = New WebApp().Login()
+        Step1(app, "Email", tag)
+        Dim csv = app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExportAll")
+        Assert.Contains("anna." & tag & "@example.com", csv)
+        Assert.Contains("ben." & tag & "@example.com", csv)
+        app.Get("EmailMessaging.aspx?TemplateID=2")
+        Dim html = app.PostBackFile(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExclude", "FU", "out.xlsx", ExcludeSheet("EMAIL", "ben." & tag & "@example.com"))
+        Assert.Contains("Excluded 1 records!", html)
+        Assert.Equal({"anna." & tag & "@example.com"}, WebApp.Query("SELECT EMAIL FROM tblCtc_MiscEmail").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub M17_SmsExportListsTheMobilesAndAnUploadedFileExcludesOne()
+        Dim tag = "exs" & Uid()
+        NewPerson("Cara " & tag, Nothing, "81000011", tag)
+        NewPerson("Dan " & tag, Nothing, "82000022", tag)
+        Dim app = New WebApp().Login()
+        Step1(app, "SMS", tag)
+        Dim csv = app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExportAll")
+        Assert.Contains("81000011", csv)
+        Assert.Contains("82000022", csv)
+        app.Get("SMSMessaging.aspx?TemplateID=2")
+        Dim html = app.PostBackFile(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExclude", "FU", "out.xlsx", ExcludeSheet("Mobile", "82000022"))
+        Assert.Contains("Excluded 1 records!", html)
+        Assert.Equal({"81000011"}, WebApp.Query("SELECT Mobile FROM tblCtc_MiscSMS").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub M11_M16_RecipientListPagesForwardAndBack()
+        Dim tag = "pg" & Uid()
+        For i = 1 To 12
+            NewPerson(String.Format("P{0:00} {1}", i, tag), "p" & i & "." & tag & "@example.com", "8100" & (1000 + i), tag)
+        Next
+        For Each kind In {"Email", "SMS"}
+            Dim app = New WebApp().Login()
+            Assert.Contains("P01 " & tag, Step1(app, kind, tag))
+            Dim html = app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), Nothing, "NextPage")
+            Assert.Contains("P12 " & tag, html)
+            Assert.DoesNotContain("P01 " & tag, html)
+            Assert.Contains("P01 " & tag, app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), Nothing, "PrevPage"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub M30_WakeEmailServiceReachesTheServiceOnItsConfiguredPort()
+        Dim logFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")
+        Dim wakes = Function() Regex.Matches(File.ReadAllText(logFile), " SvcConfig1 WAKE from 127\.0\.0\.1").Count
+        Dim before = wakes()
+        Assert.Contains("""RetVal"":-1", New WebApp().Login().Json("wakeemailservice", ""))
+        Threading.Thread.Sleep(300)
+        Assert.True(wakes() > before)
+    End Sub
+
+    ''' <summary>The __doPostBack target of the command link in the grid row holding the text; "" when no row holds it.</summary>
+    Private Shared Function RowCmd(html As String, text As String, cmd As String) As String
+        Dim row = Regex.Matches(html, "<tr[^>]*>(?:(?!</tr>)[\s\S])*</tr>").Cast(Of Match)().FirstOrDefault(Function(m) m.Value.Contains(text))
+        Return If(row Is Nothing, "", Regex.Match(row.Value, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">" & cmd & "<").Groups(1).Value)
+    End Function
+
+    <Fact>
+    Public Sub M03_FollowUpRemindersAreAddedEditedDeletedAndSavedOnSend()
+        Dim p = NewPerson("Rem " & Uid(), Nothing, "91230009")
+        Dim who = NewPerson("Colleague " & Uid())
+        Dim subj = "Remind " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SingleContact.aspx?PID=" & p.Item1)
+        app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType")
+        Dim add = Function(msg As String) app.PostBack(F("ddlType", "SMS", "txtRoleID$hfld", CStr(who.Item2), "txtRoleID$txtDisplay", "Colleague", "txtReminderDate", "20 Dec 2026", "txtReminderTime", "09:00", "ddlRemindVia", "Email", "txtReminderMessage", msg), "btnNewReminder")
+        Assert.Contains("Please pick a person to add to reminder.", app.PostBack(F("ddlType", "SMS", "txtReminderDate", "20 Dec 2026"), "btnNewReminder"))
+        add("Call back")
+        Dim html = add("Drop me")
+        html = app.PostBack(F("ddlType", "SMS"), Nothing, RowCmd(html, "Drop me", "Delete"))
+        Assert.DoesNotContain("Drop me", html)
+        html = app.PostBack(F("ddlType", "SMS"), Nothing, RowCmd(html, "Call back", "Edit"))
+        Dim row = Regex.Match(RowCmd(html, "Call back", "Update"), "^dgReminders\$ctl\d+").Value
+        html = app.PostBack(F("ddlType", "SMS", row & "$txtRemindDate", "21 Dec 2026", row & "$txtRemindTime", "10:30", row & "$ddlVia", "SMS", row & "$txtReminderMsg", "Call back soon"), Nothing, RowCmd(html, "Call back", "Update"))
+        Assert.Contains("21 Dec 2026 10:30", html)
+        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello"), "btnSend")
+        Dim r = WebApp.Query("SELECT C.Medium, C.Message, C.TargetDate, CI.RoleID, C.OContactID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Subject = @p0", "Re: " & subj)
+        Assert.Equal(1, r.Rows.Count)
+        Assert.Equal({"SMS", "Call back soon", "2026-12-21 10:30", CStr(who.Item2), CStr(Sent(subj).Rows(0)("ContactID"))},
+                     {r.Rows(0)(0), r.Rows(0)(1), CDate(r.Rows(0)(2)).ToString("yyyy-MM-dd HH:mm"), CStr(r.Rows(0)(3)), CStr(r.Rows(0)(4))})
+    End Sub
+
+    <Fact>
+    Public Sub M04_PolledLockKeepsAnotherLoginsCheckoutOffTheRecord()
+        Dim app = New WebApp().Login()
+        Dim ev = Function()
+                     Dim subj = "Locked " & Uid()
+                     app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString("17 Dec 2026 10:00"))
+                     app.PostBack(F("txtSubject", subj, "dtStart", "17 Dec 2026 10:00", "dtEnd", "17 Dec 2026 11:00"), "btnSaveDetails")
+                     Dim id = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subj).Rows(0)(0))
+                     WebApp.Query("INSERT INTO tblCtcTempContact (ContactID, CheckoutID) VALUES (@p0, 999999); SELECT 1", id) ' held by another login
+                     Return id
+                 End Function
+        Dim polled = ev(), lapsed = ev()
+        app.Get("frmCtcLock.aspx?CID=" & polled)
+        Assert.Contains("has been locked by", app.Get("CalendarDetails.aspx?CID=" & polled))
+        Dim html = app.Get("CalendarDetails.aspx?CID=" & lapsed)
+        Assert.DoesNotContain("has been locked by", html)
+        Assert.Contains("RefreshLock(300000, " & lapsed & ")", html)
+        Assert.Contains("'frmCtcLock.aspx?CID=' + cid", html)
+    End Sub
+
+    <Fact>
+    Public Sub M10_AddMainHostsTheQuickAddFrameAndItsDuplicateSwitch()
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("commsMain.aspx")
+        Assert.Matches("<iframe id=""Mytest_frame"" src=""/BasicAddPerson.aspx""", html)
+        Assert.Contains("function showDuplicates(){document.getElementById('Mytest_frame').src='/BasicDuplicateCheck.aspx';}", html)
+        Assert.Contains("name=""txtLastName""", app.Get("BasicAddPerson.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub M12_UploadWithOtherColumnsIsRefusedAndExcludesNobody()
+        Dim tag = "exw" & Uid()
+        NewPerson("Eve " & tag, "eve." & tag & "@example.com", Nothing, tag)
+        Dim app = New WebApp().Login()
+        Step1(app, "Email", tag)
+        Dim html = app.PostBackFile(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnExclude", "FU", "out.xlsx", ExcludeSheet("Mail", "eve." & tag & "@example.com"))
+        Assert.Contains("Columns in the file are not in expected format: ID|EMAIL<", html)
+        Assert.DoesNotContain("Excluded", html)
+        Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtc_MiscEmail WHERE EMAIL = @p0", "eve." & tag & "@example.com").Rows(0)(0))
+    End Sub
 End Class
