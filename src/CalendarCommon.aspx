@@ -16,7 +16,7 @@
     <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
     <input type="hidden" id="hRID" runat="server" />
     <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
-    <dp:DayPilotCalendar ID="CALdisplay" runat="server"></dp:DayPilotCalendar>
+    <dp:DayPilotCalendar ID="CALdisplay" runat="server" DataStartField="TargetDate" DataEndField="EndDate" DataTextField="Subject" DataValueField="ContactID" EventClickJavaScript="window.open('CalendarCommonDetails.aspx?CID={0}','c{0}','width=700,height=500,resizable=1,scrollbars=1')"></dp:DayPilotCalendar>
 </form>
 </body>
 </html>

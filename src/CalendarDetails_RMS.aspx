@@ -76,7 +76,7 @@
     <asp:CheckBox ID="chkLockEventDate" runat="server"></asp:CheckBox>
     <ic:iDropDownList ID="ddlAttendanceType" runat="server"></ic:iDropDownList>
     <div id="divEventRep" runat="server"></div>
-    <ic:iDropDownList ID="ddlERepType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlERepType" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'EventRepeat' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:Label ID="lblStartRepeatDate" runat="server"></asp:Label>
     <input type="hidden" id="hSelected" runat="server" />
     <div id="divEventSec" runat="server"></div>

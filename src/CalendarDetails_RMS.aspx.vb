@@ -981,7 +981,7 @@ Public Class CalendarDetails_RMS
     'Month & Day = mmm d
     Private Function dteFormat(ByVal Value As String) As String
         If InStr(Value, "|dddd|") > 0 Then
-            Return Replace(Value, "|dddd|", NZStr(WeekdayName(Day(dtStart.SelectedDate), , vbSunday)))
+            Return Replace(Value, "|dddd|", NZStr(WeekdayName(Weekday(dtStart.SelectedDate), , vbSunday)))
         ElseIf InStr(Value, "|d|") > 0 Then
             Return Replace(Value, "|d|", NZStr(Day(dtStart.SelectedDate)))
         ElseIf InStr(Value, "|mmmd|") > 0 Then
@@ -999,15 +999,26 @@ Public Class CalendarDetails_RMS
     End Sub
 
     Private Sub LoadRegisteredEvent()
-
+        Dim Reg As New CtcEventRegistration With {.ContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
+        Reg.getRegisteredEvent()
+        If Reg.ValidFrom <> Nothing Then dtValidFrom.SelectedDate = Reg.ValidFrom
+        If Reg.ValidTo <> Nothing Then dtValidUntil.SelectedDate = Reg.ValidTo
     End Sub
     Private Sub RegisterEvent(ByVal ContactID As Integer)
-
+        Dim Reg As New CtcEventRegistration With {.ContactID = ContactID, .ValidFrom = dtValidFrom.SelectedDate.GetValueOrDefault(), .ValidTo = dtValidUntil.SelectedDate.GetValueOrDefault()}
+        If dtValidFrom.IsEmpty AndAlso dtValidUntil.IsEmpty Then Reg.DeleteRegisterEvent() Else Reg.setRegisterEvent()
     End Sub
     Private Sub LoadEventRepeat()
+        Dim Rep As New CtcEventRepeat With {.RepeatContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
+        Rep.getEventRepeats()
+        ddlERepType.Populate()
+        For Each li As ListItem In ddlERepType.Items : li.Text = dteFormat(li.Text) : Next
+        ddlERepType.SelectedValue = Rep.RepeatType
+        lblStartRepeatDate.Text = Format(dtStart.SelectedDate, "d MMM yyyy")
     End Sub
     Private Sub RepeatEvent(ByVal ContactID As Integer)
-
+        Dim Rep As New CtcEventRepeat With {.RepeatContactID = ContactID, .RepeatType = NZInt(ddlERepType.SelectedValue, 0)}
+        Rep.SetRepeatEvent()
     End Sub
 #End Region
 

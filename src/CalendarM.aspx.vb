@@ -236,6 +236,9 @@ L1:
 
         iRoleID = IIf(ictcPersonPicker.RoleID > 0, ictcPersonPicker.RoleID, draraVel.GetCurrentRoleID(draraVelPickerTextBox.PickerType.PickOrganisation))
         If InStr(ddlTaskFilter.SelectedValue, "-") <> 1 Then
+            CtcComms.GetTaskList2(StartDate, EndDate, iRoleID, ddlTaskFilter.SelectedValue, Nothing, Nothing, dt)
+        Else
+            CtcComms.GetTaskList2(StartDate, EndDate, iRoleID, Nothing, Mid(ddlTaskFilter.SelectedValue, 2), Nothing, dt)
         End If
 
         If Not dt Is Nothing Then

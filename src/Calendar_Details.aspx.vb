@@ -836,7 +836,7 @@ Partial Public Class CalendarDetails
 #Region " Format the date for event repeat Subject "
     Private Function dteFormat(ByVal Value As String) As String
         If InStr(Value, "|dddd|") > 0 Then
-            Return Replace(Value, "|dddd|", NZStr(WeekdayName(Weekday(dtStart.SelectedDate))))
+            Return Replace(Value, "|dddd|", NZStr(WeekdayName(Weekday(dtStart.SelectedDate), False, FirstDayOfWeek.Sunday)))
         ElseIf InStr(Value, "|d|") > 0 Then
             Return Replace(Value, "|d|", NZStr(Day(dtStart.SelectedDate)))
         ElseIf InStr(Value, "|mmmd|") > 0 Then
@@ -857,15 +857,29 @@ Partial Public Class CalendarDetails
 #Region " Event Registration "
     Private Sub LoadRegisteredEvent()
         'Activities to perform on page load
+        Dim Reg As New CtcEventRegistration With {.ContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
+        Reg.getRegisteredEvent()
+        If Reg.ValidFrom <> Nothing Then dtValidFrom.SelectedDate = Reg.ValidFrom
+        If Reg.ValidTo <> Nothing Then dtValidUntil.SelectedDate = Reg.ValidTo
     End Sub
     Private Sub RegisterEvent(ByVal ContactID As Integer)
         ' Activities to perform on save
+        Dim Reg As New CtcEventRegistration With {.ContactID = ContactID, .ValidFrom = dtValidFrom.SelectedDate.GetValueOrDefault(), .ValidTo = dtValidUntil.SelectedDate.GetValueOrDefault()}
+        If dtValidFrom.IsEmpty AndAlso dtValidUntil.IsEmpty Then Reg.DeleteRegisterEvent() Else Reg.setRegisterEvent()
     End Sub
 #End Region
 
     Private Sub LoadEventRepeat()
+        Dim Rep As New CtcEventRepeat With {.RepeatContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
+        Rep.getEventRepeats()
+        ddlERepType.Populate()
+        For Each li As ListItem In ddlERepType.Items : li.Text = dteFormat(li.Text) : Next
+        ddlERepType.SelectedValue = Rep.RepeatType
+        lblStartRepeatDate.Text = Format(dtStart.SelectedDate, "d MMM yyyy")
     End Sub
     Private Sub RepeatEvent(ByVal ContactID As Integer)
+        Dim Rep As New CtcEventRepeat With {.RepeatContactID = ContactID, .RepeatType = NZInt(ddlERepType.SelectedValue, 0)}
+        Rep.SetRepeatEvent()
     End Sub
 
     'Function to dtermine wether to hyperlink, virtual directory/attendance status count.

@@ -63,11 +63,23 @@ Namespace BizCubeMain
                     Return False
                 End If
                 Dim job As Specialized.NameValueCollection = HttpUtility.ParseQueryString(stored)
-                Dim req As HttpWebRequest = CType(WebRequest.Create(job("url")), HttpWebRequest)
-                req.Timeout = 60000
-                Using resp As WebResponse = req.GetResponse(), rd As New StreamReader(resp.GetResponseStream(), Text.Encoding.UTF8)
-                    html = rd.ReadToEnd()
-                End Using
+                Dim url As New Uri(job("url"))
+                Dim ctx As HttpContext = HttpContext.Current
+                If ctx IsNot Nothing AndAlso url.IsLoopback AndAlso url.Port = ctx.Request.Url.Port Then
+                    ' A page of this program is rendered here, as the signed-in user who asked for the print (the print pages
+                    ' read the login; a second request in the same session would wait on this one); nginx serves every folder's
+                    ' pages from the one web root, so the page is the address's last segment.
+                    Using sw As New StringWriter()
+                        ctx.Server.Execute("~/" & url.Segments(url.Segments.Length - 1) & url.Query, sw, False)
+                        html = sw.ToString()
+                    End Using
+                Else
+                    Dim req As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
+                    req.Timeout = 60000
+                    Using resp As WebResponse = req.GetResponse(), rd As New StreamReader(resp.GetResponseStream(), Text.Encoding.UTF8)
+                        html = rd.ReadToEnd()
+                    End Using
+                End If
 
                 Dim css As String = "<style type=""text/css"">@page { size: " & If(job("orient") = CStr(CInt(PrtOrientation.Portriat)), "portrait", "landscape") & "; }" &
                                     " body { zoom: " & modData.NZInt(job("zoom"), 100) & "%; }" &
