@@ -37,33 +37,33 @@
     <asp:RequiredFieldValidator ID="rfvKBURL" runat="server" ControlToValidate="txtKBURL" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:RequiredFieldValidator ID="rfvReportURL" runat="server" ControlToValidate="txtReportURL" Display="Dynamic"></asp:RequiredFieldValidator>
     <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
-    <asp:RadioButton ID="rbnExURL" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnExURL" runat="server" GroupName="grpURL"></asp:RadioButton>
     <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
-    <asp:RadioButton ID="rbnKBURL" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnKBURL" runat="server" GroupName="grpURL" Checked="true"></asp:RadioButton>
     <asp:TextBox ID="txtKBURL" runat="server"></asp:TextBox>
     <kb:RichTextAttachFile ID="rtaEdit" runat="server"></kb:RichTextAttachFile>
-    <asp:RadioButton ID="rbnReportURL" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnReportURL" runat="server" GroupName="grpURL"></asp:RadioButton>
     <asp:TextBox ID="txtReportURL" runat="server"></asp:TextBox>
     <asp:DropDownList ID="ddlReport" runat="server"></asp:DropDownList>
     <div id="frmPreview" runat="server"></div>
     <asp:TextBox ID="txtMsg" runat="server"></asp:TextBox>
     <asp:Panel ID="pnSchedule" runat="server"></asp:Panel>
-    <asp:RadioButton ID="rbnMS" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnMS" runat="server" GroupName="grpWhen" Checked="true"></asp:RadioButton>
     <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtTargetTime" runat="server" xDateTextBoxID="txtTargetDate"></pdp:TimeOfDayTextBox>
-    <asp:RadioButton ID="rbnEV" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnEV" runat="server" GroupName="grpWhen"></asp:RadioButton>
     <pdp:DateTextBox ID="txtDateFrom" runat="server"></pdp:DateTextBox>
-    <pdp:TimeOfDayTextBox ID="txtTimeFrom" runat="server"></pdp:TimeOfDayTextBox>
+    <pdp:TimeOfDayTextBox ID="txtTimeFrom" runat="server" xDateTextBoxID="txtDateFrom"></pdp:TimeOfDayTextBox>
     <pdp:DateTextBox ID="txtDateTo" runat="server"></pdp:DateTextBox>
-    <pdp:TimeOfDayTextBox ID="txtTimeTo" runat="server"></pdp:TimeOfDayTextBox>
+    <pdp:TimeOfDayTextBox ID="txtTimeTo" runat="server" xDateTextBoxID="txtDateTo"></pdp:TimeOfDayTextBox>
     <ic:iDropDownList ID="ddlERepType" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Frequency' ORDER BY DispOrder"></ic:iDropDownList>
-    <asp:RadioButton ID="rbnFSD" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnFSD" runat="server" GroupName="grpSpecial"></asp:RadioButton>
     <asp:Label ID="lblFSD" runat="server"></asp:Label>
-    <asp:RadioButton ID="rbnFED" runat="server"></asp:RadioButton>
+    <asp:RadioButton ID="rbnFED" runat="server" GroupName="grpSpecial"></asp:RadioButton>
     <ic:iDropDownList ID="ddlSpecialDates" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'SpecialDateEvents' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:TextBox ID="txtDateMod" runat="server"></asp:TextBox>
-    <asp:DropDownList ID="ddlDateMod" runat="server"></asp:DropDownList>
-    <asp:DropDownList ID="ddlBeforeAfter" runat="server"></asp:DropDownList>
+    <asp:DropDownList ID="ddlDateMod" runat="server"><asp:ListItem Value="1">Minutes</asp:ListItem><asp:ListItem Value="60">Hours</asp:ListItem><asp:ListItem Value="1440">Days</asp:ListItem><asp:ListItem Value="10080">Weeks</asp:ListItem></asp:DropDownList>
+    <asp:DropDownList ID="ddlBeforeAfter" runat="server"><asp:ListItem Value="-1">Before</asp:ListItem><asp:ListItem Value="1">After</asp:ListItem></asp:DropDownList>
     <asp:CustomValidator ID="cvDateMod" runat="server"></asp:CustomValidator>
     <ic:SingleClickConfirmationButton ID="btnSend" runat="server"></ic:SingleClickConfirmationButton>
     <input type="button" id="Test" runat="server" />
@@ -75,6 +75,11 @@
     <input type="hidden" id="hUnseen" runat="server" />
     <input type="hidden" id="hType" runat="server" />
     <asp:Literal ID="litPKey" runat="server"></asp:Literal>
+    <script type="text/javascript">/* called by the page's own scripts (btnSend, rbnMS/rbnEV, rbnFSD) */
+        function CheckSend() { return true; }
+        function MSorEV(w) { }
+        function SDorED() { }
+        function ResetToMe(r) { }</script>
 </form>
 </body>
 </html>

@@ -5,9 +5,9 @@
 <head runat="server"><title>Task_AddReminders</title></head>
 <body>
 <form id="Form1" runat="server">
-    <ic:iDropDownList ID="iddlRecipient" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlRecipient" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'RemindWho' ORDER BY DispOrder"></ic:iDropDownList>
     <telerik:RadDateTimePicker ID="dtRemindDate" runat="server"></telerik:RadDateTimePicker>
-    <ic:iDropDownList ID="iddlMethod" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlMethod" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'MassSend' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:TextBox ID="txtReminderMsg" runat="server"></asp:TextBox>
     <asp:Button ID="btnAddRemind" runat="server"></asp:Button>
     <asp:Button ID="btnCancel" runat="server"></asp:Button>

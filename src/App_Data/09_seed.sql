@@ -63,6 +63,8 @@ INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'RemindUnits', N'Hours', N'60', 2)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'RemindUnits', N'Days', N'1440', 3)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'RemindUnits', N'Weeks', N'10080', 4)
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'RemindWho', N'Me', N'Me', 1)
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'RemindWho', N'All', N'All attendees', 2)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'CtcAttView', N'4', N'*', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'SpecialDateEvents', N'tblCtcPersons|Birthday', N'Birthday', 1)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'SpecialDateEvents', N'tblCtcRoleData|Date Joined', N'Date Joined (anniversary)', 2)
