@@ -985,7 +985,7 @@ Public Class CalendarDetails_RMS
         ElseIf InStr(Value, "|d|") > 0 Then
             Return Replace(Value, "|d|", NZStr(Day(dtStart.SelectedDate)))
         ElseIf InStr(Value, "|mmmd|") > 0 Then
-            Return Replace(Value, "|mmmd|", NZStr(Format(dtStart.SelectedDate, "mmm d")))
+            Return Replace(Value, "|mmmd|", NZStr(Format(dtStart.SelectedDate, "MMM d")))
         Else
             Return Value
         End If

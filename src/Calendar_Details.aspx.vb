@@ -836,7 +836,7 @@ Partial Public Class CalendarDetails
 #Region " Format the date for event repeat Subject "
     Private Function dteFormat(ByVal Value As String) As String
         If InStr(Value, "|dddd|") > 0 Then
-            Return Replace(Value, "|dddd|", NZStr(WeekdayName(Weekday(dtStart.SelectedDate), False, FirstDayOfWeek.Sunday)))
+            Return Replace(Value, "|dddd|", NZStr(WeekdayName(Weekday(dtStart.SelectedDate), , vbSunday)))
         ElseIf InStr(Value, "|d|") > 0 Then
             Return Replace(Value, "|d|", NZStr(Day(dtStart.SelectedDate)))
         ElseIf InStr(Value, "|mmmd|") > 0 Then

@@ -139,14 +139,231 @@ Public Class CalendarTests
         Assert.Contains(name, html)
         app.PostBack(New Dictionary(Of String, String) From {{"chkPost", "on"}, {"chkPending", "on"}}, "btnExportPost")
         Assert.Equal("Processed", WebApp.Query("SELECT Status FROM tblCtc_MiscBirthdayGreetings WHERE EntityID=@p0", pid).Rows(0)(0))
+        app.Get("BirthdayGreetings.aspx")
+        Dim xlsx = app.PostBack(Nothing, "btnExportAll")
+        Assert.StartsWith("PK", xlsx)
+        Assert.Contains("xl/worksheets/sheet1.xml", xlsx)
     End Sub
     <Fact>
     Public Sub K30_K31_SchedulerOpensForEmailAndTestSendLandsAsMail()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Sched test")
         Assert.Contains("Test Send Email", app.Get("EventScheduler.aspx?MS=Email"))
-        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"rtaEdit$txt", "Hello"}, {"txtTestRecipient", "cal-test@example.com"}, {"txtReplyAdd", "me@example.com"}}, "btnTest")
+        Dim f = SchedFields(subj)
+        f("txtTestRecipient") = "cal-test@example.com"
+        app.PostBack(f, "rtaEdit$btnSave")
+        Dim html = app.PostBack(f, "btnTest")
         Assert.Contains("is being sent successfully to cal-test@example.com", html)
-        Assert.Contains(IO.Directory.GetFiles("/tmp/draraVel/mail", "*.eml"), Function(f) IO.File.ReadAllText(f).Contains(subj))
+        Dim mail = IO.Directory.GetFiles("/tmp/draraVel/mail", "*.eml").Select(Function(x) IO.File.ReadAllText(x)).Single(Function(t) t.Contains(subj))
+        Assert.Contains("Hello " & subj.Substring(subj.Length - 8), Text.Encoding.UTF8.GetString(Convert.FromBase64String(mail.Substring(mail.IndexOf(vbCrLf & vbCrLf) + 4).Trim())))
+    End Sub
+
+    ''' <summary>The scheduler's fields as a browser posts them: the checked radio of each group, a message body.</summary>
+    Private Shared Function SchedFields(subject As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"grpWhen", "rbnMS"}, {"grpSpecial", "rbnFSD"}, {"grpURL", "rbnKBURL"}, {"txtSubject", subject},
+            {"rtaEdit$txt", "Hello " & subject.Substring(subject.Length - 8)}, {"txtReplyAdd", "me@example.com"}, {"ddlTagNames", "Contact Admin"}}
+    End Function
+
+    Private Shared Function RoleOf(cid As Integer) As Integer
+        Return CInt(WebApp.Query("SELECT MIN(RoleID) FROM tblCtcContactInfo WHERE ContactID=@p0", cid).Rows(0)(0))
+    End Function
+
+    Private Shared Function NewRole(name As String) As Integer
+        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName) VALUES (@p0); SELECT SCOPE_IDENTITY()", name).Rows(0)(0))
+        Return CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID) VALUES (@p0); SELECT SCOPE_IDENTITY()", pid).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub K01_DayGridOfASharedCalendarShowsTheDaysEventLinkedToTheCommonEditor()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Day grid")
+        Dim cid = NewEvent(app, subj)
+        Dim html = app.Get("CalendarCommon.aspx?RID=" & RoleOf(cid) & "&Date=" & Uri.EscapeDataString(Day))
+        Assert.Contains("10:00-11:00 " & subj, html)
+        Assert.Contains("CalendarCommonDetails.aspx?CID=" & cid, html)
+        Assert.DoesNotContain(subj, app.Get("CalendarCommon.aspx?RID=" & RoleOf(cid) & "&Date=" & Uri.EscapeDataString("17 Dec 2026")))
+    End Sub
+
+    <Fact>
+    Public Sub K06_CommonDetailsAddsTheEventToTheSharedCalendarsRole()
+        Dim rid = NewRole(Uniq("Room"))
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Room booking")
+        app.Get("CalendarCommonDetails.aspx?RID=" & rid & "&Date=" & Uri.EscapeDataString(Day & " 14:00"))
+        Assert.Contains("__doPostBack('ReloadSchd'", app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 14:00"}, {"dtEnd", Day & " 15:00"}}, "btnSaveDetails"))
+        Assert.Contains(subj, app.Get("CalendarCommonW.aspx?RID=" & rid & "&Date=" & Uri.EscapeDataString(Day)))
+    End Sub
+
+    <Fact>
+    Public Sub K32_K33_RegistrationWindowAndRepeatTypeAreStoredAndShownAgain()
+        Dim app = New WebApp().Login()
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
+        Assert.Contains(">Weekly on Wednesday<", app.LastHtml)
+        Dim subj = Uniq("Course")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}, {"dtValidFrom", "1 Dec 2026 00:00"}, {"dtValidUntil", "14 Dec 2026 00:00"}, {"ddlERepType", "2"}}, "btnSaveDetails")
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Assert.Equal(New DateTime(2026, 12, 14), CDate(WebApp.Query("SELECT ValidTo FROM tblCtcEventReg WHERE ContactID=@p0", cid).Rows(0)(0)))
+        Assert.Equal("2", WebApp.Query("SELECT RepeatType FROM tblCtcContactRepeats WHERE RepeatContactID=@p0", cid).Rows(0)(0).ToString())
+        Dim html = app.Get("CalendarDetails.aspx?CID=" & cid)
+        Assert.Contains("value=""1 Dec 2026 00:00"" name=""dtValidFrom""", html)
+        Assert.Contains("selected=""selected"" value=""2""", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"dtValidFrom", "20 Dec 2026 00:00"}}, "btnSaveDetails")
+        Assert.Contains("The valid from date needs to be earlier than the valid until date", html)
+    End Sub
+
+    <Fact>
+    Public Sub K10_MonthTaskListShowsTheTasksOfTheChosenStatus()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Month task")
+        NewTask(app, subj)
+        app.Get("CalendarM.aspx?Date=" & Uri.EscapeDataString(Day))
+        Assert.Contains(subj, app.PostBack(New Dictionary(Of String, String) From {{"ddlTaskFilter", "-X"}}, Nothing, "ddlTaskFilter"))
+        Assert.DoesNotContain(subj, app.PostBack(New Dictionary(Of String, String) From {{"ddlTaskFilter", "C"}}, Nothing, "ddlTaskFilter"))
+    End Sub
+
+    <Fact>
+    Public Sub K03_K05_K07_K09_K11_K15_PrintSendsTheSchedulePageWithTheEvents()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Printed")
+        Dim q = "?RID=" & RoleOf(NewEvent(app, subj)) & "&Date=" & Uri.EscapeDataString(Day)
+        For Each page In {"CalendarCommonM.aspx" & q, "CalendarCommonMSun.aspx" & q, "CalendarCommonW.aspx" & q, "CalendarCommonWSun.aspx" & q, "CalendarM.aspx" & q, "CalendarW.aspx" & q}
+            app.Get(page)
+            Dim html = app.PostBack(Nothing, Nothing, "rlbPrint")
+            Assert.Contains("window.print()", html)
+            Assert.Contains("Administrator's Schedule For", html)
+            Assert.Contains(subj, html)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub K19_K22_AttendeeAndReminderAreAddedToTheEvent()
+        Dim bob = NewRole(Uniq("Bob"))
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Planning")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
+        Dim editor = app.PostBack(New Dictionary(Of String, String) From {{"txtNewRecipient$actb", "Bob"}, {"txtNewRecipient$actb$hfld", bob.ToString()}}, Nothing, "txtNewRecipient$actb")
+        Dim editorUrl = app.LastUrl
+        Dim popup As New WebApp With {.Cookies = app.Cookies}
+        popup.Get("Calendar_AddReminders.aspx?TCID=" & WebApp.Query("SELECT MAX(TempCID) FROM tblCtcTempContactInfo").Rows(0)(0).ToString())
+        Dim f As New Dictionary(Of String, String) From {{"txtTimeMeasure", "2"}, {"iddUnits", "60"}, {"iddlMethod", "Email"}, {"iddlRecipient", "All"}, {"txtReminderMsg", "slides"}, {"hDate", "1 Dec 2026 10:00"}}
+        Assert.Contains("Sorry, reminders cannot be in the past", popup.PostBack(f, "btnAddRemind"))
+        f("hDate") = Day & " 10:00"
+        Assert.Contains("ReloadReminders", popup.PostBack(f, "btnAddRemind"))
+        app.LastHtml = editor : app.LastUrl = editorUrl
+        app.PostBack(Nothing, Nothing, "ReloadReminders")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}}, "btnSaveDetails")
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Assert.Equal(2, WebApp.Query("SELECT RoleID FROM tblCtcContactInfo WHERE ContactID=@p0", cid).Rows.Count)
+        Dim r = WebApp.Query("SELECT Misc, TargetDate FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
+        Assert.Equal("All|120", r("Misc"))
+        Assert.Equal(New DateTime(2026, 12, 16, 8, 0, 0), CDate(r("TargetDate")))
+    End Sub
+
+    <Fact>
+    Public Sub K25_K26_TaskReminderNeedsAMessageAndIsStoredAtItsTime()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Chase invoice")
+        Dim editor = app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day))
+        Dim editorUrl = app.LastUrl
+        Dim popup As New WebApp With {.Cookies = app.Cookies}
+        popup.Get("Task_AddReminders.aspx?TCID=" & WebApp.Query("SELECT MAX(TempCID) FROM tblCtcTempContact").Rows(0)(0).ToString())
+        Dim f As New Dictionary(Of String, String) From {{"dtRemindDate", Day & " 09:00"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Me"}, {"txtReminderMsg", ""}}
+        Assert.Contains("Sorry, please enter your reminder message", popup.PostBack(f, "btnAddRemind"))
+        f("txtReminderMsg") = "call them"
+        Assert.Contains("ReloadReminders", popup.PostBack(f, "btnAddRemind"))
+        app.LastHtml = editor : app.LastUrl = editorUrl
+        app.PostBack(Nothing, Nothing, "ReloadReminders")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"hfldDueDateFlag", "1"}, {"dtDueDate", Day & " 17:00"}, {"iddlStatus", "P"}}, "btnSaveDetails")
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Dim r = WebApp.Query("SELECT Medium, Misc, TargetDate, Message FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
+        Assert.Equal("Email", r("Medium"))
+        Assert.Equal("Me", r("Misc"))
+        Assert.Equal(New DateTime(2026, 12, 16, 9, 0, 0), CDate(r("TargetDate")))
+    End Sub
+
+    <Fact>
+    Public Sub K30_OneOffMassEmailIsQueuedForTheTagGroupAtItsTime()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Newsletter")
+        app.Get("EventScheduler.aspx?MS=Email")
+        Dim f = SchedFields(subj)
+        f("txtTargetDate") = "20 Dec 2026" : f("txtTargetTime") = "09:00"
+        app.PostBack(f, "rtaEdit$btnSave")
+        Assert.Contains("Your request is being processed", app.PostBack(f, "btnSend"))
+        Dim r = WebApp.Query("SELECT Medium, OStatus, TargetDate, RoleTag FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
+        Assert.Equal("Email", r("Medium"))
+        Assert.Equal("P", r("OStatus"))
+        Assert.Equal("Contact Admin", r("RoleTag"))
+        Assert.Equal(New DateTime(2026, 12, 20, 9, 0, 0), CDate(r("TargetDate")))
+    End Sub
+
+    <Fact>
+    Public Sub K28_K29_K30_RecurringMessageIsListedAndCancelled()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Monthly note")
+        app.Get("EventScheduler.aspx?MS=Email")
+        Dim f = SchedFields(subj)
+        f("grpWhen") = "rbnEV" : f("ddlERepType") = "M" : f("txtDateFrom") = "" : f("txtTimeFrom") = "09:00"
+        app.PostBack(f, "rtaEdit$btnSave")
+        Assert.Contains("Valid From date is required", app.PostBack(f, "btnSend"))
+        f("txtDateFrom") = Today.ToString("d MMM yyyy")
+        Assert.Contains("Recurring Message Listing", app.PostBack(f, "btnSend"))
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Assert.Equal("M", WebApp.Query("SELECT RepeatType FROM tblCtcSpecialDates WHERE ContactID=@p0", cid).Rows(0)(0))
+        Dim html = app.Get("EventListing.aspx")
+        Assert.Contains(subj, html)
+        Dim row = html.Substring(html.IndexOf(subj))
+        Dim target = Regex.Match(row, "__doPostBack\(&#39;(dgEventsStatus[^&]*)&#39;").Groups(1).Value
+        Assert.Contains("Message cancelled successfully.", app.PostBack(Nothing, Nothing, target))
+        Assert.Equal("X", WebApp.Query("SELECT OStatus FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)(0))
+    End Sub
+
+    ''' <summary>Calls a web method of CtcMain.asmx over SOAP 1.1 in the signed-in session; returns the response envelope.</summary>
+    Private Shared Function Soap(app As WebApp, method As String, body As String) As String
+        Const Ns As String = "http://www.vendor.example/Calendar/CtcMain"
+        Dim req = CType(Net.WebRequest.Create(WebApp.BaseUrl & "draraVel/Calendar/CtcMain.asmx"), Net.HttpWebRequest)
+        req.Method = "POST" : req.CookieContainer = app.Cookies : req.ContentType = "text/xml; charset=utf-8"
+        req.Headers("SOAPAction") = """" & Ns & "/" & method & """"
+        Dim bytes = Text.Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><" & method & " xmlns=""" & Ns & """>" & body & "</" & method & "></soap:Body></soap:Envelope>")
+        Using s = req.GetRequestStream() : s.Write(bytes, 0, bytes.Length) : End Using
+        Using resp = req.GetResponse(), r As New IO.StreamReader(resp.GetResponseStream())
+            Return r.ReadToEnd()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub K34_K35_K36_SyncServiceGivesCategoriesTakesAnEventAndReturnsIt()
+        Dim app = New WebApp().Login()
+        Assert.Contains("<Category>Meeting</Category>", Soap(app, "GetMasterCategories", ""))
+        Dim subj = Uniq("From phone")
+        Dim ds As New Data.DataSet()
+        Dim t = ds.Tables.Add("Table1")
+        For Each c In {"Action", "RowID", "Subject", "Message"} : t.Columns.Add(c) : Next
+        t.Columns.Add("StartDate", GetType(DateTime)) : t.Columns.Add("EndDate", GetType(DateTime))
+        t.Rows.Add("U", "0|56", subj, "synced", New DateTime(2026, 12, 18, 9, 0, 0), New DateTime(2026, 12, 18, 10, 0, 0))
+        ds.AcceptChanges()
+        Dim schema As New IO.StringWriter(), rows As New IO.StringWriter()
+        ds.WriteXmlSchema(schema) : ds.WriteXml(rows, Data.XmlWriteMode.DiffGram)
+        Dim dsXml = Regex.Replace(schema.ToString() & rows.ToString(), "<\?xml[^>]*\?>", "").Replace("<NewDataSet>", "<NewDataSet xmlns="""">")
+        Dim result = Soap(app, "UpdateMyEventList", "<DSUpdates>" & dsXml & "</DSUpdates><SetServerModifiedDate>2026-12-15T00:00:00</SetServerModifiedDate>")
+        Assert.Contains("<Action>U</Action>", result)
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Assert.Contains("<ContactID>" & cid & "</ContactID>", result)
+        Dim pulled = Soap(app, "GetMyEventListModified", "<FromDate>2026-12-18T00:00:00</FromDate><ModifiedDate>2000-01-01T00:00:00</ModifiedDate><OStatus>P</OStatus><ExcludeOStatus></ExcludeOStatus>")
+        Assert.Contains("<Subject>" & subj & "</Subject>", pulled)
+    End Sub
+
+    <Fact>
+    Public Sub K20_K21_RmsEventPacksItsThreeFieldsAndIsCancelled()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("RMS visit")
+        app.Get("CalendarDetails_RMS.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
+        Assert.Contains(">Yearly on Dec 16<", app.LastHtml)
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}, {"txtRemarks", "rem"}, {"txtDescription", "desc"}, {"txtTransCnt", "3"}}, "btnSaveDetails")
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Assert.Equal("rem•desc•3", WebApp.Query("SELECT Message FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)(0))
+        app.Get("CalendarDetails_RMS.aspx?CID=" & cid)
+        app.PostBack(Nothing, "btnDeleteEvent")
+        Assert.Equal("X", WebApp.Query("SELECT OStatus FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)(0))
     End Sub
 End Class
