@@ -6,7 +6,7 @@
 <%@ Register TagPrefix="pj" Namespace="iProject" Assembly="iProject" %>
 <%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
 <html>
-<head runat="server"><title>CalendarDetails_RMS</title></head>
+<head runat="server"><title>CalendarDetails_RMS</title><script type="text/javascript" src="CtcDetails.js"></script></head>
 <body>
 <form id="Form1" runat="server">
     <asp:Literal ID="litCatURLS" runat="server"></asp:Literal>
@@ -30,7 +30,7 @@
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtDescription" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtTransCnt" runat="server"></asp:TextBox>
-    <ic:iDropDownList ID="iddlCategory" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlCategory" runat="server" onchange="LoadCatMod(this);"></ic:iDropDownList>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
     <asp:TextBox ID="txtRecipient" runat="server"></asp:TextBox>
     <input type="hidden" id="hRecipients" runat="server" />

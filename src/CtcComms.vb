@@ -1515,9 +1515,9 @@ Public Module CtcComms
         If IncProtocolPortNumMachineAddr Then
           GetAbsPath = .Url.Scheme & System.Uri.SchemeDelimiter & .Url.Host
           If .Url.Scheme = "https" And .Url.Port <> 443 Then
-            GetAbsPath &= ":443"
+            GetAbsPath &= ":" & .Url.Port
           ElseIf .Url.Scheme = "http" And .Url.Port <> 80 Then
-            GetAbsPath &= ":80"
+            GetAbsPath &= ":" & .Url.Port
           End If
         End If
         If IncAppName Then GetAbsPath &= .ApplicationPath

@@ -6,7 +6,7 @@
 <%@ Register TagPrefix="pj" Namespace="iProject" Assembly="iProject" %>
 <%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
 <html>
-<head runat="server"><title>TaskDetails</title></head>
+<head runat="server"><title>TaskDetails</title><script type="text/javascript" src="CtcDetails.js"></script></head>
 <body>
 <form id="Form1" runat="server">
     <asp:Label ID="lblErrorMsg" runat="server"></asp:Label>
@@ -37,7 +37,7 @@
     <asp:Label ID="lblDueDate" runat="server"></asp:Label>
     <asp:Label ID="lblStartDate" runat="server"></asp:Label>
     <asp:Label ID="lblEndDate" runat="server"></asp:Label>
-    <ic:iDropDownList ID="iddlCategory" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlCategory" runat="server" onchange="LoadCatMod(this);"></ic:iDropDownList>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
     <asp:TextBox ID="txtRecipient" runat="server"></asp:TextBox>
     <input type="hidden" id="hRecipients" runat="server" />

@@ -260,6 +260,21 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
+    Public Sub K19_CategoryModulePageIsOpenedAndTheEditComesBackWithIt()
+        Dim cat = Uniq("Course")
+        Dim catId = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES (N'E', @p0, @p0, N'CalendarDetails.aspx', 9); SELECT SCOPE_IDENTITY()", cat).Rows(0)(0))
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("With module")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
+        Dim f As New Dictionary(Of String, String) From {{"txtSubject", subj}, {"iddlCategory", catId.ToString()}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}}
+        Assert.Contains("value=""" & subj & """ name=""txtSubject""", app.PostBack(f, Nothing, "LoadCatMod"))
+        Assert.StartsWith(WebApp.BaseUrl & "CalendarDetails.aspx?Date=", app.LastUrl)
+        Assert.Contains("&TCID=", app.LastUrl)
+        app.PostBack(f, "btnSaveDetails")
+        Assert.Equal(catId.ToString(), WebApp.Query("SELECT Category FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0).ToString())
+    End Sub
+
+    <Fact>
     Public Sub K25_K26_TaskReminderNeedsAMessageAndIsStoredAtItsTime()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Chase invoice")
