@@ -856,6 +856,10 @@ Partial Public Class CalendarDetails
 
 #Region " Event Registration "
     Private Sub LoadRegisteredEvent()
+        Dim Att As New CtcAttendanceSetup With {.ContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
+        Att.getRegisteredAttendanceEvent()
+        chkShowAsAttendanceAgenda.Checked = Att.ShowAsEventAttendance : chkLockEventDate.Checked = Att.AttendanceEventDateLock
+        If ddlAttendanceType.Items.FindByValue(NZStr(Att.AttendanceType, "")) IsNot Nothing Then ddlAttendanceType.SelectedValue = Att.AttendanceType
         'Activities to perform on page load
         Dim Reg As New CtcEventRegistration With {.ContactID = NZInt(ViewState("CID"), NZInt(Request.QueryString("CID"), 0))}
         Reg.getRegisteredEvent()
@@ -863,6 +867,8 @@ Partial Public Class CalendarDetails
         If Reg.ValidTo <> Nothing Then dtValidUntil.SelectedDate = Reg.ValidTo
     End Sub
     Private Sub RegisterEvent(ByVal ContactID As Integer)
+        Dim Att As New CtcAttendanceSetup With {.ContactID = ContactID, .ShowAsEventAttendance = chkShowAsAttendanceAgenda.Checked, .AttendanceEventDateLock = chkLockEventDate.Checked, .AttendanceType = ddlAttendanceType.SelectedValue}
+        Att.setAttendanceEvent()
         ' Activities to perform on save
         Dim Reg As New CtcEventRegistration With {.ContactID = ContactID, .ValidFrom = dtValidFrom.SelectedDate.GetValueOrDefault(), .ValidTo = dtValidUntil.SelectedDate.GetValueOrDefault()}
         If dtValidFrom.IsEmpty AndAlso dtValidUntil.IsEmpty Then Reg.DeleteRegisterEvent() Else Reg.setRegisterEvent()
