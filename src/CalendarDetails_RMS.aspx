@@ -6,7 +6,9 @@
 <%@ Register TagPrefix="pj" Namespace="iProject" Assembly="iProject" %>
 <%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
 <html>
-<head runat="server"><title>CalendarDetails_RMS</title><script type="text/javascript" src="CtcDetails.js"></script></head>
+<head runat="server"><title>CalendarDetails_RMS</title><script type="text/javascript" src="CtcDetails.js"></script>
+<script>function RefreshLock(ms, cid) { setInterval(function () { var x = new XMLHttpRequest(); x.open('GET', 'frmCtcLock.aspx?CID=' + cid); x.send(); }, ms / 2); }</script>
+</head>
 <body>
 <form id="Form1" runat="server">
     <asp:Literal ID="litCatURLS" runat="server"></asp:Literal>
