@@ -6,7 +6,7 @@
 <%@ Register TagPrefix="pj" Namespace="iProject" Assembly="iProject" %>
 <%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
 <html>
-<head runat="server"><title>CalendarDetails</title>
+<head runat="server"><title>CalendarDetails</title><script type="text/javascript" src="CtcDetails.js"></script>
 <script>function RefreshLock(ms, cid) { setInterval(function () { var x = new XMLHttpRequest(); x.open('GET', 'frmCtcLock.aspx?CID=' + cid); x.send(); }, ms / 2); }</script>
 </head>
 <body>
@@ -30,7 +30,7 @@
     <asp:LinkButton ID="lnkAllDay" runat="server"></asp:LinkButton>
     <telerik:RadDateTimePicker ID="dtEnd" runat="server"></telerik:RadDateTimePicker>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
-    <ic:iDropDownList ID="iddlCategory" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlCategory" runat="server" onchange="LoadCatMod(this);"></ic:iDropDownList>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
     <asp:TextBox ID="txtRecipient" runat="server"></asp:TextBox>
     <input type="hidden" id="hRecipients" runat="server" />
@@ -76,7 +76,7 @@
     <asp:CheckBox ID="chkLockEventDate" runat="server"></asp:CheckBox>
     <ic:iDropDownList ID="ddlAttendanceType" runat="server"></ic:iDropDownList>
     <div id="divEventRep" runat="server"></div>
-    <ic:iDropDownList ID="ddlERepType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlERepType" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'EventRepeat' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:Label ID="lblStartRepeatDate" runat="server"></asp:Label>
     <input type="hidden" id="hSelected" runat="server" />
     <div id="divEventSec" runat="server"></div>
