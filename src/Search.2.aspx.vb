@@ -334,7 +334,7 @@ Partial Public Class SearchBasicCust
 
             If Len(ddlTagNames.SelectedValue) > 0 Then
                 StrCmd = "(vwCtcProles.RoleID IN (SELECT DISTINCT RT.RoleID FROM tblCtcRoleTags RT " & _
-                 IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID", "") & _
+                 IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID AND SL.LoginID=" & GetCurrentLoginID() & " AND SL.SearchID=" & NZInt(hCSID.Value - 1, 0), "") & _
                  " WHERE  RT.TagName=" & draraVel.SQLQuotes2(ddlTagNames.SelectedValue, DBType.DBStringN) & "))"
             Else
                 If Len(ddlGroupTypes.SelectedValue) > 0 Then

@@ -353,7 +353,7 @@ Public Class SearchBasic
             sWhere2 = ""
             If Len(ddlTagNames.SelectedValue) > 0 Then
                 sSWhere = "(vwCtcProles.RoleID IN (SELECT DISTINCT RT.RoleID FROM tblCtcRoleTags RT " & _
-                            IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID", "") & _
+                            IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID AND SL.LoginID=" & GetCurrentLoginID() & " AND SL.SearchID=" & NZInt(hCSID.Value - 1, 0), "") & _
                             " WHERE  RT.TagName=" & SQLQuotes2(ddlTagNames.SelectedValue, DBType.DBStringN) & "))"
             Else
                 If Len(ddlGroupTypes.SelectedValue) > 0 Then sWhere = "G.GroupType = " & SQLQuotes2(ddlGroupTypes.SelectedValue, DBType.DBStringN)
@@ -419,7 +419,7 @@ Public Class SearchBasic
         Dim sAchSQL As String
         Dim sNoSQL As String
 
-        If chkAttended.Checked Or chkNotAttend.Checked Then hCSID.Value += 1
+        If chkAttended.Checked And Len(ddlAchievements.SelectedValue) > 0 Or chkNotAttend.Checked And Len(ddlNotAttendAchievements.SelectedValue) > 0 Then hCSID.Value += 1
 
         If chkAttended.Checked And Len(ddlAchievements.SelectedValue) > 0 Then
             sAchSQL = "SELECT DISTINCT vwCtcContactedDetails.RoleID " &
@@ -439,7 +439,7 @@ Public Class SearchBasic
                         " WHERE Subject=" & SQLQuotes(ddlNotAttendAchievements.SelectedItem.Text, DBType.DBStringN) & _
                               IIf(hCSID.Value > 1, " AND LoginID=" & IGWebAppSecure.Main.GetCurrentLoginID() & _
                                 " AND SearchID=" & hCSID.Value - 1, "")
-            sWhereNot = "RoleID NOT IN (" & sNoSQL & ")"
+            sWhereNot = "RoleID NOT IN (" & sNoSQL & ")" & IIf(hCSID.Value > 1, " AND RoleID IN (SELECT RoleID FROM tblCtcShortlist WHERE LoginID=" & IGWebAppSecure.Main.GetCurrentLoginID() & " AND SearchID=" & hCSID.Value - 1 & ")", "")
         End If
 
         Dim sWhere As String = sWhereAtt & IIf(Len(sWhereAtt) > 0 And Len(sWhereNot) > 0, "AND ", "") & sWhereNot

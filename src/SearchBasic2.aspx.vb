@@ -286,7 +286,7 @@ Partial Class SearchBasic2
             Dim strSQLWhere As String = ""
             Dim strSQLGRWhere As String = ""
             If Len(ddlTagNames.SelectedValue) > 0 Then
-                strWhere = "(vwCtcProles.RoleID IN (SELECT DISTINCT RT.RoleID FROM tblCtcRoleTags RT " & IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID", "") & " WHERE  RT.TagName=" & SQLQuotes2(ddlTagNames.SelectedValue, DBType.DBStringN) & "))"
+                strWhere = "(vwCtcProles.RoleID IN (SELECT DISTINCT RT.RoleID FROM tblCtcRoleTags RT " & IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID AND SL.LoginID=" & GetCurrentLoginID() & " AND SL.SearchID=" & NZInt(hCSID.Value - 1, 0), "") & " WHERE  RT.TagName=" & SQLQuotes2(ddlTagNames.SelectedValue, DBType.DBStringN) & "))"
             Else
                 If Len(ddlGroupTypes.SelectedValue) > 0 Then
                     strSQLWhere = "G.GroupType = " & SQLQuotes2(ddlGroupTypes.SelectedValue, DBType.DBStringN)
@@ -356,7 +356,7 @@ Partial Class SearchBasic2
 
 
         '// Milestone - Attended
-        If chkAttended.Checked Or chkNotAttend.Checked Then hCSID.Value += 1
+        If chkAttended.Checked And Len(ddlAchievements.SelectedValue) > 0 Or chkNotAttend.Checked And Len(ddlNotAttendAchievements.SelectedValue) > 0 Then hCSID.Value += 1
 
         If chkAttended.Checked And Len(ddlAchievements.SelectedValue) > 0 Then
             strWhere = "SELECT DISTINCT vwCtcContactedDetails.RoleID FROM vwCtcContactedDetails" & IIf(hCSID.Value > 1, " INNER JOIN tblCtcShortlist ON vwCtcContactedDetails.RoleID=tblCtcShortlist.RoleID", "") & " WHERE Subject=" & SQLQuotes(ddlAchievements.SelectedItem.Text, DBType.DBStringN) & " AND Misc LIKE " & IIf(Len(ddlResult.SelectedValue) > 0, SQLQuotes(ddlResult.SelectedItem.Text, DBType.DBStringN), "'%'") & IIf(hCSID.Value > 1, " AND LoginID=" & GetCurrentLoginID() & " AND SearchID=" & (hCSID.Value - 1), "")
@@ -368,7 +368,7 @@ Partial Class SearchBasic2
         If chkNotAttend.Checked And Len(ddlNotAttendAchievements.SelectedValue) > 0 Then
             strWhere2 = "SELECT DISTINCT vwCtcContactedDetails.RoleID FROM vwCtcContactedDetails" & IIf(hCSID.Value > 1, " INNER JOIN tblCtcShortlist ON vwCtcContactedDetails.RoleID=tblCtcShortlist.RoleID", "") & " WHERE Subject=" & SQLQuotes(ddlNotAttendAchievements.SelectedItem.Text, DBType.DBStringN) & IIf(hCSID.Value > 1, " AND LoginID=" & GetCurrentLoginID() & " AND SearchID=" & (hCSID.Value - 1), "")
 
-            strWhere2 = "RoleID NOT IN (" & strWhere2 & ")"
+            strWhere2 = "RoleID NOT IN (" & strWhere2 & ")" & IIf(hCSID.Value > 1, " AND RoleID IN (SELECT RoleID FROM tblCtcShortlist WHERE LoginID=" & GetCurrentLoginID() & " AND SearchID=" & (hCSID.Value - 1) & ")", "")
         End If
 
         strMainWhere = strWhere & IIf(Len(strWhere) > 0 And Len(strWhere2) > 0, "AND ", "") & strWhere2

@@ -393,7 +393,7 @@ Public Class SearchBasic2_RMS
 
                 RoleIDs = "(vwCtcProles.RoleID IN " & _
                       "(SELECT DISTINCT RT.RoleID FROM tblCtcRoleTags RT " & _
-                      IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID", "") & _
+                      IIf(hCSID.Value > 1, "INNER JOIN tblCtcShortlist SL on RT.RoleID=SL.RoleID AND SL.LoginID=" & GetCurrentLoginID() & " AND SL.SearchID=" & NZInt(hCSID.Value - 1, 0), "") & _
                       " WHERE  RT.TagName=" & SQLQuotes2(ddlTagNames.SelectedValue, DBType.DBStringN) & "))"
 
             Else
@@ -514,7 +514,7 @@ Public Class SearchBasic2_RMS
         strWhere1 = ""
         strWhere2 = ""
         strWhere3 = ""
-        If chkAttended.Checked Or chkNotAttend.Checked Then
+        If chkAttended.Checked And Len(ddlAchievements.SelectedValue) > 0 Or chkNotAttend.Checked And Len(ddlNotAttendAchievements.SelectedValue) > 0 Then
             hCSID.Value += 1
         End If
 

@@ -32,7 +32,7 @@
         </Columns>
     </asp:DataGrid>
     <asp:Label ID="lblError" runat="server"></asp:Label>
-    <input type="hidden" id="hOD" runat="server" />
+    <input type="hidden" id="hOD" runat="server" value="Membership Type»Date Joined" />
 </form>
 </body>
 </html>

@@ -4,8 +4,8 @@
 <body>
 <form id="form1" runat="server">
     <asp:ScriptManager ID="ScriptManager1" runat="server" />
-    <asp:TextBox ID="txtRole" runat="server"></asp:TextBox>
-    <asp:DropDownList ID="ddlRole" runat="server"></asp:DropDownList>
+    <asp:TextBox ID="txtRole" runat="server" AutoPostBack="True"></asp:TextBox>
+    <asp:DropDownList ID="ddlRole" runat="server" AutoPostBack="True" Visible="False" DataTextField="DisplayName" DataValueField="RoleID"></asp:DropDownList>
     <input type="hidden" id="hRoleID" runat="server" />
 </form>
 </body>

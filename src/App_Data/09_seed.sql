@@ -133,6 +133,8 @@ INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'SearchExport', N'ExcelExportTransferShortlist', N'Transfer list (shortlist)', 4)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'SearchExport_Admin', N'ExcelExportTransferShortlist', N'Transfer list (shortlist)', 4)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'SearchExport', N'ExcelExportTransferGrouplist', N'Group roles list', 5)
+-- The search user controls that the configurable search page (search.3.aspx) loads.
+INSERT INTO tblCtcSearchControl (Name, URL, DispOrder) VALUES (N'GeneralSearch', N'~/GeneralSearch.ascx', 1)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'SearchExport_Admin', N'ExcelExportTransferGrouplist', N'Group roles list', 5)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'FieldDataType', N'0', N'Folder', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'FieldDataType', N'1', N'Date', 1)

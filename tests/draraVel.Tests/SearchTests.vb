@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net
 Imports System.IO.Compression
 
 Public Class SearchTests
@@ -220,5 +221,288 @@ Public Class SearchTests
             wc.Headers("Content-Type") = "application/json; charset=utf-8"
             Assert.Equal("{""d"":""Administrator (1)""}", wc.UploadString(WebApp.BaseUrl & "EntityPicker.asmx/GetDescription", "{""RoleID"":1}"))
         End Using
+    End Sub
+
+    ' --- Search.2 (SearchBasicCust), search.3, SearchBasic2 and its RMS variant ---
+
+    Private Shared Function Fields(ParamArray kv() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i = 0 To kv.Length - 2 Step 2
+            d(kv(i)) = kv(i + 1)
+        Next
+        Return d
+    End Function
+
+    <Fact>
+    Public Sub S03_SearchBasicCustRunsANameSearch()
+        Dim app = New WebApp().Login(), name = "Cust " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        Dim csid = SearchName(app, name, "Search.2.aspx?bp=SearchResult.aspx")
+        Assert.Equal({rid}, StepRoles(csid))
+        Assert.Contains("&csid=" & csid & "'", app.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub S04_SearchBasicCustSavesIntersectsAndRemovesTheShortlist()
+        Dim app = New WebApp().Login(), tag = Uid()
+        Dim a = AddContact(app, "Custsl " & tag & " Alpha", Uid() & "@example.org")
+        Dim b = AddContact(app, "Custsl " & tag & " Bravo", Uid() & "@example.org")
+        SearchName(app, "Custsl " & tag, "Search.2.aspx?bp=SearchResult.aspx")
+        app.PostBack(Nothing, "btnClearSL")
+        app.PostBack(Nothing, "btnSaveSL")
+        Assert.Equal({a, b}, StepRoles(0).OrderBy(Function(r) r))
+        SearchName(app, "Custsl " & tag & " Bravo", Nothing)
+        app.PostBack(Nothing, "btnIntersectSL")
+        Assert.Equal({b}, StepRoles(0))
+        Assert.Contains("id=""lblSL"">1<", app.PostBack(Nothing, "btnViewSL"))
+        app.PostBack(Nothing, "btnRemoveSL")
+        Assert.Empty(StepRoles(0))
+    End Sub
+
+    <Fact>
+    Public Sub S03_S06_TagStepNarrowsOnlyThePreviousStep()
+        Dim app = New WebApp().Login(), tag = Uid()
+        Dim a = AddContact(app, "Tagx " & tag & " Alpha", Uid() & "@example.org")
+        Dim b = AddContact(app, "Tagx " & tag & " Bravo", Uid() & "@example.org")
+        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, N'Mailing List'), (@p1, N'Mailing List')", a, b)
+        For Each page In {"Search.2.aspx?bp=SearchResult.aspx", "SearchBasic.aspx?bp=SearchResult.aspx", "SearchBasic2.aspx?bp=SearchResult.aspx", "SearchBasic2_RMS.aspx?bp=SearchResult.aspx"}
+            SearchName(app, "Tagx " & tag & " Bravo", page)
+            app.PostBack(Nothing, "btnSaveSL")   ' B now sits in the shortlist, outside the next search
+            SearchName(app, "Tagx " & tag & " Alpha", Nothing)
+            app.PostBack(Fields("ddlSearch1", "", "txtSearch1", "", "ddlTagNames", "Mailing List", "rblSearchOptions", "2"), "btnSearch")
+            Assert.Equal({a}, StepRoles(2))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub S06_S08_S10_AttendanceStepsNarrowThePreviousStep()
+        Dim app = New WebApp().Login(), name = "Attn " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        For Each page In {"SearchBasic.aspx?bp=SearchResult.aspx", "SearchBasic2.aspx?bp=SearchResult.aspx", "SearchBasic2_RMS.aspx?bp=SearchResult.aspx"}
+            app.Get(page)
+            ' "Attended" ticked with no achievement chosen is no step of its own.
+            app.PostBack(Fields("ddlSearch1", NameField, "txtSearch1", name, "chkAttended", "on", "rblSearchOptions", "1"), "btnSearch")
+            Assert.Contains("id=""hCSID"" type=""hidden"" value=""1""", app.LastHtml)
+            Assert.Equal({rid}, StepRoles(1))
+            If page.StartsWith("SearchBasic2_RMS") Then Continue For   ' its achievement lists are never filled
+            ' Nobody attended the orientation, so "not attended" keeps the previous step, not all contacts.
+            app.PostBack(Fields("ddlSearch1", "", "txtSearch1", "", "chkNotAttend", "on", "ddlNotAttendAchievements", "Orientation", "rblSearchOptions", "2"), "btnSearch")
+            Assert.Equal({rid}, StepRoles(2))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub S05_ConfigurableSearchLoadsItsUserControls()
+        Dim app = New WebApp().Login()
+        Assert.Contains("name=""GeneralSearch$TextBox1""", app.Get("search.3.aspx"))
+        Assert.Contains("value=""kept""", app.PostBack(Fields("GeneralSearch$TextBox1", "kept")))
+    End Sub
+
+    <Fact>
+    Public Sub S08_S09_SearchBasic2SplitsWordsAndKeepsTheShortlistByProcedures()
+        Dim app = New WebApp().Login(), tag = Uid()
+        Dim a = AddContact(app, "Sbtwo " & tag & " Alpha", Uid() & "@example.org")
+        Dim b = AddContact(app, "Sbtwo " & tag & " Beta", Uid() & "@example.org")
+        Dim csid = SearchName(app, "Alpha Sbtwo " & tag, "SearchBasic2.aspx?bp=SearchResult.aspx")
+        Assert.Equal({a}, StepRoles(csid))
+        app.PostBack(Nothing, "btnClearSL")
+        app.PostBack(Nothing, "btnSaveSL")
+        SearchName(app, "Sbtwo " & tag, Nothing)
+        app.PostBack(Nothing, "btnSaveSL")
+        Assert.Contains("id=""lblSL"">2<", app.LastHtml)
+        SearchName(app, "Beta Sbtwo " & tag, Nothing)
+        app.PostBack(Nothing, "btnIntersectSL")
+        Assert.Equal({b}, StepRoles(0))
+        app.PostBack(Nothing, "btnRemoveSL")
+        Assert.Empty(StepRoles(0))
+    End Sub
+
+    <Fact>
+    Public Sub S10_S11_RMSSearchMatchesTheWholePhraseAndKeepsTheShortlist()
+        Dim app = New WebApp().Login(), tag = Uid()
+        Dim a = AddContact(app, "Rms " & tag & " Alpha", Uid() & "@example.org")
+        Assert.Contains("id=""GroupFilters""", app.Get("SearchBasic2_RMS.aspx?bp=SearchResult.aspx&ShowGr=1"))
+        Assert.Empty(StepRoles(SearchName(app, "Alpha Rms " & tag, Nothing)))
+        Dim csid = SearchName(app, "Rms " & tag & " Alpha", Nothing)
+        Assert.Equal({a}, StepRoles(csid))
+        app.PostBack(Nothing, "btnClearSL")
+        app.PostBack(Nothing, "btnSaveSL")
+        Assert.Equal({a}, StepRoles(0))
+        app.PostBack(Nothing, "btnRemoveSL")
+        Assert.Empty(StepRoles(0))
+    End Sub
+
+    ' --- result list variants ---
+
+    <Fact>
+    Public Sub S14_RMSResultShowsCustomFieldsAndTicksIntoTheShortlist()
+        Dim app = New WebApp().Login(), name = "Rmsres " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        WebApp.Query("INSERT INTO tblCtcRoleData (RoleID, FieldName, FieldData) VALUES (@p0, N'Membership Type', N'Gold')", rid)
+        Dim csid = SearchName(app, name)
+        app.PostBack(Nothing, "btnClearSL")
+        Assert.Contains("<div>Membership Type: Gold</div>", app.Get("SearchResultRMS.aspx?bp=SearchResultRMS.aspx&csid=" & csid))
+        ' The custom-field joins stay on postbacks.
+        Assert.Contains("<div>Membership Type: Gold</div>", app.PostBack(Fields("dgResult$ctl01$cbxSL", "on"), Nothing, "dgResult$ctl01$cbxSL"))
+        Assert.Equal({rid}, StepRoles(0))
+    End Sub
+
+    Private Shared Sub ResultPageListsTicksAndExports(page As String)
+        Dim app = New WebApp().Login(), name = "Variant " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        Dim csid = SearchName(app, name)
+        app.PostBack(Nothing, "btnClearSL")
+        Assert.Contains(">" & name & "<", app.Get(page & "?bp=" & page & "&csid=" & csid))
+        app.PostBack(Fields("dgResult$ctl01$cbxSL", "on"), Nothing, "dgResult$ctl01$cbxSL")
+        Assert.Equal({rid}, StepRoles(0))
+        Dim xlsx = app.PostBackBytes(Fields("ddlExport", "ExcelExportShortlist"), "ddlExport")
+        Assert.Equal(AscW("P"c), CInt(xlsx(0)))
+        app.PostBack(Nothing, Nothing, "dgResult$ctl01$cbxSL")   ' untick
+        Assert.Empty(StepRoles(0))
+    End Sub
+
+    <Fact>
+    Public Sub S15_CCSResultListsTicksAndExports()
+        ResultPageListsTicksAndExports("SearchResult_CCS.aspx")
+    End Sub
+
+    <Fact>
+    Public Sub S16_SeltanoResultListsTicksAndExports()
+        ResultPageListsTicksAndExports("SearchResult_Seltano.aspx")
+    End Sub
+
+    <Fact>
+    Public Sub S20_RMSAdminListMergesTwoRoles()
+        Dim app = New WebApp().Login(), name = "Rmsdup " & Uid()
+        Dim keep = AddContact(app, name, Uid() & "@example.org")
+        Dim remove = AddContact(app, name, Uid() & "@example.org")
+        Dim csid = SearchName(app, name, "SearchBasic.aspx?Admin=1&bp=SearchResult_RMS.aspx")
+        app.Get("SearchResult_RMS.aspx?Admin=1&csid=" & csid)
+        app.PostBack(Nothing, Nothing, "dgResult$ctl02$lbnMergeSub")
+        Assert.Contains("Remove: " & name & ", Personal (" & remove & ")", app.LastHtml)
+        Assert.Contains("Merge records executed.", app.PostBack(Nothing, Nothing, "dgResult$ctl01$lbnMergeMain"))
+        Assert.Empty(WebApp.Query("SELECT RoleID FROM tblCtcRoles WHERE RoleID = @p0", remove).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub S21_SeltanoAdminListDeletesAContact()
+        Dim app = New WebApp().Login(), tag = Uid()
+        Dim gone = AddContact(app, "Seldel " & tag & " Alpha", Uid() & "@example.org")
+        AddContact(app, "Seldel " & tag & " Bravo", Uid() & "@example.org")
+        Dim csid = SearchName(app, "Seldel " & tag, "SearchBasic.aspx?Admin=1&bp=SearchResult_admin_Seltano.aspx")
+        app.Get("SearchResult_admin_Seltano.aspx?Admin=1&csid=" & csid)
+        Assert.Contains("Delete record executed.", app.PostBack(Nothing, Nothing, "dgResult$ctl01$lbnDelete"))
+        Assert.Contains(">Seldel " & tag & " Bravo<", app.LastHtml)
+        Assert.Empty(WebApp.Query("SELECT RoleID FROM tblCtcRoles WHERE RoleID = @p0", gone).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub S22_CCSAdminListExportsTheResult()
+        Dim app = New WebApp().Login(), name = "Ccsexp " & Uid()
+        AddContact(app, name, Uid() & "@example.org")
+        Dim csid = SearchName(app, name, "SearchBasic.aspx?Admin=1&bp=SearchResult_admin_ccs.aspx")
+        Assert.Contains(">" & name & "<", app.Get("SearchResult_admin_ccs.aspx?Admin=1&csid=" & csid))
+        Using zip As New ZipArchive(New MemoryStream(app.PostBackBytes(Fields("ddlExport", "ExcelExportResult"), "ddlExport"))), r As New StreamReader(zip.GetEntry("xl/sharedStrings.xml").Open())
+            Assert.Contains(">" & name & "<", r.ReadToEnd())
+        End Using
+    End Sub
+
+    ' --- FB picker frames, prototypes, pickers, paging ---
+
+    <Fact>
+    Public Sub S30_FBFramesetHandsTheKeysToBothPanes()
+        Dim html = New WebApp().Login().Get("FBSearch.aspx?tp=SearchURL.aspx&bp=ResultURL.aspx&tid=t1&hid=h1&type=0")
+        Assert.Contains("src=""SearchURL.aspx?bp=ResultURL.aspx&amp;tid=t1&amp;hid=h1&amp;type=0""", html)
+        Assert.Contains("value=""ResultURL.aspx?tp=SearchURL.aspx&amp;tid=t1&amp;hid=h1&amp;type=0""", html)
+    End Sub
+
+    <Fact>
+    Public Sub S31_FBSearchMasterReturnsTheIdAndPostsTheOpenerBack()
+        Dim app = New WebApp().Login(), name = "Fbmaster " & Uid()
+        app.Get("SearchURL.aspx?tid=t1&hid=h1&lid=l1&type=0&shid=1&PB=y")
+        app.PostBack(Fields("ctl00$ContentPlaceHolder1$txtName", name, "ctl00$ContentPlaceHolder1$txtEmail", Uid() & "@example.org"), "ctl00$btnAdd")
+        Dim rid = WebApp.Query("SELECT R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName = @p0", name).Rows(0)(0)
+        Assert.Matches("\[""t1""\]\.value = '" & name & ", +\(" & rid & "\)'", app.LastHtml)
+        Assert.Contains("WID.__doPostBack(""t1"",'');", app.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub S32_FBResultMasterSaysWhenNothingWasFound()
+        Dim app = New WebApp().Login()
+        app.Get("SearchURL.aspx?tid=t1&hid=h1&lid=l1&type=0")
+        app.PostBack(Fields("ctl00$ContentPlaceHolder1$txtName", "Nobody " & Uid(), "ctl00$ContentPlaceHolder1$txtEmail", Uid() & "@nowhere.example"), "ctl00$btnSearch")
+        Assert.Contains(">No records found.<", app.Get("ResultURL.aspx?tid=t1&hid=h1&lid=l1&type=0"))
+    End Sub
+
+    <Fact>
+    Public Sub S33_S34_WebPartPageLoadsBothUserControls()
+        Dim app = New WebApp().Login()
+        Assert.Contains("Hello World", app.Get("WPSearch.aspx"))
+        Assert.Contains("value=""typed""", app.PostBack(Fields("myControl2$TextBox1", "typed"), "Button1"))
+    End Sub
+
+    <Fact>
+    Public Sub S40_S41_S47_TestPickerSuggestsAndReturnsThePickedRole()
+        Dim app = New WebApp().Login(), name = "Acpick " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        app.Get("TestPicker.aspx")
+        Assert.Contains("FBSearch.aspx?tid=draraVelPickerFBTB1_txtDisplay&amp;hid=draraVelPickerFBTB1_hfld", app.LastHtml)
+        Assert.Contains("[""" & rid & """,""" & name & " (" & rid & ")""]", app.PostBack(Fields("__CALLBACKID", "draraVelPickerACTB1$actb", "__CALLBACKPARAM", "1|" & name)))
+        app.Get("TestPicker.aspx")
+        app.PostBack(Fields("draraVelPickerFBTB1$hfld", CStr(rid), "draraVelPickerFBTB1$txtDisplay", name, "draraVelPickerACTB1$actb", name, "draraVelPickerACTB1$actb$hfld", CStr(rid)), "Button1")
+        Assert.Contains("alert('" & rid & "')", app.LastHtml)
+        Assert.Contains("name=""draraVelPickerACTB1$actb$hfld"" value=""" & rid & """", app.LastHtml)
+    End Sub
+
+    <Fact>
+    Public Sub S42_GroupPickerSuggestsAGroupThatTheSearchFilters()
+        Dim app = New WebApp().Login()
+        app.Get("TestPicker.aspx")
+        Assert.Contains("[""1"",""draraVel""]", app.PostBack(Fields("__CALLBACKID", "draraVelPickerGRTB1$actb", "__CALLBACKPARAM", "1|drara")))
+        app.Get("SearchBasic.aspx?bp=SearchResult.aspx")
+        app.PostBack(Fields("grtbGroups$actb", "draraVel", "grtbGroups$actb$hfld", "1", "rblSearchOptions", "1"), "btnSearch")
+        Assert.Contains(1, StepRoles(1))
+    End Sub
+
+    <Fact>
+    Public Sub S44_TextBoxPickerOpensTheSearchFramesAndGetsThePickBack()
+        Dim app = New WebApp().Login(), name = "Tbpick " & Uid()
+        Dim rid = AddContact(app, name, Uid() & "@example.org")
+        Dim url = WebUtility.HtmlDecode(Regex.Match(app.Get("PjtContact.aspx"), "window\.open\(&#39;/*(draraVel/Contacts/Search/Search\.aspx\?[^&]*(?:&amp;[^&#]*)*)&#39;").Groups(1).Value)
+        Assert.Contains("tp=LSPicker.aspx&bp=LSResult.aspx&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld", url)
+        Assert.Contains("name=""SearchBar""", app.Get(url))
+        app.Get("LSPicker.aspx?bp=LSResult.aspx&type=0&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld")
+        app.PostBack(Fields("ddlSearch1", NameField, "txtSearch1", name, "ddlSTagsFilter", "-1"), "btnSearch")
+        Dim csid = Regex.Match(app.LastHtml, "&csid=(\d+)'").Groups(1).Value
+        Dim html = app.Get("LSResult.aspx?bp=LSResult.aspx&type=0&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld&csid=" & csid)
+        Assert.Contains("forms[0]['txtNewRecipient_hfld'].value = '" & rid & "'", html)
+    End Sub
+
+    <Fact>
+    Public Sub S45_ResultGridPagesTenRowsAtATime()
+        Dim app = New WebApp().Login(), tag = Uid()
+        For i = 1 To 11
+            AddContact(app, "Pg" & tag & " " & i.ToString("00"), Uid() & "@example.org")
+        Next
+        Dim csid = SearchName(app, "Pg" & tag)
+        Dim rows = Function(h As String) Regex.Matches(h, "<td>Pg" & tag & " \d\d<").Count
+        Assert.Equal(10, rows(app.Get("SearchResult.aspx?bp=SearchResult.aspx&csid=" & csid)))
+        Assert.Contains("id=""lblTotalPages"">2<", app.LastHtml)
+        Assert.Contains("<td>Pg" & tag & " 11<", app.PostBack(Nothing, Nothing, "NextPage"))
+        Assert.Equal(1, rows(app.LastHtml))
+        Assert.Contains("id=""NextPage"" class=""PagingDisabled""", app.LastHtml)
+        Assert.Equal(10, rows(app.PostBack(Fields("cmbPage", "1"), Nothing, "cmbPage")))
+    End Sub
+
+    <Fact>
+    Public Sub S46_TypeAheadTestPageListsAndPicksARole()
+        Dim app = New WebApp().Login(), tag = "Typeah " & Uid()
+        AddContact(app, tag & " Alpha", Uid() & "@example.org")
+        Dim rid = AddContact(app, tag & " Bravo", Uid() & "@example.org")
+        app.Get("test.aspx")
+        Assert.Contains("value=""" & rid & """>", app.PostBack(Fields("txtRole", tag), Nothing, "txtRole"))
+        app.PostBack(Fields("txtRole", tag, "ddlRole", CStr(rid)), Nothing, "ddlRole")
+        Assert.Contains("id=""hRoleID"" type=""hidden"" value=""" & rid & """", app.LastHtml)
+        Assert.DoesNotContain("id=""ddlRole""", app.LastHtml)
     End Sub
 End Class
