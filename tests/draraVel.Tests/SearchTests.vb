@@ -72,11 +72,13 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub S06_SearchWithoutCriteriaAsksForOne()
+    Public Sub S03_S06_S08_S10_SearchWithoutCriteriaAsksForOne()
         Dim app = New WebApp().Login()
-        app.Get("SearchBasic.aspx?bp=SearchResult.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"ddlSearch1", NameField}, {"txtSearch1", " "}}, "btnSearch")
-        Assert.Contains("Please select a search criteria to perform search", app.LastHtml)
+        For Each page In {"Search.2", "SearchBasic", "SearchBasic2", "SearchBasic2_RMS"}
+            app.Get(page & ".aspx?bp=SearchResult.aspx")
+            app.PostBack(New Dictionary(Of String, String) From {{"ddlSearch1", NameField}, {"txtSearch1", " "}}, "btnSearch")
+            Assert.Contains("Please select a search criteria to perform search", app.LastHtml)
+        Next
     End Sub
 
     <Fact>
