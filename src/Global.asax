@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="draraVel.Global_asax" %>
