@@ -357,8 +357,9 @@ Public Class SearchTests
         Assert.Contains(">" & name & "<", app.Get(page & "?bp=" & page & "&csid=" & csid))
         app.PostBack(Fields("dgResult$ctl01$cbxSL", "on"), Nothing, "dgResult$ctl01$cbxSL")
         Assert.Equal({rid}, StepRoles(0))
-        Dim xlsx = app.PostBackBytes(Fields("ddlExport", "ExcelExportShortlist"), "ddlExport")
-        Assert.Equal(AscW("P"c), CInt(xlsx(0)))
+        app.PostBack(Fields("ddlExport", "ExcelExportShortlist"), Nothing, "ddlExport")
+        Assert.Equal(AscW("P"c), CInt(app.LastBytes(0)))
+        app.Get(page & "?bp=" & page & "&csid=" & csid)
         app.PostBack(Nothing, Nothing, "dgResult$ctl01$cbxSL")   ' untick
         Assert.Empty(StepRoles(0))
     End Sub
@@ -404,7 +405,8 @@ Public Class SearchTests
         AddContact(app, name, Uid() & "@example.org")
         Dim csid = SearchName(app, name, "SearchBasic.aspx?Admin=1&bp=SearchResult_admin_ccs.aspx")
         Assert.Contains(">" & name & "<", app.Get("SearchResult_admin_ccs.aspx?Admin=1&csid=" & csid))
-        Using zip As New ZipArchive(New MemoryStream(app.PostBackBytes(Fields("ddlExport", "ExcelExportResult"), "ddlExport"))), r As New StreamReader(zip.GetEntry("xl/sharedStrings.xml").Open())
+        app.PostBack(Fields("ddlExport", "ExcelExportResult"), Nothing, "ddlExport")
+        Using zip As New ZipArchive(New MemoryStream(app.LastBytes)), r As New StreamReader(zip.GetEntry("xl/sharedStrings.xml").Open())
             Assert.Contains(">" & name & "<", r.ReadToEnd())
         End Using
     End Sub
