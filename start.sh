@@ -44,7 +44,6 @@ for i in $(seq 1 120); do
   curl -sf -o /dev/null "http://127.0.0.1:8080/PleaseWait.aspx" && break
   sleep 1
 done
-curl -sf -o /dev/null "http://127.0.0.1:8080/InitModule.ashx"   # the portal loads the module's settings at start
 echo "draraVel is at http://127.0.0.1:8080/ (logs in $RUN)"
 if [ "${1:-}" = --detach ]; then exit 0; fi
 trap 'stop; exit 0' INT TERM
