@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts draraVel: the SQL Server stand-in, fastcgi-mono-server4 and nginx; the web app is at http://127.0.0.1:8080/
+# Starts draraVel: the SQL Server stand-in, fastcgi-mono-server4 and nginx; the web app is at http://127.0.0.1:8080/draraVel/
 #   ./start.sh            build if needed, start, wait; Ctrl-C stops everything
 #   ./start.sh --detach   start in the background and return
 #   ./start.sh stop       stop what a detached start left running
@@ -34,17 +34,17 @@ COMMSEXE="$ROOT/stubs/CommsService/bin/Debug/net48/CommsService.exe"   # stand-i
 [ -f "$COMMSEXE" ] && [ -z "$(find "$ROOT/stubs/CommsService" -name '*.vb' -newer "$COMMSEXE" | head -1)" ] || dotnet build "$ROOT/stubs/CommsService/CommsService.vbproj" -nologo -v:q || exit 1
 mono "$COMMSEXE" > "$RUN/commsservice.log" 2>&1 &
 echo $! > "$RUN/commsservice.pid"
-fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 > "$RUN/fastcgi.log" 2>&1 &
+fastcgi-mono-server4 /applications=/draraVel:"$ROOT/src" /socket=tcp:127.0.0.1:9000 > "$RUN/fastcgi.log" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" "$ROOT/host/nginx.conf.in" > "$RUN/nginx.conf"
 nginx -p "$RUN" -c "$RUN/nginx.conf" -g 'daemon off;' > "$RUN/nginx.log" 2>&1 &
 echo $! > "$RUN/nginx.pid"
 
 for i in $(seq 1 120); do
-  curl -sf -o /dev/null "http://127.0.0.1:8080/PleaseWait.aspx" && break
+  curl -sf -o /dev/null "http://127.0.0.1:8080/draraVel/PleaseWait.aspx" && break
   sleep 1
 done
-echo "draraVel is at http://127.0.0.1:8080/ (logs in $RUN)"
+echo "draraVel is at http://127.0.0.1:8080/draraVel/ (logs in $RUN)"
 if [ "${1:-}" = --detach ]; then exit 0; fi
 trap 'stop; exit 0' INT TERM
 wait

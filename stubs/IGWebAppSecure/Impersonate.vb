@@ -17,12 +17,11 @@ Namespace IGWebAppSecure
                 Response.End()
                 Return
             End If
-            ' nginx serves every folder's pages (/draraVel/Contacts/Message.aspx) from the one web root, so a page
-            ' the folder path does not reach is the page of that name there.
+            ' nginx serves every folder's pages (/draraVel/Contacts/Message.aspx) from the one web root, so the page is
+            ' the one of that name there.
             Dim Target As String = Db.ResolveAppUrl(Entry(2))
             Dim Q As Integer = (Target & "?").IndexOf("?"c)
-            If Not IO.File.Exists(Server.MapPath(Target.Substring(0, Q))) Then Target = "~/" & IO.Path.GetFileName(Target.Substring(0, Q)) & Target.Substring(Q)
-            Server.Transfer(Target, False)
+            Server.Transfer("~/" & IO.Path.GetFileName(Target.Substring(0, Q)) & Target.Substring(Q), False)
         End Sub
 
     End Class

@@ -137,8 +137,7 @@ Namespace iKnowledgeBase
             MyBase.OnPreRender(e)
             EnsureChildControls()
             If Page IsNot Nothing AndAlso Page.Form IsNot Nothing Then Page.Form.Enctype = "multipart/form-data"
-            ' Pages build Request.ApplicationPath & "/iKB/...": at the site root that is "//iKB/..." (a host name to a browser).
-            imgPicture.ImageUrl = If(Left(ImageUrl, 2) = "//", Mid(ImageUrl, 2), ImageUrl)
+            imgPicture.ImageUrl = ImageUrl
             imgPicture.Visible = Len(ImageUrl) > 0
             lblText.Text = HttpUtility.HtmlEncode(Text)
             lblText.Visible = Len(Text) > 0

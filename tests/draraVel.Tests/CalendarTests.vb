@@ -262,7 +262,7 @@ Public Class CalendarTests
     <Fact>
     Public Sub K19_CategoryModulePageIsOpenedAndTheEditComesBackWithIt()
         Dim cat = Uniq("Course")
-        Dim catId = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES (N'E', @p0, @p0, N'CalendarDetails.aspx', 9); SELECT SCOPE_IDENTITY()", cat).Rows(0)(0))
+        Dim catId = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES (N'E', @p0, @p0, N'/CalendarDetails.aspx', 9); SELECT SCOPE_IDENTITY()", cat).Rows(0)(0))
         Dim app = New WebApp().Login()
         Dim subj = Uniq("With module")
         app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))

@@ -490,8 +490,8 @@ Public Class CommsTests
     Public Sub M10_AddMainHostsTheQuickAddFrameAndItsDuplicateSwitch()
         Dim app = New WebApp().Login()
         Dim html = app.Get("commsMain.aspx")
-        Assert.Matches("<iframe id=""Mytest_frame"" src=""/BasicAddPerson.aspx""", html)
-        Assert.Contains("function showDuplicates(){document.getElementById('Mytest_frame').src='/BasicDuplicateCheck.aspx';}", html)
+        Assert.Matches("<iframe id=""Mytest_frame"" src=""/draraVel/BasicAddPerson.aspx""", html)
+        Assert.Contains("function showDuplicates(){document.getElementById('Mytest_frame').src='/draraVel/BasicDuplicateCheck.aspx';}", html)
         Assert.Contains("name=""txtLastName""", app.Get("BasicAddPerson.aspx"))
     End Sub
 

@@ -472,7 +472,7 @@ Public Class SearchTests
     Public Sub S44_TextBoxPickerOpensTheSearchFramesAndGetsThePickBack()
         Dim app = New WebApp().Login(), name = "Tbpick " & Uid()
         Dim rid = AddContact(app, name, Uid() & "@example.org")
-        Dim url = WebUtility.HtmlDecode(Regex.Match(app.Get("PjtContact.aspx"), "window\.open\(&#39;/*(draraVel/Contacts/Search/Search\.aspx\?[^&]*(?:&amp;[^&#]*)*)&#39;").Groups(1).Value)
+        Dim url = WebUtility.HtmlDecode(Regex.Match(app.Get("PjtContact.aspx"), "window\.open\(&#39;/draraVel/(draraVel/Contacts/Search/Search\.aspx\?[^&]*(?:&amp;[^&#]*)*)&#39;").Groups(1).Value)
         Assert.Contains("tp=LSPicker.aspx&bp=LSResult.aspx&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld", url)
         Assert.Contains("name=""SearchBar""", app.Get(url))
         app.Get("LSPicker.aspx?bp=LSResult.aspx&type=0&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld")

@@ -2,9 +2,9 @@ Imports System.Net
 Imports System.IO
 Imports System.Text
 
-''' <summary>A browser session against the running program (http://127.0.0.1:8080/, started by start.sh): GET a page, post back its form.</summary>
+''' <summary>A browser session against the running program (http://127.0.0.1:8080/draraVel/, started by start.sh): GET a page, post back its form.</summary>
 Public Class WebApp
-    Public Const BaseUrl As String = "http://127.0.0.1:8080/"
+    Public Const BaseUrl As String = "http://127.0.0.1:8080/draraVel/"
     Public Const ConnStr As String = "Data Source=127.0.0.1,1433;Initial Catalog=draraVel;User ID=sa;Password=draraVel;Encrypt=False"
     Public Const AdminUser As String = "admin"
     Public Const AdminPassword As String = "admin123"
