@@ -342,7 +342,7 @@ Public Class ContactsTests
     Public Sub C17_UnmatchedMessageIsLinkedToThePersonWithItsNumber()
         Dim app = New WebApp().Login()
         Dim pid = AddPerson(app, "Tl " & Uniq())
-        Dim ciid = CInt(WebApp.Query("INSERT INTO tblCtcContactInfo (ContactID, Status) VALUES (1, 'P'); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
+        Dim ciid = CInt(WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium) VALUES (N'Incoming call', N'Tel'); INSERT INTO tblCtcContactInfo (ContactID, Status) VALUES (SCOPE_IDENTITY(), 'P'); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
         Assert.Contains("value=""61234567"" name=""txtTel1""", app.Get("PRoleDetails.aspx?PID=" & pid & "&Tel=61234567&CIID=" & ciid))
         Assert.Contains("hRefresh').value=1", app.PostBack(Nothing, "btnSave"))
         Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Tel1 = '61234567'", pid))
