@@ -247,8 +247,9 @@ Err:
         If ExecSQLDR(SQL, rsTempPerson, 240, False, "") > 0 Then
             ' The temp person have Role = 1 as is Personal Contact
             Dim dr As DataRow = rsTempPerson.Rows(0)
-            Return CreatePersonContact2(NZStr(dr("Title"), ""), NZStr(dr("FirstName"), ""), NZStr(dr("MiddleName"), ""), NZStr(dr("LastName"), ""), NZStr(dr("Suffix"), ""), NZStr(dr("DisplayName"), ""), NZStr(dr("Sex"), ""), _
+            SaveTempPersonalContactsToActual = CreatePersonContact2(NZStr(dr("Title"), ""), NZStr(dr("FirstName"), ""), NZStr(dr("MiddleName"), ""), NZStr(dr("LastName"), ""), NZStr(dr("Suffix"), ""), NZStr(dr("DisplayName"), ""), NZStr(dr("Sex"), ""), _
                                          NZStr(dr("BirthdayDD"), ""), NZStr(dr("BirthdayMM"), ""), NZStr(dr("BirthdayYY"), ""), NZStr(dr("Remarks"), ""), IIf(NZInt(dr("LoginID"), 0) > 0, NZInt(dr("LoginID"), 0), Nothing), "Default", strError)
+            If SaveTempPersonalContactsToActual > 0 Then ExecSQLNonQuery(strDelSQL, 240, False, "")
         End If
     End Function
     Public Function SaveTempRolesContactsToActual(ByVal PersonID As Integer, ByVal TempRoleID As Integer, ByRef strError As String) As Integer
@@ -258,10 +259,11 @@ Err:
 
         If ExecSQLDR(SQL, rsTempRoles, 240, False, "") > 0 Then
             Dim dr As DataRow = rsTempRoles.Rows(0)
-            Return CreateRoleContact4(PersonID, NZStr(dr("Organisation"), ""), NZStr(dr("Designation"), ""), NZStr(dr("Department"), ""), NZStr(dr("Address"), ""), NZStr(dr("AddrP1"), ""), _
+            SaveTempRolesContactsToActual = CreateRoleContact4(PersonID, NZStr(dr("Organisation"), ""), NZStr(dr("Designation"), ""), NZStr(dr("Department"), ""), NZStr(dr("Address"), ""), NZStr(dr("AddrP1"), ""), _
                                       NZStr(dr("AddrP2"), ""), NZStr(dr("AddrP3"), ""), NZStr(dr("AddrP4"), ""), NZStr(dr("AddrP5"), ""), NZStr(dr("City"), ""), NZStr(dr("State"), ""), NZStr(dr("Country"), ""), _
                                       NZStr(dr("PostalCode"), ""), NZStr(dr("Tel1"), ""), NZStr(dr("Tel2"), ""), NZStr(dr("Fax"), ""), NZStr(dr("Mobile"), ""), NZStr(dr("Email1"), ""), NZStr(dr("Email2"), ""), _
                                       NZStr(dr("Website1"), ""), NZStr(dr("Website2"), ""), NZStr(dr("InfoID"), ""), strError)
+            If SaveTempRolesContactsToActual > 0 Then ExecSQLNonQuery(strDelSQL, 240, False, "")
         End If
     End Function
 

@@ -416,10 +416,12 @@ Public Class ContactsTests
         Assert.Contains(last & " Al (", html)
         Dim pick = InRow(html, "dgDupRec", "cbxPick", last & " Al (")
         Assert.Contains("['txtTo'].value = '" & last & " Al", app.PostBack(New Dictionary(Of String, String) From {{pick, "on"}}, Nothing, pick))
-        ' Save Anyway keeps the second entry, with its gender and second phone.
+        ' Save Anyway keeps the second entry, with its gender and second phone, and clears its temporary rows.
+        Dim saved = app.Cookies.GetCookies(New Uri(WebApp.BaseUrl))("TempPersonID").Value
         app.Get("BasicDuplicateCheck.aspx")
         Assert.Contains("Succefully Save", app.PostBack(Nothing, "btnSaveAnyway"))
         Assert.Equal("61112222", Scalar("SELECT R.Tel2 FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE P.LastName = @p0 AND P.Sex = 'F'", last))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTempPersons WHERE PersonID = @p0", CInt(saved))))
         ' Cancel removes the temporary entry.
         BasicAdd(app, last, "rbtnFemale", mobile)
         Dim temp = app.Cookies.GetCookies(New Uri(WebApp.BaseUrl))("TempPersonID").Value
