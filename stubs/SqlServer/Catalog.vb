@@ -189,9 +189,6 @@ Public Class Catalog
     l.AddRange(Modules.Values.Select(Function(m) Tuple.Create(m.Name, m.Kind)))
     Return l
   End Function
-  Public Function AllTables() As List(Of TableInfo)
-    Return Tables.Values.ToList()
-  End Function
   Public Shared Function ObjectId(name As String) As Integer
     Dim h As UInteger = 2166136261UI
     For Each ch In name.ToLowerInvariant()

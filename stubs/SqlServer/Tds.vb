@@ -31,10 +31,6 @@ Public Class TdsOut
     If s.Length > 255 Then s = s.Substring(0, 255)
     W.Write(CByte(s.Length)) : W.Write(Encoding.Unicode.GetBytes(s))
   End Sub
-  Sub USVarchar(s As String)
-    s = If(s, "")
-    W.Write(CUShort(Math.Min(s.Length, 65535))) : W.Write(Encoding.Unicode.GetBytes(s))
-  End Sub
 
   Sub Done(token As Byte, status As Integer, curCmd As Integer, count As Long)
     W.Write(token) : W.Write(CUShort(status)) : W.Write(CUShort(curCmd)) : W.Write(count)

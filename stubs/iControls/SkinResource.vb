@@ -1,5 +1,5 @@
 ' Stand-in for the maker's iControls library, written for draraVel to run here.
-' The skin of the pages: puts the skin folder ("~/styles/<Skin>", as a path from the site root) into
+' The skin of the pages: puts the skin folder ("~/styles/default", as a path from the site root) into
 ' Session("SkinPath") when the session has none, and links the skin's style.css.
 
 Namespace iControls
@@ -7,19 +7,9 @@ Namespace iControls
     Public Class SkinResource
         Inherits Control
 
-        ''' <summary>Folder name under ~/styles; "default" when not set.</summary>
-        Public Property Skin() As String
-            Get
-                Return If(CStr(ViewState("Skin")), "default")
-            End Get
-            Set(ByVal Value As String)
-                ViewState("Skin") = Value
-            End Set
-        End Property
-
         Protected Overrides Sub OnInit(ByVal e As EventArgs)
             MyBase.OnInit(e)
-            If Len(CStr(Page.Session("SkinPath"))) = 0 Then Page.Session("SkinPath") = VirtualPathUtility.ToAbsolute("~/styles/" & Skin)
+            If Len(CStr(Page.Session("SkinPath"))) = 0 Then Page.Session("SkinPath") = VirtualPathUtility.ToAbsolute("~/styles/default")
         End Sub
 
         Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
