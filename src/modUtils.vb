@@ -1,9 +1,6 @@
-' Small shared values of draraVel pages: the text-compare constant, the calendar tab numbers and the
+' Small shared values of draraVel pages: the calendar tab numbers and the
 ' follow-up/repeat intervals (in days) carried in the "intvl" query-string key.
 Public Module modUtils
-
-    ''' <summary>Case-insensitive comparison for StrComp/InStr.</summary>
-    Public Const vbText As CompareMethod = CompareMethod.Text
 
     ''' <summary>Tabs of the calendar entry page, as kept in hSTabLink (toggleTab index).</summary>
     Public Enum TabLink As Integer
