@@ -388,7 +388,7 @@ Partial Public Class EmailMessaging
     Protected WithEvents FirstPage As Global.System.Web.UI.WebControls.LinkButton
 
     '''<summary>
-    '''PreviousPage control.
+    '''PrevPage control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.

@@ -370,7 +370,7 @@ Partial Public Class SMSMessaging
     Protected WithEvents FirstPage As Global.System.Web.UI.WebControls.LinkButton
 
     '''<summary>
-    '''PreviousPage control.
+    '''PrevPage control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
