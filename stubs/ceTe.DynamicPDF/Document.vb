@@ -16,13 +16,6 @@ Namespace ceTe.DynamicPDF
             End Get
         End Property
 
-        ''' <summary>Writes the PDF to a file.</summary>
-        Public Sub Draw(fileName As String)
-            Using fs As New FileStream(fileName, FileMode.Create, FileAccess.Write)
-                Draw(fs)
-            End Using
-        End Sub
-
         ''' <summary>Writes the PDF to a stream (which need not be seekable, e.g. an HTTP response).</summary>
         Public Sub Draw(stream As Stream)
             Dim fonts As New List(Of Font)
