@@ -6,7 +6,9 @@
 <%@ Register TagPrefix="pj" Namespace="iProject" Assembly="iProject" %>
 <%@ Register TagPrefix="telerik" Namespace="Telerik.Web.UI" Assembly="Telerik.Web.UI" %>
 <html>
-<head runat="server"><title>CalendarDetails_RMS</title></head>
+<head runat="server"><title>CalendarDetails_RMS</title><script type="text/javascript" src="CtcDetails.js"></script>
+<script>function RefreshLock(ms, cid) { setInterval(function () { var x = new XMLHttpRequest(); x.open('GET', 'frmCtcLock.aspx?CID=' + cid); x.send(); }, ms / 2); }</script>
+</head>
 <body>
 <form id="Form1" runat="server">
     <asp:Literal ID="litCatURLS" runat="server"></asp:Literal>
@@ -30,7 +32,7 @@
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtDescription" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtTransCnt" runat="server"></asp:TextBox>
-    <ic:iDropDownList ID="iddlCategory" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="iddlCategory" runat="server" onchange="LoadCatMod(this);"></ic:iDropDownList>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
     <asp:TextBox ID="txtRecipient" runat="server"></asp:TextBox>
     <input type="hidden" id="hRecipients" runat="server" />
@@ -76,7 +78,7 @@
     <asp:CheckBox ID="chkLockEventDate" runat="server"></asp:CheckBox>
     <ic:iDropDownList ID="ddlAttendanceType" runat="server"></ic:iDropDownList>
     <div id="divEventRep" runat="server"></div>
-    <ic:iDropDownList ID="ddlERepType" runat="server"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlERepType" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'EventRepeat' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:Label ID="lblStartRepeatDate" runat="server"></asp:Label>
     <input type="hidden" id="hSelected" runat="server" />
     <div id="divEventSec" runat="server"></div>

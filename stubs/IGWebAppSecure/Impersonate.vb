@@ -17,7 +17,11 @@ Namespace IGWebAppSecure
                 Response.End()
                 Return
             End If
-            Server.Transfer(Db.ResolveAppUrl(Entry(2)), False)
+            ' nginx serves every folder's pages (/draraVel/Contacts/Message.aspx) from the one web root, so the page is
+            ' the one of that name there.
+            Dim Target As String = Db.ResolveAppUrl(Entry(2))
+            Dim Q As Integer = (Target & "?").IndexOf("?"c)
+            Server.Transfer("~/" & IO.Path.GetFileName(Target.Substring(0, Q)) & Target.Substring(Q), False)
         End Sub
 
     End Class

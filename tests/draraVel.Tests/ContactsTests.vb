@@ -175,4 +175,305 @@ Public Class ContactsTests
         Assert.Contains("Last Name: Sm " & u, html)
         Assert.Contains("Could not find person (PersonID 0).", app.Get("MobileParticularsSummary.aspx?PID=0"))
     End Sub
+
+    <Fact>
+    Public Sub C28_C30_NewGroupOpensItsDetailsPageWhereFieldsAreLinked()
+        Dim app = New WebApp().Login()
+        Dim g = "Grp " & Uniq()
+        app.Get("EditTagName.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "7"}}, "btnSave")
+        Assert.Equal(7, CInt(Scalar("SELECT DispOrder FROM tblCtcTagNames WHERE TagName = @p0", g)))
+        ' The admin holds Security on the new group, so its details page (Admin=1) opens.
+        Assert.Contains("EditTagNameDetails.aspx?TN=", app.LastUrl)
+        Assert.Contains(g, html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgFieldNames", "cbxField", ">Notes<"), "on"}}, "btnSave")
+        Assert.Contains("Contact Group Updated Successfully", html)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTagFieldNames WHERE TagName = @p0 AND FieldName = 'Notes'", g)))
+    End Sub
+
+    <Fact>
+    Public Sub C29_GroupDisplayOrderIsChanged()
+        Dim app = New WebApp().Login()
+        Dim g = "Grp " & Uniq()
+        app.Get("EditTagName.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "3"}}, "btnSave")
+        app.Get("EditTagName.aspx?TN=" & Uri.EscapeDataString(g) & "&DO=3")
+        Assert.Contains("Contact Group Updated Successfully", app.PostBack(New Dictionary(Of String, String) From {{"txtDispOrder", "9"}}, "btnSave"))
+        Assert.Equal(9, CInt(Scalar("SELECT DispOrder FROM tblCtcTagNames WHERE TagName = @p0", g)))
+    End Sub
+
+    <Fact>
+    Public Sub C31_C32_TemplateIsSavedAsNewNameUpdatedAndDeleted()
+        Dim app = New WebApp().Login()
+        Dim t = "Tpl" & Uniq()
+        app.Get("TemplateSecurity.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"ddlSecType", "TagName"}}, Nothing, "ddlSecType")
+        Assert.Contains(">Security<", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"hNewTemplateName", t}, {InRow(html, "dgPermission", "txtTarget", ">Security<"), "u{bob}"}}, "btnSaveAsTemplate")
+        Assert.Contains(t & " Saved Successfully", html)
+        ' Each lower permission gets the higher one's target appended.
+        Assert.Equal("*;u{bob}", Scalar("SELECT Target FROM tblCtcTemplateSecurity WHERE TemplateID = @p0 AND Type = 'TagName' AND Permission = 2", t))
+        html = app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgPermission", "txtTarget", ">Edit<"), "u{carl}"}}, "btnSaveTemplate")
+        Assert.Equal("u{carl};u{bob}", Scalar("SELECT Target FROM tblCtcTemplateSecurity WHERE TemplateID = @p0 AND Type = 'TagName' AND Permission = 2", t))
+        Assert.Contains("is deleted successfully", app.PostBack(Nothing, "btnDeleteTemplate"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTemplateSecurity WHERE TemplateID = @p0", t)))
+    End Sub
+
+    <Fact>
+    Public Sub C12_PhotoIsUploadedToThePersonalRoleAndShownAgain()
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "Ph " & Uniq())
+        app.Get("PersonDetails.aspx?PID=" & pid)
+        Dim png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP4//8/AAX+Av6n1qS2AAAAAElFTkSuQmCC")
+        app.PostBackFile(Nothing, "qafImgPhoto$btnUpload", "qafImgPhoto$file", "me.png", png)
+        Dim info = CInt(Scalar("SELECT InfoID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation IS NULL", pid))
+        Assert.True(info > 0)
+        Dim html = app.Get("PersonDetails.aspx?PID=" & pid)
+        Dim src = Regex.Match(html, "iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx\?fileid=(\d+)")
+        Assert.True(src.Success)
+        ' The thumbnail of the stored photo comes back as an image.
+        Assert.True(app.Download(src.Value).Length > 0)
+        Assert.StartsWith("image/", app.LastContentType)
+    End Sub
+
+    <Theory>
+    <InlineData("ORoleDetails.aspx")>
+    <InlineData("ORoleDetails2.aspx")>
+    Public Sub C22_C24_FieldAndGroupOnAnOrganisationRoleAreEditedAndRemoved(page As String)
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Og " & u, "Acme " & u)
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u))
+        Dim html = app.Get("NewField.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "hello"}}, "btnAddField")
+        html = app.Get("NewTag.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgTags", "cbxTag", ">draraVel (Admin)<"), "on"}}, "btnAddTag")
+        html = app.Get(page & "?PID=" & pid & "&RID=" & rid)
+        Assert.Contains("draraVel (Admin)", html)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "bye"}}, "btnFieldSave")
+        Assert.Equal("bye", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Notes'", rid))
+        app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+    End Sub
+
+    <Fact>
+    Public Sub C23_C24_SplitAddressIsSavedAndARoleIsAddedAndDeleted()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Os " & u, "Acme " & u)
+        app.Get("ORoleDetails2.aspx?PID=" & pid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtAddrP1", "10"}, {"txtAddrP2", "Main Rd"}, {"txtAddrP4", "Tower"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Dim row = WebApp.Query("SELECT AddrP1, AddrP2, AddrP4 FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u).Rows(0)
+        Assert.Equal({"10", "Main Rd", "Tower"}, {row(0), row(1), row(2)})
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlOrganisations", "-1"}}, Nothing, "ddlOrganisations")
+        Assert.Contains("Organisation is required", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", ""}}, "btnSave"))
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", "Initech " & u}, {"hOrgChanged", "1"}}, "btnSave")
+        Assert.Contains("New organisation record added successfully.", html)
+        Assert.Contains("Record deleted successfully.", app.PostBack(Nothing, "btnDeleteRole"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Initech " & u)))
+    End Sub
+
+    <Fact>
+    Public Sub C25_RoleIsEditedAndMadeTheDefault()
+        Dim app = New WebApp().Login()
+        Dim u = Uniq()
+        Dim pid = AddPerson(app, "Od " & u, "Acme " & u)
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u))
+        Assert.NotEqual(rid, CInt(Scalar("SELECT DefaultRoleID FROM tblCtcPersons WHERE PersonID = @p0", pid)))
+        app.Get("ORoleDetails2DALVOFEN.aspx?PID=" & pid & "&RID=" & rid)
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDesignation", "Boss"}, {"DefaultRole", "on"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Assert.Equal("Boss", Scalar("SELECT Designation FROM tblCtcRoles WHERE RoleID = @p0", rid))
+        Assert.Equal(rid, CInt(Scalar("SELECT DefaultRoleID FROM tblCtcPersons WHERE PersonID = @p0", pid)))
+    End Sub
+
+    ''' <summary>Picks a contact group in the group-role picker and adds it to the page's list (btnsaveroles).</summary>
+    Private Shared Function AddGroup(app As WebApp, label As String, tag As String) As String
+        Return app.PostBack(New Dictionary(Of String, String) From {{"grouproles$actb", label}, {"grouproles$actb$hfld", tag}}, "btnsaveroles")
+    End Function
+
+    <Fact>
+    Public Sub C03_AddNewOrg2SavesThreeRolesWithThePickedGroup()
+        Dim app = New WebApp().Login()
+        Dim org = "Glx " & Uniq()
+        app.Get("AddNewOrg2.aspx")
+        AddGroup(app, "draraVel (Member)", "ORG1 (Member)")
+        Assert.Contains("Record successfully saved.", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}, {"txtSCity", "Ship City"}}, "btnSave"))
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
+        Dim main = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = 'Main'", pid))
+        Assert.Equal("ORG1 (Member)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", main))
+        Assert.Equal("Ship City", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = 'Ship To'", pid))
+    End Sub
+
+    <Fact>
+    Public Sub C06_AddNewPerson2AddsPickedGroupsAndTheGroupsDefaultRole()
+        Dim app = New WebApp().Login()
+        Dim name = "Np " & Uniq()
+        app.Get("AddNewPerson2.aspx")
+        AddGroup(app, "draraVel (Admin)", "ORG1 (Admin)")
+        AddGroup(app, "draraVel (Leader)", "ORG1 (Leader)")
+        ' This list holds only the groups picked on this page: the first row's Delete drops Admin.
+        app.PostBack(Nothing, Nothing, "dgcontactgroup$ctl01$ctl00")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}, "btnSave")
+        Assert.Contains("Record successfully saved.", html)
+        ' The Leader role's bitmask has bit 2, so the person joins the group's default role (Member) too.
+        Dim tags = WebApp.Query("SELECT T.TagName FROM tblCtcRoleTags T INNER JOIN tblCtcRoles R ON R.RoleID = T.RoleID INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName = @p0 ORDER BY T.TagName", name)
+        Assert.Equal({"ORG1 (Leader)", "ORG1 (Member)"}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub C13_C14_OrganisationParticularsAreSaved()
+        Dim app = New WebApp().Login()
+        Dim org = "Gx " & Uniq()
+        app.Get("AddNewOrg.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}}, "btnSave")
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", org))
+        app.Get("OrganisationDetails.aspx?PID=" & pid)
+        Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", org & " Ltd"}, {"txtRemarks", "rem"}}, "btnSave"))
+        Assert.Equal("rem", Scalar("SELECT Remarks FROM tblCtcPersons WHERE PersonID = @p0 AND DisplayName = @p1", pid, org & " Ltd"))
+        app.Get("OrganisationDetailsDALVOFEN.aspx?PID=" & pid)
+        Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtLastName", org & " Co"}, {"txtID", "UEN" & pid}}, "btnSave"))
+        Dim row = WebApp.Query("SELECT LastName, EntityKey FROM tblCtcPersons WHERE PersonID = @p0", pid).Rows(0)
+        Assert.Equal({org & " Co", "UEN" & pid}, {row(0), row(1)})
+    End Sub
+
+    <Fact>
+    Public Sub C17_UnmatchedMessageIsLinkedToThePersonWithItsNumber()
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "Tl " & Uniq())
+        Dim ciid = CInt(WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium) VALUES (N'Incoming call', N'Tel'); INSERT INTO tblCtcContactInfo (ContactID, Status) VALUES (SCOPE_IDENTITY(), 'P'); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
+        Assert.Contains("value=""61234567"" name=""txtTel1""", app.Get("PRoleDetails.aspx?PID=" & pid & "&Tel=61234567&CIID=" & ciid))
+        Assert.Contains("hRefresh').value=1", app.PostBack(Nothing, "btnSave"))
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Tel1 = '61234567'", pid))
+        Assert.Equal(rid, CInt(Scalar("SELECT RoleID FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid)))
+    End Sub
+
+    <Theory>
+    <InlineData("PRoleDetails3.aspx")>
+    <InlineData("draraVel.aspx")>
+    Public Sub C18_C19_C37_C38_SplitAddressFieldAndGroupOnThePersonalRole(page As String)
+        Dim app = New WebApp().Login()
+        Dim pid = AddPerson(app, "P3 " & Uniq())
+        Dim rid = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0", pid))
+        Dim html = app.Get("NewField.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "hello"}}, "btnAddField")
+        html = app.Get("NewTag.aspx?RoleID=" & rid)
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgTags", "cbxTag", ">draraVel (Admin)<"), "on"}}, "btnAddTag")
+        app.Get(page & "?PID=" & pid)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtAddrP1", "5"}, {"txtAddrP2", "Elm St"}, {"hHaveChanged", "1"}}, "btnSave")
+        Assert.Contains("Record updated successfully.", html)
+        Assert.Equal("Elm St", Scalar("SELECT AddrP2 FROM tblCtcRoles WHERE RoleID = @p0", rid))
+        app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgField", "txtTxt", ">Notes<"), "bye"}}, "btnFieldSave")
+        Assert.Equal("bye", Scalar("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Notes'", rid))
+        If page = "PRoleDetails3.aspx" Then
+            ' Removing a group asks for a reason (RemoveRoleTag posts the tag in base64 and the reason).
+            Dim tag = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("ORG1 (Admin)"))
+            Assert.Contains("Please provide the removal reason", app.PostBack(Nothing, Nothing, "RoleTagRemove", tag & ChrW(&H2022) & " "))
+            Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+            app.PostBack(Nothing, Nothing, "RoleTagRemove", tag & ChrW(&H2022) & "moved away")
+        Else
+            app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
+        End If
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
+    End Sub
+
+    <Fact>
+    Public Sub C10_ContactHomeOffersNewContactAndNewOrganisation()
+        Dim html = New WebApp().Login().Get("ContactHome.aspx")
+        Assert.Contains("window.open(&#39;AddNewPerson.aspx&#39;", html)
+        Assert.Contains("window.open(&#39;AddNewOrg.aspx&#39;", html)
+        Assert.Contains("<iframe id=""ifrContent""", html)
+    End Sub
+
+    ''' <summary>Quick-adds a person on BasicAddPerson.aspx; returns the page's answer.</summary>
+    Private Shared Function BasicAdd(app As WebApp, last As String, sex As String, mobile As String, Optional tel2 As String = "") As String
+        app.Get("BasicAddPerson.aspx")
+        Return app.PostBack(New Dictionary(Of String, String) From {{"txtLastName", last}, {"txtFirstName", "Al"}, {"Sex", sex}, {"txtPMobile", mobile}, {"txtPTel2", tel2}}, "btnSave")
+    End Function
+
+    <Fact>
+    Public Sub C07_QuickAddSavesANewPersonOrHandsDuplicatesToTheParent()
+        Dim app = New WebApp().Login()
+        Dim last = "Ba" & Uniq()
+        Dim mobile = "8" & CStr(Math.Abs(last.GetHashCode()) Mod 10000000).PadLeft(7, "0"c)
+        ' No gender: the code's own message.
+        Assert.Contains("Gender Required", BasicAdd(app, last, Nothing, mobile))
+        Assert.Contains("parent.doCancel()", BasicAdd(app, last, "rbtnMale", mobile))
+        Assert.Equal("M", Scalar("SELECT P.Sex FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE P.LastName = @p0 AND R.Mobile = @p1", last, mobile))
+        Assert.Contains("parent.showDuplicates()", BasicAdd(app, last, "rbtnFemale", mobile))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+    End Sub
+
+    <Fact>
+    Public Sub C08_C09_DuplicatesOfAQuickAddArePickedSavedAnywayOrCancelled()
+        Dim app = New WebApp().Login()
+        Dim last = "Bd" & Uniq()
+        Dim mobile = "9" & CStr(Math.Abs(last.GetHashCode()) Mod 10000000).PadLeft(7, "0"c)
+        BasicAdd(app, last, "rbtnMale", mobile)
+        BasicAdd(app, last, "rbtnFemale", mobile, "61112222")
+        Dim html = app.Get("BasicDuplicateCheck.aspx?Tid=txtTo&hid=hTo&lid=hLid")
+        Assert.Contains(last & " Al (", html)
+        Dim pick = InRow(html, "dgDupRec", "cbxPick", last & " Al (")
+        Assert.Contains("['txtTo'].value = '" & last & " Al", app.PostBack(New Dictionary(Of String, String) From {{pick, "on"}}, Nothing, pick))
+        ' Save Anyway keeps the second entry, with its gender and second phone.
+        app.Get("BasicDuplicateCheck.aspx")
+        Assert.Contains("Succefully Save", app.PostBack(Nothing, "btnSaveAnyway"))
+        Assert.Equal("61112222", Scalar("SELECT R.Tel2 FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID = P.PersonID WHERE P.LastName = @p0 AND P.Sex = 'F'", last))
+        ' Cancel removes the temporary entry.
+        BasicAdd(app, last, "rbtnFemale", mobile)
+        Dim temp = app.Cookies.GetCookies(New Uri(WebApp.BaseUrl))("TempPersonID").Value
+        app.Get("BasicDuplicateCheck.aspx")
+        app.PostBack(Nothing, "btnCancel")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcTempPersons WHERE PersonID = @p0", CInt(temp))))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+    End Sub
+
+    ''' <summary>A unique surname of letters only (the member forms refuse digits in names).</summary>
+    Private Shared Function Letters() As String
+        Return New String(Uniq().Select(Function(c) ChrW(AscW("a"c) + Convert.ToInt32(c.ToString(), 16))).ToArray())
+    End Function
+
+    Private Const P As String = "ctl00$ContentPlaceHolder1$"
+
+    <Theory>
+    <InlineData("Input_Member.aspx")>
+    <InlineData("Search_Step2_PRC.aspx")>
+    Public Sub C35_C36_MemberIsQuickAddedThenFoundAsADuplicate(page As String)
+        Dim app = New WebApp().Login()
+        Dim last = "Im" & Letters()
+        Dim form As New Dictionary(Of String, String) From {{P & "txtSurname", last}, {P & "txtGivenName", "Bo"}, {P & "rblGender", "F"}, {P & "ddlBDDay", "5"},
+            {P & "iddlBDMonth", "3"}, {P & "txtBDYear", "1990"}, {P & "txtMobile", "12a"}, {P & "icblInvolvement$1", "Choir"}}
+        app.Get(page & "?GroupID=1")
+        Assert.Contains("Mobile N", app.PostBack(form, "ctl00$btnSearch"))
+        form(P & "txtMobile") = "9" & CStr(Math.Abs(last.GetHashCode()) Mod 10000000).PadLeft(7, "0"c)
+        Dim html = app.PostBack(form, "ctl00$btnSearch")
+        Dim rid = CInt(Scalar("SELECT R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.LastName = @p0 AND P.Sex = 'F' AND R.Mobile = @p1", last, form(P & "txtMobile")))
+        ' The new role goes back to the picker; the involvement ticked is stored.
+        Assert.Contains(".value = '" & rid & "';", html)
+        Assert.Equal("True", Scalar("SELECT ItemValue FROM tblAttPersonDetails WHERE RoleID = @p0 AND ItemKey = 'Choir'", rid))
+        ' The same person again: the duplicate list is shown instead of a second add.
+        app.Get(page & "?GroupID=1")
+        Assert.Contains("showResult();", app.PostBack(form, "ctl00$btnSearch"))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+        Assert.Equal(400, CInt(Scalar("SELECT DispOrder FROM tblCtcTempDup WHERE RoleID = @p0", rid)))
+    End Sub
+
+    <Fact>
+    Public Sub C30_GroupRoleNameDepthAndBitmaskAreSaved()
+        Dim app = New WebApp().Login()
+        Dim g = "Grp " & Uniq()
+        app.Get("EditTagName.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "4"}}, "btnSave")
+        Dim gid = CInt(WebApp.Query("INSERT INTO tblCtcGroups (GroupName) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", g).Rows(0)(0))
+        WebApp.Query("INSERT INTO tblCtcGroupRoles (GroupID, RoleName, TagName, GroupRoleBitMask, GroupDepthAccess) VALUES (@p0, 'Helper', @p1, 2, 1)", gid, g)
+        Dim html = app.Get("EditTagName.aspx?TN=" & Uri.EscapeDataString(g) & "&DO=4")
+        Assert.Contains("value=""Helper"" name=""txtRoles""", html)
+        Assert.Contains("checked=""checked"" value=""2""", html)
+        ' The ticked boxes post their values (2 and 4): the stored mask is their sum.
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtRoles", "Helpers"}, {"txtDepth", "3"}, {"chkbitmask$1", "2"}, {"chkbitmask$2", "4"}}, "btnSave")
+        Assert.Contains("Contact Group Updated Successfully", html)
+        Dim row = WebApp.Query("SELECT RoleName, GroupDepthAccess, GroupRoleBitMask FROM tblCtcGroupRoles WHERE TagName = @p0", g).Rows(0)
+        Assert.Equal({"Helpers", "3", "6"}, {CStr(row(0)), CStr(row(1)), CStr(row(2))})
+    End Sub
 End Class
