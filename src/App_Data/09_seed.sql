@@ -294,7 +294,7 @@ INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (
 GO
 
 -- Settings of the security module (password retrieval)
-INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES (N'Config', N'PwdResetURL', N'')
+INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES (N'Config', N'PwdResetURL', N'http://127.0.0.1:8080/draraVel/Security/PwdRetrieval.aspx')
 INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES (N'Config', N'HTTPSOnly', N'0')
 INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES (N'UserIDRetrieval', N'EmailSubject', N'Your draraVel username')
 INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES (N'UserIDRetrieval', N'FromAddress', N'admin@draravel.local')

@@ -164,7 +164,10 @@ Public Class PortalTests
         Assert.Equal("Your request has been successfully sent to your email (pl" & t & "@ex.com).", Span(w.LastHtml, "lblErrMsgs"))
         Dim mails = MailTo("pl" & t & "@ex.com", 2)
         Assert.Contains(mails, Function(m) m.Contains("Your draraVel username is: pl" & t))
-        Assert.Contains(mails, Function(m) Regex.IsMatch(m, "\.aspx\?RKey=\w+&Cancel=1"))   ' the reset page Security/PwdRetrieval.aspx is not in src
+        ' The reset link sets a new password, which then signs in.
+        w.Get(Regex.Match(String.Join(" ", mails), "https?://[^\s""'<>]*PwdRetrieval\.aspx\?RKey=\w+").Value)
+        Assert.Contains("Your password has been changed.", w.PostBack(New Dictionary(Of String, String) From {{"pwd", "New" & t}, {"pwd2", "New" & t}}))
+        Assert.EndsWith("MedicHome.aspx", New WebApp().Login("pl" & t, "New" & t).LastUrl)
     End Sub
 
     <Fact>
