@@ -199,6 +199,12 @@ Public Class TaskDetails
                 GoTo VEnd
             End If
 
+        ElseIf Len(Request.QueryString("TCID")) > 0 Then ' Return from the category page, as CalendarDetails does
+            ViewState("TempCID") = NZInt(Request.QueryString("TCID"), 0)
+            ViewState("EditMode") = EditMode.Edit
+            btnDeleteEvent.Visible = False
+            btnDuplicate.Visible = False
+
         Else
             Dim iTempID As Integer
             iTempID = CheckoutNewCR("DefaultWrkTask", 5, lblErrMsg.Text)
@@ -533,8 +539,8 @@ VEnd:
         If TempUpdEventR(iCID _
                          , txtSubject.Text _
                          , txtRemarks.Text _
-                         , dtStartDate.SelectedDate _
-                         , dtEndDate.SelectedDate _
+                         , NZDate(dtStartDate.SelectedDate) _
+                         , NZDate(dtEndDate.SelectedDate) _
                          , iddlCategory.SelectedValue _
                          , txtProjectPicker.ProjectID _
                          , CStr(IIf(Len(txtProjectPicker.ProjectID) > 0, NZStr(Request.QueryString("Job"), ""), Nothing)) _

@@ -275,6 +275,20 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
+    Public Sub K25_TaskCategoryPageIsOpenedAndTheEditComesBackWithIt()
+        Dim cat = Uniq("Chore")
+        Dim catId = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES (N'T', @p0, @p0, N'/TaskDetails.aspx', 9); SELECT SCOPE_IDENTITY()", cat).Rows(0)(0))
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Task module")
+        app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day))
+        Dim f As New Dictionary(Of String, String) From {{"txtSubject", subj}, {"iddlCategory", catId.ToString()}, {"hfldDueDateFlag", "1"}, {"dtDueDate", Day & " 17:00"}, {"iddlStatus", "P"}}
+        Assert.Contains("value=""" & subj & """ name=""txtSubject""", app.PostBack(f, Nothing, "LoadCatMod"))
+        Assert.Contains("&TCID=", app.LastUrl)
+        app.PostBack(f, "btnSaveDetails")
+        Assert.Equal(catId.ToString(), WebApp.Query("SELECT Category FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0).ToString())
+    End Sub
+
+    <Fact>
     Public Sub K25_K26_TaskReminderNeedsAMessageAndIsStoredAtItsTime()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Chase invoice")
