@@ -240,7 +240,8 @@ BEGIN
 END
 GO
 -- Creates a role (a set of contact details) of a person or organisation and returns it in @RoleID. An empty
--- Organisation makes it the personal role. The person's first role becomes its DefaultRoleID.
+-- Organisation makes it the personal role; an organisation's Main role is its own role, so it is stored with
+-- none (its pages read the role with an empty Organisation). The person's first role becomes its DefaultRoleID.
 CREATE PROCEDURE dbo.spCtc_CreateRoleEntity
     @EntityID int,
     @Organisation nvarchar(300),
@@ -275,7 +276,7 @@ BEGIN
     INSERT INTO tblCtcRoles (PersonID, OrgType, Organisation, Designation, Department, Address, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5,
                              City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, InfoID,
                              Status, CreatedBy, CreatedDate)
-    VALUES (@EntityID, dbo.fnCtc_NullIfEmpty(@OrgType), dbo.fnCtc_NullIfEmpty(@Organisation), dbo.fnCtc_NullIfEmpty(@Designation),
+    VALUES (@EntityID, dbo.fnCtc_NullIfEmpty(@OrgType), CASE WHEN @OrgType = N'Main' THEN NULL ELSE dbo.fnCtc_NullIfEmpty(@Organisation) END, dbo.fnCtc_NullIfEmpty(@Designation),
             dbo.fnCtc_NullIfEmpty(@Department), dbo.fnCtc_NullIfEmpty(@Address), dbo.fnCtc_NullIfEmpty(@AddrP1), dbo.fnCtc_NullIfEmpty(@AddrP2),
             dbo.fnCtc_NullIfEmpty(@AddrP3), dbo.fnCtc_NullIfEmpty(@AddrP4), dbo.fnCtc_NullIfEmpty(@AddrP5), dbo.fnCtc_NullIfEmpty(@City),
             dbo.fnCtc_NullIfEmpty(@State), dbo.fnCtc_NullIfEmpty(@Country), dbo.fnCtc_NullIfEmpty(@PostalCode), dbo.fnCtc_NullIfEmpty(@Tel1),

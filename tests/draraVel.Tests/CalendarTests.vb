@@ -257,6 +257,9 @@ Public Class CalendarTests
         Dim r = WebApp.Query("SELECT Misc, TargetDate FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
         Assert.Equal("All|120", r("Misc"))
         Assert.Equal(New DateTime(2026, 12, 16, 8, 0, 0), CDate(r("TargetDate")))
+        app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnSaveDetails")
+        app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnDeleteEvent")
+        Assert.Equal(1, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE OContactID=@p0", cid).Rows.Count)
     End Sub
 
     <Fact>

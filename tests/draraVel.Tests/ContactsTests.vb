@@ -79,8 +79,8 @@ Public Class ContactsTests
             {"txtOrganisation", org}, {"txtMEmail", "info@example.com"}, {"txtSCity", "Ship City"}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
         Assert.Contains("Record successfully saved.", html)
         Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
-        Dim roles = WebApp.Query("SELECT RoleID, Organisation, Email1, City FROM tblCtcRoles WHERE PersonID = @p0 ORDER BY RoleID", pid)
-        Assert.Equal({"Main", "Ship To", "Bill To"}, roles.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r("Organisation"))).ToArray())
+        Dim roles = WebApp.Query("SELECT RoleID, ISNULL(Organisation, '-') AS Organisation, Email1, City FROM tblCtcRoles WHERE PersonID = @p0 ORDER BY RoleID", pid)
+        Assert.Equal({"-", "Ship To", "Bill To"}, roles.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r("Organisation"))).ToArray())
         Assert.Equal("Ship City", roles.Rows(1)("City"))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", roles.Rows(0)("RoleID"))))
     End Sub
@@ -301,7 +301,7 @@ Public Class ContactsTests
         AddGroup(app, "draraVel (Member)", "ORG1 (Member)")
         Assert.Contains("Record successfully saved.", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}, {"txtSCity", "Ship City"}}, "btnSave"))
         Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
-        Dim main = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = 'Main'", pid))
+        Dim main = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND OrgType = 'Main'", pid))
         Assert.Equal("ORG1 (Member)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", main))
         Assert.Equal("Ship City", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = 'Ship To'", pid))
     End Sub
@@ -336,6 +336,12 @@ Public Class ContactsTests
         Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtLastName", org & " Co"}, {"txtID", "UEN" & pid}}, "btnSave"))
         Dim row = WebApp.Query("SELECT LastName, EntityKey FROM tblCtcPersons WHERE PersonID = @p0", pid).Rows(0)
         Assert.Equal({org & " Co", "UEN" & pid}, {row(0), row(1)})
+        ' The logo goes to the Main role (the organisation's own role) and is shown again.
+        app.Get("OrganisationDetails.aspx?PID=" & pid)
+        Dim png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP4//8/AAX+Av6n1qS2AAAAAElFTkSuQmCC")
+        Assert.DoesNotContain("Error retriving", app.PostBackFile(Nothing, "qafImgPhoto$btnUpload", "qafImgPhoto$file", "logo.png", png))
+        Assert.True(CInt(Scalar("SELECT InfoID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation IS NULL", pid)) > 0)
+        Assert.Contains("ThumbnailAccess.aspx?fileid=", app.Get("OrganisationDetails.aspx?PID=" & pid))
     End Sub
 
     <Fact>

@@ -230,6 +230,24 @@ Public Class TimesheetTests
     End Sub
 
     <Fact>
+    Public Sub T03_T06_PrintMergesTheMeetingIntoTheMeetingTemplate()
+        ' The "MtgAdd" nugget template as a knowledge-base admin would leave it: one HTML file with the Mtg merge fields.
+        Dim f = IO.Path.Combine(IO.Path.GetTempPath(), "mtg" & U() & ".htm")
+        IO.File.WriteAllText(f, "<p>Meeting: {{Meeting.Subject}} ({{Project.Title}})</p>")
+        WebApp.Query("INSERT INTO tblKBNuggets (Title, LatestVer, ReqdApprovalCnt) VALUES (N'Meeting', N'1.0', 0); DECLARE @i int; SET @i = SCOPE_IDENTITY(); " &
+                     "INSERT INTO tblKBNuggetVersions (InfoID, Version, Status) VALUES (@i, N'1.0', N'Live'); INSERT INTO tblKBNuggetSecurity (InfoID, Permission, Target) VALUES (@i, 2, N'*'); " &
+                     "INSERT INTO tblKBUploadFiles (FileName, FilePath) VALUES (N'Meeting.htm', @p0); INSERT INTO tblKBNuggetFiles (InfoID, Version, FileID) VALUES (@i, N'1.0', SCOPE_IDENTITY()); " &
+                     "DELETE FROM tblKBLookup WHERE LookupCat = N'NuggetTemplate' AND LookupKey = N'MtgAdd'; INSERT INTO tblKBLookup (LookupCat, LookupKey, Description) VALUES (N'NuggetTemplate', N'MtgAdd', CAST(@i AS nvarchar))", f)
+        Dim w = New WebApp().Login(), person As String = Nothing
+        Dim p = NewProject(person), subj = "Plan " & U()
+        Dim cid = NewMeeting(w, p, subj)
+        w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
+        w.PostBack(Nothing, "btnPrint")
+        Assert.Contains("window.print()", w.LastHtml)
+        Assert.Contains("Meeting: " & subj & " (", w.LastHtml)
+    End Sub
+
+    <Fact>
     Public Sub T06_MeetingViewNeedsProjectPermission()
         Dim person As String = Nothing
         Dim p = NewProject(person)
