@@ -245,7 +245,7 @@ Public Class CalendarTests
         Dim editorUrl = app.LastUrl
         Dim popup As New WebApp With {.Cookies = app.Cookies}
         popup.Get("Calendar_AddReminders.aspx?TCID=" & WebApp.Query("SELECT MAX(TempCID) FROM tblCtcTempContactInfo").Rows(0)(0).ToString())
-        Dim f As New Dictionary(Of String, String) From {{"txtTimeMeasure", "2"}, {"iddUnits", "60"}, {"iddlMethod", "Email"}, {"iddlRecipient", "All"}, {"txtReminderMsg", "slides"}, {"hDate", "1 Dec 2026 10:00"}}
+        Dim f As New Dictionary(Of String, String) From {{"txtTimeMeasure", "2"}, {"iddUnits", "60"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Everyone"}, {"txtReminderMsg", "slides"}, {"hDate", "1 Dec 2026 10:00"}}
         Assert.Contains("Sorry, reminders cannot be in the past", popup.PostBack(f, "btnAddRemind"))
         f("hDate") = Day & " 10:00"
         Assert.Contains("ReloadReminders", popup.PostBack(f, "btnAddRemind"))
@@ -254,8 +254,9 @@ Public Class CalendarTests
         app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}}, "btnSaveDetails")
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
         Assert.Equal(2, WebApp.Query("SELECT RoleID FROM tblCtcContactInfo WHERE ContactID=@p0", cid).Rows.Count)
-        Dim r = WebApp.Query("SELECT Misc, TargetDate FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
-        Assert.Equal("All|120", r("Misc"))
+        Dim r = WebApp.Query("SELECT ContactID, Misc, TargetDate FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
+        Assert.Equal("Everyone|120", r("Misc"))
+        Assert.Equal(2, WebApp.Query("SELECT RoleID FROM tblCtcContactInfo WHERE ContactID=@p0", r("ContactID")).Rows.Count)   ' the reminder goes to every attendee
         Assert.Equal(New DateTime(2026, 12, 16, 8, 0, 0), CDate(r("TargetDate")))
         app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnSaveDetails")
         app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnDeleteEvent")
@@ -299,7 +300,7 @@ Public Class CalendarTests
         Dim editorUrl = app.LastUrl
         Dim popup As New WebApp With {.Cookies = app.Cookies}
         popup.Get("Task_AddReminders.aspx?TCID=" & WebApp.Query("SELECT MAX(TempCID) FROM tblCtcTempContact").Rows(0)(0).ToString())
-        Dim f As New Dictionary(Of String, String) From {{"dtRemindDate", Day & " 09:00"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Me"}, {"txtReminderMsg", ""}}
+        Dim f As New Dictionary(Of String, String) From {{"dtRemindDate", Day & " 09:00"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Myself"}, {"txtReminderMsg", ""}}
         Assert.Contains("Sorry, please enter your reminder message", popup.PostBack(f, "btnAddRemind"))
         f("txtReminderMsg") = "call them"
         Assert.Contains("ReloadReminders", popup.PostBack(f, "btnAddRemind"))
@@ -309,7 +310,7 @@ Public Class CalendarTests
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
         Dim r = WebApp.Query("SELECT Medium, Misc, TargetDate, Message FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
         Assert.Equal("Email", r("Medium"))
-        Assert.Equal("Me", r("Misc"))
+        Assert.Equal("Myself", r("Misc"))
         Assert.Equal(New DateTime(2026, 12, 16, 9, 0, 0), CDate(r("TargetDate")))
     End Sub
 
