@@ -91,7 +91,7 @@ INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'AppSettings', N'NoEmailTag', N'No Email', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'AppSettings', N'DefaultForwardEmail', N'admin@draravel.local', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'AppSettings', N'AdminLoginID', N'1', 0)
-INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'CtcConfig', N'CtcDir', N'\Groups', 0)
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'CtcConfig', N'CtcDir', N'draraVel/', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'CtcConfig', N'CtcDirRootID', N'1', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'CtcConfig', N'CtcEntityDir', N'\Entities', 0)
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'CtcConfig', N'CtcEntityDirRootID', N'1', 0)

@@ -281,9 +281,17 @@ Public Class GroupsTests
     End Sub
 
     <Fact>
-    Public Sub G22_SharedFilesFrameOpensTheGroupFolder()
-        Dim html = New WebApp().Login().Get("CtcEditFiles.aspx?GroupID=1")
-        Assert.Contains("src=""../iFM/viewFolder.aspx?RootID=\Groups&amp;Path=%5cGeneral&amp;Embed=1""", html)
+    Public Sub G22_SharedFilesFrameListsTheGroupFolder()
+        Dim app = New WebApp().Login()
+        Dim group = Uniq("Files")
+        Dim id = NewTeam(app, group)
+        Dim folder = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/App_Data/Files/draraVel", group)
+        IO.Directory.CreateDirectory(folder)
+        IO.File.WriteAllText(IO.Path.Combine(folder, "minutes.txt"), "agenda " & group)
+        Dim frame = Net.WebUtility.HtmlDecode(Regex.Match(app.Get("CtcEditFiles.aspx?GroupID=" & id), "src=""\.\./(iFM/viewFolder\.aspx\?[^""]+)""").Groups(1).Value)
+        Assert.Contains(">minutes.txt<", app.Get(frame))
+        Assert.Equal("agenda " & group, app.Get(frame & "&File=minutes.txt"))
+        Assert.Contains("Path=%5cGeneral", app.Get("CtcEditFiles.aspx?GroupID=1"))   ' a group outside the hierarchy gets the general folder
     End Sub
 
     <Fact>
