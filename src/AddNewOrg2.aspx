@@ -9,10 +9,10 @@
     <asp:CustomValidator ID="cvOrganisation" runat="server"></asp:CustomValidator>
     <asp:TextBox ID="txtOrganisation" runat="server"></asp:TextBox>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
-    <asp:LinkButton ID="lbnMDetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnSDetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnBDetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnLDetails" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnMDetails" runat="server" Text="M Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnSDetails" runat="server" Text="S Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnBDetails" runat="server" Text="B Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnLDetails" runat="server" Text="L Details"></asp:LinkButton>
     <asp:Panel ID="pnMDetails" runat="server"></asp:Panel>
     <asp:TextBox ID="txtMPostalCode" runat="server"></asp:TextBox>
     <ic:iDropDownList ID="ddlMCountry" runat="server"></ic:iDropDownList>
@@ -68,7 +68,7 @@
     <asp:TextBox ID="txtPwd" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtCfmPwd" runat="server"></asp:TextBox>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
-    <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
+    <asp:Button ID="btnsaveroles" runat="server" Text="Saveroles"></asp:Button>
     <asp:DataGrid ID="dgcontactgroup" runat="server" AutoGenerateColumns="False" DataKeyField="cltagnames"><Columns>
         <asp:BoundColumn DataField="clgrouproles"></asp:BoundColumn>
         <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
@@ -79,8 +79,8 @@
         <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
     </Columns></asp:DataGrid>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
-    <asp:Button ID="btnSave" runat="server"></asp:Button>
-    <asp:Button ID="btnClose" runat="server"></asp:Button>
+    <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>
+    <asp:Button ID="btnClose" runat="server" Text="Close"></asp:Button>
     <asp:DataGrid ID="dgDupRec" runat="server" AutoGenerateColumns="False" DataKeyField="RoleID"><Columns>
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxPick" runat="server" AutoPostBack="True"></asp:CheckBox><input type="hidden" id="hDispName" runat="server" value='<%# Eval("DisplayName") %>' /><input type="hidden" id="hLoginID" runat="server" value='<%# Eval("LoginID") %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:TemplateColumn><ItemTemplate><asp:Literal ID="litDispName" runat="server"></asp:Literal></ItemTemplate></asp:TemplateColumn>
@@ -89,8 +89,8 @@
         <asp:BoundColumn DataField="Contact"></asp:BoundColumn>
         <asp:BoundColumn DataField="Email"></asp:BoundColumn>
     </Columns></asp:DataGrid>
-    <asp:Button ID="btnCancel" runat="server"></asp:Button>
-    <asp:Button ID="btnSaveAnyway" runat="server"></asp:Button>
+    <asp:Button ID="btnCancel" runat="server" Text="Cancel"></asp:Button>
+    <asp:Button ID="btnSaveAnyway" runat="server" Text="Save Anyway"></asp:Button>
     <asp:TextBox ID="txtAddress" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPAddress" runat="server"></asp:TextBox>
 </form>

@@ -16,9 +16,9 @@
     <asp:CustomValidator ID="cvName" runat="server"></asp:CustomValidator>
     <asp:TextBox ID="txtDisplayName" runat="server"></asp:TextBox>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
-    <asp:LinkButton ID="lbnODetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnPDetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnLDetails" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnODetails" runat="server" Text="O Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnPDetails" runat="server" Text="P Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnLDetails" runat="server" Text="L Details"></asp:LinkButton>
     <asp:Panel ID="pnODetails" runat="server"></asp:Panel>
     <asp:CustomValidator ID="cvOrganisation" runat="server"></asp:CustomValidator>
     <asp:TextBox ID="txtOrganisation" runat="server"></asp:TextBox>
@@ -78,8 +78,8 @@
         <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
     </Columns></asp:DataGrid>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
-    <asp:Button ID="btnSave" runat="server"></asp:Button>
-    <asp:Button ID="btnClose" runat="server"></asp:Button>
+    <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>
+    <asp:Button ID="btnClose" runat="server" Text="Close"></asp:Button>
     <asp:DataGrid ID="dgTags" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxTag" runat="server"></asp:CheckBox></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
@@ -92,8 +92,8 @@
         <asp:BoundColumn DataField="Contact"></asp:BoundColumn>
         <asp:BoundColumn DataField="Email"></asp:BoundColumn>
     </Columns></asp:DataGrid>
-    <asp:Button ID="btnCancel" runat="server"></asp:Button>
-    <asp:Button ID="btnSaveAnyway" runat="server"></asp:Button>
+    <asp:Button ID="btnCancel" runat="server" Text="Cancel"></asp:Button>
+    <asp:Button ID="btnSaveAnyway" runat="server" Text="Save Anyway"></asp:Button>
     <asp:TextBox ID="txtAddress" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPAddress" runat="server"></asp:TextBox>
 </form>

@@ -6,7 +6,7 @@
 <form id="form1" runat="server">
     <input type="hidden" id="TestOnly" runat="server" />
     <asp:DropDownList ID="ddlPeriod" runat="server" AutoPostBack="true"></asp:DropDownList>
-    <ic:SingleClickConfirmationButton ID="btnRecalc" runat="server"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnRecalc" runat="server" Text="Recalc"></ic:SingleClickConfirmationButton>
     <asp:DropDownList ID="ddlFromDay" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:DropDownList ID="ddlToDay" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:DropDownList ID="ddlGenNo" runat="server" AutoPostBack="true"></asp:DropDownList>
@@ -15,10 +15,10 @@
     <asp:CheckBox ID="chkInvalid" runat="server" AutoPostBack="true" Text="Invalid"></asp:CheckBox>
     <asp:CheckBox ID="chkPending" runat="server" AutoPostBack="true" Text="Pending"></asp:CheckBox>
     <asp:CheckBox ID="chkProcessed" runat="server" AutoPostBack="true" Text="Processed"></asp:CheckBox>
-    <ic:SingleClickConfirmationButton ID="btnExportPost" runat="server"></ic:SingleClickConfirmationButton>
-    <ic:SingleClickConfirmationButton ID="btnExportPostAll" runat="server"></ic:SingleClickConfirmationButton>
-    <ic:SingleClickConfirmationButton ID="btnExportAll" runat="server"></ic:SingleClickConfirmationButton>
-    <asp:LinkButton ID="lbnRefresh" runat="server"></asp:LinkButton>
+    <ic:SingleClickConfirmationButton ID="btnExportPost" runat="server" Text="Export Post"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnExportPostAll" runat="server" Text="Export Post All"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnExportAll" runat="server" Text="Export All"></ic:SingleClickConfirmationButton>
+    <asp:LinkButton ID="lbnRefresh" runat="server" Text="Refresh"></asp:LinkButton>
     <asp:Label ID="lblStatus" runat="server"></asp:Label>
     <asp:Panel ID="pnlPaging" runat="server">
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>

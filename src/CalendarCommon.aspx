@@ -11,11 +11,11 @@
     <asp:Literal ID="litScope" runat="server"></asp:Literal>
     <asp:Label ID="lblDate" runat="server"></asp:Label>
     <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
-    <igs:RedirectLinkButton ID="rblAddEvent" runat="server"></igs:RedirectLinkButton>
-    <igs:RedirectLinkButton ID="rlbPrint" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rblAddEvent" runat="server" Text="L Add Event"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbPrint" runat="server" Text="Rlb Print"></igs:RedirectLinkButton>
     <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
     <input type="hidden" id="hRID" runat="server" />
-    <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnRevertToMyself" runat="server" Text="Revert To Myself"></asp:LinkButton>
     <dp:DayPilotCalendar ID="CALdisplay" runat="server" DataStartField="TargetDate" DataEndField="EndDate" DataTextField="Subject" DataValueField="ContactID" EventClickJavaScript="window.open('CalendarCommonDetails.aspx?CID={0}','c{0}','width=700,height=500,resizable=1,scrollbars=1')"></dp:DayPilotCalendar>
 </form>
 </body>

@@ -10,11 +10,11 @@
     <asp:Literal ID="litScope" runat="server"></asp:Literal>
     <asp:Label ID="lblDate" runat="server"></asp:Label>
     <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
-    <igs:RedirectLinkButton ID="rblAddEvent" runat="server"></igs:RedirectLinkButton>
-    <igs:RedirectLinkButton ID="rlbPrint" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rblAddEvent" runat="server" Text="L Add Event"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbPrint" runat="server" Text="Rlb Print"></igs:RedirectLinkButton>
     <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
     <input type="hidden" id="hRID" runat="server" />
-    <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnRevertToMyself" runat="server" Text="Revert To Myself"></asp:LinkButton>
     <table><tr><td id="TD1" runat="server"></td></tr></table>
     <asp:Repeater ID="rptMonthView" runat="server"><HeaderTemplate><table class="MonthView"><tr></HeaderTemplate>
         <ItemTemplate><td class="CurMonth<%# Eval("CurMonth") %>" title="<%# Eval("DateRef") %>"><b><%# Eval("DateDisp") %></b><br /><%# Eval("Events") %></td><%# Container.ItemIndex % 7 == 6 ? "</tr><tr>" : "" %></ItemTemplate>

@@ -18,16 +18,16 @@
     <asp:Label ID="lblErrMsg" runat="server"></asp:Label>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
     <input type="hidden" id="hSTabLink" runat="server" />
-    <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnApptDetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnFiles" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnReg" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnRep" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnSec" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnMain" runat="server" Text="Main"></asp:LinkButton>
+    <asp:LinkButton ID="lbnApptDetails" runat="server" Text="Appt Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnFiles" runat="server" Text="Files"></asp:LinkButton>
+    <asp:LinkButton ID="lbnReg" runat="server" Text="Reg"></asp:LinkButton>
+    <asp:LinkButton ID="lbnRep" runat="server" Text="Rep"></asp:LinkButton>
+    <asp:LinkButton ID="lbnSec" runat="server" Text="Sec"></asp:LinkButton>
     <div id="divEventDetails" runat="server"></div>
     <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
     <telerik:RadDateTimePicker ID="dtStart" runat="server"></telerik:RadDateTimePicker>
-    <asp:LinkButton ID="lnkAllDay" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lnkAllDay" runat="server" Text="All Day"></asp:LinkButton>
     <telerik:RadDateTimePicker ID="dtEnd" runat="server"></telerik:RadDateTimePicker>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtDescription" runat="server"></asp:TextBox>
@@ -47,7 +47,7 @@
         <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnRepDelete" runat="server" CommandName="Remove" Text="Remove" /></ItemTemplate></asp:TemplateColumn>
     </Columns></asp:DataGrid>
     <asp:Label ID="lblReminder" runat="server"></asp:Label>
-    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server" Text="Add Reminder"></igs:RedirectLinkButton>
     <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false"><Columns>
         <asp:BoundColumn DataField="Medium" HeaderText="Method" />
         <asp:BoundColumn DataField="Misc" HeaderText="Recipient" />
@@ -88,12 +88,12 @@
     </Columns></asp:DataGrid>
     <asp:RadioButtonList ID="rdolstFollowupInterval" runat="server"></asp:RadioButtonList>
     <input type="button" id="btnFollowupOpts" runat="server" />
-    <asp:Button ID="btnFollowUp" runat="server"></asp:Button>
+    <asp:Button ID="btnFollowUp" runat="server" Text="Follow Up"></asp:Button>
     <div id="divCmdBtns" runat="server"></div>
-    <ic:SingleClickButton ID="btnSaveDetails" runat="server"></ic:SingleClickButton>
-    <ic:SingleClickButton ID="btnCancel" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnSaveDetails" runat="server" Text="Save Details"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnCancel" runat="server" Text="Cancel"></ic:SingleClickButton>
     <asp:Label ID="Seperator" runat="server"></asp:Label>
-    <ic:SingleClickConfirmationButton ID="btnDeleteEvent" runat="server"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnDeleteEvent" runat="server" Text="Delete Event"></ic:SingleClickConfirmationButton>
     <input type="button" id="btnClose" runat="server" />
     <asp:Label ID="lblErrorMsg" runat="server"></asp:Label>
 </form>

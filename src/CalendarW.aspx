@@ -11,10 +11,10 @@
     <asp:Label ID="lblDate" runat="server"></asp:Label>
     <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
     <asp:Literal ID="litAddEvent" runat="server"></asp:Literal>
-    <igs:RedirectLinkButton ID="rlbPrint" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbPrint" runat="server" Text="Rlb Print"></igs:RedirectLinkButton>
     <dv:draraVelPickerACTB ID="ictcPersonPicker" runat="server"></dv:draraVelPickerACTB>
     <input type="hidden" id="hRID" runat="server" />
-    <asp:LinkButton ID="lbnRevertToMyself" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnRevertToMyself" runat="server" Text="Revert To Myself"></asp:LinkButton>
     <table><tr><td id="TD1" runat="server"></td></tr></table>
     <asp:Literal ID="litMonAdd" runat="server"></asp:Literal>
     <asp:Literal ID="litMonDate" runat="server"></asp:Literal>

@@ -10,8 +10,8 @@
     <ic:iDropDownList ID="iddlMethod" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'MassSend' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:Label ID="lblReminderMsg" runat="server"></asp:Label>
     <asp:TextBox ID="txtReminderMsg" runat="server"></asp:TextBox>
-    <asp:Button ID="btnAddRemind" runat="server"></asp:Button>
-    <asp:Button ID="btnCancel" runat="server"></asp:Button>
+    <asp:Button ID="btnAddRemind" runat="server" Text="Add Remind"></asp:Button>
+    <asp:Button ID="btnCancel" runat="server" Text="Cancel"></asp:Button>
     <input type="hidden" id="hDate" runat="server" />
     <asp:Label ID="lblErrMsg" runat="server"></asp:Label>
     <input type="hidden" id="hSbj" runat="server" />

@@ -21,10 +21,10 @@
     <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:Literal ID="litPreviousContacts" runat="server"></asp:Literal>
     <asp:Label ID="lblNoContact" runat="server"></asp:Label>
     <input type="hidden" id="hShowAll" runat="server" />

@@ -12,17 +12,17 @@
     <ic:iDropDownList ID="ddlCategory" runat="server"></ic:iDropDownList>
     <telerik:RadDatePicker ID="dtbStart" runat="server"></telerik:RadDatePicker>
     <telerik:RadDatePicker ID="dtbEnd" runat="server"></telerik:RadDatePicker>
-    <asp:Button ID="btnFilter" runat="server"></asp:Button>
-    <asp:Button ID="btnShowAll" runat="server"></asp:Button>
+    <asp:Button ID="btnFilter" runat="server" Text="Filter"></asp:Button>
+    <asp:Button ID="btnShowAll" runat="server" Text="Show All"></asp:Button>
     <asp:Label ID="lblHeading" runat="server"></asp:Label>
     <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>
     <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:Literal ID="litPreviousContacts" runat="server"></asp:Literal>
     <asp:Label ID="lblNoContact" runat="server"></asp:Label>
     <input type="hidden" id="hShowAll" runat="server" />

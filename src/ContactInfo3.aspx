@@ -13,8 +13,8 @@
     <ic:iDropDownList ID="ddlCategory" runat="server"></ic:iDropDownList>
     <pdp:DateTextBox ID="dtbStart" runat="server"></pdp:DateTextBox>
     <pdp:DateTextBox ID="dtbEnd" runat="server"></pdp:DateTextBox>
-    <asp:Button ID="btnFilter" runat="server"></asp:Button>
-    <asp:Button ID="btnShowAll" runat="server"></asp:Button>
+    <asp:Button ID="btnFilter" runat="server" Text="Filter"></asp:Button>
+    <asp:Button ID="btnShowAll" runat="server" Text="Show All"></asp:Button>
     <pdp:CS_Calendar ID="CSprevContacts" runat="server"></pdp:CS_Calendar>
     <pdp:SpecialDates ID="SDprevContacts" runat="server"></pdp:SpecialDates>
     <asp:Label ID="lblHeading" runat="server"></asp:Label>
@@ -22,10 +22,10 @@
     <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:Literal ID="litPreviousContacts" runat="server"></asp:Literal>
     <asp:Label ID="lblNoContact" runat="server"></asp:Label>
     <input type="hidden" id="hShowAll" runat="server" />

@@ -15,10 +15,10 @@
     <asp:Label ID="Label4" runat="server"></asp:Label>
     <asp:HyperLink ID="hlTokenList" runat="server"></asp:HyperLink>
     <asp:TextBox ID="MsgBody" runat="server"></asp:TextBox>
-    <asp:Button ID="btnPrev" runat="server"></asp:Button>
-    <asp:Button ID="btnTestSend" runat="server"></asp:Button>
+    <asp:Button ID="btnPrev" runat="server" Text="Prev"></asp:Button>
+    <asp:Button ID="btnTestSend" runat="server" Text="Test Send"></asp:Button>
     <asp:TextBox ID="TestEmail" runat="server"></asp:TextBox>
-    <asp:Button ID="btnSendEmail" runat="server"></asp:Button>
+    <asp:Button ID="btnSendEmail" runat="server" Text="Send Email"></asp:Button>
 </form>
 </body>
 </html>

@@ -8,8 +8,8 @@
     <asp:Label ID="lblEmailDetails" runat="server"></asp:Label>
     <asp:TextBox ID="EmailConfirm" runat="server"></asp:TextBox>
     <asp:Label ID="lblStatus" runat="server"></asp:Label>
-    <ic:SingleClickButton ID="btnSendEmail" runat="server"></ic:SingleClickButton>
-    <asp:Button ID="btnPrev" runat="server"></asp:Button>
+    <ic:SingleClickButton ID="btnSendEmail" runat="server" Text="Send Email"></ic:SingleClickButton>
+    <asp:Button ID="btnPrev" runat="server" Text="Prev"></asp:Button>
 </form>
 </body>
 </html>

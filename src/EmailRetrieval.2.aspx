@@ -6,7 +6,7 @@
     <asp:CheckBox ID="chkUserName" runat="server"></asp:CheckBox>
     <asp:CheckBox ID="chkPwd" runat="server"></asp:CheckBox>
     <asp:TextBox ID="txtSearch" runat="server"></asp:TextBox>
-    <asp:Button ID="btnSearch" runat="server"></asp:Button>
+    <asp:Button ID="btnSearch" runat="server" Text="Search"></asp:Button>
     <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
     <asp:Label ID="lbldisplay" runat="server"></asp:Label>
     <asp:HyperLink ID="hpBack" runat="server"></asp:HyperLink>

@@ -7,7 +7,7 @@
     <asp:CheckBox ID="chkPwd" runat="server"></asp:CheckBox>
     <asp:Label ID="lblMsg" runat="server"></asp:Label>
     <asp:TextBox ID="txtSearch" runat="server"></asp:TextBox>
-    <asp:Button ID="btnSearch" runat="server"></asp:Button>
+    <asp:Button ID="btnSearch" runat="server" Text="Search"></asp:Button>
     <asp:Label ID="lblErrMsgs" runat="server"></asp:Label>
     <asp:HyperLink ID="hpBack" runat="server"></asp:HyperLink>
 </form>

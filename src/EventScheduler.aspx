@@ -10,8 +10,8 @@
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:Label ID="lblSL" runat="server"></asp:Label>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
-    <asp:LinkButton ID="lbnMsg" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnSchedule" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnMsg" runat="server" Text="Msg"></asp:LinkButton>
+    <asp:LinkButton ID="lbnSchedule" runat="server" Text="Schedule"></asp:LinkButton>
     <asp:Panel ID="pnMsg" runat="server"></asp:Panel>
     <asp:Label ID="lblInfo" runat="server"></asp:Label>
     <asp:Literal ID="litType" runat="server"></asp:Literal>
@@ -30,7 +30,7 @@
     <asp:Label ID="lblSvcIndex" runat="server"></asp:Label>
     <ic:iDropDownList ID="iddlSvcIndex" runat="server"></ic:iDropDownList>
     <table><tr><td id="tdMsg" runat="server"></td></tr></table>
-    <asp:LinkButton ID="lbnPreview" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview"></asp:LinkButton>
     <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
@@ -65,12 +65,12 @@
     <asp:DropDownList ID="ddlDateMod" runat="server"><asp:ListItem Value="1">Minutes</asp:ListItem><asp:ListItem Value="60">Hours</asp:ListItem><asp:ListItem Value="1440">Days</asp:ListItem><asp:ListItem Value="10080">Weeks</asp:ListItem></asp:DropDownList>
     <asp:DropDownList ID="ddlBeforeAfter" runat="server"><asp:ListItem Value="-1">Before</asp:ListItem><asp:ListItem Value="1">After</asp:ListItem></asp:DropDownList>
     <asp:CustomValidator ID="cvDateMod" runat="server"></asp:CustomValidator>
-    <ic:SingleClickConfirmationButton ID="btnSend" runat="server"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnSend" runat="server" Text="Send"></ic:SingleClickConfirmationButton>
     <input type="button" id="Test" runat="server" />
     <asp:Label ID="lblTestMsg" runat="server"></asp:Label>
     <asp:TextBox ID="txtTestRecipient" runat="server"></asp:TextBox>
     <asp:RequiredFieldValidator ID="rfTestRecipient" runat="server" ControlToValidate="txtTestRecipient" Display="Dynamic"></asp:RequiredFieldValidator>
-    <ic:SingleClickButton ID="btnTest" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnTest" runat="server" Text="Test"></ic:SingleClickButton>
     <input type="hidden" id="hSTabLink" runat="server" />
     <input type="hidden" id="hUnseen" runat="server" />
     <input type="hidden" id="hType" runat="server" />

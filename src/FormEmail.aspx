@@ -30,7 +30,7 @@
     <asp:Label ID="lblpredob" runat="server"></asp:Label>
     <asp:TextBox ID="txtpredob" runat="server"></asp:TextBox>
     <asp:RequiredFieldValidator ID="rfvpredob" runat="server" ControlToValidate="txtpredob" Display="Dynamic"></asp:RequiredFieldValidator>
-    <asp:Button ID="Submit" runat="server"></asp:Button>
+    <asp:Button ID="Submit" runat="server" Text="Submit"></asp:Button>
 </form>
 </body>
 </html>

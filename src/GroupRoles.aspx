@@ -14,7 +14,7 @@
     <asp:LinkButton ID="lnkGetCount" runat="server" Text="Show counts"></asp:LinkButton>
     <asp:DataGrid ID="dgRoleNames" runat="server" AutoGenerateColumns="false" DataKeyField="RoleName" ShowHeader="false">
         <Columns>
-            <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lnkRoleName" runat="server" CommandName="loadRoleName" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
+            <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lnkRoleName" runat="server" CommandName="loadRoleName" CausesValidation="false"  Text="Role Name"/></ItemTemplate></asp:TemplateColumn>
             <asp:BoundColumn DataField="TagName" Visible="false" />
             <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnEdit" runat="server" Text="Edit" URL="EditTagName.aspx" IsPopup="true" AutoPostBack="false" PWidth="700" PHeight="500" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
             <asp:TemplateColumn><ItemTemplate><ic:ConfirmationLinkButton ID="lbnDelRole" runat="server" Text="Delete" CommandName="Del" ConfirmationMessage="Please confirm action: delete this role" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
@@ -38,13 +38,13 @@
     <asp:Panel ID="pnlRoles" runat="server">
         <asp:DataGrid ID="dgRoles" runat="server" AutoGenerateColumns="false" DataKeyField="RoleID" PageSize="20">
             <Columns>
-                <asp:TemplateColumn HeaderText="Name"><ItemTemplate><igs:RedirectLinkButton ID="rlbtnDisp" runat="server" IsPopup="true" AutoPostBack="false" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
+                <asp:TemplateColumn HeaderText="Name"><ItemTemplate><igs:RedirectLinkButton ID="rlbtnDisp" runat="server" IsPopup="true" AutoPostBack="false" CausesValidation="false"  Text="Disp"/></ItemTemplate></asp:TemplateColumn>
                 <asp:BoundColumn DataField="Tel1" HeaderText="Tel" />
                 <asp:BoundColumn DataField="Mobile" HeaderText="Mobile" />
                 <asp:BoundColumn DataField="Email1" HeaderText="E-mail" />
                 <asp:TemplateColumn HeaderText="Roles"><ItemTemplate><asp:Label ID="lblRoles" runat="server" /></ItemTemplate></asp:TemplateColumn>
                 <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnSelect" runat="server" Text="Select" CommandName="SelectDisp" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
-                <asp:TemplateColumn><ItemTemplate><ic:ConfirmationLinkButton ID="cmdDel" runat="server" CausesValidation="false" /></ItemTemplate></asp:TemplateColumn>
+                <asp:TemplateColumn><ItemTemplate><ic:ConfirmationLinkButton ID="cmdDel" runat="server" CausesValidation="false"  Text="Del"/></ItemTemplate></asp:TemplateColumn>
             </Columns>
         </asp:DataGrid>
     </asp:Panel>

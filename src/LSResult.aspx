@@ -7,10 +7,10 @@
     <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="True"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:DataGrid ID="dgResult" runat="server" AutoGenerateColumns="False" AllowSorting="True" DataKeyField="RoleID">
         <Columns>
             <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxPick" runat="server" AutoPostBack="True"></asp:CheckBox><input type="hidden" id="hLoginID" runat="server" value='<%# Eval("LoginID") %>' /></ItemTemplate></asp:TemplateColumn>

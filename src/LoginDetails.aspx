@@ -10,7 +10,7 @@
     <asp:CompareValidator ID="cvPwd" runat="server" ControlToValidate="txtCfmPwd2" ControlToCompare="txtPwd2" Display="Dynamic" ErrorMessage="The passwords do not match."></asp:CompareValidator>
     <asp:TextBox ID="txtPwd2" runat="server" TextMode="Password"></asp:TextBox>
     <asp:TextBox ID="txtCfmPwd2" runat="server" TextMode="Password"></asp:TextBox>
-    <ic:SingleClickButton ID="btnSave" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnSave" runat="server" Text="Save"></ic:SingleClickButton>
     <input type="hidden" id="hLID" runat="server" />
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
     <asp:CheckBox ID="cbxUsername" runat="server"></asp:CheckBox>

@@ -8,7 +8,7 @@
     <asp:TextBox ID="txtTelMobile" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtEmail" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtOrg" runat="server"></asp:TextBox>
-    <asp:Button ID="btnSearch" runat="server"></asp:Button>
+    <asp:Button ID="btnSearch" runat="server" Text="Search"></asp:Button>
     <asp:Label ID="lblStatus" runat="server"></asp:Label>
     <asp:Literal ID="litResults" runat="server"></asp:Literal>
 </form>

@@ -11,7 +11,7 @@
         <asp:TemplateColumn><ItemTemplate><asp:TextBox ID="txtTxt" runat="server"></asp:TextBox><tk:RadDatePicker ID="txtDte" runat="server"></tk:RadDatePicker><asp:DropDownList ID="ddllv" runat="server"></asp:DropDownList></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
     </Columns></asp:DataGrid>
-    <asp:Button ID="btnAddField" runat="server"></asp:Button>
+    <asp:Button ID="btnAddField" runat="server" Text="Add Field"></asp:Button>
 </form>
 </body>
 </html>

@@ -7,7 +7,7 @@
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="cbxTag" runat="server"></asp:CheckBox></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
     </Columns></asp:DataGrid>
-    <asp:Button ID="btnAddTag" runat="server"></asp:Button>
+    <asp:Button ID="btnAddTag" runat="server" Text="Add Tag"></asp:Button>
 </form>
 <script type="text/javascript">function btnAddTagClick() { return true; }</script>
 </body>

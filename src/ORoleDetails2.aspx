@@ -56,14 +56,14 @@
     <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>
     <asp:Label ID="lblContactGroups" runat="server"></asp:Label>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
-    <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
+    <asp:Button ID="btnsaveroles" runat="server" Text="Saveroles"></asp:Button>
     <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
         <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
         <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
     </Columns></asp:DataGrid>
     <input type="reset" id="btnRevert" runat="server" />
-    <asp:Button ID="btnSave" runat="server"></asp:Button>
-    <ic:SingleClickConfirmationButton ID="btnDeleteRole" runat="server"></ic:SingleClickConfirmationButton>
+    <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>
+    <ic:SingleClickConfirmationButton ID="btnDeleteRole" runat="server" Text="Delete Role"></ic:SingleClickConfirmationButton>
     <table><tr><td id="pnField" runat="server"></td></tr></table>
     <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName"><Columns>
         <asp:BoundColumn DataField="FieldName"></asp:BoundColumn>
@@ -71,9 +71,9 @@
         <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
         <asp:BoundColumn DataField="FieldType"></asp:BoundColumn>
     </Columns></asp:DataGrid>
-    <asp:Button ID="btnFieldRevert" runat="server"></asp:Button>
-    <asp:Button ID="btnFieldSave" runat="server"></asp:Button>
-    <igs:RedirectButton ID="rbnAddField" runat="server"></igs:RedirectButton>
+    <asp:Button ID="btnFieldRevert" runat="server" Text="Field Revert"></asp:Button>
+    <asp:Button ID="btnFieldSave" runat="server" Text="Field Save"></asp:Button>
+    <igs:RedirectButton ID="rbnAddField" runat="server" Text="Add Field"></igs:RedirectButton>
     <asp:Panel ID="pnFieldGrid" runat="server"></asp:Panel>
 </form>
 </body>

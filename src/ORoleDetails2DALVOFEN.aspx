@@ -49,13 +49,13 @@
     <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>
     <asp:Label ID="lblContactGroups" runat="server"></asp:Label>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
-    <asp:Button ID="btnsaveroles" runat="server"></asp:Button>
+    <asp:Button ID="btnsaveroles" runat="server" Text="Saveroles"></asp:Button>
     <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
         <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
         <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
     </Columns></asp:DataGrid>
     <input type="reset" id="btnRevert" runat="server" />
-    <asp:Button ID="btnSave" runat="server"></asp:Button>
+    <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>
     <table><tr><td id="pnField" runat="server"></td></tr></table>
     <asp:Panel ID="pnFieldGrid" runat="server"></asp:Panel>
 </form>

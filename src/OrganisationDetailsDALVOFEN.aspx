@@ -17,7 +17,7 @@
     <asp:TextBox ID="txtID" runat="server"></asp:TextBox>
     <asp:Label ID="LblEntityKeyType" runat="server"></asp:Label>
     <input type="reset" id="btnRevert" runat="server" />
-    <asp:Button ID="btnSave" runat="server"></asp:Button>
+    <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>
     <asp:Panel ID="pnParticulars" runat="server"></asp:Panel>
 </form>
 </body>

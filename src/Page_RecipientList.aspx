@@ -8,10 +8,10 @@
     <asp:DropDownList ID="cmbPage" runat="server"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:DataGrid ID="dgRecipient" runat="server" AutoGenerateColumns="false" AllowSorting="true" DataKeyField="RoleID">
         <Columns>
             <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnDispName" runat="server" Text="View"></igs:RedirectLinkButton></ItemTemplate></asp:TemplateColumn>

@@ -28,7 +28,7 @@
     <asp:Label ID="lblAge" runat="server"></asp:Label>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <input type="reset" id="btnRevert" runat="server" />
-    <asp:Button ID="btnSave" runat="server"></asp:Button>
+    <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>
     <asp:Panel ID="pnParticulars" runat="server"></asp:Panel>
 </form>
 </body>

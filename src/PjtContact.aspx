@@ -12,8 +12,8 @@
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
     <asp:Label ID="lblName" runat="server"></asp:Label>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
-    <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnReminder" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnMain" runat="server" Text="Main"></asp:LinkButton>
+    <asp:LinkButton ID="lbnReminder" runat="server" Text="Reminder"></asp:LinkButton>
     <asp:Panel ID="pnMain" runat="server"></asp:Panel>
     <asp:Label ID="lblTargetDate" runat="server"></asp:Label>
     <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
@@ -64,7 +64,7 @@
     <pdp:TimeOfDayTextBox ID="txtReminderTime" runat="server" xDateTextBoxID="txtReminderDate"></pdp:TimeOfDayTextBox>
     <asp:TextBox ID="txtReminderMessage" runat="server"></asp:TextBox>
     <ic:SingleClickButton ID="btnNewReminder" runat="server" Text="Add Reminder" CausesValidation="false"></ic:SingleClickButton>
-    <ic:SingleClickButton ID="btnSend" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnSend" runat="server" Text="Send"></ic:SingleClickButton>
     <ic:SingleClickButton ID="btnPrint" runat="server" Text="Print" CausesValidation="false"></ic:SingleClickButton>
     <asp:Button ID="btnClose" runat="server" Text="Close" CausesValidation="false"></asp:Button>
     <asp:TextBox ID="txtReminderMassage" runat="server"></asp:TextBox>

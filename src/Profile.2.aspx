@@ -38,7 +38,7 @@
     <asp:TextBox ID="txtMobile" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtTel2" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtFax" runat="server"></asp:TextBox>
-    <asp:Button ID="btnSubmit" runat="server"></asp:Button>
+    <asp:Button ID="btnSubmit" runat="server" Text="Submit"></asp:Button>
 </form>
 </body>
 </html>

@@ -5,7 +5,7 @@
 <head runat="server"><title>ProjectContactInfo</title></head>
 <body>
 <form id="Form1" runat="server">
-    <igs:RedirectButton ID="btnNewContact" runat="server" IsPopup="true"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnNewContact" runat="server" IsPopup="true" Text="New Contact"></igs:RedirectButton>
     <asp:Label ID="lblProjectID" runat="server"></asp:Label>
     <pj:iProjectPickerTextBox ID="txtProjectID" runat="server"></pj:iProjectPickerTextBox>
     <asp:Label ID="lblError" runat="server"></asp:Label>
@@ -19,10 +19,10 @@
     <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:DataGrid ID="dgContactStatus" runat="server" AutoGenerateColumns="false" AllowSorting="true" DataKeyField="ContactID">
         <Columns>
             <asp:BoundColumn DataField="Subject" HeaderText="Subject" SortExpression="Subject|Subject"></asp:BoundColumn>

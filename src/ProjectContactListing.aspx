@@ -8,7 +8,7 @@
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:Label ID="lblProjectID" runat="server"></asp:Label>
     <pj:iProjectPickerTextBox ID="txtProjectID" runat="server"></pj:iProjectPickerTextBox>
-    <igs:RedirectButton ID="btnNewContact" runat="server" IsPopup="true"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnNewContact" runat="server" IsPopup="true" Text="New Contact"></igs:RedirectButton>
     <asp:Label ID="lblFilter" runat="server"></asp:Label>
     <asp:Panel ID="pnlFilter" runat="server"></asp:Panel>
     <asp:DropDownList ID="ddlShow" runat="server"></asp:DropDownList>
@@ -21,10 +21,10 @@
     <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:DataGrid ID="dgContactStatus" runat="server" AutoGenerateColumns="false" AllowSorting="true" DataKeyField="ContactID">
         <Columns>
             <asp:BoundColumn DataField="Subject" HeaderText="Subject" SortExpression="tblCtcContact.Subject"></asp:BoundColumn>

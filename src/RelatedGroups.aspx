@@ -18,7 +18,7 @@
     <asp:Label ID="Label2" runat="server" Text="Sub-groups"></asp:Label>
     <asp:GridView ID="dgChildGroup" runat="server" AutoGenerateColumns="false" EmptyDataText="No sub-groups.">
         <Columns>
-            <asp:TemplateField HeaderText="Name"><ItemTemplate><igs:RedirectLinkButton ID="rlbtnGroup" runat="server" IsPopup="true" AutoPostBack="false" CausesValidation="false" /></ItemTemplate></asp:TemplateField>
+            <asp:TemplateField HeaderText="Name"><ItemTemplate><igs:RedirectLinkButton ID="rlbtnGroup" runat="server" IsPopup="true" AutoPostBack="false" CausesValidation="false"  Text="Group"/></ItemTemplate></asp:TemplateField>
             <asp:BoundField DataField="GroupType" HeaderText="Type" />
             <asp:BoundField DataField="GroupDescription" HeaderText="Description" />
             <asp:TemplateField HeaderText="Leader"><ItemTemplate><asp:Label ID="lblCLeader" runat="server" /></ItemTemplate></asp:TemplateField>

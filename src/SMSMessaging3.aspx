@@ -8,8 +8,8 @@
     <asp:Label ID="lblSMSDetails" runat="server"></asp:Label>
     <asp:TextBox ID="SMSConfirm" runat="server"></asp:TextBox>
     <asp:Label ID="lblStatus" runat="server"></asp:Label>
-    <ic:SingleClickButton ID="btnSendSMS" runat="server"></ic:SingleClickButton>
-    <asp:Button ID="btnPrev" runat="server"></asp:Button>
+    <ic:SingleClickButton ID="btnSendSMS" runat="server" Text="Send SMS"></ic:SingleClickButton>
+    <asp:Button ID="btnPrev" runat="server" Text="Prev"></asp:Button>
 </form>
 </body>
 </html>

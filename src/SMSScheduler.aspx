@@ -18,7 +18,7 @@
     <asp:RequiredFieldValidator ID="rfSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic" ErrorMessage="Subject is required."></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
     <table><tr><td id="tdMsg" runat="server"></td></tr></table>
-    <asp:LinkButton ID="lbnPreview" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview"></asp:LinkButton>
     <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
     <asp:TextBox ID="txtmsg" runat="server" TextMode="MultiLine"></asp:TextBox>
     <asp:TextBox ID="txtTestSend" runat="server"></asp:TextBox>

@@ -13,7 +13,7 @@
     <asp:Label ID="lblPageTitleCaption" runat="server"></asp:Label>
     <asp:Panel ID="pnSearch" runat="server"></asp:Panel>
     <asp:Label ID="lblSL" runat="server"></asp:Label>
-    <asp:LinkButton ID="lbnDefault" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnDefault" runat="server" Text="Default"></asp:LinkButton>
     <ic:iDropDownList ID="ddlSearch1" runat="server"></ic:iDropDownList>
     <asp:TextBox ID="txtSearch1" runat="server"></asp:TextBox>
     <ic:iDropDownList ID="ddlSearch2" runat="server"></ic:iDropDownList>
@@ -47,18 +47,18 @@
     <ic:iDropDownList ID="ddlResult" runat="server"></ic:iDropDownList>
     <asp:CheckBox ID="chkNotAttend" runat="server"></asp:CheckBox>
     <ic:iDropDownList ID="ddlNotAttendAchievements" runat="server"></ic:iDropDownList>
-    <asp:Button ID="btnSearch" runat="server"></asp:Button>
+    <asp:Button ID="btnSearch" runat="server" Text="Search"></asp:Button>
     <asp:RadioButtonList ID="rblSearchOptions" runat="server"><asp:ListItem Value="1" Selected="True">New search</asp:ListItem><asp:ListItem Value="2">Search within results</asp:ListItem></asp:RadioButtonList>
-    <ic:SingleClickConfirmationButton ID="btnClearSL" runat="server"></ic:SingleClickConfirmationButton>
-    <asp:Button ID="btnViewSL" runat="server"></asp:Button>
-    <igs:RedirectButton ID="btnMsgSL" runat="server"></igs:RedirectButton>
-    <igs:RedirectButton ID="btnSMSSL" runat="server"></igs:RedirectButton>
-    <asp:Button ID="btnSaveSL" runat="server"></asp:Button>
-    <asp:Button ID="btnRemoveSL" runat="server"></asp:Button>
-    <asp:Button ID="btnIntersectSL" runat="server"></asp:Button>
+    <ic:SingleClickConfirmationButton ID="btnClearSL" runat="server" Text="Clear SL"></ic:SingleClickConfirmationButton>
+    <asp:Button ID="btnViewSL" runat="server" Text="View SL"></asp:Button>
+    <igs:RedirectButton ID="btnMsgSL" runat="server" Text="Msg SL"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnSMSSL" runat="server" Text="SMSSL"></igs:RedirectButton>
+    <asp:Button ID="btnSaveSL" runat="server" Text="Save SL"></asp:Button>
+    <asp:Button ID="btnRemoveSL" runat="server" Text="Remove SL"></asp:Button>
+    <asp:Button ID="btnIntersectSL" runat="server" Text="Intersect SL"></asp:Button>
     <input type="hidden" id="hCSID" runat="server" />
     <asp:CheckBox ID="cbxAHide" runat="server"></asp:CheckBox>
-    <asp:Button ID="btnViewTog" runat="server"></asp:Button>
+    <asp:Button ID="btnViewTog" runat="server" Text="View Tog"></asp:Button>
 </form>
 </body>
 </html>

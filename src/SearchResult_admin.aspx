@@ -10,10 +10,10 @@
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>
     <asp:Label ID="lblIndividualResultCount" runat="server"></asp:Label>
     <asp:Label ID="lblOrganisationResultCount" runat="server"></asp:Label>
-    <asp:LinkButton ID="FirstPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="PrevPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="NextPage" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="LastPage" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="FirstPage" runat="server" Text="First Page"></asp:LinkButton>
+    <asp:LinkButton ID="PrevPage" runat="server" Text="Prev Page"></asp:LinkButton>
+    <asp:LinkButton ID="NextPage" runat="server" Text="Next Page"></asp:LinkButton>
+    <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:DropDownList ID="ddlExport" runat="server" AutoPostBack="True"><asp:ListItem Value=""> - Export To Excel (XLSX) - </asp:ListItem></asp:DropDownList>
     <asp:DataGrid ID="dgResult" runat="server" AutoGenerateColumns="False" AllowSorting="True" DataKeyField="RoleID">
         <Columns>

@@ -7,7 +7,7 @@
     <ic:SkinResource ID="sr1" runat="server"></ic:SkinResource>
     <asp:Image ID="Image1" runat="server"></asp:Image>
     <asp:Image ID="Image2" runat="server"></asp:Image>
-    <asp:LinkButton ID="btnResend" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="btnResend" runat="server" Text="Resend"></asp:LinkButton>
     <asp:Label ID="lblResend" runat="server"></asp:Label>
     <asp:Label ID="Label1" runat="server"></asp:Label>
 </form>

@@ -12,8 +12,8 @@
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
     <asp:Label ID="lblName" runat="server"></asp:Label>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
-    <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnReminder" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnMain" runat="server" Text="Main"></asp:LinkButton>
+    <asp:LinkButton ID="lbnReminder" runat="server" Text="Reminder"></asp:LinkButton>
     <asp:Panel ID="pnMain" runat="server"></asp:Panel>
     <ic:iDropDownList ID="ddlType" runat="server" AutoPostBack="true" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Medium' ORDER BY LookupID"></ic:iDropDownList>
     <ic:iDropDownList ID="ddlOrganisation" runat="server" AutoPostBack="true"></ic:iDropDownList>
@@ -32,15 +32,15 @@
     <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression="(https?://|/).*" ErrorMessage="Message URL must start with http://, https:// or /."></asp:RegularExpressionValidator>
     <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
     <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
-    <asp:LinkButton ID="lbnPreview" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview"></asp:LinkButton>
     <kb:RichTextAttachFile ID="rtaEdit" runat="server"></kb:RichTextAttachFile>
     <div id="frmPreview" runat="server"></div>
     <asp:TextBox ID="txtMsg" runat="server" TextMode="MultiLine"></asp:TextBox>
     <asp:Label ID="lblTargetDate" runat="server"></asp:Label>
     <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtTargetTime" runat="server" xDateTextBoxID="txtTargetDate"></pdp:TimeOfDayTextBox>
-    <ic:SingleClickButton ID="btnSend" runat="server"></ic:SingleClickButton>
-    <asp:Button ID="btnClose" runat="server"></asp:Button>
+    <ic:SingleClickButton ID="btnSend" runat="server" Text="Send"></ic:SingleClickButton>
+    <asp:Button ID="btnClose" runat="server" Text="Close"></asp:Button>
     <asp:Panel ID="pnReminder" runat="server"></asp:Panel>
     <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false" DataKeyField="Index">
         <Columns>
@@ -67,7 +67,7 @@
     <pdp:DateTextBox ID="txtReminderDate" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtReminderTime" runat="server" xDateTextBoxID="txtReminderDate"></pdp:TimeOfDayTextBox>
     <asp:TextBox ID="txtReminderMessage" runat="server"></asp:TextBox>
-    <ic:SingleClickButton ID="btnNewReminder" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnNewReminder" runat="server" Text="New Reminder"></ic:SingleClickButton>
     <asp:TextBox ID="txtReminderMassage" runat="server"></asp:TextBox>
 </form>
 </body>

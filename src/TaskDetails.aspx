@@ -17,10 +17,10 @@
     <asp:Label ID="lblErrMsg" runat="server"></asp:Label>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
     <input type="hidden" id="hSTabLink" runat="server" />
-    <asp:LinkButton ID="lbnMain" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnApptDetails" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnFiles" runat="server"></asp:LinkButton>
-    <asp:LinkButton ID="lbnSec" runat="server"></asp:LinkButton>
+    <asp:LinkButton ID="lbnMain" runat="server" Text="Main"></asp:LinkButton>
+    <asp:LinkButton ID="lbnApptDetails" runat="server" Text="Appt Details"></asp:LinkButton>
+    <asp:LinkButton ID="lbnFiles" runat="server" Text="Files"></asp:LinkButton>
+    <asp:LinkButton ID="lbnSec" runat="server" Text="Sec"></asp:LinkButton>
     <div id="divEventDetails" runat="server"></div>
     <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
     <asp:Label ID="lblErrSubject" runat="server"></asp:Label>
@@ -54,7 +54,7 @@
         <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnRepDelete" runat="server" CommandName="Remove" Text="Remove" /></ItemTemplate></asp:TemplateColumn>
     </Columns></asp:DataGrid>
     <asp:Label ID="lblReminder" runat="server"></asp:Label>
-    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server" Text="Add Reminder"></igs:RedirectLinkButton>
     <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false"><Columns>
         <asp:BoundColumn DataField="Medium" HeaderText="Method" />
         <asp:BoundColumn DataField="Misc" HeaderText="Recipient" />
@@ -84,12 +84,12 @@
         <asp:BoundColumn DataField="Description" HeaderText="Permission" />
         <asp:TemplateColumn><ItemTemplate><igs:TargetPickerTextBox ID="txtTarget" runat="server" Text='<%# Eval("Target") %>' /></ItemTemplate></asp:TemplateColumn>
     </Columns></asp:DataGrid>
-    <asp:Button ID="btnDuplicate" runat="server"></asp:Button>
+    <asp:Button ID="btnDuplicate" runat="server" Text="Duplicate"></asp:Button>
     <div id="divCmdBtns" runat="server"></div>
-    <ic:SingleClickButton ID="btnSaveDetails" runat="server"></ic:SingleClickButton>
-    <ic:SingleClickButton ID="btnCancel" runat="server"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnSaveDetails" runat="server" Text="Save Details"></ic:SingleClickButton>
+    <ic:SingleClickButton ID="btnCancel" runat="server" Text="Cancel"></ic:SingleClickButton>
     <asp:Label ID="Seperator" runat="server"></asp:Label>
-    <ic:SingleClickConfirmationButton ID="btnDeleteEvent" runat="server"></ic:SingleClickConfirmationButton>
+    <ic:SingleClickConfirmationButton ID="btnDeleteEvent" runat="server" Text="Delete Event"></ic:SingleClickConfirmationButton>
     <input type="button" id="btnClose" runat="server" />
 </form>
 </body>

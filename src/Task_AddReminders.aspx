@@ -9,8 +9,8 @@
     <telerik:RadDateTimePicker ID="dtRemindDate" runat="server"></telerik:RadDateTimePicker>
     <ic:iDropDownList ID="iddlMethod" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'MassSend' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:TextBox ID="txtReminderMsg" runat="server"></asp:TextBox>
-    <asp:Button ID="btnAddRemind" runat="server"></asp:Button>
-    <asp:Button ID="btnCancel" runat="server"></asp:Button>
+    <asp:Button ID="btnAddRemind" runat="server" Text="Add Remind"></asp:Button>
+    <asp:Button ID="btnCancel" runat="server" Text="Cancel"></asp:Button>
     <asp:Label ID="lblErrMsg" runat="server"></asp:Label>
     <input type="hidden" id="hSbj" runat="server" />
     <input type="hidden" id="hMsg" runat="server" />

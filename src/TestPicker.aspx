@@ -5,7 +5,7 @@
 <body>
 <form id="form1" runat="server">
     <dv:draraVelPickerFBTB ID="draraVelPickerFBTB1" runat="server" ShowTextbox="True"></dv:draraVelPickerFBTB>
-    <asp:Button ID="Button1" runat="server"></asp:Button>
+    <asp:Button ID="Button1" runat="server" Text="Button"></asp:Button>
     <dv:draraVelPickerACTB ID="draraVelPickerACTB1" runat="server"></dv:draraVelPickerACTB>
     <dv:draraVelPickerGRTB ID="draraVelPickerGRTB1" runat="server"></dv:draraVelPickerGRTB>
 </form>

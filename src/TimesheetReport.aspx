@@ -18,8 +18,8 @@
     <asp:CheckBox ID="chkPIncludeSameOrg" runat="server"></asp:CheckBox>
     <asp:CheckBox ID="chkPIncludeSamePer" runat="server"></asp:CheckBox>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
-    <asp:Button ID="btnShow" runat="server"></asp:Button>
-    <asp:LinkButton ID="lbnExportToExcel" runat="server"></asp:LinkButton>
+    <asp:Button ID="btnShow" runat="server" Text="Show"></asp:Button>
+    <asp:LinkButton ID="lbnExportToExcel" runat="server" Text="Export To Excel"></asp:LinkButton>
     <asp:DataGrid ID="dgEntries" runat="server" AutoGenerateColumns="false" ShowFooter="true">
         <Columns>
             <asp:BoundColumn DataField="Org1" HeaderText="Client Organisation"></asp:BoundColumn>

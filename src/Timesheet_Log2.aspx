@@ -8,8 +8,8 @@
 <form id="Form1" runat="server">
     <asp:ScriptManager ID="ScriptManager1" runat="server" />
     <telerik:RadDatePicker ID="dtDate" runat="server" AutoPostBack="true"></telerik:RadDatePicker>
-    <asp:Button ID="btnPrev" runat="server"></asp:Button>
-    <asp:Button ID="btnNext" runat="server"></asp:Button>
+    <asp:Button ID="btnPrev" runat="server" Text="Prev"></asp:Button>
+    <asp:Button ID="btnNext" runat="server" Text="Next"></asp:Button>
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:Label ID="lblDay" runat="server"></asp:Label>
     <asp:DataGrid ID="dgTimesheet" runat="server" AutoGenerateColumns="false" DataKeyField="ContactID">

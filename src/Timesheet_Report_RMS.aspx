@@ -15,8 +15,8 @@
     <dv:draraVelPickerACTB ID="txtNewRecipient" runat="server"></dv:draraVelPickerACTB>
     <dv:draraVelPickerACTB ID="txtPNewRecipient" runat="server"></dv:draraVelPickerACTB>
     <pj:iProjectPickerACTB ID="txtProjectPicker" runat="server"></pj:iProjectPickerACTB>
-    <asp:Button ID="btnShow" runat="server"></asp:Button>
-    <asp:LinkButton ID="lbnExportToExcel" runat="server"></asp:LinkButton>
+    <asp:Button ID="btnShow" runat="server" Text="Show"></asp:Button>
+    <asp:LinkButton ID="lbnExportToExcel" runat="server" Text="Export To Excel"></asp:LinkButton>
     <asp:Label ID="lblSummary" runat="server"></asp:Label>
     <asp:DataGrid ID="dgEntries" runat="server"></asp:DataGrid>
     <asp:Literal ID="litQuickPeriodSelectArry" runat="server"></asp:Literal>

@@ -4,7 +4,7 @@
 <body>
 <form id="form1" runat="server">
     <asp:Panel ID="Panel1" runat="server"></asp:Panel>
-    <asp:Button ID="Button1" runat="server"></asp:Button>
+    <asp:Button ID="Button1" runat="server" Text="Button"></asp:Button>
 </form>
 </body>
 </html>

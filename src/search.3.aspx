@@ -5,24 +5,24 @@
 <head runat="server"><title>SearchContact</title></head>
 <body>
 <form id="Form1" runat="server">
-    <igs:RedirectLinkButton ID="rlbnNewContact" runat="server"></igs:RedirectLinkButton>
-    <igs:RedirectLinkButton ID="rlbnNewOrganisation" runat="server"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbnNewContact" runat="server" Text="New Contact"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbnNewOrganisation" runat="server" Text="New Organisation"></igs:RedirectLinkButton>
     <asp:Label ID="lblPageTitle" runat="server"></asp:Label>
     <asp:Label ID="lblPageTitleCaption" runat="server"></asp:Label>
     <asp:Panel ID="pnSearch" runat="server"></asp:Panel>
     <asp:Panel ID="pnDynamicSearch" runat="server"></asp:Panel>
-    <asp:Button ID="btnSearch" runat="server"></asp:Button>
+    <asp:Button ID="btnSearch" runat="server" Text="Search"></asp:Button>
     <asp:RadioButtonList ID="rblSearchOptions" runat="server"></asp:RadioButtonList>
-    <ic:SingleClickConfirmationButton ID="btnClearSL" runat="server"></ic:SingleClickConfirmationButton>
-    <asp:Button ID="btnViewSL" runat="server"></asp:Button>
-    <igs:RedirectButton ID="btnMsgSL" runat="server"></igs:RedirectButton>
-    <igs:RedirectButton ID="btnSMSSL" runat="server"></igs:RedirectButton>
-    <asp:Button ID="btnSaveSL" runat="server"></asp:Button>
-    <asp:Button ID="btnRemoveSL" runat="server"></asp:Button>
-    <asp:Button ID="btnIntersectSL" runat="server"></asp:Button>
+    <ic:SingleClickConfirmationButton ID="btnClearSL" runat="server" Text="Clear SL"></ic:SingleClickConfirmationButton>
+    <asp:Button ID="btnViewSL" runat="server" Text="View SL"></asp:Button>
+    <igs:RedirectButton ID="btnMsgSL" runat="server" Text="Msg SL"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnSMSSL" runat="server" Text="SMSSL"></igs:RedirectButton>
+    <asp:Button ID="btnSaveSL" runat="server" Text="Save SL"></asp:Button>
+    <asp:Button ID="btnRemoveSL" runat="server" Text="Remove SL"></asp:Button>
+    <asp:Button ID="btnIntersectSL" runat="server" Text="Intersect SL"></asp:Button>
     <input type="hidden" id="hCSID" runat="server" />
     <asp:CheckBox ID="cbxAHide" runat="server"></asp:CheckBox>
-    <asp:Button ID="btnViewTog" runat="server"></asp:Button>
+    <asp:Button ID="btnViewTog" runat="server" Text="View Tog"></asp:Button>
 </form>
 </body>
 </html>
