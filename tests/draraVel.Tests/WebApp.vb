@@ -33,11 +33,17 @@ Public Class WebApp
     End Function
 
     Public Function [Get](path As String) As String
-        Return Send("GET", path, Nothing)
+        Return Send("GET", path)
     End Function
 
     ''' <summary>Posts back the last page's form: its hidden and given fields, plus the named button or an __EVENTTARGET.</summary>
     Public Function PostBack(fields As Dictionary(Of String, String), Optional button As String = Nothing, Optional eventTarget As String = "", Optional eventArgument As String = "") As String
+        Dim body = String.Join("&", FormFields(fields, button, eventTarget, eventArgument).Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(If(kv.Value, ""))))
+        Return Send("POST", FormAction(), Encoding.UTF8.GetBytes(body))
+    End Function
+
+    ''' <summary>The last page's form as a browser posts it: its hidden fields, the event target, the given fields and the button.</summary>
+    Private Function FormFields(fields As Dictionary(Of String, String), button As String, eventTarget As String, eventArgument As String) As Dictionary(Of String, String)
         Dim form As New Dictionary(Of String, String)
         For Each m As Match In Regex.Matches(LastHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
             Dim n = Attr(m.Value, "name")
@@ -51,10 +57,12 @@ Public Class WebApp
             Next
         End If
         If button IsNot Nothing Then form(button) = "x"
-        Dim body = String.Join("&", form.Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(If(kv.Value, ""))))
-        Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(LastHtml, "<form[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
-        Dim target = New Uri(New Uri(LastUrl), action).ToString()
-        Return Send("POST", target, body)
+        Return form
+    End Function
+
+    ''' <summary>Where the last page's form posts to.</summary>
+    Private Function FormAction() As String
+        Return New Uri(New Uri(LastUrl), WebUtility.HtmlDecode(Attr(Regex.Match(LastHtml, "<form[^>]*>", RegexOptions.IgnoreCase).Value, "action"))).ToString()
     End Function
 
     Private Shared Function Attr(tag As String, name As String) As String
@@ -62,7 +70,7 @@ Public Class WebApp
         Return If(m.Success, m.Groups(1).Value, "")
     End Function
 
-    Private Function Send(method As String, path As String, body As String) As String
+    Private Function Send(method As String, path As String, Optional body As Byte() = Nothing, Optional contentType As String = "application/x-www-form-urlencoded") As String
         Dim url = If(path.StartsWith("http"), path, BaseUrl & path.TrimStart("/"c))
         Dim req = CType(WebRequest.Create(url), HttpWebRequest)
         req.Method = method
@@ -70,10 +78,9 @@ Public Class WebApp
         req.AllowAutoRedirect = True
         req.Timeout = 120000
         If body IsNot Nothing Then
-            req.ContentType = "application/x-www-form-urlencoded"
-            Dim bytes = Encoding.UTF8.GetBytes(body)
+            req.ContentType = contentType
             Using s = req.GetRequestStream()
-                s.Write(bytes, 0, bytes.Length)
+                s.Write(body, 0, body.Length)
             End Using
         End If
         Dim resp As HttpWebResponse
@@ -85,6 +92,7 @@ Public Class WebApp
         Using resp
             LastUrl = resp.ResponseUri.ToString()
             LastHeaders = resp.Headers
+            LastContentType = resp.ContentType
             Using ms As New MemoryStream()
                 resp.GetResponseStream().CopyTo(ms)
                 LastBytes = ms.ToArray()
@@ -99,18 +107,12 @@ Public Class WebApp
 
     ''' <summary>Calls JSON.ashx?Action=... with the JSON in the form field "data", as the pages' scripts do; returns the reply.</summary>
     Public Function Json(action As String, data As String) As String
-        Return Send("POST", "JSON.ashx?Action=" & action, "data=" & Uri.EscapeDataString(data))
+        Return Send("POST", "JSON.ashx?Action=" & action, Encoding.UTF8.GetBytes("data=" & Uri.EscapeDataString(data)))
     End Function
 
     ''' <summary>Posts back the last page's form as multipart/form-data with one file (an upload), plus its hidden and given fields and the button.</summary>
     Public Function PostBackFile(fields As Dictionary(Of String, String), button As String, fileField As String, fileName As String, content As Byte()) As String
-        Dim form As New Dictionary(Of String, String) From {{"__EVENTTARGET", ""}, {"__EVENTARGUMENT", ""}, {button, "x"}}
-        For Each m As Match In Regex.Matches(LastHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
-            If Attr(m.Value, "name") <> "" Then form(Attr(m.Value, "name")) = WebUtility.HtmlDecode(Attr(m.Value, "value"))
-        Next
-        If fields IsNot Nothing Then fields.ToList().ForEach(Sub(kv) form(kv.Key) = kv.Value)
-        Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(LastHtml, "<form[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
-        Return Encoding.UTF8.GetString(PostFile(New Uri(New Uri(LastUrl), action).ToString(), form, fileField, fileName, content))
+        Return Encoding.UTF8.GetString(PostFile(FormAction(), FormFields(fields, button, "", ""), fileField, fileName, content))
     End Function
 
     ''' <summary>Posts multipart/form-data to path: the fields plus one file. Returns the response body; LastHtml holds it as text.</summary>
@@ -129,30 +131,8 @@ Public Class WebApp
 
     ''' <summary>GETs (or, with a body, POSTs) path and returns the raw response bytes (a file, PDF, image); LastContentType holds its type.</summary>
     Public Function Download(path As String, Optional body As Byte() = Nothing, Optional contentType As String = "application/x-www-form-urlencoded") As Byte()
-        Dim req = CType(WebRequest.Create(If(path.StartsWith("http"), path, BaseUrl & path.TrimStart("/"c))), HttpWebRequest)
-        req.CookieContainer = Cookies
-        req.Timeout = 120000
-        If body IsNot Nothing Then
-            req.Method = "POST"
-            req.ContentType = contentType
-            Using s = req.GetRequestStream()
-                s.Write(body, 0, body.Length)
-            End Using
-        End If
-        Dim resp As HttpWebResponse
-        Try
-            resp = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            resp = CType(ex.Response, HttpWebResponse)
-        End Try
-        Using resp
-            Dim ms As New MemoryStream()
-            resp.GetResponseStream().CopyTo(ms)
-            LastUrl = resp.ResponseUri.ToString()
-            LastContentType = resp.ContentType
-            LastHtml = Encoding.UTF8.GetString(ms.ToArray())
-            Return ms.ToArray()
-        End Using
+        Send(If(body Is Nothing, "GET", "POST"), path, body, contentType)
+        Return LastBytes
     End Function
 
     ''' <summary>The headers of the last page (Get/PostBack) response, e.g. Content-Type and Content-Disposition of a download.</summary>
