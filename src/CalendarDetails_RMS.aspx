@@ -47,7 +47,7 @@
         <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnRepDelete" runat="server" CommandName="Remove" Text="Remove" /></ItemTemplate></asp:TemplateColumn>
     </Columns></asp:DataGrid>
     <asp:Label ID="lblReminder" runat="server"></asp:Label>
-    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server" Text="Add Reminder"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server" Text="Add Reminder" IsPopup="true" AutoPostBack="false" PWidth="500" PHeight="300" CausesValidation="false"></igs:RedirectLinkButton>
     <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false"><Columns>
         <asp:BoundColumn DataField="Medium" HeaderText="Method" />
         <asp:BoundColumn DataField="Misc" HeaderText="Recipient" />
@@ -86,7 +86,7 @@
         <asp:BoundColumn DataField="Description" HeaderText="Permission" />
         <asp:TemplateColumn><ItemTemplate><igs:TargetPickerTextBox ID="txtTarget" runat="server" Text='<%# Eval("Target") %>' /></ItemTemplate></asp:TemplateColumn>
     </Columns></asp:DataGrid>
-    <asp:RadioButtonList ID="rdolstFollowupInterval" runat="server"></asp:RadioButtonList>
+    <asp:RadioButtonList ID="rdolstFollowupInterval" runat="server"><asp:ListItem Value="1">Daily</asp:ListItem><asp:ListItem Value="7">Weekly</asp:ListItem><asp:ListItem Value="28">Monthly</asp:ListItem><asp:ListItem Value="56">Bimonthly</asp:ListItem><asp:ListItem Value="84">Quarterly</asp:ListItem><asp:ListItem Value="168">Half-yearly</asp:ListItem><asp:ListItem Value="365">Yearly</asp:ListItem></asp:RadioButtonList>
     <input type="button" id="btnFollowupOpts" runat="server" />
     <asp:Button ID="btnFollowUp" runat="server" Text="Follow Up"></asp:Button>
     <div id="divCmdBtns" runat="server"></div>

@@ -15,7 +15,7 @@
     <asp:Panel ID="pnlFilter" runat="server"></asp:Panel>
     <pdp:DateTextBox ID="txtFromDate" runat="server"></pdp:DateTextBox>
     <pdp:DateTextBox ID="txtToDate" runat="server"></pdp:DateTextBox>
-    <ic:iDropDownList ID="ddlMedium" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'MassSend' ORDER BY DispOrder"></ic:iDropDownList>
+    <ic:iDropDownList ID="ddlMedium" runat="server" DataValueField="DispOrder" DataTextField="Description" SQLString="SELECT DispOrder, Description FROM tblCtcLookup WHERE LookupCat = 'MassSend' ORDER BY DispOrder"></ic:iDropDownList>
     <asp:Button ID="btnRefresh" runat="server" Text="Refresh"></asp:Button>
     <ic:iDropDownList ID="ddlSpecialDates" runat="server" DataValueField="LookupKey" DataTextField="Description" SQLString="SELECT LookupKey, Description FROM vwCtcEvents ORDER BY Description"></ic:iDropDownList>
     <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>

@@ -24,16 +24,16 @@
     <table><tr id="trEAddName" runat="server"><td></td></tr></table>
     <asp:TextBox ID="txtSenderName" runat="server"></asp:TextBox>
     <table><tr id="trEAdd" runat="server"><td></td></tr></table>
-    <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ErrorMessage="Please enter a valid reply e-mail address" ValidationExpression="\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtReplyAdd" runat="server"></asp:TextBox>
     <asp:Label ID="lblSvcIndex" runat="server"></asp:Label>
     <ic:iDropDownList ID="iddlSvcIndex" runat="server"></ic:iDropDownList>
     <table><tr><td id="tdMsg" runat="server"></td></tr></table>
     <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview"></asp:LinkButton>
-    <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtMsg" Display="Dynamic" ErrorMessage="Please enter the message"></asp:RequiredFieldValidator>
     <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
-    <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ErrorMessage="Please enter a valid URL" ValidationExpression="https?://([\w-]+\.)+[\w-]+(:\d+)?(/\S*)?"></asp:RegularExpressionValidator>
     <asp:RequiredFieldValidator ID="rfvKBURL" runat="server" ControlToValidate="txtKBURL" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:RequiredFieldValidator ID="rfvReportURL" runat="server" ControlToValidate="txtReportURL" Display="Dynamic"></asp:RequiredFieldValidator>
     <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
@@ -75,11 +75,21 @@
     <input type="hidden" id="hUnseen" runat="server" />
     <input type="hidden" id="hType" runat="server" />
     <asp:Literal ID="litPKey" runat="server"></asp:Literal>
-    <script type="text/javascript">/* called by the page's own scripts (btnSend, rbnMS/rbnEV, rbnFSD) */
-        function CheckSend() { return true; }
-        function MSorEV(w) { }
-        function SDorED() { }
-        function ResetToMe(r) { }</script>
+    <script type="text/javascript">/* called by the page's own scripts (btnSend, rbnMS/rbnEV, rbnFSD/rbnFED, the URL radios) */
+        function SetDisabled(ids, off) { for (var i = 0; i < ids.length; i++) { var c = document.getElementById(ids[i]); if (c) c.disabled = off; } }
+        function CheckSend() {
+            var ev = document.getElementById('rbnEV').checked, d = document.getElementById(ev ? 'txtDateFrom' : 'txtTargetDate');
+            if (d.value == '') { alert(ev ? 'Valid From date is required' : 'Send After date is required'); d.focus(); return false; }
+            return true; }
+        function MSorEV(w) {
+            SetDisabled(['txtTargetDate', 'txtTargetTime'], w != 'MS');
+            SetDisabled(['txtDateFrom', 'txtTimeFrom', 'txtDateTo', 'txtTimeTo', 'ddlERepType', 'rbnFSD', 'rbnFED'], w != 'EV');
+            if (w == 'EV') SDorED(); else SetDisabled(['ddlSpecialDates', 'txtDateMod', 'ddlDateMod', 'ddlBeforeAfter'], true); }
+        function SDorED() { SetDisabled(['ddlSpecialDates', 'txtDateMod', 'ddlDateMod', 'ddlBeforeAfter'], !document.getElementById('rbnFED').checked); }
+        function ResetToMe(r) {
+            SetDisabled(['txtUrlMsg'], r.id != 'rbnExURL');
+            SetDisabled(['txtKBURL'], r.id != 'rbnKBURL');
+            SetDisabled(['txtReportURL', 'ddlReport'], r.id != 'rbnReportURL'); }</script>
 </form>
 </body>
 </html>

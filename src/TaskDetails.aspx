@@ -27,9 +27,9 @@
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
     <table id="tblTaskDatesEdit" runat="server"><tr><td></td></tr></table>
     <ic:iDropDownList ID="iddlStatus" runat="server" SQLString="SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat = 'Status' ORDER BY DispOrder"></ic:iDropDownList>
-    <telerik:RadDateTimePicker ID="dtToBeginOnDate" runat="server"></telerik:RadDateTimePicker>
+    <telerik:RadDateTimePicker ID="dtToBeginOnDate" runat="server" onchange="document.getElementById('hfldBeginOnDateFlag').value = '1';"></telerik:RadDateTimePicker>
     <input type="hidden" id="hfldBeginOnDateFlag" runat="server" />
-    <telerik:RadDateTimePicker ID="dtDueDate" runat="server"></telerik:RadDateTimePicker>
+    <telerik:RadDateTimePicker ID="dtDueDate" runat="server" onchange="document.getElementById('hfldDueDateFlag').value = '1';"></telerik:RadDateTimePicker>
     <input type="hidden" id="hfldDueDateFlag" runat="server" />
     <telerik:RadDateTimePicker ID="dtStartDate" runat="server"></telerik:RadDateTimePicker>
     <telerik:RadDateTimePicker ID="dtEndDate" runat="server"></telerik:RadDateTimePicker>
@@ -54,7 +54,7 @@
         <asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="lbnRepDelete" runat="server" CommandName="Remove" Text="Remove" /></ItemTemplate></asp:TemplateColumn>
     </Columns></asp:DataGrid>
     <asp:Label ID="lblReminder" runat="server"></asp:Label>
-    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server" Text="Add Reminder"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbtnAddReminder" runat="server" Text="Add Reminder" IsPopup="true" AutoPostBack="false" PWidth="500" PHeight="300" CausesValidation="false"></igs:RedirectLinkButton>
     <asp:DataGrid ID="dgReminders" runat="server" AutoGenerateColumns="false"><Columns>
         <asp:BoundColumn DataField="Medium" HeaderText="Method" />
         <asp:BoundColumn DataField="Misc" HeaderText="Recipient" />

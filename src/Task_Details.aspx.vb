@@ -536,14 +536,17 @@ VEnd:
         Dim iCID As Integer, strURL() As String
 
         iCID = NZInt(ViewState("TempCID"), 0)
-        If TempUpdEventR(iCID _
+        If TempUpdTaskR(iCID _
                          , txtSubject.Text _
                          , txtRemarks.Text _
-                         , NZDate(dtStartDate.SelectedDate) _
-                         , NZDate(dtEndDate.SelectedDate) _
+                         , IIf(hfldBeginOnDateFlag.Value = "1", dtToBeginOnDate.SelectedDate, Nothing) _
+                         , IIf(hfldDueDateFlag.Value = "1", dtDueDate.SelectedDate, Nothing) _
                          , iddlCategory.SelectedValue _
                          , txtProjectPicker.ProjectID _
                          , CStr(IIf(Len(txtProjectPicker.ProjectID) > 0, NZStr(Request.QueryString("Job"), ""), Nothing)) _
+                         , iddlStatus.SelectedValue _
+                         , NZDate(dtStartDate.SelectedDate) _
+                         , NZDate(dtEndDate.SelectedDate) _
                          , qafAdd.InfoID _
                          , lblErrMsg.Text) Then
 

@@ -35,6 +35,7 @@ Public Class Tr
   Dim Subst As Dictionary(Of String, X)
   Dim Ctes As New Dictionary(Of String, List(Of ColMeta))(StringComparer.OrdinalIgnoreCase)
   Dim OrderAliases As HashSet(Of String)
+  Dim UnionCols As List(Of ColMeta)
   Public AccVars As HashSet(Of String)
   Public ViewRowid As String
   Public ViewRowidAlias As String
@@ -117,6 +118,9 @@ Public Class Tr
     Dim ids = c.MultiPartIdentifier.Identifiers
     Dim name = ids(ids.Count - 1).Value
     If ids.Count >= 2 Then
+      ' a UNION's ORDER BY may name the first select's column with its table (tblX.Col): it sorts on that output column
+      Dim uc = UnionCols?.FirstOrDefault(Function(k) String.Equals(k.Name, name, StringComparison.OrdinalIgnoreCase))
+      If uc IsNot Nothing Then Return New X(Q(uc.Name), uc.Type)
       Dim qn = ids(ids.Count - 2).Value
       Dim s = FindSrc(qn)
       If s IsNot Nothing Then
@@ -525,12 +529,13 @@ Public Class Tr
         Dim op = Select_Op(bq)
         Dim s = a & " " & op & " " & b
         If bq.OrderByClause IsNot Nothing Then
-          Dim saved = OrderAliases
+          Dim saved = OrderAliases, savedUnion = UnionCols
           OrderAliases = New HashSet(Of String)(cols.Select(Function(k) k.Name), StringComparer.OrdinalIgnoreCase)
+          UnionCols = cols
           Push()
           s &= " " & OrderBy(bq.OrderByClause)
           Pop()
-          OrderAliases = saved
+          OrderAliases = saved : UnionCols = savedUnion
         End If
         Return s
     End Select

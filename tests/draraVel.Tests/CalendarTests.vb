@@ -9,9 +9,53 @@ Public Class CalendarTests
         Return If(dt.Rows.Count = 1, CInt(dt.Rows(0)(0)), 0)
     End Function
 
-    Private Shared Function NewTask(app As WebApp, subject As String) As String
-        app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day))
-        Return app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"hfldDueDateFlag", "1"}, {"dtDueDate", Day & " 17:00"}, {"iddlStatus", "P"}}, "btnSaveDetails")
+    Private Shared Function NewTask(app As WebApp, subject As String, Optional due As String = Day & " 17:00") As String
+        Dim f = Typed(app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day)), "dtToBeginOnDate", Day & " 09:00", "dtDueDate", due)
+        f("txtSubject") = subject : f("iddlStatus") = "P"
+        Return app.PostBack(f, "btnSaveDetails")
+    End Function
+
+    ''' <summary>What a browser posts after the user types into the page's boxes (pairs of name, text): each box's text and what its onchange script sets.</summary>
+    Private Shared Function Typed(html As String, ParamArray boxAndText() As String) As Dictionary(Of String, String)
+        Dim f As New Dictionary(Of String, String)
+        For i = 0 To boxAndText.Length - 1 Step 2
+            f(boxAndText(i)) = boxAndText(i + 1)
+            Dim onchange = Regex.Match(Regex.Match(html, "<input[^>]*name=""" & Regex.Escape(boxAndText(i)) & """[^>]*>").Value, "onchange=""([^""]*)""").Groups(1).Value
+            For Each m As Match In Regex.Matches(Net.WebUtility.HtmlDecode(onchange), "document\.getElementById\('(\w+)'\)\.value = '([^']*)'")
+                f(m.Groups(1).Value) = m.Groups(2).Value
+            Next
+        Next
+        Return f
+    End Function
+
+    ''' <summary>The text a page shows in its input box of this name.</summary>
+    Private Shared Function Shown(html As String, name As String) As String
+        Return Net.WebUtility.HtmlDecode(Regex.Match(html, "value=""([^""]*)"" name=""" & Regex.Escape(name) & """").Groups(1).Value)
+    End Function
+
+    ''' <summary>The value of the option showing this text in the page's list of this name.</summary>
+    Private Shared Function OptionValue(html As String, list As String, text As String) As String
+        Dim sel = Regex.Match(html, "<select name=""" & Regex.Escape(list) & """.*?</select>", RegexOptions.Singleline).Value
+        Return Net.WebUtility.HtmlDecode(Regex.Match(sel, "value=""([^""]*)"">" & Regex.Escape(text) & "<").Groups(1).Value)
+    End Function
+
+    ''' <summary>The address a link of the last page opens in a popup window (window.open) for the page named.</summary>
+    Private Shared Function PopupUrl(app As WebApp, page As String) As String
+        Dim url = Regex.Match(app.LastHtml, "window\.open\(&#39;([^&]*" & Regex.Escape(page) & "[^&]*)&#39;").Groups(1).Value
+        Assert.NotEqual("", url)
+        Return New Uri(New Uri(app.LastUrl), url).ToString()
+    End Function
+
+    ''' <summary>Adds a person on AddNewPerson.aspx, as a user does; returns the person's role.</summary>
+    Private Shared Function NewColleague(app As WebApp, name As String) As Integer
+        app.Get("AddNewPerson.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}, "btnSave")
+        Return CInt(WebApp.Query("SELECT MIN(R.RoleID) FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName=@p0", name).Rows(0)(0))
+    End Function
+
+    ''' <summary>Picks the person in the open editor's attendee box (the picker posts back with the picked role).</summary>
+    Private Shared Function AddAttendee(app As WebApp, name As String, rid As Integer) As String
+        Return app.PostBack(New Dictionary(Of String, String) From {{"txtNewRecipient$actb", name}, {"txtNewRecipient$actb$hfld", rid.ToString()}}, Nothing, "txtNewRecipient$actb")
     End Function
 
     Private Shared Function Uniq(prefix As String) As String
@@ -77,6 +121,22 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
+    Public Sub K10_K12_K27_AColleaguesCalendarPrintAndClashPagesShowTheColleaguesEvent()
+        Dim app = New WebApp().Login()
+        Dim name = Uniq("Carol")
+        Dim carol = NewColleague(app, name)
+        Dim subj = Uniq("Site visit")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
+        AddAttendee(app, name, carol)
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}}, "btnSaveDetails")
+        app.Get("CalendarM.aspx?Date=" & Uri.EscapeDataString(Day))
+        Assert.Contains(subj, app.PostBack(New Dictionary(Of String, String) From {{"ictcPersonPicker$actb", name}, {"ictcPersonPicker$actb$hfld", carol.ToString()}}, Nothing, "ictcPersonPicker$actb"))
+        Assert.Contains(subj, app.Get("CalendarMPrint.aspx?RID=" & carol & "&Date=" & Uri.EscapeDataString(Day)))
+        Assert.Contains(subj, app.Get("CheckClash.aspx?sdt=" & Uri.EscapeDataString(Day & " 10:30") & "&edt=" & Uri.EscapeDataString(Day & " 12:00") & "&rids=" & carol))
+        Assert.DoesNotContain(subj, app.Get("CheckClash.aspx?sdt=" & Uri.EscapeDataString(Day & " 13:00") & "&edt=" & Uri.EscapeDataString(Day & " 14:00") & "&rids=" & carol))
+    End Sub
+
+    <Fact>
     Public Sub K02_K06_SharedCalendarOfARoleShowsItsEvents()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Shared")
@@ -92,9 +152,11 @@ Public Class CalendarTests
     Public Sub K23_K14_NewTaskIsStoredAndListedNextToTheWeek()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Write report")
+        Assert.Contains("Please specify a due date", NewTask(app, subj, ""))
         Assert.Contains("__doPostBack('ReloadTasks'", NewTask(app, subj))
-        Dim row = WebApp.Query("SELECT Medium, OStatus, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
+        Dim row = WebApp.Query("SELECT Medium, OStatus, TargetDate, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
         Assert.Equal("Task", row("Medium"))
+        Assert.Equal(New DateTime(2026, 12, 16, 9, 0, 0), CDate(row("TargetDate")))
         Assert.Equal(New DateTime(2026, 12, 16, 17, 0, 0), CDate(row("EndDate")))
         Assert.Contains(subj, app.Get("CalendarW.aspx?Date=" & Uri.EscapeDataString(Day)))
     End Sub
@@ -237,17 +299,19 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub K19_K22_AttendeeAndReminderAreAddedToTheEvent()
-        Dim bob = NewRole(Uniq("Bob"))
         Dim app = New WebApp().Login()
+        Dim name = Uniq("Bob")
+        Dim bob = NewColleague(app, name)
         Dim subj = Uniq("Planning")
         app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
-        Dim editor = app.PostBack(New Dictionary(Of String, String) From {{"txtNewRecipient$actb", "Bob"}, {"txtNewRecipient$actb$hfld", bob.ToString()}}, Nothing, "txtNewRecipient$actb")
+        Dim editor = AddAttendee(app, name, bob)
         Dim editorUrl = app.LastUrl
         Dim popup As New WebApp With {.Cookies = app.Cookies}
-        popup.Get("Calendar_AddReminders.aspx?TCID=" & WebApp.Query("SELECT MAX(TempCID) FROM tblCtcTempContactInfo").Rows(0)(0).ToString())
-        Dim f As New Dictionary(Of String, String) From {{"txtTimeMeasure", "2"}, {"iddUnits", "60"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Everyone"}, {"txtReminderMsg", "slides"}, {"hDate", "1 Dec 2026 10:00"}}
+        popup.Get(PopupUrl(app, "Calendar_AddReminders.aspx"))
+        ' the popup's script takes the event's start (hDate) from the editor that opened it
+        Dim f As New Dictionary(Of String, String) From {{"txtTimeMeasure", "2"}, {"iddUnits", "10080"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Everyone"}, {"txtReminderMsg", "slides"}, {"hDate", Shown(editor, "dtStart")}}
         Assert.Contains("Sorry, reminders cannot be in the past", popup.PostBack(f, "btnAddRemind"))
-        f("hDate") = Day & " 10:00"
+        f("iddUnits") = "60"
         Assert.Contains("ReloadReminders", popup.PostBack(f, "btnAddRemind"))
         app.LastHtml = editor : app.LastUrl = editorUrl
         app.PostBack(Nothing, Nothing, "ReloadReminders")
@@ -261,6 +325,23 @@ Public Class CalendarTests
         app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnSaveDetails")
         app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnDeleteEvent")
         Assert.Equal(1, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE OContactID=@p0", cid).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub K19_FollowUpOpensTheEventOneIntervalLaterAsANewEvent()
+        Dim app = New WebApp().Login()
+        Dim cid = NewEvent(app, Uniq("Weekly review"))
+        app.Get("CalendarDetails.aspx?CID=" & cid)
+        Dim m = Regex.Match(app.PostBack(New Dictionary(Of String, String) From {{"rdolstFollowupInterval", "7"}}, "btnFollowUp"), "FollowUp\('(\d+)','(\d+)'\)")
+        Assert.Equal(cid.ToString() & "/7", m.Groups(1).Value & "/" & m.Groups(2).Value)
+        ' the page's FollowUp opens location.pathname?FCID=..&intvl=..
+        Dim html = app.Get(New Uri(app.LastUrl).AbsolutePath & "?FCID=" & m.Groups(1).Value & "&intvl=" & m.Groups(2).Value)
+        Assert.Equal("23 Dec 2026 10:00", Shown(html, "dtStart"))
+        Dim subj = Uniq("Review follow-up")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Shown(html, "dtStart")}, {"dtEnd", Shown(html, "dtEnd")}}, "btnSaveDetails")
+        Dim row = WebApp.Query("SELECT TargetDate, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
+        Assert.Equal(New DateTime(2026, 12, 23, 10, 0, 0), CDate(row("TargetDate")))
+        Assert.Equal(New DateTime(2026, 12, 23, 11, 0, 0), CDate(row("EndDate")))
     End Sub
 
     <Fact>
@@ -284,12 +365,16 @@ Public Class CalendarTests
         Dim catId = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES (N'T', @p0, @p0, N'/TaskDetails.aspx', 9); SELECT SCOPE_IDENTITY()", cat).Rows(0)(0))
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Task module")
-        app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day))
-        Dim f As New Dictionary(Of String, String) From {{"txtSubject", subj}, {"iddlCategory", catId.ToString()}, {"hfldDueDateFlag", "1"}, {"dtDueDate", Day & " 17:00"}, {"iddlStatus", "P"}}
-        Assert.Contains("value=""" & subj & """ name=""txtSubject""", app.PostBack(f, Nothing, "LoadCatMod"))
+        Dim f = Typed(app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day)), "dtDueDate", Day & " 17:00")
+        f("txtSubject") = subj : f("iddlCategory") = catId.ToString() : f("iddlStatus") = "P"
+        Dim html = app.PostBack(f, Nothing, "LoadCatMod")
+        Assert.Contains("value=""" & subj & """ name=""txtSubject""", html)
         Assert.Contains("&TCID=", app.LastUrl)
-        app.PostBack(f, "btnSaveDetails")
-        Assert.Equal(catId.ToString(), WebApp.Query("SELECT Category FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0).ToString())
+        Assert.Equal(Day & " 17:00", Shown(html, "dtDueDate"))   ' the due date comes back unchanged
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"iddlCategory", catId.ToString()}, {"iddlStatus", "P"}, {"dtToBeginOnDate", Shown(html, "dtToBeginOnDate")}, {"dtDueDate", Shown(html, "dtDueDate")}}, "btnSaveDetails")
+        Dim row = WebApp.Query("SELECT Category, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
+        Assert.Equal(catId.ToString(), row("Category").ToString())
+        Assert.Equal(New DateTime(2026, 12, 16, 17, 0, 0), CDate(row("EndDate")))
     End Sub
 
     <Fact>
@@ -299,14 +384,16 @@ Public Class CalendarTests
         Dim editor = app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day))
         Dim editorUrl = app.LastUrl
         Dim popup As New WebApp With {.Cookies = app.Cookies}
-        popup.Get("Task_AddReminders.aspx?TCID=" & WebApp.Query("SELECT MAX(TempCID) FROM tblCtcTempContact").Rows(0)(0).ToString())
+        popup.Get(PopupUrl(app, "Task_AddReminders.aspx"))
         Dim f As New Dictionary(Of String, String) From {{"dtRemindDate", Day & " 09:00"}, {"iddlMethod", "Email"}, {"iddlRecipient", "Myself"}, {"txtReminderMsg", ""}}
         Assert.Contains("Sorry, please enter your reminder message", popup.PostBack(f, "btnAddRemind"))
         f("txtReminderMsg") = "call them"
         Assert.Contains("ReloadReminders", popup.PostBack(f, "btnAddRemind"))
         app.LastHtml = editor : app.LastUrl = editorUrl
         app.PostBack(Nothing, Nothing, "ReloadReminders")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"hfldDueDateFlag", "1"}, {"dtDueDate", Day & " 17:00"}, {"iddlStatus", "P"}}, "btnSaveDetails")
+        Dim t = Typed(editor, "dtDueDate", Day & " 17:00")
+        t("txtSubject") = subj : t("iddlStatus") = "P"
+        app.PostBack(t, "btnSaveDetails")
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
         Dim r = WebApp.Query("SELECT Medium, Misc, TargetDate, Message FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
         Assert.Equal("Email", r("Medium"))
@@ -320,12 +407,35 @@ Public Class CalendarTests
         Dim subj = Uniq("Newsletter")
         app.Get("EventScheduler.aspx?MS=Email")
         Dim f = SchedFields(subj)
-        f("txtTargetDate") = "20 Dec 2026" : f("txtTargetTime") = "09:00"
+        f("txtTargetDate") = "20 Dec 2026" : f("txtTargetTime") = "09:00" : f("txtReplyAdd") = "me at example.com"
         app.PostBack(f, "rtaEdit$btnSave")
+        Assert.Contains("Please enter a valid reply e-mail address", app.PostBack(f, "btnSend"))
+        Assert.Equal(0, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows.Count)
+        f("txtReplyAdd") = "me@example.com"
         Assert.Contains("Your request is being processed", app.PostBack(f, "btnSend"))
         Dim r = WebApp.Query("SELECT Medium, OStatus, TargetDate, RoleTag FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
         Assert.Equal("Email", r("Medium"))
         Assert.Equal("P", r("OStatus"))
+        Assert.Equal("Contact Admin", r("RoleTag"))
+        Assert.Equal(New DateTime(2026, 12, 20, 9, 0, 0), CDate(r("TargetDate")))
+    End Sub
+
+    <Fact>
+    Public Sub K30_K31_SmsNeedsItsMessageIsTestSentAndQueuedForTheTagGroup()
+        Dim app = New WebApp().Login()
+        Dim subj = Uniq("Sms note")
+        Dim mobile = "9" & New Random().Next(1000000, 9999999).ToString()
+        Assert.Contains("Test Send SMS", app.Get("EventScheduler.aspx?MS=SMS"))
+        Dim f As New Dictionary(Of String, String) From {{"grpWhen", "rbnMS"}, {"grpSpecial", "rbnFSD"}, {"grpURL", "rbnKBURL"}, {"txtSubject", subj}, {"txtMsg", ""},
+            {"ddlTagNames", "Contact Admin"}, {"txtTargetDate", "20 Dec 2026"}, {"txtTargetTime", "09:00"}, {"txtTestRecipient", mobile}}
+        Assert.Contains("Please enter the message", app.PostBack(f, "btnTest"))
+        f("txtMsg") = "Meet at 9 " & subj
+        Assert.Contains("is being sent successfully to " & mobile, app.PostBack(f, "btnTest"))
+        Assert.Equal(f("txtMsg"), WebApp.Query("SELECT C.Message FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Medium = 'SMS' AND CI.ContactedVia=@p0", mobile).Rows(0)(0))
+        Assert.Contains("Your request is being processed", app.PostBack(f, "btnSend"))
+        Dim r = WebApp.Query("SELECT Medium, Message, TargetDate, RoleTag FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
+        Assert.Equal("SMS", r("Medium"))
+        Assert.Equal(f("txtMsg"), r("Message"))
         Assert.Equal("Contact Admin", r("RoleTag"))
         Assert.Equal(New DateTime(2026, 12, 20, 9, 0, 0), CDate(r("TargetDate")))
     End Sub
@@ -345,6 +455,10 @@ Public Class CalendarTests
         Assert.Equal("M", WebApp.Query("SELECT RepeatType FROM tblCtcSpecialDates WHERE ContactID=@p0", cid).Rows(0)(0))
         Dim html = app.Get("EventListing.aspx")
         Assert.Contains(subj, html)
+        Assert.Contains(subj, app.PostBack(New Dictionary(Of String, String) From {{"ddlMedium", OptionValue(html, "ddlMedium", "Email")}}, "btnRefresh"))
+        Assert.Contains("Medium: Email", app.LastHtml)
+        Assert.DoesNotContain(subj, app.PostBack(New Dictionary(Of String, String) From {{"ddlMedium", OptionValue(html, "ddlMedium", "SMS")}}, "btnRefresh"))
+        html = app.Get("EventListing.aspx")
         Dim row = html.Substring(html.IndexOf(subj))
         Dim target = Regex.Match(row, "__doPostBack\(&#39;(dgEventsStatus[^&]*)&#39;").Groups(1).Value
         Assert.Contains("Message cancelled successfully.", app.PostBack(Nothing, Nothing, target))
