@@ -131,7 +131,9 @@ Public Class CalendarTests
         app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}}, "btnSaveDetails")
         app.Get("CalendarM.aspx?Date=" & Uri.EscapeDataString(Day))
         Assert.Contains(subj, app.PostBack(New Dictionary(Of String, String) From {{"ictcPersonPicker$actb", name}, {"ictcPersonPicker$actb$hfld", carol.ToString()}}, Nothing, "ictcPersonPicker$actb"))
-        Assert.Contains(subj, app.Get("CalendarMPrint.aspx?RID=" & carol & "&Date=" & Uri.EscapeDataString(Day)))
+        Dim print = app.PostBack(Nothing, Nothing, "rlbPrint")   ' the print page of the picked colleague's month
+        Assert.Contains(name & "'s Schedule For", print)
+        Assert.Contains(subj, print)
         Assert.Contains(subj, app.Get("CheckClash.aspx?sdt=" & Uri.EscapeDataString(Day & " 10:30") & "&edt=" & Uri.EscapeDataString(Day & " 12:00") & "&rids=" & carol))
         Assert.DoesNotContain(subj, app.Get("CheckClash.aspx?sdt=" & Uri.EscapeDataString(Day & " 13:00") & "&edt=" & Uri.EscapeDataString(Day & " 14:00") & "&rids=" & carol))
     End Sub
