@@ -47,7 +47,7 @@ Partial Public Module draraVel
 
         strFinal = _UpdatePersonContact(iPersonID, Title, FirstName, MiddleName, LastName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, Remarks, LoginID, TemplateID, strError, Nothing, Nothing, Nothing)
 
-        strResult = iCtcEntity._UpdateRoleContact(RoleID, "", Organisation, Designation, Department, Address, Nothing, Nothing, Nothing, Nothing, Nothing, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, InfoID, strError)
+        strResult = iCtcEntity._UpdateRoleContact(RoleID, Nothing, Organisation, Designation, Department, Address, Nothing, Nothing, Nothing, Nothing, Nothing, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, InfoID, strError)
 
         ' This is the sum of the two counts returned, not a success flag.
         strFinal = strFinal + strResult

@@ -342,6 +342,10 @@ Public Class ContactsTests
         Assert.DoesNotContain("Error retriving", app.PostBackFile(Nothing, "qafImgPhoto$btnUpload", "qafImgPhoto$file", "logo.png", png))
         Assert.True(CInt(Scalar("SELECT InfoID FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation IS NULL", pid)) > 0)
         Assert.Contains("ThumbnailAccess.aspx?fileid=", app.Get("OrganisationDetails.aspx?PID=" & pid))
+        ' The Addresses tab still lists Main first and saves its address (C20).
+        Assert.Contains(">Main</option>", app.Get("ORoleDetails.aspx?PID=" & pid))
+        Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtCity", "Logo City"}, {"hHaveChanged", "1"}}, "btnSave"))
+        Assert.Equal("Logo City", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND OrgType = 'Main'", pid))
     End Sub
 
     <Fact>
