@@ -50,7 +50,7 @@
     <asp:Label ID="lblContactGroups" runat="server"></asp:Label>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
     <asp:Button ID="btnsaveroles" runat="server" Text="Saveroles"></asp:Button>
-    <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
+    <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="roletag"><Columns>
         <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
         <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
     </Columns></asp:DataGrid>

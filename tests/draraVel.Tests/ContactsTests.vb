@@ -286,6 +286,12 @@ Public Class ContactsTests
         Assert.Contains("Record updated successfully.", html)
         Assert.Equal("Boss", Scalar("SELECT Designation FROM tblCtcRoles WHERE RoleID = @p0", rid))
         Assert.Equal(rid, CInt(Scalar("SELECT DefaultRoleID FROM tblCtcPersons WHERE PersonID = @p0", pid)))
+        ' A group picked here is stored on the role; its Delete removes it again.
+        AddGroup(app, "draraVel (Member)", "ORG1 (Member)")
+        Assert.Equal("ORG1 (Member)", Scalar("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0", rid))
+        Assert.Contains("draraVel (Member)", app.Get("ORoleDetails2DALVOFEN.aspx?PID=" & pid & "&RID=" & rid))
+        app.PostBack(Nothing, Nothing, "dgTag$ctl01$ctl00")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", rid)))
     End Sub
 
     ''' <summary>Picks a contact group in the group-role picker and adds it to the page's list (btnsaveroles).</summary>
