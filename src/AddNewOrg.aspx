@@ -5,7 +5,7 @@
 <head runat="server"><title>AddNewOrg</title></head>
 <body>
 <form id="Form1" runat="server">
-    <asp:CustomValidator ID="cvOrganisation" runat="server"></asp:CustomValidator>
+    <asp:CustomValidator ID="cvOrganisation" runat="server" Display="Dynamic" ErrorMessage="Organisation is required"></asp:CustomValidator>
     <asp:TextBox ID="txtOrganisation" runat="server"></asp:TextBox>
     <asp:Panel ID="pnTabs" runat="server"></asp:Panel>
     <asp:LinkButton ID="lbnMDetails" runat="server" Text="M Details"></asp:LinkButton>
@@ -24,9 +24,9 @@
     <asp:TextBox ID="txtMTel1" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtMFax" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtMTel2" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revMMEmail" runat="server" ControlToValidate="txtMEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revMMEmail" runat="server" ControlToValidate="txtMEmail" Display="Dynamic" ErrorMessage="Invalid e-mail." ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtMEmail" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revMWebsite" runat="server" ControlToValidate="txtMWebsite" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revMWebsite" runat="server" ControlToValidate="txtMWebsite" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtMWebsite" runat="server"></asp:TextBox>
     <asp:Panel ID="pnSDetails" runat="server"></asp:Panel>
     <asp:TextBox ID="txtSPostalCode" runat="server"></asp:TextBox>
@@ -40,9 +40,9 @@
     <asp:TextBox ID="txtSTel1" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtSFax" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtSTel2" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revSEmail" runat="server" ControlToValidate="txtSEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revSEmail" runat="server" ControlToValidate="txtSEmail" Display="Dynamic" ErrorMessage="Invalid e-mail." ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtSEmail" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revSWebsite" runat="server" ControlToValidate="txtSWebsite" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revSWebsite" runat="server" ControlToValidate="txtSWebsite" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtSWebsite" runat="server"></asp:TextBox>
     <asp:Panel ID="pnBDetails" runat="server"></asp:Panel>
     <asp:TextBox ID="txtBPostalCode" runat="server"></asp:TextBox>
@@ -56,14 +56,14 @@
     <asp:TextBox ID="txtBTel1" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtBFax" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtBTel2" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revBEmail" runat="server" ControlToValidate="txtBEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revBEmail" runat="server" ControlToValidate="txtBEmail" Display="Dynamic" ErrorMessage="Invalid e-mail." ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtBEmail" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revBWebsite" runat="server" ControlToValidate="txtBWebsite" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revBWebsite" runat="server" ControlToValidate="txtBWebsite" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtBWebsite" runat="server"></asp:TextBox>
     <asp:Panel ID="pnLDetails" runat="server"></asp:Panel>
     <asp:CheckBox ID="cbxLogin" runat="server"></asp:CheckBox>
     <asp:TextBox ID="txtUsername" runat="server"></asp:TextBox>
-    <asp:CompareValidator ID="cvPwd" runat="server" ControlToValidate="txtPwd" Display="Dynamic" Operator="DataTypeCheck" Type="String"></asp:CompareValidator>
+    <asp:CompareValidator ID="cvPwd" runat="server" ControlToValidate="txtCfmPwd" ControlToCompare="txtPwd" Display="Dynamic" ErrorMessage="The passwords do not match."></asp:CompareValidator>
     <asp:TextBox ID="txtPwd" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtCfmPwd" runat="server"></asp:TextBox>
     <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName"><Columns>
@@ -91,5 +91,9 @@
     <asp:TextBox ID="txtAddress" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPAddress" runat="server"></asp:TextBox>
 </form>
+<script type="text/javascript">
+function checkGroups() { if (document.querySelectorAll('input[name$="$cbxTag"]:checked').length > 0) return true; return confirm('No contact group is selected.\nDo you want to save without a contact group?'); }
+function SetLogin() { var off = !document.getElementById('cbxLogin').checked; document.getElementById('txtUsername').disabled = off; document.getElementById('txtPwd').disabled = off; document.getElementById('txtCfmPwd').disabled = off; }
+</script>
 </body>
 </html>

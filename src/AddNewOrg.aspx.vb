@@ -520,6 +520,10 @@ Public Class AddNewOrg
 		EnableControls(True)
 	End Sub
 
+	Private Sub cvOrganisation_ServerValidate(ByVal source As System.Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles cvOrganisation.ServerValidate
+		args.IsValid = (Trim(txtOrganisation.Text) <> "")
+	End Sub
+
 	Private Sub dgDupRec_ItemDataBound(sender As Object, e As DataGridItemEventArgs) Handles dgDupRec.ItemDataBound
 		If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
 			Dim drv As Object = e.Item.DataItem

@@ -595,6 +595,10 @@ Public Class AddNewOrg2
         EnableControls(True)
     End Sub
 
+    Private Sub cvOrganisation_ServerValidate(ByVal source As System.Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles cvOrganisation.ServerValidate
+        args.IsValid = (Trim(txtOrganisation.Text) <> "")
+    End Sub
+
     Private Sub dgDupRec_ItemDataBound(sender As Object, e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles dgDupRec.ItemDataBound
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
             Dim rowView = e.Item.DataItem

@@ -9,6 +9,8 @@
     </Columns></asp:DataGrid>
     <asp:Button ID="btnAddTag" runat="server" Text="Add Tag"></asp:Button>
 </form>
-<script type="text/javascript">function btnAddTagClick() { return true; }</script>
+<script type="text/javascript">
+function btnAddTagClick() { if (document.querySelectorAll('input[name$="$cbxTag"]:checked').length > 0) return true; alert('Please select a contact group to add.'); return false; }
+</script>
 </body>
 </html>

@@ -27,5 +27,8 @@
     <asp:CheckBox ID="cbNotContact" runat="server" Text="Not Contact"></asp:CheckBox>
     <ic:iDropDownList ID="iddlContactPerson" runat="server"></ic:iDropDownList>
     <asp:TextBox ID="txtRemarks" runat="server"></asp:TextBox>
-    <script type="text/javascript">function CheckAge() { }</script>
+    <script type="text/javascript">
+// Checks the birthday as it is entered, as Add does: a year of 4 digits starting with 1 or 2, and not in the future.
+function CheckAge() { var y = document.getElementById('ctl00_ContentPlaceHolder1_txtBDYear').value; if (y == '' || y == 'Year') return; if (!/^[12][0-9]{3}$/.test(y)) { alert('Invalid birthday year.'); return; } if (+y > new Date().getFullYear()) alert('Invalid birthday year (cannot be in the future).'); }
+    </script>
 </asp:Content>

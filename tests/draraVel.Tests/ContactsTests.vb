@@ -66,7 +66,13 @@ Public Class ContactsTests
         Dim app = New WebApp().Login()
         Dim name = "Bad " & Uniq()
         app.Get("AddNewPerson.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtDesignation", "CEO"}, {"txtBirthdayYY", "2999"}}, "btnSave")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtDesignation", "CEO"}, {"txtBirthdayYY", "2999"},
+            {"txtPWebsite", "not a site"}, {"cbxLogin", "on"}, {"txtUsername", "u" & Uniq()}, {"txtPwd", "secret1"}, {"txtCfmPwd", "secret2"}}, "btnSave")
+        Assert.Contains("Organisation is required for the organisation details entered.", html)
+        Assert.Contains("Invalid birthday year.", html)
+        Assert.Contains("Invalid website.", html)
+        Assert.Contains("The passwords do not match.", html)
+        Assert.Contains("Display Name is not entered.", app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", ""}}, "btnSave"))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE DisplayName = @p0", name)))
     End Sub
 
@@ -75,13 +81,18 @@ Public Class ContactsTests
         Dim app = New WebApp().Login()
         Dim org = "Globex " & Uniq()
         app.Get("AddNewOrg.aspx")
-        Dim html = app.PostBack(New Dictionary(Of String, String) From {
-            {"txtOrganisation", org}, {"txtMEmail", "info@example.com"}, {"txtSCity", "Ship City"}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", " "}, {"txtMEmail", "info@example.com"}, {"txtSCity", org}, {"txtMWebsite", "www example com"}}, "btnSave")
+        Assert.Contains("Organisation is required", html)
+        Assert.Contains("Invalid website.", html)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE City = @p0", org)))
+        html = app.PostBack(New Dictionary(Of String, String) From {
+            {"txtOrganisation", org}, {"txtMEmail", "info@example.com"}, {"txtSCity", "Ship City"}, {"txtMWebsite", "www.example.com/about"}, {"dgTags$ctl03$cbxTag", "on"}}, "btnSave")
         Assert.Contains("Record successfully saved.", html)
         Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
         Dim roles = WebApp.Query("SELECT RoleID, ISNULL(Organisation, '-') AS Organisation, Email1, City FROM tblCtcRoles WHERE PersonID = @p0 ORDER BY RoleID", pid)
         Assert.Equal({"-", "Ship To", "Bill To"}, roles.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r("Organisation"))).ToArray())
         Assert.Equal("Ship City", roles.Rows(1)("City"))
+        Assert.Equal("www.example.com/about", Scalar("SELECT Website1 FROM tblCtcRoles WHERE RoleID = @p0", roles.Rows(0)("RoleID")))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0", roles.Rows(0)("RoleID"))))
     End Sub
 
@@ -152,10 +163,11 @@ Public Class ContactsTests
         Assert.Equal("CTO", Scalar("SELECT Designation FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Acme " & u))
         ' A new role needs an organisation; a bad e-mail is refused too.
         app.PostBack(New Dictionary(Of String, String) From {{"ddlOrganisations", "-1"}}, Nothing, "ddlOrganisations")
-        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", ""}, {"txtEmail1", "no-mail"}}, "btnSave")
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", ""}, {"txtEmail1", "no-mail"}, {"txtWebsite1", "http://"}}, "btnSave")
         Assert.Contains("Organisation is required", html)
         Assert.Contains("Invalid e-mail.", html)
-        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", "Initech " & u}, {"txtEmail1", ""}, {"hOrgChanged", "1"}}, "btnSave")
+        Assert.Contains("Invalid website.", html)
+        html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", "Initech " & u}, {"txtEmail1", ""}, {"txtWebsite1", ""}, {"hOrgChanged", "1"}}, "btnSave")
         Assert.Contains("New organisation record added successfully.", html)
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE PersonID = @p0 AND Organisation = @p1", pid, "Initech " & u)))
         Assert.Contains("Record deleted successfully.", app.PostBack(Nothing, "btnDeleteRole"))
@@ -305,6 +317,8 @@ Public Class ContactsTests
         Dim org = "Glx " & Uniq()
         app.Get("AddNewOrg2.aspx")
         AddGroup(app, "draraVel (Member)", "ORG1 (Member)")
+        Assert.Contains("Organisation is required", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", ""}, {"txtSCity", org}}, "btnSave"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcRoles WHERE City = @p0", org)))
         Assert.Contains("Record successfully saved.", app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}, {"txtSCity", "Ship City"}}, "btnSave"))
         Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0 AND EntityType = 'O'", org))
         Dim main = CInt(Scalar("SELECT RoleID FROM tblCtcRoles WHERE PersonID = @p0 AND OrgType = 'Main'", pid))
