@@ -18,7 +18,7 @@
     <input type="hidden" id="hChangeLog" runat="server" />
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
-    <div id="PersonOrg" runat="server"></div>
+    <div id="PersonOrg" runat="server">
     <asp:Label ID="lblOrg" runat="server"></asp:Label>
     <ic:iDropDownList ID="ddlOrganisations" runat="server" AutoPostBack="True"></ic:iDropDownList>
     <asp:RequiredFieldValidator ID="rfOrganisation" runat="server" ControlToValidate="txtOrganisation" ErrorMessage="Organisation is required" Display="Dynamic"></asp:RequiredFieldValidator>
@@ -26,6 +26,7 @@
     <dv:draraVelPickerTextBox ID="txtRoleID" runat="server"></dv:draraVelPickerTextBox>
     <asp:TextBox ID="txtDesignation" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtDepartment" runat="server"></asp:TextBox>
+    </div>
     <div id="OrgType" runat="server"></div>
     <asp:Label ID="lblOrgType" runat="server"></asp:Label>
     <ic:iDropDownList ID="ddlOrgTypes" runat="server" AutoPostBack="True"></ic:iDropDownList>
@@ -45,9 +46,9 @@
     <asp:TextBox ID="txtEmail1" runat="server"></asp:TextBox>
     <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail2" ErrorMessage="Invalid e-mail." Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtEmail2" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtWebsite1" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtWebsite2" runat="server"></asp:TextBox>
     <table><tr id="trFiles" runat="server"><td></td></tr></table>
     <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>

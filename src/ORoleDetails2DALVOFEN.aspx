@@ -41,16 +41,16 @@
     <asp:TextBox ID="txtEmail1" runat="server"></asp:TextBox>
     <asp:RegularExpressionValidator ID="revEmail2" runat="server" ControlToValidate="txtEmail2" ErrorMessage="Invalid e-mail." Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtEmail2" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="rgvWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtWebsite1" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ValidationExpression=".*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revWebsite1" runat="server" ControlToValidate="txtWebsite1" Display="Dynamic" ErrorMessage="Invalid website." ValidationExpression="(http(s)?://)?([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?"></asp:RegularExpressionValidator>
     <asp:TextBox ID="txtWebsite2" runat="server"></asp:TextBox>
     <table><tr id="trFiles" runat="server"><td></td></tr></table>
     <kb:QuickAttachFile ID="qafFiles" runat="server" ShowFileList="true"></kb:QuickAttachFile>
     <asp:Label ID="lblContactGroups" runat="server"></asp:Label>
     <dv:draraVelPickerGroupRole ID="grouproles" runat="server"></dv:draraVelPickerGroupRole>
     <asp:Button ID="btnsaveroles" runat="server" Text="Saveroles"></asp:Button>
-    <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="FullTagName"><Columns>
+    <asp:DataGrid ID="dgTag" runat="server" AutoGenerateColumns="False" DataKeyField="roletag"><Columns>
         <asp:BoundColumn DataField="TagName"></asp:BoundColumn>
         <asp:ButtonColumn CommandName="Delete" Text="Delete"></asp:ButtonColumn>
     </Columns></asp:DataGrid>
