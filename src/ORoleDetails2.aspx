@@ -18,7 +18,7 @@
     <input type="hidden" id="hChangeLog" runat="server" />
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:ValidationSummary ID="vsThisPage" runat="server"></asp:ValidationSummary>
-    <div id="PersonOrg" runat="server"></div>
+    <div id="PersonOrg" runat="server">
     <asp:Label ID="lblOrg" runat="server"></asp:Label>
     <ic:iDropDownList ID="ddlOrganisations" runat="server" AutoPostBack="True"></ic:iDropDownList>
     <asp:RequiredFieldValidator ID="rfOrganisation" runat="server" ControlToValidate="txtOrganisation" ErrorMessage="Organisation is required" Display="Dynamic"></asp:RequiredFieldValidator>
@@ -26,6 +26,7 @@
     <dv:draraVelPickerTextBox ID="txtRoleID" runat="server"></dv:draraVelPickerTextBox>
     <asp:TextBox ID="txtDesignation" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtDepartment" runat="server"></asp:TextBox>
+    </div>
     <div id="OrgType" runat="server"></div>
     <asp:Label ID="lblOrgType" runat="server"></asp:Label>
     <ic:iDropDownList ID="ddlOrgTypes" runat="server" AutoPostBack="True"></ic:iDropDownList>
