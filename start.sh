@@ -9,6 +9,7 @@ RUN="$ROOT/.run"
 export MONO_IOMAP=all
 mkdir -p "$RUN" /tmp/draraVel/mail /tmp/draraVel/log
 mkdir -p /tmp/draraVel/import   # ImptPath (tblCtcLookup AppSettings): the import page keeps each login's upload there
+mkdir -p /tmp/draraVel/kb && cp "$ROOT/src/Templates/MtgAdd.htm" /tmp/draraVel/kb/   # the MtgAdd nugget's file (09_seed.sql) in KB_FileRootDir
 
 stop() {
   for p in nginx fastcgi commsservice sqlserver; do

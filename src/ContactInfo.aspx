@@ -16,7 +16,7 @@
     <pdp:CS_Calendar ID="CSprevContacts" runat="server"></pdp:CS_Calendar>
     <pdp:SpecialDates ID="SDprevContacts" runat="server"></pdp:SpecialDates>
     <asp:Label ID="lblHeading" runat="server"></asp:Label>
-    <igs:RedirectButton ID="btnNewContact" runat="server" Text="New Contact" IsPopup="true" URL="SngContact.aspx?PID="></igs:RedirectButton>
+    <igs:RedirectButton ID="btnNewContact" runat="server" Text="New Contact" IsPopup="true" URL="SingleContact.aspx?PID="></igs:RedirectButton>
     <asp:Panel ID="pnlPaging" runat="server"></asp:Panel>
     <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true"></asp:DropDownList>
     <asp:Label ID="lblTotalPages" runat="server"></asp:Label>

@@ -72,7 +72,7 @@ Public Module CtcComms
       CustomTaskOverdue
 
       ''' <summary>
-      ''' _GenDateFilter has no case for this value and returns an empty filter for it.
+      '''  Query will filter on entries that end after FromDate (upcoming).
       ''' </summary>
       CustomTaskUpcoming
 
@@ -1227,6 +1227,9 @@ Public Module CtcComms
             ' CustomTaskOverdue must pass a ToDate.
             Err.Raise("1234", , "DateFilterType.CustomTaskOverdue requires ToDate to be specified")
           End If
+
+        Case DateFilterType.CustomTaskUpcoming 'entries that end after FromDate
+          sqlStr = IIf(IsFromDate, "", "tblCtcContact.EndDate>" & SQLQuotes(FromDate, DBType.DBDateTime))
       End Select
 
       Return sqlStr

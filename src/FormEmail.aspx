@@ -4,6 +4,7 @@
 <body>
 <form id="form1" runat="server">
     <asp:ScriptManager ID="ScriptManager1" runat="server" />
+    <input type="hidden" name="EmailTemplateID" value="1" />
     <asp:Label ID="lblfathername" runat="server"></asp:Label>
     <asp:TextBox ID="txtfathername" runat="server"></asp:TextBox>
     <asp:RequiredFieldValidator ID="rfvfathername" runat="server" ControlToValidate="txtfathername" Display="Dynamic"></asp:RequiredFieldValidator>

@@ -5,7 +5,7 @@
 <script type="text/javascript">function SetUsernameReadonly(b) { document.getElementById('txtUsername2').readOnly = !b; }</script></head>
 <body>
 <form id="form1" runat="server">
-    <asp:Label ID="lblError" runat="server"></asp:Label>
+    <asp:Label ID="lblError" runat="server" EnableViewState="false"></asp:Label>
     <asp:TextBox ID="txtUsername2" runat="server"></asp:TextBox>
     <asp:CompareValidator ID="cvPwd" runat="server" ControlToValidate="txtCfmPwd2" ControlToCompare="txtPwd2" Display="Dynamic" ErrorMessage="The passwords do not match."></asp:CompareValidator>
     <asp:TextBox ID="txtPwd2" runat="server" TextMode="Password"></asp:TextBox>

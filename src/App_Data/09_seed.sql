@@ -523,11 +523,12 @@ INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (
 INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'Status', N'H', N'On hold', 3)
 GO
 
--- Template mass e-mail / SMS (EmailMessaging / SMSMessaging): SelectSQL fills the list with default roles
-INSERT INTO tblCtc_MiscEmailTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromEmail, FromName, Subject, CommHistLog, MsgBody, TestEmail) VALUES (N'Everyone with an e-mail address', N'INSERT INTO tblCtc_MiscEmail (ID) SELECT DISTINCT DefaultRoleID FROM tblCtcPersons WHERE DefaultRoleID IS NOT NULL', N'', 1, N'admin@draravel.local', N'draraVel', N'News from draraVel', N'Newsletter', N'Dear {{Person.PrintedName}},<br><br>', N'admin@draravel.local')
-INSERT INTO tblCtc_MiscEmailTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromEmail, FromName, Subject, CommHistLog, MsgBody, TestEmail) VALUES (N'Members of a contact group', N'INSERT INTO tblCtc_MiscEmail (ID) SELECT DISTINCT P.DefaultRoleID FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID=P.PersonID INNER JOIN tblCtcRoleTags RT ON RT.RoleID=R.RoleID WHERE RT.TagName={{Text1}} AND P.DefaultRoleID IS NOT NULL', N'Contact group', 1, N'admin@draravel.local', N'draraVel', N'Message to the group', N'Group message', N'Dear {{Person.PrintedName}},<br><br>', N'admin@draravel.local')
-INSERT INTO tblCtc_MiscSMSTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromSMS, CommHistLog, MsgBody, TestMobile) VALUES (N'Everyone with a mobile number', N'INSERT INTO tblCtc_MiscSMS (ID) SELECT DISTINCT DefaultRoleID FROM tblCtcPersons WHERE DefaultRoleID IS NOT NULL', N'', 1, N'draraVel', N'SMS broadcast', N'Hello {{Person.FullName}}, ', N'')
-INSERT INTO tblCtc_MiscSMSTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromSMS, CommHistLog, MsgBody, TestMobile) VALUES (N'Members of a contact group', N'INSERT INTO tblCtc_MiscSMS (ID) SELECT DISTINCT P.DefaultRoleID FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID=P.PersonID INNER JOIN tblCtcRoleTags RT ON RT.RoleID=R.RoleID WHERE RT.TagName={{Text1}} AND P.DefaultRoleID IS NOT NULL', N'Contact group', 1, N'draraVel', N'Group SMS', N'Hello {{Person.FullName}}, ', N'')
+-- Template mass e-mail / SMS (EmailMessaging / SMSMessaging): SelectSQL fills the list with each person's default role,
+-- or the first (tagged) role of a person without one, with the name and address the page fills in for default roles
+INSERT INTO tblCtc_MiscEmailTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromEmail, FromName, Subject, CommHistLog, MsgBody, TestEmail) VALUES (N'Everyone with an e-mail address', N'INSERT INTO tblCtc_MiscEmail (ID, FullName, EMAIL) SELECT R.RoleID, P.DisplayName, ISNULL(R.Email1,'''') FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.RoleID=ISNULL(P.DefaultRoleID, (SELECT MIN(R2.RoleID) FROM tblCtcRoles R2 WHERE R2.PersonID=P.PersonID))', N'', 1, N'admin@draravel.local', N'draraVel', N'News from draraVel', N'Newsletter', N'Dear {{Person.PrintedName}},<br><br>', N'admin@draravel.local')
+INSERT INTO tblCtc_MiscEmailTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromEmail, FromName, Subject, CommHistLog, MsgBody, TestEmail) VALUES (N'Members of a contact group', N'INSERT INTO tblCtc_MiscEmail (ID, FullName, EMAIL) SELECT DISTINCT R.RoleID, P.DisplayName, ISNULL(R.Email1,'''') FROM tblCtcRoleTags RT INNER JOIN tblCtcRoles T ON T.RoleID=RT.RoleID INNER JOIN tblCtcPersons P ON P.PersonID=T.PersonID INNER JOIN tblCtcRoles R ON R.RoleID=ISNULL(P.DefaultRoleID, T.RoleID) WHERE RT.TagName={{Text1}}', N'Contact group', 1, N'admin@draravel.local', N'draraVel', N'Message to the group', N'Group message', N'Dear {{Person.PrintedName}},<br><br>', N'admin@draravel.local')
+INSERT INTO tblCtc_MiscSMSTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromSMS, CommHistLog, MsgBody, TestMobile) VALUES (N'Everyone with a mobile number', N'INSERT INTO tblCtc_MiscSMS (ID, FullName, Mobile) SELECT R.RoleID, P.DisplayName, ISNULL(R.Mobile,'''') FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.RoleID=ISNULL(P.DefaultRoleID, (SELECT MIN(R2.RoleID) FROM tblCtcRoles R2 WHERE R2.PersonID=P.PersonID))', N'', 1, N'draraVel', N'SMS broadcast', N'Hello {{Person.FullName}}, ', N'')
+INSERT INTO tblCtc_MiscSMSTemplates (Description, SelectSQL, CriteriaLbl_Text1, Criteria_RemoveDuplicates, FromSMS, CommHistLog, MsgBody, TestMobile) VALUES (N'Members of a contact group', N'INSERT INTO tblCtc_MiscSMS (ID, FullName, Mobile) SELECT DISTINCT R.RoleID, P.DisplayName, ISNULL(R.Mobile,'''') FROM tblCtcRoleTags RT INNER JOIN tblCtcRoles T ON T.RoleID=RT.RoleID INNER JOIN tblCtcPersons P ON P.PersonID=T.PersonID INNER JOIN tblCtcRoles R ON R.RoleID=ISNULL(P.DefaultRoleID, T.RoleID) WHERE RT.TagName={{Text1}}', N'Contact group', 1, N'draraVel', N'Group SMS', N'Hello {{Person.FullName}}, ', N'')
 GO
 
 -- Serial numbers for import/export column maps
@@ -731,4 +732,39 @@ INSERT INTO tblCtcSerialNo (SNO) VALUES (197)
 INSERT INTO tblCtcSerialNo (SNO) VALUES (198)
 INSERT INTO tblCtcSerialNo (SNO) VALUES (199)
 INSERT INTO tblCtcSerialNo (SNO) VALUES (200)
+GO
+
+-- Form to e-mail (FormEmail.aspx posts EmailTemplateID 1): the settings FormEmail_1 and the template file
+-- src/Templates/FormEmail.htm, filled with the form's fields and mailed to the administrator.
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'FormEmail_1', N'Subject', N'Birth registration', 1)
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'FormEmail_1', N'FromEmail', N'admin@draravel.local', 2)
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'FormEmail_1', N'ToEmail', N'admin@draravel.local', 3)
+INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'FormEmail_1', N'TemplateFilePath', N'FormEmail.htm', 4)
+GO
+
+-- Knowledge base: nugget template of a new project meeting (MtgAdd), one HTML file with the meeting's merge fields
+-- (KeywordParseSQL Mtg); start.sh puts the file, src/Templates/MtgAdd.htm, into KB_FileRootDir.
+INSERT INTO tblKBNuggets (Title, Keywords, Summary, LatestVer, ReqdApprovalCnt) VALUES (N'Meeting', N'', N'Template of the notes of a project meeting', N'1.0', 0)
+DECLARE @MtgInfoID int
+SET @MtgInfoID = SCOPE_IDENTITY()
+INSERT INTO tblKBNuggetVersions (InfoID, Version, Status, CreatedBy, PostedBy) VALUES (@MtgInfoID, N'1.0', N'Live', 1, 1)
+INSERT INTO tblKBNuggetSecurity (InfoID, Permission, Target) VALUES (@MtgInfoID, 1, N'u{admin}')
+INSERT INTO tblKBNuggetSecurity (InfoID, Permission, Target) VALUES (@MtgInfoID, 2, N'*')
+INSERT INTO tblKBNuggetSecurity (InfoID, Permission, Target) VALUES (@MtgInfoID, 4, N'*')
+INSERT INTO tblKBUploadFiles (FileName, FilePath, UploadedBy, ULDate) VALUES (N'Meeting.htm', N'/tmp/draraVel/kb/MtgAdd.htm', 1, GETDATE())
+INSERT INTO tblKBNuggetFiles (InfoID, Version, FileID, Details) VALUES (@MtgInfoID, N'1.0', SCOPE_IDENTITY(), N'')
+INSERT INTO tblKBLookup (LookupCat, LookupKey, Description) VALUES (N'NuggetTemplate', N'MtgAdd', CAST(@MtgInfoID AS nvarchar))
+GO
+
+-- Projects (made by the project module outside this program): one project the administrator is on (not as its
+-- primary contact, PrdraraVel) and may view.
+INSERT INTO tblPJTProjects (ProjectID, Title, Status, CRoleID) VALUES (N'PJ001', N'First project', N'A', 1)
+INSERT INTO tblPJTProjectRoles (ProjectID, RoleID, RoleType, PrdraraVel) VALUES (N'PJ001', 1, N'Owner', 0)
+INSERT INTO tblPJTProjectSecurity (ProjectID, LoginID, Permission) VALUES (N'PJ001', 1, 2)
+GO
+
+-- Postcodes of the address look-up (JSON.ashx getaddressfrompostalcode): house number, street, building.
+INSERT INTO tblCtcAddrLookup (Country, PostalCode, AddrP1, AddrP2, AddrP3) VALUES (N'Singapore', N'018956', N'10', N'Bayfront Avenue', N'Marina Bay Sands')
+INSERT INTO tblCtcAddrLookup (Country, PostalCode, AddrP1, AddrP2, AddrP3) VALUES (N'Singapore', N'119077', N'21', N'Lower Kent Ridge Road', N'National University of Singapore')
+INSERT INTO tblCtcAddrLookup (Country, PostalCode, AddrP1, AddrP2, AddrP3) VALUES (N'Singapore', N'238801', N'2', N'Orchard Turn', N'ION Orchard')
 GO

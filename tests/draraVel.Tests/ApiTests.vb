@@ -191,19 +191,16 @@ Public Class ApiTests
 
     <Fact>
     Public Sub A22_AddressFromPostalCode()
-        Dim pc = U()
-        WebApp.Query("INSERT INTO tblCtcAddrLookup (Country, PostalCode, AddrP1, AddrP2) VALUES ('Singapore', @p0, '1 Main St', 'Block 2')", pc)
-        Dim r = New WebApp().Json("getaddressfrompostalcode", "{""Country"":""Singapore"",""PostalCode"":""" & pc & """}")
-        Assert.Contains(Ok, r) : Assert.Contains("\""AddrP1\"":\""1 Main St\""", r) : Assert.Contains("\""AddrP2\"":\""Block 2\""", r)
+        Dim r = New WebApp().Json("getaddressfrompostalcode", "{""Country"":""Singapore"",""PostalCode"":""018956""}")
+        Assert.Contains(Ok, r) : Assert.Contains("\""AddrP1\"":\""10\""", r) : Assert.Contains("\""AddrP2\"":\""Bayfront Avenue\""", r) : Assert.Contains("\""AddrP3\"":\""Marina Bay Sands\""", r)
     End Sub
 
     <Fact>
     Public Sub A26_CommunicationLogAgainstAProject()
-        Dim app = New WebApp().Login(), pj = "PJ" & U()
-        WebApp.Query("INSERT INTO tblPJTProjects (ProjectID, Title, CRoleID) VALUES (@p0, 'Proj', 1)", pj)
-        Assert.Equal("", app.Json("createcommlog", "{""Medium"":""Tel"",""Content"":""Called " & pj & """,""ProjectID"":""" & pj & """}"))
-        Dim c = WebApp.Query("SELECT C.Subject, C.Message, I.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo I ON I.ContactID=C.ContactID WHERE C.ProjectID=@p0", pj).Rows(0)
-        Assert.Equal("Communication via Tel", c("Subject")) : Assert.Equal("Called " & pj, c("Message")) : Assert.Equal(1, c("RoleID"))
+        Dim app = New WebApp().Login(), pj = "PJ001", t = U()
+        Assert.Equal("", app.Json("createcommlog", "{""Medium"":""Tel"",""Content"":""Called " & t & """,""ProjectID"":""" & pj & """}"))
+        Dim c = WebApp.Query("SELECT C.Subject, C.Message, I.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo I ON I.ContactID=C.ContactID WHERE C.ProjectID=@p0 AND C.Message=@p1", pj, "Called " & t).Rows(0)
+        Assert.Equal("Communication via Tel", c("Subject")) : Assert.Equal("Called " & t, c("Message")) : Assert.Equal(1, c("RoleID"))
     End Sub
 
     <Fact>

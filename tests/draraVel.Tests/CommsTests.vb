@@ -66,7 +66,10 @@ Public Class CommsTests
         Dim p = NewPerson("Sms " & Uid(), Nothing, "91230001")
         Dim subj = "SMS " & Uid()
         Dim app = New WebApp().Login()
-        app.Get("SingleContact.aspx?PID=" & p.Item1)
+        ' the person's communications list opens the new communication in a popup
+        Dim html = app.Get("ContactInfo.aspx?PID=" & p.Item1)
+        app.Get(Regex.Match(html, "onclick=""window\.open\(&#39;([^&]+)&#39;[^>]*id=""btnNewContact""").Groups(1).Value)
+        Assert.Contains("SingleContact.aspx?PID=" & p.Item1, app.LastUrl)
         Assert.Contains("91230001", app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType"))
         app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello there"), "btnSend")
         Dim r = Sent(subj).Rows(0)
@@ -174,6 +177,20 @@ Public Class CommsTests
         Dim app = New WebApp().Login()
         Assert.Contains("Warning - criteria did not result in any records!", Step1(app, "Email", "none" & Uid()))
         Assert.Contains("Please select a template before proceeding!", app.Get("EmailMessaging.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub M11_M16_EveryoneTemplateReachesAQuickAddedPerson()
+        Dim u = Uid(), mobile = "8" & CStr(Convert.ToInt64(u, 16) Mod 10000000).PadLeft(7, "0"c)
+        Dim app = New WebApp().Login()
+        app.Get("BasicAddPerson.aspx")
+        Assert.Contains("parent.doCancel()", app.PostBack(F("txtLastName", "Quick" & u, "txtFirstName", "Al", "Sex", "rbtnMale", "txtPMobile", mobile, "txtPEmail", "q" & u & "@example.com"), "btnSave"))
+        app.Get("EmailMessaging.aspx?TemplateID=1")
+        Assert.Contains("EmailMessaging info recalculated!", app.PostBack(F("ddlTemplate", "1"), "btnRecalc"))
+        Assert.Equal("Quick" & u & " Al", WebApp.Query("SELECT FullName FROM tblCtc_MiscEmail WHERE EMAIL = @p0", "q" & u & "@example.com").Rows(0)(0))
+        app.Get("SMSMessaging.aspx?TemplateID=1")
+        Assert.Contains("SMSMessaging info recalculated!", app.PostBack(F("ddlTemplate", "1"), "btnRecalc"))
+        Assert.Equal("Quick" & u & " Al", WebApp.Query("SELECT FullName FROM tblCtc_MiscSMS WHERE Mobile = @p0", mobile).Rows(0)(0))
     End Sub
 
     <Fact>
@@ -302,18 +319,16 @@ Public Class CommsTests
     <Fact>
     Public Sub M23_FormEmailMailsTheFilledTemplate()
         Dim u = Uid()
-        Dim tpl = "/tmp/draraVel/formemail_" & u & ".htm"
-        File.WriteAllText(tpl, "Baby {{BabyName}} registered by {{Username}}")
-        For Each kv In F("Subject", "Birth " & u, "FromEmail", "form@example.com", "ToEmail", "reg." & u & "@example.com", "TemplateFilePath", tpl, "SuccessMsg", "Thank you " & u)
-            WebApp.Query("INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (@p0, @p1, @p2, 0); SELECT 1", "FormEmail_" & u, kv.Key, kv.Value)
-        Next
         Dim app = New WebApp().Login()
         app.Get("FormEmail.aspx")
-        Assert.Contains("Thank you " & u, app.PostBack(F("EmailTemplateID", u, "BabyName", "Zoe"), "Submit"))
-        Dim eml = Directory.GetFiles("/tmp/draraVel/mail", "*.eml").Select(Function(x) File.ReadAllText(x)).Single(Function(t) t.Contains("Subject: Birth " & u))
-        Assert.Contains("To: reg." & u & "@example.com", eml)
-        Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(eml.Substring(eml.IndexOf(vbCrLf & vbCrLf)).Trim()))
-        Assert.Equal("Baby Zoe registered by admin", body)
+        Dim form = F("txtfathername", "Tom " & u, "txtmothername", "Ann", "txtbabyname", "Zoe", "txtdob", "1 Dec 2026", "txtorderbirth", "2",
+                     "txtdeliveryaddr", "KK Hospital", "txtcontact", "91234567", "txtpredob", "3 Dec 2026")
+        Assert.Contains("Form submitted successfully!", app.PostBack(form, "Submit"))
+        Dim mail = Directory.GetFiles("/tmp/draraVel/mail", "*.eml").Select(Function(x) File.ReadAllText(x)).Where(Function(t) t.Contains("Subject: Birth registration")).
+            Select(Function(t) Tuple.Create(t, Text.Encoding.UTF8.GetString(Convert.FromBase64String(t.Substring(t.IndexOf(vbCrLf & vbCrLf)).Trim())))).Single(Function(m) m.Item2.Contains("Tom " & u))
+        Assert.Contains("To: admin@draravel.local", mail.Item1)
+        Assert.Contains("Birth registration submitted by admin", mail.Item2)
+        Assert.Contains("Father: Tom " & u & "<br>Mother: Ann<br>Baby: Zoe<br>Date of birth: 1 Dec 2026<br>Order of birth: 2<br>Delivery address: KK Hospital<br>Contact: 91234567<br>Expected date of birth: 3 Dec 2026", mail.Item2)
     End Sub
 
     ''' <summary>A new calendar category and one calendar entry under it for the role on the date; returns the category id.</summary>

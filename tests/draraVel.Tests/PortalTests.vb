@@ -33,13 +33,17 @@ Public Class PortalTests
         Return WebUtility.HtmlDecode(Regex.Match(html, "id=""" & id & """[^>]*>(.*?)</span>", RegexOptions.Singleline).Groups(1).Value)
     End Function
 
-    ''' <summary>A person with a personal role (e-mail Email, ID no Key) and, through LoginDetails as admin, a login.</summary>
-    Private Shared Function NewPersonWithLogin(tag As String, Optional status As String = "A") As Integer
+    ''' <summary>A person with a personal role (e-mail Email, ID no Key) and, through LoginDetails as admin, a login (first tried with the username Taken, when given).</summary>
+    Private Shared Function NewPersonWithLogin(tag As String, Optional status As String = "A", Optional taken As String = Nothing) As Integer
         Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (EntityType, FirstName, LastName, DisplayName, EntityKey) VALUES ('I', 'Pat', @p0, @p1, @p2); SELECT SCOPE_IDENTITY()",
                                     "Lo" & tag, "Pat Lo" & tag, "K" & tag).Rows(0)(0))
         WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, City, Status) VALUES (@p0, @p1, 'Here', 'A')", pid, "pl" & tag & "@ex.com")
         Dim w = New WebApp().Login()
         w.Get("LoginDetails.aspx?PID=" & pid)
+        If taken IsNot Nothing Then
+            w.PostBack(New Dictionary(Of String, String) From {{"txtUsername2", taken}, {"txtPwd2", "pw12345"}, {"txtCfmPwd2", "pw12345"}, {"ddlStatus", status}}, "btnSave")
+            Assert.Equal("Username already in use.", Span(w.LastHtml, "lblError"))
+        End If
         w.PostBack(New Dictionary(Of String, String) From {{"txtUsername2", "pl" & tag}, {"txtPwd2", "pw12345"}, {"txtCfmPwd2", "pw12345"}, {"ddlStatus", status}}, "btnSave")
         Assert.Contains("Login account create successfully.", w.LastHtml)
         Return pid
@@ -130,7 +134,7 @@ Public Class PortalTests
     <Fact>
     Public Sub P02_P03_LoginDetailsCreatesThenChangesTheLogin()
         Dim t = U()
-        Dim pid = NewPersonWithLogin(t)
+        Dim pid = NewPersonWithLogin(t, "A", "admin")
         Dim lid = CInt(WebApp.Query("SELECT LoginID FROM tblCtcPersons WHERE PersonID = @p0", pid).Rows(0)(0))
         Assert.Equal("Pat Lo" & t, WebApp.Query("SELECT DispName FROM tblSecLogins WHERE LoginID = @p0", lid).Rows(0)(0))
         Assert.EndsWith("/MedicHome.aspx", New WebApp().Login("pl" & t, "pw12345").LastUrl)

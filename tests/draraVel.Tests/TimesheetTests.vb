@@ -27,13 +27,13 @@ Public Class TimesheetTests
         w.PostBack(f, Nothing, Links(w.LastHtml).First(Function(l) l.StartsWith(prefix)))
     End Sub
 
-    ''' <summary>Logs an entry for the admin on the day shown (today, or Days earlier via btnPrev).</summary>
-    Private Shared Function LogEntry(w As WebApp, subject As String, fromTime As String, toTime As String, Optional days As Integer = 0) As Integer
+    ''' <summary>Logs an entry for the admin on the day shown (today, or Days earlier via btnPrev), optionally on a project.</summary>
+    Private Shared Function LogEntry(w As WebApp, subject As String, fromTime As String, toTime As String, Optional days As Integer = 0, Optional project As String = "") As Integer
         w.Get("Timesheet_Log.aspx")
         For i = 1 To days
             w.PostBack(Nothing, "btnPrev")
         Next
-        SaveEditRow(w, New Dictionary(Of String, String) From {{"tmStart", fromTime}, {"tmEnd", toTime}, {"txtTitle", subject}, {"txtDetails", "Details " & subject}, {"ddlCategory", "2"}})
+        SaveEditRow(w, New Dictionary(Of String, String) From {{"tmStart", fromTime}, {"tmEnd", toTime}, {"txtTitle", subject}, {"txtDetails", "Details " & subject}, {"ddlCategory", "2"}, {"txtProjectPicker", project}})
         Return CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subject).Rows(0)(0))
     End Function
 
@@ -125,32 +125,22 @@ Public Class TimesheetTests
     Public Sub T14_T15_RmsReportTotalsAndExportsXlsx()
         Dim t = U()
         Dim w = New WebApp().Login()
-        LogEntry(w, "R" & t, "09:00", "10:30")
-        Dim p = "PJ" & t
-        WebApp.Query("INSERT INTO tblPJTProjects (ProjectID, Title) VALUES (@p0, @p1)", p, "Proj " & t)
-        WebApp.Query("UPDATE tblCtcContact SET ProjectID = @p0 WHERE Subject = @p1", p, "R" & t)
+        LogEntry(w, "R" & t, "09:00", "10:30", 0, Project)
+        Dim p = Project, today = Now.ToString("yyyy-MM-dd")
         w.Get("Timesheet_Report_RMS.aspx")
-        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"txtProjectPicker", p}}, "btnShow")
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"txtProjectPicker", p}, {"dtStartDate", today}, {"dtEndDate", today}}, "btnShow")
         Assert.Contains("R" & t, w.LastHtml)
         Assert.Contains("Total Duration: 1.50 Hrs / Part Thereof: 2 Hrs", w.LastHtml)
-        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"txtProjectPicker", p}}, Nothing, "lbnExportToExcel")
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"txtProjectPicker", p}, {"dtStartDate", today}, {"dtEndDate", today}}, Nothing, "lbnExportToExcel")
         Using zip As New ZipArchive(New MemoryStream(w.LastBytes))
             Dim text = String.Join("", zip.Entries.Where(Function(e) e.FullName.StartsWith("xl/")).Select(Function(e) New StreamReader(e.Open()).ReadToEnd()))
             Assert.Contains("R" & t, text)
-            Assert.Contains("Proj " & t, text)
+            Assert.Contains("First project", text)
         End Using
     End Sub
 
-    ''' <summary>A project the admin may see, with one new contact on it; returns the project ID and the contact's name.</summary>
-    Private Shared Function NewProject(ByRef person As String) As String
-        Dim p = "PJ" & U()
-        person = "Attendee " & U()
-        WebApp.Query("INSERT INTO tblPJTProjects (ProjectID, Title) VALUES (@p0, @p0); INSERT INTO tblPJTProjectSecurity (ProjectID, LoginID, Permission) VALUES (@p0, 1, 4)", p)
-        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName, FirstName) VALUES (@p0, @p0); SELECT CAST(SCOPE_IDENTITY() AS int)", person).Rows(0)(0))
-        Dim rid = CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Organisation) VALUES (@p0, N'Acme'); SELECT CAST(SCOPE_IDENTITY() AS int)", pid).Rows(0)(0))
-        WebApp.Query("INSERT INTO tblPJTProjectRoles (ProjectID, RoleID, RoleType) VALUES (@p0, @p1, N'Client'); SELECT 1", p, rid)
-        Return p
-    End Function
+    ''' <summary>The seed's project (09_seed.sql): the admin may see it and is its contact (Attendee).</summary>
+    Private Const Project As String = "PJ001", Attendee As String = "Administrator"
 
     ''' <summary>Records a meeting of the project from PjtContact.aspx; returns its ContactID (0 when none was stored).</summary>
     Private Shared Function NewMeeting(w As WebApp, p As String, subject As String) As Integer
@@ -162,15 +152,15 @@ Public Class TimesheetTests
 
     <Fact>
     Public Sub T01_T04_MeetingIsSavedWithTheProjectsAttendeesAndListed()
-        Dim w = New WebApp().Login(), person As String = Nothing
-        Dim p = NewProject(person), subj = "Kickoff " & U()
+        Dim w = New WebApp().Login()
+        Dim p = Project, subj = "Kickoff " & U()
         Dim cid = NewMeeting(w, p, subj)
-        Assert.Contains(person, w.LastHtml)
+        Assert.Contains(Attendee, w.LastHtml)
         Assert.True(cid > 0)
         Dim row = WebApp.Query("SELECT Medium, TargetDate FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)
         Assert.Equal("Mtg", row("Medium"))
         Assert.Equal(New DateTime(2026, 12, 20, 9, 30, 0), CDate(row("TargetDate")))
-        Assert.Equal(1, WebApp.Query("SELECT 1 FROM tblCtcContactInfo CI INNER JOIN vwCtcPRoles R ON R.RoleID=CI.RoleID WHERE CI.ContactID=@p0 AND R.DisplayName=@p1 AND CI.Status='C'", cid, person).Rows.Count)
+        Assert.Equal(1, WebApp.Query("SELECT 1 FROM tblCtcContactInfo CI INNER JOIN vwCtcPRoles R ON R.RoleID=CI.RoleID WHERE CI.ContactID=@p0 AND R.DisplayName=@p1 AND CI.Status='C'", cid, Attendee).Rows.Count)
         ' edit: the stored meeting opens with its subject and saves a new one
         w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
         Assert.Contains("value=""" & subj & """", w.LastHtml)
@@ -182,22 +172,22 @@ Public Class TimesheetTests
 
     <Fact>
     Public Sub T01_MeetingWithoutSubjectIsNotSaved()
-        Dim w = New WebApp().Login(), person As String = Nothing
-        Dim p = NewProject(person)
+        Dim w = New WebApp().Login()
+        Dim p = Project
         Assert.Equal(0, NewMeeting(w, p, ""))
         Assert.Contains("Subject is required.", w.LastHtml)
     End Sub
 
     <Fact>
     Public Sub T02_T03_ReminderIsSavedForTheAttendeeAndThePrintOpens()
-        Dim w = New WebApp().Login(), person As String = Nothing
-        Dim p = NewProject(person), subj = "Review " & U()
+        Dim w = New WebApp().Login()
+        Dim p = Project, subj = "Review " & U()
         Dim cid = NewMeeting(w, p, subj)
-        Dim rid = WebApp.Query("SELECT RoleID FROM vwCtcPRoles WHERE DisplayName=@p0", person).Rows(0)(0).ToString()
+        Dim rid = WebApp.Query("SELECT RoleID FROM vwCtcPRoles WHERE DisplayName=@p0", Attendee).Rows(0)(0).ToString()
         w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
         w.PostBack(New Dictionary(Of String, String) From {{"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}}, "btnNewReminder")
         Assert.Contains("Please pick a person to add to reminder.", w.LastHtml)
-        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", person}, {"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}, {"txtReminderMessage", "Bring slides"}}, "btnNewReminder")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", Attendee}, {"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}, {"txtReminderMessage", "Bring slides"}}, "btnNewReminder")
         Assert.Contains("Bring slides", w.LastHtml)
         w.PostBack(Nothing, "btnSend")
         Dim r = WebApp.Query("SELECT C.Subject, C.Medium, C.TargetDate, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID=C.ContactID WHERE C.OContactID=@p0", cid).Rows
@@ -212,45 +202,49 @@ Public Class TimesheetTests
         Assert.Contains("ProjectContactView.aspx?PJID=" & p & "&amp;CID=" & cid, w.LastHtml)
     End Sub
 
+    ''' <summary>Saves an event of the project from the listing's New Event page, Days from today at 10:00.</summary>
+    Private Shared Sub NewProjectEvent(w As WebApp, p As String, subject As String, days As Integer)
+        Dim d = Today.AddDays(days).ToString("d MMM yyyy", Globalization.CultureInfo.InvariantCulture)
+        w.Get("Calendar/CalendarDetails.aspx?PJID=" & p)
+        w.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"dtStart", d & " 10:00"}, {"dtEnd", d & " 11:00"}}, "btnSaveDetails")
+    End Sub
+
     <Fact>
     Public Sub T05_ProjectEventsAreListedAndSortByTheClickedColumn()
-        Dim w = New WebApp().Login(), person As String = Nothing
-        Dim p = NewProject(person)
-        For Each s In {"Zeta " & p, "Alpha " & p}
-            WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium, ProjectID, OStatus, TargetDate, EndDate, CreatedDate) VALUES (@p0, N'Calendar', @p1, N'P', @p2, @p2, GETDATE()); " &
-                         "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status) VALUES (SCOPE_IDENTITY(), 1, N'P')", s, p, If(s.StartsWith("Z"), #12/21/2026 10:00#, #12/22/2026 10:00#))
-        Next
+        Dim w = New WebApp().Login()
+        Dim p = Project, t = U()
+        NewProjectEvent(w, p, "Zeta " & t, 3)
+        NewProjectEvent(w, p, "Alpha " & t, 4)
+        NewProjectEvent(w, p, "Past " & t, -3)
         w.Get("Projects/ProjectContactListing.aspx?PJID=" & p & "&Medium=Calendar")
         Dim html = w.PostBack(New Dictionary(Of String, String) From {{"ddlShow", "5"}}, "btnRefresh")
-        Assert.True(html.IndexOf("Zeta " & p) < html.IndexOf("Alpha " & p))
+        Assert.True(html.IndexOf("Zeta " & t) < html.IndexOf("Alpha " & t))
         html = w.PostBack(Nothing, Nothing, "dgContactStatus$ctl00$ctl00")
-        Assert.True(html.IndexOf("Alpha " & p) > 0 AndAlso html.IndexOf("Alpha " & p) < html.IndexOf("Zeta " & p))
+        Assert.True(html.IndexOf("Alpha " & t) > 0 AndAlso html.IndexOf("Alpha " & t) < html.IndexOf("Zeta " & t))
         html = w.PostBack(Nothing, Nothing, "dgContactStatus$ctl00$ctl00")
-        Assert.True(html.IndexOf("Zeta " & p) < html.IndexOf("Alpha " & p))
+        Assert.True(html.IndexOf("Zeta " & t) < html.IndexOf("Alpha " & t))
+        ' Upcoming Events: the events that end after now
+        html = w.PostBack(New Dictionary(Of String, String) From {{"ddlShow", "2"}}, "btnRefresh")
+        Assert.Contains("Zeta " & t, html)
+        Assert.Contains("Alpha " & t, html)
+        Assert.DoesNotContain("Past " & t, html)
     End Sub
 
     <Fact>
     Public Sub T03_T06_PrintMergesTheMeetingIntoTheMeetingTemplate()
-        ' The "MtgAdd" nugget template as a knowledge-base admin would leave it: one HTML file with the Mtg merge fields.
-        Dim f = IO.Path.Combine(IO.Path.GetTempPath(), "mtg" & U() & ".htm")
-        IO.File.WriteAllText(f, "<p>Meeting: {{Meeting.Subject}} ({{Project.Title}})</p>")
-        WebApp.Query("INSERT INTO tblKBNuggets (Title, LatestVer, ReqdApprovalCnt) VALUES (N'Meeting', N'1.0', 0); DECLARE @i int; SET @i = SCOPE_IDENTITY(); " &
-                     "INSERT INTO tblKBNuggetVersions (InfoID, Version, Status) VALUES (@i, N'1.0', N'Live'); INSERT INTO tblKBNuggetSecurity (InfoID, Permission, Target) VALUES (@i, 2, N'*'); " &
-                     "INSERT INTO tblKBUploadFiles (FileName, FilePath) VALUES (N'Meeting.htm', @p0); INSERT INTO tblKBNuggetFiles (InfoID, Version, FileID) VALUES (@i, N'1.0', SCOPE_IDENTITY()); " &
-                     "DELETE FROM tblKBLookup WHERE LookupCat = N'NuggetTemplate' AND LookupKey = N'MtgAdd'; INSERT INTO tblKBLookup (LookupCat, LookupKey, Description) VALUES (N'NuggetTemplate', N'MtgAdd', CAST(@i AS nvarchar))", f)
-        Dim w = New WebApp().Login(), person As String = Nothing
-        Dim p = NewProject(person), subj = "Plan " & U()
+        Dim w = New WebApp().Login()
+        Dim p = Project, subj = "Plan " & U()
         Dim cid = NewMeeting(w, p, subj)
         w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
         w.PostBack(Nothing, "btnPrint")
         Assert.Contains("window.print()", w.LastHtml)
-        Assert.Contains("Meeting: " & subj & " (", w.LastHtml)
+        Assert.Contains("Meeting: " & subj & "</h2>", w.LastHtml)
+        Assert.Contains("Project: First project (" & p & ")", w.LastHtml)
     End Sub
 
     <Fact>
     Public Sub T06_MeetingViewNeedsProjectPermission()
-        Dim person As String = Nothing
-        Dim p = NewProject(person)
+        Dim p = Project
         Dim q = "Projects/ProjectContactView.aspx?PJID=" & p & "&CID=1&M=Mtg&fn=&iid=0"
         Assert.Contains("You do not have sufficient permission", New WebApp().Get(q))
         Assert.DoesNotContain("You do not have sufficient permission", New WebApp().Login().Get(q))
