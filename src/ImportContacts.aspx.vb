@@ -453,7 +453,7 @@ Public Class ImportContacts
                 lblError.Text &= "Import file have lesser fields then the selected import map.<br>"
             Else
                 strSQL = "SELECT TableName, FieldName, Length, FieldOrder, DispOrder, IsKey " &
-                        "FROM tblCtcIEMapFields INNER JOIN tblCtcLookup ON tblCtcLookup.LookupKey = tblCtcIEMapFields.Alias " &
+                        "FROM tblCtcIEMapFields INNER JOIN tblCtcLookup ON tblCtcLookup.LookupKey = tblCtcIEMapFields.Alias AND tblCtcLookup.LookupCat = 'IEMaps' " &
                         "WHERE MapID = " & Val(ddlMaps.SelectedValue) & " ORDER BY DispOrder, FieldOrder"
                 dtCtcFld = New DataTable
                 ExecSQLDR(strSQL, dtCtcFld, 240, False, "")

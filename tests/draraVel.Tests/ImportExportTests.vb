@@ -127,23 +127,30 @@ Public Class ImportExportTests
     <Fact>
     Public Sub I02_ImportCreatesTaggedContactsThenMergesByKey()
         Dim app = New WebApp().Login(), t = Tag(), name = "Import " & t
-        Dim id = NewMap(app, name, PersonMap)
-        Dim html = Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Grp" & t}), "People$")
+        Dim map = PersonMap & "&Organisation=032|tblCtcRoles|Organisation|300&Address=035|tblCtcRoles|Address|1000"
+        Dim id = NewMap(app, name, map)
+        Dim html = Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group", "Org", "Address"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Grp" & t, "Acme" & t, "1 High Street"}), "People$")
         Assert.Contains("Contacts are Imported Successfully.", html)
-        Dim p = WebApp.Query("SELECT p.PersonID, p.DisplayName, r.RoleID FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
+        Dim p = WebApp.Query("SELECT p.PersonID, p.DisplayName, r.RoleID, r.Organisation, r.Address FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
         Assert.Equal(1, p.Rows.Count)
         Assert.Equal("Ann Lee" & t, p.Rows(0)("DisplayName"))
+        Assert.Equal("Acme" & t, p.Rows(0)("Organisation"))
+        Assert.Equal("1 High Street", p.Rows(0)("Address"))
         Dim tags = WebApp.Query("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0 ORDER BY TagName", p.Rows(0)("RoleID"))
         Assert.Equal({"Grp" & t, name}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
         ' with the e-mail as key, a second import updates the same person
         app.Get("IEMaps.aspx?DVAL=" & id)
-        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", PersonMap.Replace("Email1=", "Email1*=")}}, "btnSave")
-        html = Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test," & vbCrLf), "Sheet1$")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", map.Replace("Email1=", "Email1*=")}}, "btnSave")
+        html = Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group,Org,Address" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test,,Beta" & t & ",2 Low Road" & vbCrLf), "Sheet1$")
         Assert.Contains("Could not add as TagName (" & name & ") already exists.", html)
-        Dim again = WebApp.Query("SELECT p.PersonID, p.LastName FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
+        Dim again = WebApp.Query("SELECT p.PersonID, p.LastName, r.Organisation, r.Address FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
         Assert.Equal(1, again.Rows.Count)
         Assert.Equal(p.Rows(0)("PersonID"), again.Rows(0)("PersonID"))
         Assert.Equal("Wong" & t, again.Rows(0)("LastName"))
+        Assert.Equal("Beta" & t, again.Rows(0)("Organisation"))
+        Assert.Equal("2 Low Road", again.Rows(0)("Address"))
+        ' no role was left without its person
+        Assert.Equal(1, WebApp.Query("SELECT RoleID FROM tblCtcRoles WHERE Email1 = @p0", "ann" & t & "@x.test").Rows.Count)
     End Sub
 
     <Fact>
