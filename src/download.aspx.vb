@@ -88,7 +88,7 @@ Public Class download
         Dim htmlWrite As New HtmlTextWriter(stringWrite)
         dgExporter.RenderControl(htmlWrite)
         System.Web.HttpContext.Current.Response.Write(stringWrite.ToString())
-        intLength = Len(stringWrite.ToString)
+        intLength = Encoding.UTF8.GetByteCount(stringWrite.ToString)
       Case "csv"
         Dim strRowDelim As String = Environment.NewLine
         Dim strColDelim As String = ","
@@ -107,7 +107,7 @@ Public Class download
         strText = Replace(strText, Chr(160), "")
 
         System.Web.HttpContext.Current.Response.Write(strText)
-        intLength = Len(strText)
+        intLength = Encoding.UTF8.GetByteCount(strText)
       Case "tsv"
         Dim strRowDelim As String = Environment.NewLine
         Dim strColDelim As String = vbTab
@@ -124,11 +124,11 @@ Public Class download
         strText = Replace(strText, Chr(160), "")
 
         System.Web.HttpContext.Current.Response.Write(strText)
-        intLength = Len(strText)
+        intLength = Encoding.UTF8.GetByteCount(strText)
       Case "xml"
         System.Web.HttpContext.Current.Response.ContentType = "text/xml"
         System.Web.HttpContext.Current.Response.Write(dsResults.GetXml)
-        intLength = Len(dsResults.GetXml)
+        intLength = Encoding.UTF8.GetByteCount(dsResults.GetXml)
       Case "htm"
         System.Web.HttpContext.Current.Response.ContentType = "text/html"
 
@@ -136,7 +136,7 @@ Public Class download
         Dim htmlWrite As New HtmlTextWriter(stringWrite)
         dgExporter.RenderControl(htmlWrite)
         System.Web.HttpContext.Current.Response.Write(stringWrite.ToString())
-        intLength = Len(stringWrite.ToString)
+        intLength = Encoding.UTF8.GetByteCount(stringWrite.ToString)
     End Select
 
     System.Web.HttpContext.Current.Response.AddHeader("Content-Length", intLength)

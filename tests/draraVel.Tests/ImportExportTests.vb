@@ -291,18 +291,18 @@ Public Class ImportExportTests
     Public Sub I07_DownloadServesTheStoredQueryAsEachFileType()
         Dim app = New WebApp().Login(), t = Tag()
         Dim id = NewMap(app, "Import " & t, PersonMap)
-        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Dl" & t}), "People$")
+        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Zoë", "Ångström" & t, "zoe" & t & "@x.test", "Dl" & t}), "People$")
         Dim outMap = NewMap(app, "Out " & t, "LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200", "E")
         Dim export = Function(type As String)
                          app.Get("ExportContacts.aspx")
                          Return app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "Dl" & t}, {"ddlExportType", type}}, "btnExport")
                      End Function
-        Assert.Equal("LastName" & vbTab & "Email1" & vbLf & "Lee" & t & vbTab & "ann" & t & "@x.test", export("TSV").Trim().Replace(vbCr, ""))
+        Assert.Equal("LastName" & vbTab & "Email1" & vbLf & "Ångström" & t & vbTab & "zoe" & t & "@x.test", export("TSV").Trim().Replace(vbCr, ""))
         Assert.Equal("attachment; filename*=UTF-8''Out%20" & t & ".tab", app.LastHeaders("Content-Disposition"))
-        Assert.Matches("<td>Lee" & t & "</td>\s*<td>ann" & t & "@x.test</td>", export("XLS"))
+        Assert.Matches("<td>Ångström" & t & "</td>\s*<td>zoe" & t & "@x.test</td>\s*</tr>\s*</table>$", export("XLS"))
         Assert.Equal("application/vnd.ms-excel", app.LastHeaders("Content-Type"))
         Assert.EndsWith(".xls", app.LastHeaders("Content-Disposition"))
-        Assert.Matches("<td>Lee" & t & "</td>", export("HTM"))
+        Assert.Matches("<td>Ångström" & t & "</td>", export("HTM"))
         Assert.StartsWith("text/html", app.LastHeaders("Content-Type"))
     End Sub
 
