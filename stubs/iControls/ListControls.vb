@@ -4,6 +4,7 @@
 ' column named "dtf", else the second column (the first when there is one); the value from
 ' DataValueField, else a column named "dvf", else the first column. A column named "Selected" that is
 ' non-zero selects the item (multi-select lists only).
+' ConnectionString is kept for the request only, not in ViewState, so it never reaches the browser.
 Imports System.Configuration
 Imports System.Data.SqlClient
 
@@ -60,12 +61,13 @@ Namespace iControls
     Public Class iDropDownList
         Inherits DropDownList
 
+        Private _ConnStr As String
         Public Property ConnectionString() As String
             Get
-                Return GetStr(ViewState, "ConnStr")
+                Return If(_ConnStr, "")
             End Get
             Set(ByVal Value As String)
-                ViewState("ConnStr") = Value
+                _ConnStr = Value
             End Set
         End Property
         Public Property SQLString() As String
@@ -87,12 +89,13 @@ Namespace iControls
     Public Class iListBox
         Inherits ListBox
 
+        Private _ConnStr As String
         Public Property ConnectionString() As String
             Get
-                Return GetStr(ViewState, "ConnStr")
+                Return If(_ConnStr, "")
             End Get
             Set(ByVal Value As String)
-                ViewState("ConnStr") = Value
+                _ConnStr = Value
             End Set
         End Property
         Public Property SQLString() As String
@@ -113,12 +116,13 @@ Namespace iControls
     Public Class iRadioButtonList
         Inherits RadioButtonList
 
+        Private _ConnStr As String
         Public Property ConnectionString() As String
             Get
-                Return GetStr(ViewState, "ConnStr")
+                Return If(_ConnStr, "")
             End Get
             Set(ByVal Value As String)
-                ViewState("ConnStr") = Value
+                _ConnStr = Value
             End Set
         End Property
         Public Property SQLString() As String
@@ -139,12 +143,13 @@ Namespace iControls
     Public Class iCheckBoxList
         Inherits CheckBoxList
 
+        Private _ConnStr As String
         Public Property ConnectionString() As String
             Get
-                Return GetStr(ViewState, "ConnStr")
+                Return If(_ConnStr, "")
             End Get
             Set(ByVal Value As String)
-                ViewState("ConnStr") = Value
+                _ConnStr = Value
             End Set
         End Property
         Public Property SQLString() As String

@@ -106,6 +106,9 @@ Public Class ImportExportTests
     Public Sub I01_UploadPreviewsTheSheet()
         Dim app = New WebApp().Login(), t = Tag()
         app.Get("ImportContacts.aspx")
+        ' the page's lists keep the database connection string out of __VIEWSTATE
+        Dim viewState = Convert.FromBase64String(Regex.Match(app.LastHtml, "id=""__VIEWSTATE"" value=""([^""]*)""").Groups(1).Value)
+        Assert.DoesNotContain("Password=", Text.Encoding.UTF8.GetString(viewState))
         Dim html = app.PostBackFile(Nothing, "btnImport", "CSVChooser", "p.xlsx", Workbook({"First", "Last"}, {"Ann", "Lee" & t}, {"Bob", "Tan" & t}))
         Assert.Contains("People$", html)
         Assert.Contains("Lee" & t, html)
