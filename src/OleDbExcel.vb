@@ -1,7 +1,8 @@
 ' Stand-in for the Jet/ACE OLE DB Excel provider, written for draraVel to run here: Mono implements
 ' no System.Data.OleDb, so the import code's OleDb.* names resolve to these classes (draraVel.OleDb).
 ' Open reads the workbook named by "Data Source": Open XML content (.xlsx, whatever the file's name)
-' through ClosedXML, or comma-separated text as one sheet "Sheet1". Sheets list as TABLE_NAME "Name$"
+' through ClosedXML, an Excel 97-2003 workbook (.xls) through ExcelDataReader, or comma-separated text
+' as one sheet "Sheet1". Sheets list as TABLE_NAME "Name$"
 ' ('Name$' when the name holds other than letters, digits and _). "SELECT [TOP n [PERCENT]] * FROM [Name$]"
 ' reads a sheet: with HDR=Yes the first row names the columns (F1, F2 ... when blank); values are text,
 ' an empty cell DBNull.
@@ -56,6 +57,20 @@ Namespace OleDb
                             Next
                             _Sheets.Add(New KeyValuePair(Of String, List(Of String()))(ws.Name, Rows))
                         Next
+                    End Using
+                ElseIf Bytes.Length > 1 AndAlso Bytes(0) = &HD0 AndAlso Bytes(1) = &HCF Then
+                    Using rd As ExcelDataReader.IExcelDataReader = ExcelDataReader.ExcelReaderFactory.CreateBinaryReader(New MemoryStream(Bytes))
+                        Do
+                            Dim Rows As New List(Of String())
+                            While rd.Read()
+                                Dim Vals(rd.FieldCount - 1) As String
+                                For c As Integer = 0 To rd.FieldCount - 1
+                                    Vals(c) = Convert.ToString(rd.GetValue(c))
+                                Next
+                                Rows.Add(Vals)
+                            End While
+                            _Sheets.Add(New KeyValuePair(Of String, List(Of String()))(rd.Name, Rows))
+                        Loop While rd.NextResult()
                     End Using
                 ElseIf Array.IndexOf(Bytes, CByte(0)) >= 0 Then
                     Throw New InvalidDataException("External table is not in the expected format.")

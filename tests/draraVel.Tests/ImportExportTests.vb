@@ -1,6 +1,7 @@
 Imports System.Diagnostics
 Imports System.IO
 Imports ClosedXML.Excel
+Imports NPOI.HSSF.UserModel
 
 Public Class ImportExportTests
     Private Const PersonMap As String = "FirstName=003|tblCtcPersons|FirstName|100&LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200&ContactGroup=999|tblCtcRoleTags|TagName|300"
@@ -25,6 +26,22 @@ Public Class ImportExportTests
                 Next
             Next
             wb.SaveAs(ms)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>The same as an Excel 97-2003 workbook (.xls).</summary>
+    Private Shared Function Workbook97(ParamArray rows()() As Object) As Byte()
+        Dim wb As New HSSFWorkbook()
+        Dim ws = wb.CreateSheet("People")
+        For r = 0 To rows.Length - 1
+            Dim row = ws.CreateRow(r)
+            For c = 0 To rows(r).Length - 1
+                row.CreateCell(c).SetCellValue(CStr(rows(r)(c)))
+            Next
+        Next
+        Using ms As New MemoryStream()
+            wb.Write(ms)
             Return ms.ToArray()
         End Using
     End Function
@@ -118,6 +135,10 @@ Public Class ImportExportTests
         html = app.PostBack(Nothing, "btnClearImport")
         Assert.Contains("CSVChooser", html)
         Assert.DoesNotContain("Tan" & t, html)
+        ' an Excel 97-2003 workbook previews the same way
+        html = app.PostBackFile(Nothing, "btnImport", "CSVChooser", "p.xls", Workbook97({"First", "Last"}, {"Cy", "Ong" & t}))
+        Assert.Contains("Import [People$] Now", html)
+        Assert.Contains("Ong" & t, html)
     End Sub
 
     <Fact>
