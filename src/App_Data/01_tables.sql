@@ -235,7 +235,8 @@ CREATE TABLE tblCtcRoleData (
     CreatedBy int NULL,
     CreatedDate datetime NULL DEFAULT GETDATE(),
     ModifiedBy int NULL,
-    ModifiedDate datetime NULL
+    ModifiedDate datetime NULL,
+    UNIQUE (RoleID, FieldName)
 )
 GO
 -- Contact groups ("tags"); a group role of a group is a tag named "<GroupCode> (<RoleName>)".

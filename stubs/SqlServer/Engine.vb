@@ -70,6 +70,7 @@ Public Class Engine
   Dim Cursors As New Dictionary(Of String, Tuple(Of SelectStatement, List(Of Object()), Integer()))(StringComparer.OrdinalIgnoreCase)
   Dim FetchStatus As Long = -1
   Dim AccFrame As Frame
+  Dim TryDepth As Integer
 
   Public ReadOnly Property Cat As Catalog
     Get
@@ -438,7 +439,15 @@ Public Class Engine
   Public Function RunList(sts As IList(Of TSqlStatement), f As Frame, Optional inner As Boolean = False) As Flow
     Dim i = 0
     While i < sts.Count
-      Dim r = Exec(sts(i), f)
+      Dim r As Flow
+      Try
+        r = Exec(sts(i), f)
+      Catch ex As SqliteException When TryDepth = 0 AndAlso ex.Message.Contains("UNIQUE constraint failed")
+        ' as SQL Server, a key violation (2627) outside TRY ends only the failing statement: the client gets the error, @@ROWCOUNT is 0 and the batch goes on
+        ReportError(ex, f.Text)
+        f.RowCount = 0
+        r = Flow.Normal
+      End Try
       i += 1
       If r = Flow.Goto Then
         Dim k = -1
@@ -641,10 +650,15 @@ Public Class Engine
       Case "TryCatchStatement"
         Dim tc = DirectCast(st, TryCatchStatement)
         Try
-          For Each s In tc.TryStatements.Statements
-            Dim r = Exec(s, f)
-            If r <> Flow.Normal Then Return r
-          Next
+          TryDepth += 1
+          Try
+            For Each s In tc.TryStatements.Statements
+              Dim r = Exec(s, f)
+              If r <> Flow.Normal Then Return r
+            Next
+          Finally
+            TryDepth -= 1
+          End Try
         Catch ex As Exception When TypeOf ex Is SqlError OrElse TypeOf ex Is SqliteException
           Dim m = ex.Message, n = 50000
           If TypeOf ex Is SqlError Then n = DirectCast(ex, SqlError).Number

@@ -132,11 +132,13 @@ Public Class ApiTests
         Dim app = New WebApp().Login(), pid = Register(app, "cf" & U() & "@ex.test")
         Assert.Contains("""Membership Type"",6", app.Json("loadfields", "{""PID"":" & pid & "}"))
         Assert.Contains("""Updated""", app.Json("insertupdateotherdetails", "{""PersonID"":" & pid & ",""OtherDetails"":[""Notes:hello"",""NoSuchField:x""]}"))
+        ' changing the value updates the field's one row
+        Assert.Contains("""Updated""", app.Json("insertupdateotherdetails", "{""PersonID"":" & pid & ",""OtherDetails"":[""Notes:bye""]}"))
         Assert.Contains("Role data updated", app.Json("insupdroledata", "{""PID"":" & pid & ",""RoleDataDetails"":[{""FieldName"":""NRIC"",""FieldData"":""S1""}]}"))
         Assert.Contains("Role data updated", app.Json("insupdroledata", "{""PID"":" & pid & ",""RoleDataDetails"":[{""FieldName"":""NRIC"",""FieldData"":""S2""}]}"))
         Dim r = app.Json("getentityotherdetails", "{""PersonID"":" & pid & "}")
-        Assert.Contains("""Notes"",""hello""", r) : Assert.Contains("""NRIC"",""S2""", r)
-        Assert.DoesNotContain("NoSuchField", r) : Assert.DoesNotContain("""S1""", r)
+        Assert.Contains("""Notes"",""bye""", r) : Assert.Contains("""NRIC"",""S2""", r)
+        Assert.DoesNotContain("NoSuchField", r) : Assert.DoesNotContain("""S1""", r) : Assert.DoesNotContain("hello", r)
     End Sub
 
     <Fact>
