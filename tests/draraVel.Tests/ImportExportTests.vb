@@ -1,6 +1,7 @@
 Imports System.Diagnostics
 Imports System.IO
 Imports ClosedXML.Excel
+Imports NPOI.HSSF.UserModel
 
 Public Class ImportExportTests
     Private Const PersonMap As String = "FirstName=003|tblCtcPersons|FirstName|100&LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200&ContactGroup=999|tblCtcRoleTags|TagName|300"
@@ -25,6 +26,22 @@ Public Class ImportExportTests
                 Next
             Next
             wb.SaveAs(ms)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>The same as an Excel 97-2003 workbook (.xls).</summary>
+    Private Shared Function Workbook97(ParamArray rows()() As Object) As Byte()
+        Dim wb As New HSSFWorkbook()
+        Dim ws = wb.CreateSheet("People")
+        For r = 0 To rows.Length - 1
+            Dim row = ws.CreateRow(r)
+            For c = 0 To rows(r).Length - 1
+                row.CreateCell(c).SetCellValue(CStr(rows(r)(c)))
+            Next
+        Next
+        Using ms As New MemoryStream()
+            wb.Write(ms)
             Return ms.ToArray()
         End Using
     End Function
@@ -106,6 +123,9 @@ Public Class ImportExportTests
     Public Sub I01_UploadPreviewsTheSheet()
         Dim app = New WebApp().Login(), t = Tag()
         app.Get("ImportContacts.aspx")
+        ' the page's lists keep the database connection string out of __VIEWSTATE
+        Dim viewState = Convert.FromBase64String(Regex.Match(app.LastHtml, "id=""__VIEWSTATE"" value=""([^""]*)""").Groups(1).Value)
+        Assert.DoesNotContain("Password=", Text.Encoding.UTF8.GetString(viewState))
         Dim html = app.PostBackFile(Nothing, "btnImport", "CSVChooser", "p.xlsx", Workbook({"First", "Last"}, {"Ann", "Lee" & t}, {"Bob", "Tan" & t}))
         Assert.Contains("People$", html)
         Assert.Contains("Lee" & t, html)
@@ -115,6 +135,10 @@ Public Class ImportExportTests
         html = app.PostBack(Nothing, "btnClearImport")
         Assert.Contains("CSVChooser", html)
         Assert.DoesNotContain("Tan" & t, html)
+        ' an Excel 97-2003 workbook previews the same way
+        html = app.PostBackFile(Nothing, "btnImport", "CSVChooser", "p.xls", Workbook97({"First", "Last"}, {"Cy", "Ong" & t}))
+        Assert.Contains("Import [People$] Now", html)
+        Assert.Contains("Ong" & t, html)
     End Sub
 
     <Fact>
@@ -127,23 +151,30 @@ Public Class ImportExportTests
     <Fact>
     Public Sub I02_ImportCreatesTaggedContactsThenMergesByKey()
         Dim app = New WebApp().Login(), t = Tag(), name = "Import " & t
-        Dim id = NewMap(app, name, PersonMap)
-        Dim html = Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Grp" & t}), "People$")
+        Dim map = PersonMap & "&Organisation=032|tblCtcRoles|Organisation|300&Address=035|tblCtcRoles|Address|1000"
+        Dim id = NewMap(app, name, map)
+        Dim html = Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group", "Org", "Address"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Grp" & t, "Acme" & t, "1 High Street"}), "People$")
         Assert.Contains("Contacts are Imported Successfully.", html)
-        Dim p = WebApp.Query("SELECT p.PersonID, p.DisplayName, r.RoleID FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
+        Dim p = WebApp.Query("SELECT p.PersonID, p.DisplayName, r.RoleID, r.Organisation, r.Address FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
         Assert.Equal(1, p.Rows.Count)
         Assert.Equal("Ann Lee" & t, p.Rows(0)("DisplayName"))
+        Assert.Equal("Acme" & t, p.Rows(0)("Organisation"))
+        Assert.Equal("1 High Street", p.Rows(0)("Address"))
         Dim tags = WebApp.Query("SELECT TagName FROM tblCtcRoleTags WHERE RoleID = @p0 ORDER BY TagName", p.Rows(0)("RoleID"))
         Assert.Equal({"Grp" & t, name}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
         ' with the e-mail as key, a second import updates the same person
         app.Get("IEMaps.aspx?DVAL=" & id)
-        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", PersonMap.Replace("Email1=", "Email1*=")}}, "btnSave")
-        html = Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test," & vbCrLf), "Sheet1$")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", id.ToString()}, {"hMapName", ""}, {"hNewMapsValue", map.Replace("Email1=", "Email1*=")}}, "btnSave")
+        html = Import(app, id, "p.csv", Text.Encoding.UTF8.GetBytes("First,Last,Email,Group,Org,Address" & vbCrLf & "Ann,Wong" & t & ",ann" & t & "@x.test,,Beta" & t & ",2 Low Road" & vbCrLf), "Sheet1$")
         Assert.Contains("Could not add as TagName (" & name & ") already exists.", html)
-        Dim again = WebApp.Query("SELECT p.PersonID, p.LastName FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
+        Dim again = WebApp.Query("SELECT p.PersonID, p.LastName, r.Organisation, r.Address FROM tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID WHERE r.Email1 = @p0", "ann" & t & "@x.test")
         Assert.Equal(1, again.Rows.Count)
         Assert.Equal(p.Rows(0)("PersonID"), again.Rows(0)("PersonID"))
         Assert.Equal("Wong" & t, again.Rows(0)("LastName"))
+        Assert.Equal("Beta" & t, again.Rows(0)("Organisation"))
+        Assert.Equal("2 Low Road", again.Rows(0)("Address"))
+        ' no role was left without its person
+        Assert.Equal(1, WebApp.Query("SELECT RoleID FROM tblCtcRoles WHERE Email1 = @p0", "ann" & t & "@x.test").Rows.Count)
     End Sub
 
     <Fact>
@@ -284,18 +315,18 @@ Public Class ImportExportTests
     Public Sub I07_DownloadServesTheStoredQueryAsEachFileType()
         Dim app = New WebApp().Login(), t = Tag()
         Dim id = NewMap(app, "Import " & t, PersonMap)
-        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Ann", "Lee" & t, "ann" & t & "@x.test", "Dl" & t}), "People$")
+        Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Zoë", "Ångström" & t, "zoe" & t & "@x.test", "Dl" & t}), "People$")
         Dim outMap = NewMap(app, "Out " & t, "LastName=005|tblCtcPersons|LastName|200&Email1=048|tblCtcRoles|Email1|200", "E")
         Dim export = Function(type As String)
                          app.Get("ExportContacts.aspx")
                          Return app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "Dl" & t}, {"ddlExportType", type}}, "btnExport")
                      End Function
-        Assert.Equal("LastName" & vbTab & "Email1" & vbLf & "Lee" & t & vbTab & "ann" & t & "@x.test", export("TSV").Trim().Replace(vbCr, ""))
+        Assert.Equal("LastName" & vbTab & "Email1" & vbLf & "Ångström" & t & vbTab & "zoe" & t & "@x.test", export("TSV").Trim().Replace(vbCr, ""))
         Assert.Equal("attachment; filename*=UTF-8''Out%20" & t & ".tab", app.LastHeaders("Content-Disposition"))
-        Assert.Matches("<td>Lee" & t & "</td>\s*<td>ann" & t & "@x.test</td>", export("XLS"))
+        Assert.Matches("<td>Ångström" & t & "</td>\s*<td>zoe" & t & "@x.test</td>\s*</tr>\s*</table>$", export("XLS"))
         Assert.Equal("application/vnd.ms-excel", app.LastHeaders("Content-Type"))
         Assert.EndsWith(".xls", app.LastHeaders("Content-Disposition"))
-        Assert.Matches("<td>Lee" & t & "</td>", export("HTM"))
+        Assert.Matches("<td>Ångström" & t & "</td>", export("HTM"))
         Assert.StartsWith("text/html", app.LastHeaders("Content-Type"))
     End Sub
 
