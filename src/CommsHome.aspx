@@ -6,7 +6,7 @@
 <form id="Form1" runat="server">
     <igs:RedirectLinkButton ID="rlbnNewEmail" runat="server" Text="New Email" URL="EmailMessaging.aspx"></igs:RedirectLinkButton>
     <igs:RedirectLinkButton ID="rlbnNewSMS" runat="server" Text="New SMS" URL="SMSMessaging.aspx"></igs:RedirectLinkButton>
-    <igs:RedirectLinkButton ID="rlbnNewPost" runat="server" Text="New Post"></igs:RedirectLinkButton>
+    <igs:RedirectLinkButton ID="rlbnNewPost" runat="server" Text="New Post" URL="LabelsPrinting.aspx"></igs:RedirectLinkButton>
     <div id="divMain" runat="server"></div>
     <asp:Repeater ID="rptCompleted" runat="server"><ItemTemplate><div><%# Eval("Medium") %> <%# Eval("Subject") %> (<%# Eval("Dated") %>, <%# Eval("DisplayName") %>)</div></ItemTemplate></asp:Repeater>
     <asp:Repeater ID="rptOutstanding" runat="server"><ItemTemplate><div><%# Eval("Medium") %> <%# Eval("Subject") %> (<%# Eval("Dated") %>, <%# Eval("DisplayName") %>)</div></ItemTemplate></asp:Repeater>

@@ -51,8 +51,8 @@
     <asp:RadioButtonList ID="rblSearchOptions" runat="server"><asp:ListItem Value="1" Selected="True">New search</asp:ListItem><asp:ListItem Value="2">Search within results</asp:ListItem></asp:RadioButtonList>
     <ic:SingleClickConfirmationButton ID="btnClearSL" runat="server" Text="Clear SL"></ic:SingleClickConfirmationButton>
     <asp:Button ID="btnViewSL" runat="server" Text="View SL"></asp:Button>
-    <igs:RedirectButton ID="btnMsgSL" runat="server" Text="Msg SL"></igs:RedirectButton>
-    <igs:RedirectButton ID="btnSMSSL" runat="server" Text="SMSSL"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnMsgSL" runat="server" Text="Msg SL" URL="EventScheduler.aspx?MS=Email"></igs:RedirectButton>
+    <igs:RedirectButton ID="btnSMSSL" runat="server" Text="SMSSL" URL="EventScheduler.aspx?MS=SMS"></igs:RedirectButton>
     <asp:Button ID="btnSaveSL" runat="server" Text="Save SL"></asp:Button>
     <asp:Button ID="btnRemoveSL" runat="server" Text="Remove SL"></asp:Button>
     <asp:Button ID="btnIntersectSL" runat="server" Text="Intersect SL"></asp:Button>

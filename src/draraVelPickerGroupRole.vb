@@ -455,7 +455,7 @@ Public Class draraVelPickerGroupRole
             actb.strDirectAssignFrom = TableName & " PR"
             actb.strFrom = TableName & " PR"
         Else
-            Me.TableName = "vwCtcGroupRoles"
+            Me.ViewState("tblName") = "vwCtcGroupRoles"
             actb.strDirectAssignFrom = "vwCtcGroupRoles PR"
             If Me.Type = PickerType.PickGroup Then
                 If Len(actb.strDisplay) = 0 Then

@@ -365,6 +365,9 @@ Public Class CommsTests
         Assert.Contains("Email Later " & u & " (", html)
         app.PostBack(Nothing, Nothing, "rlbnNewSMS")
         Assert.Contains("SMSMessaging.aspx", app.LastUrl)
+        app.Get("CommsHome.aspx")
+        Assert.Contains("id=""ddlTagNames""", app.PostBack(Nothing, Nothing, "rlbnNewPost"))
+        Assert.Contains("LabelsPrinting.aspx", app.LastUrl)
     End Sub
 
     ''' <summary>An .xlsx upload with the sheet "Exclude" (the name the page imports) holding ID and one column value.</summary>

@@ -27,12 +27,45 @@ Public Class SearchTests
         Return Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
+    ''' <summary>JavaScript's String.replace with a text pattern: the first match only; an empty pattern puts repl in front.</summary>
+    Private Shared Function JsReplace(s As String, find As String, repl As String) As String
+        Dim i = s.IndexOf(find)
+        Return If(i < 0, s, s.Substring(0, i) & repl & s.Substring(i + find.Length))
+    End Function
+
+    ''' <summary>
+    ''' Opens the frameset at url as a browser does and searches in its bar frame: the frames get the addresses Search.aspx's
+    ''' script writes (the bar tp with bp and the other keys, the results bp with the other keys); the bar's Search button swaps
+    ''' its result page in the result frame's address for PleaseWait.aspx, and the bar's answer sends the result frame from
+    ''' there to the result page with the bar's keys and the search step. Returns the result frame's page.
+    ''' </summary>
+    Private Shared Function FramesetSearch(app As WebApp, url As String, fields As Dictionary(Of String, String)) As String
+        Dim html = app.Get(url), frameset = New Uri(app.LastUrl)
+        Assert.Contains("<frameset id=""frmTop""", html)
+        Assert.Contains("<frame name=""SearchBar"" id=""SearchBar"" src=""' + tp + '?bp=' + encodeURIComponent(bp) + (rest ? '&' + rest : '') + '"">", html)
+        Assert.Contains("<frame name=""SearchResult"" id=""SearchResult"" src=""' + bp + (rest ? '?' + rest : '') + '"">", html)
+        Dim keys = frameset.Query.TrimStart("?"c).Split("&"c).Where(Function(k) k <> "").ToList()
+        Dim key = Function(k As String, dflt As String) If(keys.Where(Function(kv) kv.StartsWith(k & "=")).Select(Function(kv) kv.Substring(k.Length + 1)).FirstOrDefault(), dflt)
+        Dim tp = key("tp", "SearchBasic.aspx"), bp = key("bp", "SearchResult.aspx")
+        Dim rest = String.Join("&", keys.Where(Function(kv) Not kv.StartsWith("tp=") AndAlso Not kv.StartsWith("bp=")))
+        Dim bar = New Uri(frameset, tp & "?bp=" & bp & If(rest = "", "", "&" & rest)).ToString()
+        Dim result = New Uri(frameset, bp & If(rest = "", "", "?" & rest)).ToString()
+        Dim onclick = WebUtility.HtmlDecode(Regex.Match(app.Get(bar), "<input[^>]*name=""btnSearch""[^>]*>").Value)
+        Dim wait = JsReplace(result, Regex.Match(onclick, "\.replace\('([^']*)','PleaseWait\.aspx'\)").Groups(1).Value, "PleaseWait.aspx")
+        app.PostBack(fields, "btnSearch")
+        Dim answer = Regex.Match(app.LastHtml, "\.replace\('PleaseWait\.aspx','([^']*)'\) \+ window\.parent\.frames\['SearchBar'\]\.document\.location\.search \+ '&csid=(\d+)'")
+        Dim page = JsReplace(wait.Split("?"c)(0), "PleaseWait.aspx", answer.Groups(1).Value) & New Uri(app.LastUrl).Query & "&csid=" & answer.Groups(2).Value
+        Assert.Contains("Please wait", app.Get(wait))
+        Return app.Get(page)
+    End Function
+
     <Fact>
-    Public Sub S02_SearchFramesetHandsItsKeysToBothFrames()
-        Dim html = New WebApp().Get("Search.aspx?tp=LSPicker.aspx&bp=LSResult.aspx&tid=txt1")
-        Assert.Contains("name=""SearchBar""", html)
-        Assert.Contains("name=""SearchResult""", html)
-        Assert.Contains("frmTop", html)
+    Public Sub S01_S02_SearchFramesetBarShowsPleaseWaitThenTheResults()
+        Dim app = New WebApp().Login(), name = "Framed " & Uid()
+        AddContact(app, name, Uid() & "@example.org")
+        ' the site's root opens Search.aspx with no keys: SearchBasic.aspx in the bar, SearchResult.aspx below
+        Dim html = FramesetSearch(app, "Search.aspx", Fields("ddlSearch1", NameField, "txtSearch1", name, "rblSearchOptions", "1"))
+        Assert.Contains("<td>" & name & "<", html)
     End Sub
 
     <Fact>
@@ -469,16 +502,43 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub S04_S05_S07_S09_S11_ShortlistMsgAndSmsOpenTheSchedulerNewContactAndOrganisationTheirPages()
+        Dim app = New WebApp().Login()
+        For Each bar In {"SearchBasic.aspx", "Search.2.aspx", "SearchBasic2.aspx", "SearchBasic2_RMS.aspx", "search.3.aspx"}
+            For Each b In {Tuple.Create("btnMsgSL", "Email"), Tuple.Create("btnSMSSL", "SMS")}
+                app.Get(bar & "?bp=SearchResult.aspx")
+                Assert.Matches("<option selected=""selected"" value=""\d+"">" & b.Item2 & "</option>", app.PostBack(Nothing, b.Item1))
+                Assert.Contains("EventScheduler.aspx?MS=" & b.Item2, app.LastUrl)
+            Next
+            If bar = "SearchBasic2.aspx" OrElse bar = "SearchBasic2_RMS.aspx" Then Continue For
+            Dim html = app.Get(bar & "?bp=SearchResult.aspx")
+            For Each l In {Tuple.Create("rlbnNewContact", "AddNewPerson.aspx"), Tuple.Create("rlbnNewOrganisation", "AddNewOrg.aspx")}
+                Dim url = Regex.Match(html, "id=""" & l.Item1 & """ onclick=""window\.open\(&#39;([^&]*)&#39;").Groups(1).Value
+                Assert.Equal(l.Item2, url)
+                Assert.Contains("action=""" & l.Item2 & """", New WebApp() With {.Cookies = app.Cookies}.Get(url))
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub S43_GroupRolePickerSuggestsTheGroupsRolesAndAddsThePick()
+        Dim app = New WebApp().Login()
+        app.Get("AddNewPerson2.aspx")
+        Dim list = app.PostBack(Fields("__CALLBACKID", "grouproles$actb", "__CALLBACKPARAM", "1|drara"))
+        Assert.Contains("[""ORG1 (Leader)"",""draraVel (Leader)""]", list)
+        Assert.Contains("[""ORG1 (Admin)"",""draraVel (Admin)""]", list)
+        Assert.DoesNotContain("ORG1", app.PostBack(Fields("__CALLBACKID", "grouproles$actb", "__CALLBACKPARAM", "1|nosuchgroup")))
+        app.Get("AddNewPerson2.aspx")
+        Assert.Contains("<td>draraVel (Leader)</td>", app.PostBack(Fields("grouproles$actb", "draraVel (Leader)", "grouproles$actb$hfld", "ORG1 (Leader)"), "btnsaveroles"))
+    End Sub
+
+    <Fact>
     Public Sub S44_TextBoxPickerOpensTheSearchFramesAndGetsThePickBack()
         Dim app = New WebApp().Login(), name = "Tbpick " & Uid()
         Dim rid = AddContact(app, name, Uid() & "@example.org")
         Dim url = WebUtility.HtmlDecode(Regex.Match(app.Get("PjtContact.aspx"), "window\.open\(&#39;/draraVel/(draraVel/Contacts/Search/Search\.aspx\?[^&]*(?:&amp;[^&#]*)*)&#39;").Groups(1).Value)
         Assert.Contains("tp=LSPicker.aspx&bp=LSResult.aspx&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld", url)
-        Assert.Contains("name=""SearchBar""", app.Get(url))
-        app.Get("LSPicker.aspx?bp=LSResult.aspx&type=0&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld")
-        app.PostBack(Fields("ddlSearch1", NameField, "txtSearch1", name, "ddlSTagsFilter", "-1"), "btnSearch")
-        Dim csid = Regex.Match(app.LastHtml, "&csid=(\d+)'").Groups(1).Value
-        Dim html = app.Get("LSResult.aspx?bp=LSResult.aspx&type=0&tid=txtNewRecipient_txtDisplay&hid=txtNewRecipient_hfld&csid=" & csid)
+        Dim html = FramesetSearch(app, url, Fields("ddlSearch1", NameField, "txtSearch1", name, "ddlSTagsFilter", "-1"))
         Assert.Contains("forms[0]['txtNewRecipient_hfld'].value = '" & rid & "'", html)
     End Sub
 
