@@ -62,6 +62,13 @@ Public Class ApiTests
         Dim c = app.Json("getcontacttabs", "{""PID"":1,""RID"":0,""GID"":0}")
         Assert.Contains("""DispName"":""Administrator""", c)
         Assert.Contains("/draraVel/Contacts/LoginDetails.aspx?PID=1", c)
+        ' the picker's view button opens ContactViewer.htm?RID=<the picked role>: the viewer lists that role's person's tabs
+        Dim email = "viewer" & U() & "@x.test", pid = Register(New WebApp(), email)
+        Dim rid = CInt(WebApp.Query("SELECT RoleID FROM tblCtcRoles WHERE Email1=@p0", email).Rows(0)(0))
+        Dim view = Regex.Match(app.Get("TestPicker.aspx"), "window\.open\(&#39;/draraVel/(draraVel/Contacts/ContactViewer\.htm\?RID=)&#39;\+escape\(actb_draraVelPickerACTB1_actb\.GetValue\(\)\)").Groups(1).Value
+        Dim v = app.ViewerJson(view & rid)
+        Assert.Contains("""DispName"":""P " & email & """", v)
+        Assert.Contains("/draraVel/Contacts/PersonDetails.aspx?PID=" & pid & """", v)
     End Sub
 
     <Fact>

@@ -62,6 +62,11 @@ Public Class GroupsTests
         html = app.PostBack(Nothing, Nothing, "__Page", "MyCustomArgument")
         Assert.Contains(child, html)
         Assert.Contains(">Administrator<", html)
+        ' the child's name opens the group viewer (BCMain/tabs.htm) in a pop-up: the child's tabs
+        Dim viewer = System.Net.WebUtility.HtmlDecode(Regex.Match(html, "window\.open\(&#39;([^&]*(?:&amp;[^&]*)*)&#39;,[^>]*>" & child & "<").Groups(1).Value)
+        Dim tabs = app.ViewerJson(New Uri(New Uri(app.LastUrl), viewer).ToString())
+        Assert.Contains("""GroupName"":""Team: " & child & """", tabs)
+        Assert.Contains("/draraVel/Groups/GroupRoles.aspx?GroupID=" & CInt(WebApp.Query("SELECT GroupID FROM tblCtcGroups WHERE GroupName = @p0", child).Rows(0)(0)) & """", tabs)
     End Sub
 
     <Fact>
