@@ -63,7 +63,7 @@ Namespace IGWebAppSecure
             Return CStr(S(SesDispName))
         End Function
 
-        ''' <summary>Puts the login into the session, with the security condition the pages splice into their SQL.</summary>
+        ''' <summary>Puts the login into the session, with the security condition the pages splice into their SQL and the skin folder (Session("SkinPath")) the pages take their images from.</summary>
         Friend Function SetSessionLogin(ByVal LoginID As Integer) As Boolean
             Dim Row As DataRow = LoginRow(LoginID)
             If Row Is Nothing Then Return False
@@ -75,6 +75,7 @@ Namespace IGWebAppSecure
             Dim Cond As String = GenerateRecipientQueryStringForLoginID(LoginID, "Target")
             S("recipientstring") = Cond
             S("RecipientString") = Cond
+            If Len(CStr(S("SkinPath"))) = 0 Then S("SkinPath") = VirtualPathUtility.ToAbsolute("~/styles/default")
             Return True
         End Function
 

@@ -257,6 +257,10 @@ Public Class ImportExportTests
         Dim id = NewMap(app, "Photo " & t, PersonMap)
         Import(app, id, "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Pat", "Photo" & t, "pat" & t & "@x.test", ""}), "People$")
         Dim pid = CInt(WebApp.Query("SELECT PersonID FROM tblCtcPersons WHERE LastName = @p0", "Photo" & t).Rows(0)(0))
+        ' no photo yet: the handler answers with the skin's NoPhoto.gif, the image the person's particulars show
+        Dim noPhoto = Regex.Match(app.Get("PersonDetails.aspx?PID=" & pid), """/draraVel/([^""]*/NoPhoto\.gif)""").Groups(1).Value
+        Assert.Equal(app.Download(noPhoto), app.Download("Photo.ashx?Action=entityphoto&PID=" & pid))
+        Assert.Equal("image/gif", app.LastContentType)
         Dim img = Png(), guid = Upload(app, "me.png", img).Replace(".png", "")
         Assert.Equal(img, app.Download("Photo.ashx?Action=entityphoto&TmpImgGUID=" & guid))
         app.Download("Photo.ashx?Action=assignphoto&PID=" & pid & "&TmpImgGUID=" & guid)
