@@ -366,7 +366,7 @@ Public Class CommsTests
         app.PostBack(Nothing, Nothing, "rlbnNewSMS")
         Assert.Contains("SMSMessaging.aspx", app.LastUrl)
         app.Get("CommsHome.aspx")
-        Assert.Contains("id=""ddlTagNames""", app.PostBack(Nothing, Nothing, "rlbnNewPost"))
+        Assert.Contains("<option value=""Shortlist"">Shortlist</option>", app.PostBack(Nothing, Nothing, "rlbnNewPost"))
         Assert.Contains("LabelsPrinting.aspx", app.LastUrl)
     End Sub
 

@@ -504,14 +504,14 @@ Public Class SearchTests
     <Fact>
     Public Sub S04_S05_S07_S09_S11_ShortlistMsgAndSmsOpenTheSchedulerNewContactAndOrganisationTheirPages()
         Dim app = New WebApp().Login()
-        For Each bar In {"SearchBasic.aspx", "Search.2.aspx", "SearchBasic2.aspx", "SearchBasic2_RMS.aspx", "search.3.aspx"}
+        For Each bar In {"SearchBasic.aspx?bp=SearchResult.aspx", "Search.2.aspx?bp=SearchResult.aspx", "SearchBasic2.aspx?bp=SearchResult.aspx", "SearchBasic2_RMS.aspx?bp=SearchResult_RMS.aspx", "search.3.aspx"}
             For Each b In {Tuple.Create("btnMsgSL", "Email"), Tuple.Create("btnSMSSL", "SMS")}
-                app.Get(bar & "?bp=SearchResult.aspx")
+                app.Get(bar)
                 Assert.Matches("<option selected=""selected"" value=""\d+"">" & b.Item2 & "</option>", app.PostBack(Nothing, b.Item1))
                 Assert.Contains("EventScheduler.aspx?MS=" & b.Item2, app.LastUrl)
             Next
-            If bar = "SearchBasic2.aspx" OrElse bar = "SearchBasic2_RMS.aspx" Then Continue For
-            Dim html = app.Get(bar & "?bp=SearchResult.aspx")
+            If bar.StartsWith("SearchBasic2") Then Continue For
+            Dim html = app.Get(bar)
             For Each l In {Tuple.Create("rlbnNewContact", "AddNewPerson.aspx"), Tuple.Create("rlbnNewOrganisation", "AddNewOrg.aspx")}
                 Dim url = Regex.Match(html, "id=""" & l.Item1 & """ onclick=""window\.open\(&#39;([^&]*)&#39;").Groups(1).Value
                 Assert.Equal(l.Item2, url)
