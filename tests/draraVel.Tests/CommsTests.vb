@@ -380,6 +380,9 @@ Public Class CommsTests
         Assert.Contains("Email Later " & u & " (", html)
         app.PostBack(Nothing, Nothing, "rlbnNewSMS")
         Assert.Contains("SMSMessaging.aspx", app.LastUrl)
+        app.Get("CommsHome.aspx")
+        Assert.Contains("<option value=""Shortlist"">Shortlist</option>", app.PostBack(Nothing, Nothing, "rlbnNewPost"))
+        Assert.Contains("LabelsPrinting.aspx", app.LastUrl)
     End Sub
 
     ''' <summary>An .xlsx upload with the sheet "Exclude" (the name the page imports) holding ID and one column value.</summary>
