@@ -366,6 +366,10 @@ Public Class ContactsTests
         Assert.Contains(">Main</option>", app.Get("ORoleDetails.aspx?PID=" & pid))
         Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtCity", "Logo City"}, {"hHaveChanged", "1"}}, "btnSave"))
         Assert.Equal("Logo City", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND OrgType = 'Main'", pid))
+        ' ... and on the split-address variant (C23).
+        Assert.Contains(">Main</option>", app.Get("ORoleDetails2.aspx?PID=" & pid))
+        Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtCity", "Logo Town"}, {"hHaveChanged", "1"}}, "btnSave"))
+        Assert.Equal("Logo Town", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND OrgType = 'Main'", pid))
     End Sub
 
     <Fact>
