@@ -2,7 +2,7 @@
 ' A text box that suggests rows as the user types. The host sets the query parts (connStr, strKeyField,
 ' strDisplay, strFrom, strWhere, strOrderBy, strDirectAssignFrom) on every request; the browser asks
 ' through an ASP.NET client callback and gets up to ResultReturn rows of
-'   SELECT TOP n <strKeyField>, <strDisplay> FROM <strFrom> WHERE (<strWhere>) AND <strDisplay> LIKE @q
+'   SELECT DISTINCT TOP n <strKeyField>, <strDisplay> FROM <strFrom> WHERE (<strWhere>) AND <strDisplay> LIKE @q
 ' Choosing a row puts its display text in the box and its key in a hidden field (KeyField); a changed
 ' key raises Change on the postback (posted at once when AutoPostBack). Setting KeyField in code shows
 ' that row's display text (looked up in strDirectAssignFrom). The client object is named JsID and has
@@ -180,7 +180,7 @@ Namespace iControls
             Dim Rows As New List(Of String())
             Dim Order As String = If(Len(strOrderBy) > 0, strOrderBy, "D")
             If Not Order.TrimStart().StartsWith("ORDER BY", StringComparison.OrdinalIgnoreCase) Then Order = "ORDER BY " & Order
-            Dim Sql As String = "SELECT TOP " & Math.Max(ResultReturn, 1) & " " & strKeyField & " AS K, " & strDisplay & " AS D FROM " & strFrom &
+            Dim Sql As String = "SELECT DISTINCT TOP " & Math.Max(ResultReturn, 1) & " " & strKeyField & " AS K, " & strDisplay & " AS D FROM " & strFrom &
                                 " WHERE " & If(Len(Trim(strWhere)) > 0, "(" & strWhere & ") AND ", "") & "(" & strDisplay & ") LIKE @q " & Order
             Using C As SqlConnection = Conn(), Cmd As New SqlCommand(Sql, C)
                 Cmd.Parameters.AddWithValue("@q", If(How = Matching.Contains, "%", "") & Typed & "%")

@@ -527,6 +527,7 @@ Public Class SearchTests
         Dim list = app.PostBack(Fields("__CALLBACKID", "grouproles$actb", "__CALLBACKPARAM", "1|drara"))
         Assert.Contains("[""ORG1 (Leader)"",""draraVel (Leader)""]", list)
         Assert.Contains("[""ORG1 (Admin)"",""draraVel (Admin)""]", list)
+        Assert.Contains("[""ORG1 (Member)"",""draraVel (Member)""]", list)
         Assert.DoesNotContain("ORG1", app.PostBack(Fields("__CALLBACKID", "grouproles$actb", "__CALLBACKPARAM", "1|nosuchgroup")))
         app.Get("AddNewPerson2.aspx")
         Assert.Contains("<td>draraVel (Leader)</td>", app.PostBack(Fields("grouproles$actb", "draraVel (Leader)", "grouproles$actb$hfld", "ORG1 (Leader)"), "btnsaveroles"))
