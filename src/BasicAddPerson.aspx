@@ -3,7 +3,7 @@
 <head runat="server"><title>BasicAddPerson</title></head>
 <body>
 <form id="form1" runat="server">
-    <asp:RequiredFieldValidator ID="rfvLastName" runat="server" ControlToValidate="txtLastName" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfvLastName" runat="server" ErrorMessage="Last Name is required" ControlToValidate="txtLastName" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtLastName" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtFirstName" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtMiddleName" runat="server"></asp:TextBox>
@@ -17,7 +17,7 @@
     <asp:TextBox ID="txtPTel1" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPTel2" runat="server"></asp:TextBox>
     <asp:TextBox ID="txtPEmail" runat="server"></asp:TextBox>
-    <asp:RegularExpressionValidator ID="revPEmail" runat="server" ControlToValidate="txtPEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
+    <asp:RegularExpressionValidator ID="revPEmail" runat="server" ErrorMessage="Invalid e-mail." ControlToValidate="txtPEmail" Display="Dynamic" ValidationExpression="\w+([-+.\']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
     <asp:Label ID="lblError" runat="server"></asp:Label>
     <asp:ValidationSummary ID="ValidationSummary1" runat="server"></asp:ValidationSummary>
     <asp:Button ID="btnSave" runat="server" Text="Save"></asp:Button>

@@ -8,7 +8,7 @@
     <asp:Label ID="lblLabel" runat="server"></asp:Label>
     <asp:Label ID="lblTagName" runat="server"></asp:Label>
     <asp:TextBox ID="txtTagName" runat="server"></asp:TextBox>
-    <asp:RequiredFieldValidator ID="rfvTagName" runat="server" ControlToValidate="txtTagName" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfvTagName" runat="server" ErrorMessage="Group name is required" ControlToValidate="txtTagName" Display="Dynamic"></asp:RequiredFieldValidator>
     <table><tr><td id="tdRoleLabel" runat="server"></td></tr></table>
     <table><tr><td id="tdRoleField" runat="server"></td></tr></table>
     <asp:TextBox ID="txtRoles" runat="server"></asp:TextBox>

@@ -19,23 +19,23 @@
     <ic:iDropDownList ID="ddlTagNames" runat="server"></ic:iDropDownList>
     <asp:DropDownList ID="ddlCond" runat="server"></asp:DropDownList>
     <ic:iDropDownList ID="ddlFilterTagNames" runat="server"></ic:iDropDownList>
-    <asp:RequiredFieldValidator ID="rfSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfSubject" runat="server" ErrorMessage="Please enter the subject" ControlToValidate="txtSubject" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtSubject" runat="server"></asp:TextBox>
     <table><tr id="trEAddName" runat="server"><td></td></tr></table>
     <asp:TextBox ID="txtSenderName" runat="server"></asp:TextBox>
     <table><tr id="trEAdd" runat="server"><td></td></tr></table>
     <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ErrorMessage="Please enter a valid reply e-mail address" ValidationExpression="\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"></asp:RegularExpressionValidator>
-    <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ErrorMessage="Please enter the reply e-mail address" ControlToValidate="txtReplyAdd" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:TextBox ID="txtReplyAdd" runat="server"></asp:TextBox>
     <asp:Label ID="lblSvcIndex" runat="server"></asp:Label>
     <ic:iDropDownList ID="iddlSvcIndex" runat="server"></ic:iDropDownList>
     <table><tr><td id="tdMsg" runat="server"></td></tr></table>
     <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview"></asp:LinkButton>
     <asp:RequiredFieldValidator ID="rfTxtMsg" runat="server" ControlToValidate="txtMsg" Display="Dynamic" ErrorMessage="Please enter the message"></asp:RequiredFieldValidator>
-    <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ErrorMessage="Please enter the URL" ControlToValidate="txtUrlMsg" Display="Dynamic"></asp:RequiredFieldValidator>
     <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ErrorMessage="Please enter a valid URL" ValidationExpression="https?://([\w-]+\.)+[\w-]+(:\d+)?(/\S*)?"></asp:RegularExpressionValidator>
-    <asp:RequiredFieldValidator ID="rfvKBURL" runat="server" ControlToValidate="txtKBURL" Display="Dynamic"></asp:RequiredFieldValidator>
-    <asp:RequiredFieldValidator ID="rfvReportURL" runat="server" ControlToValidate="txtReportURL" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfvKBURL" runat="server" ErrorMessage="Please enter the message content" ControlToValidate="txtKBURL" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfvReportURL" runat="server" ErrorMessage="Please select a report" ControlToValidate="txtReportURL" Display="Dynamic"></asp:RequiredFieldValidator>
     <table><tr><td id="tdMsgDetails" runat="server"></td></tr></table>
     <asp:RadioButton ID="rbnExURL" runat="server" GroupName="grpURL"></asp:RadioButton>
     <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
@@ -64,12 +64,12 @@
     <asp:TextBox ID="txtDateMod" runat="server"></asp:TextBox>
     <asp:DropDownList ID="ddlDateMod" runat="server"><asp:ListItem Value="1">Minutes</asp:ListItem><asp:ListItem Value="60">Hours</asp:ListItem><asp:ListItem Value="1440">Days</asp:ListItem><asp:ListItem Value="10080">Weeks</asp:ListItem></asp:DropDownList>
     <asp:DropDownList ID="ddlBeforeAfter" runat="server"><asp:ListItem Value="-1">Before</asp:ListItem><asp:ListItem Value="1">After</asp:ListItem></asp:DropDownList>
-    <asp:CustomValidator ID="cvDateMod" runat="server"></asp:CustomValidator>
+    <asp:CustomValidator ID="cvDateMod" runat="server" ErrorMessage="Invalid date offset"></asp:CustomValidator>
     <ic:SingleClickConfirmationButton ID="btnSend" runat="server" Text="Send"></ic:SingleClickConfirmationButton>
     <input type="button" id="Test" runat="server" />
     <asp:Label ID="lblTestMsg" runat="server"></asp:Label>
     <asp:TextBox ID="txtTestRecipient" runat="server"></asp:TextBox>
-    <asp:RequiredFieldValidator ID="rfTestRecipient" runat="server" ControlToValidate="txtTestRecipient" Display="Dynamic"></asp:RequiredFieldValidator>
+    <asp:RequiredFieldValidator ID="rfTestRecipient" runat="server" ErrorMessage="Please enter the test recipient" ControlToValidate="txtTestRecipient" Display="Dynamic"></asp:RequiredFieldValidator>
     <ic:SingleClickButton ID="btnTest" runat="server" Text="Test"></ic:SingleClickButton>
     <input type="hidden" id="hSTabLink" runat="server" />
     <input type="hidden" id="hUnseen" runat="server" />
