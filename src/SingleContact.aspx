@@ -34,8 +34,9 @@
     <asp:TextBox ID="txtUrlMsg" runat="server"></asp:TextBox>
     <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview"></asp:LinkButton>
     <kb:RichTextAttachFile ID="rtaEdit" runat="server"></kb:RichTextAttachFile>
-    <div id="frmPreview" runat="server"></div>
+    <iframe id="frmPreview" runat="server"></iframe>
     <asp:TextBox ID="txtMsg" runat="server" TextMode="MultiLine"></asp:TextBox>
+    <span id="spnWordCount"></span>
     <asp:Label ID="lblTargetDate" runat="server"></asp:Label>
     <pdp:DateTextBox ID="txtTargetDate" runat="server"></pdp:DateTextBox>
     <pdp:TimeOfDayTextBox ID="txtTargetTime" runat="server" xDateTextBoxID="txtTargetDate"></pdp:TimeOfDayTextBox>
@@ -69,6 +70,22 @@
     <asp:TextBox ID="txtReminderMessage" runat="server"></asp:TextBox>
     <ic:SingleClickButton ID="btnNewReminder" runat="server" Text="New Reminder"></ic:SingleClickButton>
     <asp:TextBox ID="txtReminderMassage" runat="server"></asp:TextBox>
+    <script type="text/javascript">/* called by the page's own scripts (txtMsg, btnSend, the reminders' imgRemind) */
+        var imgArray = new Array();
+        function doWordCount() {
+            var t = document.getElementById('txtMsg').value, w = t.replace(/^\s+|\s+$/g, '');
+            document.getElementById('spnWordCount').innerHTML = (w == '' ? 0 : w.split(/\s+/).length) + ' words, ' + t.length + ' characters'; }
+        function checkURL(base, f) {
+            var u = document.getElementById('txtUrlMsg');
+            if (!f || !u || f.value < 0) return true;
+            if (u.value == '') { u.value = base + f.value; return true; }
+            return u.value.indexOf(base + f.value) >= 0 || confirm('The message URL does not link the saved message, which will be deleted.\nSend anyway?'); }
+        function showAdv(id, n) {
+            var t = document.getElementById(id), d = document.getElementById(id.replace('txtRemindTime', 'txtRemindDate'));
+            var v = prompt('Reminder ' + n + ' on (d MMM yyyy HH:mm)', (d.value + ' ' + t.value).replace(/^\s+|\s+$/g, ''));
+            if (v == null) return;
+            var m = /^\s*(.*?)\s*(\d{1,2}:\d\d)?\s*$/.exec(v);
+            d.value = m[1]; t.value = m[2] || ''; }</script>
 </form>
 </body>
 </html>
