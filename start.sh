@@ -30,9 +30,9 @@ if [ -f "$SQLPROJ" ]; then
   dotnet "$SQLDLL" --port 1433 --db "$RUN/draraVel.db" --schema "$ROOT/src/App_Data" > "$RUN/sqlserver.log" 2>&1 &
   echo $! > "$RUN/sqlserver.pid"
 fi
-COMMSEXE="$ROOT/stubs/CommsService/bin/Debug/net48/CommsService.exe"   # stand-in for the comms service (UDP PING/WAKE)
+COMMSEXE="$ROOT/stubs/CommsService/bin/Debug/net48/CommsService.exe"   # stand-in for the comms service (UDP PING/WAKE, delivers the queue)
 [ -f "$COMMSEXE" ] && [ -z "$(find "$ROOT/stubs/CommsService" -name '*.vb' -newer "$COMMSEXE" | head -1)" ] || dotnet build "$ROOT/stubs/CommsService/CommsService.vbproj" -nologo -v:q || exit 1
-mono "$COMMSEXE" > "$RUN/commsservice.log" 2>&1 &
+mono "$COMMSEXE" "$ROOT/src/web.config" > "$RUN/commsservice.log" 2>&1 &
 echo $! > "$RUN/commsservice.pid"
 fastcgi-mono-server4 /applications=/draraVel:"$ROOT/src" /socket=tcp:127.0.0.1:9000 > "$RUN/fastcgi.log" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"

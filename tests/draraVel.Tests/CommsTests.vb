@@ -61,6 +61,9 @@ Public Class CommsTests
         Return Regex.Matches(log, "Message\.aspx\?CIID=" & ciid & "&SC=\w+").Cast(Of Match)().Last().Value
     End Function
 
+    ''' <summary>A "Send After" date the comms service has not reached yet.</summary>
+    Private Shared ReadOnly Later As String = Today.AddDays(1).ToString("d MMM yyyy")
+
     <Fact>
     Public Sub M01_SendSmsToAPersonQueuesItForTheService()
         Dim p = NewPerson("Sms " & Uid(), Nothing, "91230001")
@@ -68,7 +71,7 @@ Public Class CommsTests
         Dim app = New WebApp().Login()
         app.Get("SingleContact.aspx?PID=" & p.Item1)
         Assert.Contains("91230001", app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType"))
-        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello there"), "btnSend")
+        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello there", "txtTargetDate", Later, "txtTargetTime", "09:00"), "btnSend")
         Dim r = Sent(subj).Rows(0)
         Assert.Equal({"SMS", "Hello there", "P", "91230001", CStr(p.Item2)}, {r("Medium"), r("Message"), r("Status"), r("ContactedVia"), CStr(r("RoleID"))})
     End Sub
@@ -90,11 +93,11 @@ Public Class CommsTests
         Dim subj = "Mail " & Uid()
         Dim app = New WebApp().Login()
         app.Get("SingleContact.aspx?PID=" & p.Item1)
-        app.PostBack(F("ddlType", "Email", "txtSubject", subj, "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/a"), "btnSend")
+        app.PostBack(F("ddlType", "Email", "txtSubject", subj, "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/a", "txtTargetDate", Later, "txtTargetTime", "09:00"), "btnSend")
         Dim ciid = CInt(Sent(subj).Rows(0)("ContactInfoID"))
         Assert.Contains("value=""Update""", app.Get("SingleContact.aspx?PID=" & p.Item1 & "&CIID=" & ciid))
         Assert.Equal("E", Sent(subj).Rows(0)("Status"))
-        app.PostBack(F("txtSubject", subj & " v2", "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/b"), "btnSend")
+        app.PostBack(F("txtSubject", subj & " v2", "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/b", "txtTargetDate", Later, "txtTargetTime", "09:00"), "btnSend")
         Dim r = Sent(subj & " v2").Rows(0)
         Assert.Equal({"edit@example.com", "P"}, {r("ContactedVia"), r("Status")})
         app.PostBack(Nothing, "btnClose")
@@ -156,15 +159,15 @@ Public Class CommsTests
         Assert.Contains("Test email sent to t." & tag & "@example.com!", app.PostBack(step2, "btnTestSend"))
         Assert.Equal("Hist " & tag, WebApp.Query("SELECT CommHistLog FROM tblCtc_MiscEmailTemplates WHERE EmailTemplateID = 2").Rows(0)(0))
         Dim test = Sent(subj).Rows(0)
-        Assert.Equal({"t." & tag & "@example.com", "P"}, {test("ContactedVia"), test("Status")})
+        Assert.Equal("t." & tag & "@example.com", test("ContactedVia"))
         Assert.Contains("No of persons: 2", app.PostBack(step2, "btnSendEmail"))
         Try
             Assert.Contains("Currently sending " & subj, app.PostBack(F("EmailConfirm", "EMAIL"), "btnSendEmail"))
             Dim rows = Sent(subj)
             Assert.Equal(3, rows.Rows.Count)
             Assert.Equal("news@example.com|News", rows.Rows(1)("FromAddress"))
-            Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CInt(r("RoleID")) = a.Item2 AndAlso CStr(r("ContactedVia")) = "anna." & tag & "@example.com" AndAlso CStr(r("Status")) = "P")
-        Finally ' the comms service would send them; mark them done so step 1 is not blocked for other tests
+            Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CInt(r("RoleID")) = a.Item2 AndAlso CStr(r("ContactedVia")) = "anna." & tag & "@example.com")
+        Finally ' the comms service sends them within 10 s; mark them done now so step 1 is not blocked for other tests
             WebApp.Query("UPDATE tblCtcContactInfo SET Status = 'C' WHERE ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0); SELECT 1", subj)
         End Try
     End Sub
@@ -193,11 +196,23 @@ Public Class CommsTests
             Assert.Contains("Currently sending " & hist, app.PostBack(F("SMSConfirm", "SMS"), "btnSendSMS"))
             Dim rows = Sent(hist)
             Assert.Equal(2, rows.Rows.Count)
-            Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CStr(r("ContactedVia")) = "82345678" AndAlso CStr(r("Status")) = "P")
+            Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CStr(r("ContactedVia")) = "82345678")
         Finally
             WebApp.Query("UPDATE tblCtcContactInfo SET Status = 'C' WHERE ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0); SELECT 1", hist)
         End Try
     End Sub
+
+    Private Shared ReadOnly ServiceLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")
+
+    ''' <summary>The row's status once the comms service has handled it (it waits up to 15 s while the row is pending).</summary>
+    Private Shared Function Handled(ciid As Integer) As String
+        For i = 1 To 60
+            Dim st = CStr(WebApp.Query("SELECT Status FROM tblCtcContactInfo WHERE ContactInfoID = @p0", ciid).Rows(0)(0))
+            If st <> "P" Then Return st
+            Threading.Thread.Sleep(250)
+        Next
+        Return "P"
+    End Function
 
     <Fact>
     Public Sub M21_SmsSchedulerSendsToTheShortlist()
@@ -208,7 +223,9 @@ Public Class CommsTests
         app.Get("SMSScheduler.aspx")
         Dim html = app.PostBack(F("rblType", "rbnshortlist", "txtSubject", subj, "txtmsg", "to the shortlist"), "btnSend")
         Assert.Contains("Your request is being processed.", html)
-        Assert.Contains(Sent(subj).Rows.Cast(Of DataRow), Function(r) CInt(r("RoleID")) = p.Item2 AndAlso CStr(r("ContactedVia")) = "83456789" AndAlso CStr(r("Status")) = "P")
+        Dim row = Sent(subj).Rows.Cast(Of DataRow).Single(Function(r) CInt(r("RoleID")) = p.Item2 AndAlso CStr(r("ContactedVia")) = "83456789")
+        Assert.Equal("C", Handled(CInt(row("ContactInfoID"))))
+        Assert.Matches("SMS to 83456789 from .*: to the shortlist", File.ReadAllText(ServiceLog))
         WebApp.Query("DELETE FROM tblCtcShortlist WHERE RoleID = @p0; SELECT 1", p.Item2)
     End Sub
 
@@ -230,10 +247,11 @@ Public Class CommsTests
         Assert.Contains("value=""+6591234000""", app.Get("draraVel/Contacts/QuickSMS.aspx?RID=" & p.Item2))
         Dim msg = "quick " & Uid()
         Assert.Contains("Message is queued for sending.", app.PostBack(F("txtMobile", "+6591234000", "txtMsg", msg), "btnSend"))
-        Dim r = WebApp.Query("SELECT CI.Status, CI.ContactedVia, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Message = @p0", msg).Rows(0)
-        Assert.Equal({"P", "+6591234000", CStr(p.Item2)}, {r(0), r(1), CStr(r(2))})
-        Threading.Thread.Sleep(300)
-        Assert.Contains("SMSSvcConfig1 WAKE", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")))
+        Dim r = WebApp.Query("SELECT CI.ContactInfoID, CI.ContactedVia, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Message = @p0", msg).Rows(0)
+        Assert.Equal({"+6591234000", CStr(p.Item2)}, {r(1), CStr(r(2))})
+        Assert.Equal("C", Handled(CInt(r(0))))
+        Assert.Contains("SMSSvcConfig1 WAKE", File.ReadAllText(ServiceLog))
+        Assert.Contains("SMS to +6591234000 from ", File.ReadAllText(ServiceLog))
         app.Get("QuickSMS.aspx?RID=" & p.Item2)
         Assert.Contains("Message is required.", app.PostBack(F("txtMobile", "+6591234000", "txtMsg", ""), "btnSend"))
     End Sub
@@ -505,5 +523,32 @@ Public Class CommsTests
         Assert.Contains("Columns in the file are not in expected format: ID|EMAIL<", html)
         Assert.DoesNotContain("Excluded", html)
         Assert.Equal(1, WebApp.Query("SELECT COUNT(*) FROM tblCtc_MiscEmail WHERE EMAIL = @p0", "eve." & tag & "@example.com").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub M11_M15_QueuedMassEmailIsDeliveredAndTheNextSendCanBeMade()
+        Dim tag = "dlv" & Uid()
+        NewPerson("Fay " & tag, "fay." & tag & "@example.com", Nothing, tag)
+        Dim app = New WebApp().Login()
+        For Each round In {"one", "two"}
+            Dim subj = "Round " & round & " " & tag
+            Assert.Contains("EmailMessaging info recalculated!", Step1(app, "Email", tag))
+            app.PostBack(F("ddlTemplate", "2", "Criteria_Text1", tag), "btnNext")
+            app.PostBack(F("FromEmail", "news@example.com", "FromName", "News", "Subject", subj, "CommHistLog", "Hist " & tag, "MsgBody", "<p>Hello " & round & "</p>", "TestEmail", "t@example.com"), "btnSendEmail")
+            If round = "one" Then Assert.Contains("To send, enter 'EMAIL' into the box", app.PostBack(F("EmailConfirm", "MAIL"), "btnSendEmail"))
+            Assert.Contains("Currently sending " & subj, app.PostBack(F("EmailConfirm", "EMAIL"), "btnSendEmail"))
+            Dim html = ""
+            For i = 1 To 30 ' the comms service looks for queued messages every 10 seconds
+                Threading.Thread.Sleep(1000)
+                html = app.Get("EmailMessaging.aspx?TemplateID=2")
+                If Not html.Contains("Currently sending") Then Exit For
+            Next
+            Assert.DoesNotContain("Currently sending", html)
+            Assert.Equal("C", Sent(subj).Rows(0)("Status"))
+            Dim eml = Directory.GetFiles("/tmp/draraVel/mail", "*.eml").Select(Function(x) File.ReadAllText(x)).Single(Function(t) t.Contains("Subject: " & subj))
+            Assert.Contains("To: fay." & tag & "@example.com", eml)
+            Assert.Matches("From: ""?News""? <news@example\.com>", eml)
+            Assert.EndsWith("<p>Hello " & round & "</p>", Text.Encoding.UTF8.GetString(Convert.FromBase64String(eml.Substring(eml.IndexOf(vbCrLf & vbCrLf)).Trim())))
+        Next
     End Sub
 End Class
