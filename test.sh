@@ -10,7 +10,7 @@ if [ -f stubs/SqlServer/SqlServer.vbproj ]; then dotnet build stubs/SqlServer/Sq
 rm -f .run/draraVel.db   # a new database from src/App_Data for every test run
 ./start.sh --detach || exit 1
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-mono "$RUNNER" tests/draraVel.Tests/bin/Debug/net48/draraVel.Tests.dll -xml .run/tests.xml -parallel none "$@"
+mono "$RUNNER" tests/draraVel.Tests/bin/Debug/net48/draraVel.Tests.dll -xml .run/tests.xml -parallel none -noappdomain "$@"   # -noappdomain: unloading the test domain can hang Mono at exit
 rc=$?
 ./start.sh stop
 python3 - <<'PY'
