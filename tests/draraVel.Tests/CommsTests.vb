@@ -219,7 +219,7 @@ Public Class CommsTests
         End Try
     End Sub
 
-    Private Shared ReadOnly ServiceLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")
+    Private Shared ReadOnly ServiceLog As String = Path.Combine(IO.Path.GetDirectoryName(GetType(WebApp).Assembly.Location), "../../../../../.run/commsservice.log")
 
     ''' <summary>The row's status once the comms service has handled it (it waits up to 15 s while the row is pending).</summary>
     Private Shared Function Handled(ciid As Integer) As String
@@ -463,7 +463,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M30_WakeEmailServiceReachesTheServiceOnItsConfiguredPort()
-        Dim logFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/commsservice.log")
+        Dim logFile = Path.Combine(IO.Path.GetDirectoryName(GetType(WebApp).Assembly.Location), "../../../../../.run/commsservice.log")
         Dim wakes = Function() Regex.Matches(File.ReadAllText(logFile), " SvcConfig1 WAKE from 127\.0\.0\.1").Count
         Dim before = wakes()
         Assert.Contains("""RetVal"":-1", New WebApp().Login().Json("wakeemailservice", ""))

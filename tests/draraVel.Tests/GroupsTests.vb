@@ -290,7 +290,7 @@ Public Class GroupsTests
         Dim app = New WebApp().Login()
         Dim group = Uniq("Files")
         Dim id = NewTeam(app, group)
-        Dim folder = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/App_Data/Files/draraVel", group)
+        Dim folder = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(WebApp).Assembly.Location), "../../../../../src/App_Data/Files/draraVel", group)
         IO.Directory.CreateDirectory(folder)
         IO.File.WriteAllText(IO.Path.Combine(folder, "minutes.txt"), "agenda " & group)
         Dim frame = Net.WebUtility.HtmlDecode(Regex.Match(app.Get("CtcEditFiles.aspx?GroupID=" & id), "src=""\.\./(iFM/viewFolder\.aspx\?[^""]+)""").Groups(1).Value)
