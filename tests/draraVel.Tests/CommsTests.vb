@@ -463,8 +463,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M30_WakeEmailServiceReachesTheServiceOnItsConfiguredPort()
-        Dim logFile = Path.Combine(IO.Path.GetDirectoryName(GetType(WebApp).Assembly.Location), "../../../../../.run/commsservice.log")
-        Dim wakes = Function() Regex.Matches(File.ReadAllText(logFile), " SvcConfig1 WAKE from 127\.0\.0\.1").Count
+        Dim wakes = Function() Regex.Matches(File.ReadAllText(ServiceLog), " SvcConfig1 WAKE from 127\.0\.0\.1").Count
         Dim before = wakes()
         Assert.Contains("""RetVal"":-1", New WebApp().Login().Json("wakeemailservice", ""))
         Threading.Thread.Sleep(300)
