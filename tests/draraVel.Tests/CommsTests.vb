@@ -170,8 +170,8 @@ Public Class CommsTests
             Assert.Equal(3, rows.Rows.Count)
             Assert.Equal("news@example.com|News", rows.Rows(1)("FromAddress"))
             Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CInt(r("RoleID")) = a.Item2 AndAlso CStr(r("ContactedVia")) = "anna." & tag & "@example.com")
-        Finally ' the comms service sends them within 10 s; mark them done now so step 1 is not blocked for other tests
-            WebApp.Query("UPDATE tblCtcContactInfo SET Status = 'C' WHERE ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0); SELECT 1", subj)
+        Finally ' the comms service sends them within 10 s; wait, so that step 1 is not blocked for other tests
+            AwaitDelivery(subj)
         End Try
     End Sub
 
@@ -215,8 +215,16 @@ Public Class CommsTests
             Assert.Equal(2, rows.Rows.Count)
             Assert.Contains(rows.Rows.Cast(Of DataRow), Function(r) CStr(r("ContactedVia")) = "82345678")
         Finally
-            WebApp.Query("UPDATE tblCtcContactInfo SET Status = 'C' WHERE ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0); SELECT 1", hist)
+            AwaitDelivery(hist)
         End Try
+    End Sub
+
+    ''' <summary>Waits (up to 30 s) until the comms service has sent every queued row of the subject.</summary>
+    Private Shared Sub AwaitDelivery(subj As String)
+        For i = 1 To 30
+            If CInt(WebApp.Query("SELECT COUNT(*) FROM tblCtcContactInfo WHERE Status = 'P' AND ContactID IN (SELECT ContactID FROM tblCtcContact WHERE Subject = @p0)", subj).Rows(0)(0)) = 0 Then Return
+            Threading.Thread.Sleep(1000)
+        Next
     End Sub
 
     Private Shared ReadOnly ServiceLog As String = Path.Combine(IO.Path.GetDirectoryName(GetType(WebApp).Assembly.Location), "../../../../../.run/commsservice.log")
