@@ -46,10 +46,14 @@ Public Class CalendarTests
         Return New Uri(New Uri(app.LastUrl), url).ToString()
     End Function
 
-    ''' <summary>Adds a person on AddNewPerson.aspx, as a user does; returns the person's role.</summary>
-    Private Shared Function NewColleague(app As WebApp, name As String) As Integer
+    ''' <summary>Adds a person on AddNewPerson.aspx, as a user does (with the given further fields); returns the person's role.</summary>
+    Private Shared Function NewColleague(app As WebApp, name As String, Optional more As Dictionary(Of String, String) = Nothing) As Integer
         app.Get("AddNewPerson.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}, "btnSave")
+        Dim f As New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}
+        If more IsNot Nothing Then
+            For Each kv In more : f(kv.Key) = kv.Value : Next
+        End If
+        app.PostBack(f, "btnSave")
         Return CInt(WebApp.Query("SELECT MIN(R.RoleID) FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName=@p0", name).Rows(0)(0))
     End Function
 
@@ -194,9 +198,9 @@ Public Class CalendarTests
     <Fact>
     Public Sub K37_K38_K39_BirthdayListIsRecalculatedAndPostExportMarksItProcessed()
         Dim name = Uniq("Bday")
-        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName, BirthdayDD, BirthdayMM) VALUES (@p0, 3, @p1); SELECT SCOPE_IDENTITY()", name, Today.Month).Rows(0)(0))
-        WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Address) VALUES (@p0, N'1 Main St'); SELECT 1", pid)
         Dim app = New WebApp().Login()
+        Dim rid = NewColleague(app, name, New Dictionary(Of String, String) From {{"ddlBirthdayDD", "3"}, {"ddlBirthdayMM", Today.Month.ToString()}, {"txtPAddress", "1 Main St"}})
+        Dim pid = CInt(WebApp.Query("SELECT PersonID FROM tblCtcRoles WHERE RoleID=@p0", rid).Rows(0)(0))
         app.Get("BirthdayGreetings.aspx")
         Assert.Contains("Birthday info recalculated!", app.PostBack(Nothing, "btnRecalc"))
         Dim html = app.PostBack(New Dictionary(Of String, String) From {{"chkPost", "on"}, {"chkPending", "on"}}, Nothing, "lbnRefresh")
@@ -232,11 +236,6 @@ Public Class CalendarTests
         Return CInt(WebApp.Query("SELECT MIN(RoleID) FROM tblCtcContactInfo WHERE ContactID=@p0", cid).Rows(0)(0))
     End Function
 
-    Private Shared Function NewRole(name As String) As Integer
-        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName) VALUES (@p0); SELECT SCOPE_IDENTITY()", name).Rows(0)(0))
-        Return CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID) VALUES (@p0); SELECT SCOPE_IDENTITY()", pid).Rows(0)(0))
-    End Function
-
     <Fact>
     Public Sub K01_DayGridOfASharedCalendarShowsTheDaysEventLinkedToTheCommonEditor()
         Dim app = New WebApp().Login()
@@ -250,8 +249,8 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub K06_CommonDetailsAddsTheEventToTheSharedCalendarsRole()
-        Dim rid = NewRole(Uniq("Room"))
         Dim app = New WebApp().Login()
+        Dim rid = NewColleague(app, Uniq("Room"))
         Dim subj = Uniq("Room booking")
         app.Get("CalendarCommonDetails.aspx?RID=" & rid & "&Date=" & Uri.EscapeDataString(Day & " 14:00"))
         Assert.Contains("__doPostBack('ReloadSchd'", app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 14:00"}, {"dtEnd", Day & " 15:00"}}, "btnSaveDetails"))

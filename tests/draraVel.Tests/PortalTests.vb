@@ -33,12 +33,13 @@ Public Class PortalTests
         Return WebUtility.HtmlDecode(Regex.Match(html, "id=""" & id & """[^>]*>(.*?)</span>", RegexOptions.Singleline).Groups(1).Value)
     End Function
 
-    ''' <summary>A person with a personal role (e-mail Email, ID no Key) and, through LoginDetails as admin, a login (first tried with the username Taken, when given).</summary>
+    ''' <summary>A person with a personal role (e-mail Email, ID no Key), added on AddNewPerson.aspx, and, through LoginDetails as admin, a login (first tried with the username Taken, when given).</summary>
     Private Shared Function NewPersonWithLogin(tag As String, Optional status As String = "A", Optional taken As String = Nothing) As Integer
-        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (EntityType, FirstName, LastName, DisplayName, EntityKey) VALUES ('I', 'Pat', @p0, @p1, @p2); SELECT SCOPE_IDENTITY()",
-                                    "Lo" & tag, "Pat Lo" & tag, "K" & tag).Rows(0)(0))
-        WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, City, Status) VALUES (@p0, @p1, 'Here', 'A')", pid, "pl" & tag & "@ex.com")
         Dim w = New WebApp().Login()
+        w.Get("AddNewPerson.aspx")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtID", "K" & tag}, {"txtFirstName", "Pat"}, {"txtLastName", "Lo" & tag}, {"txtDisplayName", "Pat Lo" & tag},
+            {"txtPEmail", "pl" & tag & "@ex.com"}, {"txtPCity", "Here"}}, "btnSave")
+        Dim pid = CInt(WebApp.Query("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", "Pat Lo" & tag).Rows(0)(0))
         w.Get("LoginDetails.aspx?PID=" & pid)
         If taken IsNot Nothing Then
             w.PostBack(New Dictionary(Of String, String) From {{"txtUsername2", taken}, {"txtPwd2", "pw12345"}, {"txtCfmPwd2", "pw12345"}, {"ddlStatus", status}}, "btnSave")
