@@ -16,7 +16,7 @@ Public Class ContactsTests
     End Function
 
     ''' <summary>The posted name of a control in the grid row that shows the given text (other tests add fields and groups).</summary>
-    Private Shared Function InRow(html As String, grid As String, control As String, text As String) As String
+    Friend Shared Function InRow(html As String, grid As String, control As String, text As String) As String
         Return Regex.Matches(html, "<tr.*?</tr>", RegexOptions.Singleline).Cast(Of Match)().Where(Function(r) r.Value.Contains(text)).
             Select(Function(r) Regex.Match(r.Value, "name=""(" & grid & "\$ctl\d+\$" & control & ")""").Groups(1).Value).First(Function(n) n <> "")
     End Function
@@ -498,13 +498,12 @@ Public Class ContactsTests
     <Fact>
     Public Sub C30_GroupRoleNameDepthAndBitmaskAreSaved()
         Dim app = New WebApp().Login()
-        Dim g = "Grp " & Uniq()
-        app.Get("EditTagName.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "4"}}, "btnSave")
-        Dim gid = CInt(WebApp.Query("INSERT INTO tblCtcGroups (GroupName) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", g).Rows(0)(0))
-        WebApp.Query("INSERT INTO tblCtcGroupRoles (GroupID, RoleName, TagName, GroupRoleBitMask, GroupDepthAccess) VALUES (@p0, 'Helper', @p1, 2, 1)", gid, g)
-        Dim html = app.Get("EditTagName.aspx?TN=" & Uri.EscapeDataString(g) & "&DO=4")
-        Assert.Contains("value=""Helper"" name=""txtRoles""", html)
+        Dim gid = GroupsTests.NewTeam(app, "Grp " & Uniq())
+        ' The Edit link of the team's Member role (mask 3 from the Team template) opens EditTagName with the role's tag.
+        Dim edit = System.Net.WebUtility.HtmlDecode(Regex.Match(app.Get("GroupRoles.aspx?GroupID=" & gid), "window\.open\(&#39;([^&]*EditTagName\.aspx\?TN=[^&]*\(Member\)[^']*?)&#39;").Groups(1).Value)
+        Dim g = System.Web.HttpUtility.ParseQueryString(edit.Split("?"c)(1))("TN")
+        Dim html = app.Get(New Uri(New Uri(app.LastUrl), edit).ToString())
+        Assert.Contains("value=""Member"" name=""txtRoles""", html)
         Assert.Contains("checked=""checked"" value=""2""", html)
         ' The ticked boxes post their values (2 and 4): the stored mask is their sum.
         html = app.PostBack(New Dictionary(Of String, String) From {{"txtRoles", "Helpers"}, {"txtDepth", "3"}, {"chkbitmask$1", "2"}, {"chkbitmask$2", "4"}}, "btnSave")

@@ -1,6 +1,6 @@
 Public Class GroupsTests
     ''' <summary>Creates a Team under the group ParentID through SubGroup.aspx with its Leader (the admin) and Member roles; returns its GroupID.</summary>
-    Private Shared Function NewTeam(app As WebApp, name As String, Optional parentID As Integer = 1) As Integer
+    Friend Shared Function NewTeam(app As WebApp, name As String, Optional parentID As Integer = 1) As Integer
         app.Get("SubGroup.aspx?GroupID=" & parentID)
         app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}}, Nothing, "ddlGroupType")
         app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}, {"txtName", name}, {"txtDesc", "About " & name},
@@ -12,11 +12,16 @@ Public Class GroupsTests
         Return prefix & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
-    ''' <summary>A contact (person with one role) made in the database for a test; returns its RoleID.</summary>
+    ''' <summary>A contact (person with one role) added through the search picker's Add for a test; returns its RoleID.</summary>
     Private Shared Function NewPerson(name As String) As Integer
-        Dim pid = WebApp.Query("INSERT INTO tblCtcPersons (EntityType, FirstName, DisplayName) VALUES ('I', @p0, @p0); SELECT SCOPE_IDENTITY()", name).Rows(0)(0)
-        Return CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, Status) VALUES (@p0, @p1, 'A'); SELECT SCOPE_IDENTITY()", pid, name.Replace(" ", "") & "@example.com").Rows(0)(0))
+        Return SearchTests.AddContact(New WebApp().Login(), name, name.Replace(" ", "") & "@example.com")
     End Function
+
+    ''' <summary>Assigns the role RoleID (picked by name) to the group's Member role on GroupRoles.aspx.</summary>
+    Private Shared Sub AddMember(app As WebApp, groupID As Integer, rid As Integer, name As String)
+        app.Get("GroupRoles.aspx?GroupID=" & groupID)
+        Assert.Contains("Assigned to role successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$actb", name}, {"txtRoleID$actb$hfld", CStr(rid)}, {"ddlRoles", "Member"}}, "btnAssign"))
+    End Sub
 
     ''' <summary>The __doPostBack target of the link (ID ending in idSuffix) whose text is linkText.</summary>
     Private Shared Function Target(html As String, idSuffix As String, linkText As String) As String
@@ -94,7 +99,9 @@ Public Class GroupsTests
         Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroupHierarchy WHERE ChildGroupID = @p0", idB).Rows(0)(0))
         Assert.Contains("Permissions have been rebuilt.", app.PostBack(Nothing, Nothing, "lbnRebuild"))
         ' B is a root now but still has its leader, so spCtc_DeleteGroup refuses; after the leader goes it is deleted.
-        WebApp.Query("DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT TagName FROM tblCtcGroupRoles WHERE GroupID = @p0)", idB)
+        html = app.Get("GroupRoles.aspx?GroupID=" & idB)
+        html = app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Leader"))
+        app.PostBack(Nothing, Nothing, Regex.Match(html, "dgRoles\$ctl\d+\$cmdDel").Value)
         app.Get("GroupTree.aspx")
         app.PostBack(New Dictionary(Of String, String) From {{"rtvGroups", path(idB)}}, Nothing, "lbnDelete")
         Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcGroups WHERE GroupID = @p0", idB).Rows(0)(0))
@@ -172,7 +179,7 @@ Public Class GroupsTests
         app.Get("InitModule.ashx")
         Dim id = NewTeam(app, Uniq("Mail"))
         Dim member = Uniq("Mo")
-        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) SELECT @p0, TagName FROM tblCtcGroupRoles WHERE GroupID = @p1 AND RoleName = 'Member'", NewPerson(member), id)
+        AddMember(app, id, NewPerson(member), member)
         Dim subject = Uniq("News")
         app.Get("GroupComms.aspx?GroupID=" & id)
         Dim f As New Dictionary(Of String, String) From {{"MsgSrc", "rbnExURL"}, {"txtSubject", subject}, {"txtSenderName", "Boss"}, {"txtTestSend", "t1@example.com,t2@example.com"}}
@@ -193,7 +200,9 @@ Public Class GroupsTests
         Dim app = New WebApp().Login()
         app.Get("InitModule.ashx")
         Dim subject = Uniq("Old")
-        Dim cid = WebApp.Query("INSERT INTO tblCtcContact (Subject, FromAddress, Medium, RecCount) VALUES (@p0, 'r@example.com|Ann', 'Email', -1); SELECT SCOPE_IDENTITY()", subject).Rows(0)(0)
+        app.Get("GroupComms.aspx?GroupID=1")
+        Assert.Contains("alert('Your request is being processed')", app.PostBack(New Dictionary(Of String, String) From {{"MsgSrc", "rbnExURL"}, {"txtSubject", subject}, {"txtSenderName", "Ann"}, {"txtReplyAdd", "r@example.com"}, {"cblGroupRoleName$0", "Admin"}}, "btnSend"))
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subject).Rows(0)(0))
         Dim html = app.Get("GroupComms.aspx?GroupID=1&CID=" & cid)
         Assert.Contains("This message cannot be edited.", html)
         Assert.DoesNotContain("name=""btnSend""", html)
@@ -306,10 +315,8 @@ Public Class GroupsTests
         Dim id = NewTeam(admin, group)
         Dim user = Uniq("req").Replace(" ", ""), other = Uniq("Oli")
         Dim rids = {NewLogin(user), NewPerson(other)}
-        For Each r In rids
-            admin.Get("GroupRoles.aspx?GroupID=" & id)
-            Assert.Contains("Assigned to role successfully.", admin.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$actb", "x"}, {"txtRoleID$actb$hfld", CStr(r)}, {"ddlRoles", "Member"}}, "btnAssign"))
-        Next
+        AddMember(admin, id, rids(0), user)
+        AddMember(admin, id, rids(1), other)
         Dim app = New WebApp().Login(user, "pw12345")
         Dim html = app.Get("GroupRoles.aspx?GroupID=" & id)
         html = app.PostBack(Nothing, Nothing, Target(html, "lnkRoleName", "Member"))
@@ -331,7 +338,7 @@ Public Class GroupsTests
         Assert.Contains("window.open(&#39;PersonDetails.aspx?PID=1&#39;", app.Get("GroupResult.aspx?SID=" & sid))
         Dim user = Uniq("res").Replace(" ", "")
         Dim rid = NewLogin(user)
-        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) SELECT @p0, TagName FROM tblCtcGroupRoles WHERE GroupID = @p1 AND RoleName = 'Member'", rid, id)
+        AddMember(app, id, rid, user)
         app.Get("TestBuildRGDA.aspx")
         app.PostBack(Nothing, "Button1")
         Dim html = New WebApp().Login(user, "pw12345").Get("GroupResult.aspx?SID=" & sid)

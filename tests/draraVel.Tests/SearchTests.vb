@@ -6,7 +6,7 @@ Public Class SearchTests
     Const NameField As String = "tlk|DisplayName|FirstName|MiddleName|LastName|OtherName"
 
     ''' <summary>Adds a person through the FB picker's search pane (SearchURL, button Add) and returns the new RoleID.</summary>
-    Private Shared Function AddContact(app As WebApp, name As String, email As String) As Integer
+    Friend Shared Function AddContact(app As WebApp, name As String, email As String) As Integer
         app.Get("SearchURL.aspx?tid=t1&hid=h1&lid=l1&type=0")
         app.PostBack(New Dictionary(Of String, String) From {{"ctl00$ContentPlaceHolder1$txtName", name}, {"ctl00$ContentPlaceHolder1$txtEmail", email}}, "ctl00$btnAdd")
         Return CInt(WebApp.Query("SELECT R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName = @p0 AND R.Email1 = @p1", name, email).Rows(0)(0))
@@ -299,7 +299,9 @@ Public Class SearchTests
         Dim app = New WebApp().Login(), tag = Uid()
         Dim a = AddContact(app, "Tagx " & tag & " Alpha", Uid() & "@example.org")
         Dim b = AddContact(app, "Tagx " & tag & " Bravo", Uid() & "@example.org")
-        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, N'Mailing List'), (@p1, N'Mailing List')", a, b)
+        For Each r In {a, b}
+            app.PostBack(Fields(ContactsTests.InRow(app.Get("NewTag.aspx?RoleID=" & r), "dgTags", "cbxTag", ">Mailing List<"), "on"), "btnAddTag")
+        Next
         For Each page In {"Search.2.aspx?bp=SearchResult.aspx", "SearchBasic.aspx?bp=SearchResult.aspx", "SearchBasic2.aspx?bp=SearchResult.aspx", "SearchBasic2_RMS.aspx?bp=SearchResult.aspx"}
             SearchName(app, "Tagx " & tag & " Bravo", page)
             app.PostBack(Nothing, "btnSaveSL")   ' B now sits in the shortlist, outside the next search
@@ -373,12 +375,12 @@ Public Class SearchTests
     Public Sub S14_RMSResultShowsCustomFieldsAndTicksIntoTheShortlist()
         Dim app = New WebApp().Login(), name = "Rmsres " & Uid()
         Dim rid = AddContact(app, name, Uid() & "@example.org")
-        WebApp.Query("INSERT INTO tblCtcRoleData (RoleID, FieldName, FieldData) VALUES (@p0, N'Membership Type', N'Gold')", rid)
+        app.PostBack(Fields(ContactsTests.InRow(app.Get("NewField.aspx?RoleID=" & rid), "dgField", "ddllv", ">Membership Type<"), "Life"), "btnAddField")
         Dim csid = SearchName(app, name)
         app.PostBack(Nothing, "btnClearSL")
-        Assert.Contains("<div>Membership Type: Gold</div>", app.Get("SearchResultRMS.aspx?bp=SearchResultRMS.aspx&csid=" & csid))
+        Assert.Contains("<div>Membership Type: Life</div>", app.Get("SearchResultRMS.aspx?bp=SearchResultRMS.aspx&csid=" & csid))
         ' The custom-field joins stay on postbacks.
-        Assert.Contains("<div>Membership Type: Gold</div>", app.PostBack(Fields("dgResult$ctl01$cbxSL", "on"), Nothing, "dgResult$ctl01$cbxSL"))
+        Assert.Contains("<div>Membership Type: Life</div>", app.PostBack(Fields("dgResult$ctl01$cbxSL", "on"), Nothing, "dgResult$ctl01$cbxSL"))
         Assert.Equal({rid}, StepRoles(0))
     End Sub
 
