@@ -4,13 +4,27 @@ Imports System.Net
 
 Public Class CommsTests
 
-    ''' <summary>A person with one role (the default role), optionally tagged; returns (PersonID, RoleID).</summary>
+    ''' <summary>A person added on AddNewPerson.aspx with one role (the default role) holding the e-mail and mobile, optionally in contact groups; returns (PersonID, RoleID).</summary>
     Private Shared Function NewPerson(name As String, Optional email As String = Nothing, Optional mobile As String = Nothing, Optional tag As String = Nothing) As Tuple(Of Integer, Integer)
-        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName, FirstName) VALUES (@p0, @p0); SELECT CAST(SCOPE_IDENTITY() AS int)", name).Rows(0)(0))
-        Dim rid = CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, Mobile) VALUES (@p0, @p1, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", pid, email, mobile).Rows(0)(0))
-        WebApp.Query("UPDATE tblCtcPersons SET DefaultRoleID = @p0 WHERE PersonID = @p1; SELECT 1", rid, pid)
-        If tag IsNot Nothing Then WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1); SELECT 1", rid, tag)
-        Return Tuple.Create(pid, rid)
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("AddNewPerson.aspx"), form = F("txtDisplayName", name, "txtFirstName", name, "txtPEmail", email, "txtPMobile", mobile)
+        If tag IsNot Nothing Then form(TagBox(html, tag)) = "on"
+        If app.PostBack(form, "btnSave").Contains("id=""dgDupRec""") Then app.PostBack(Nothing, "btnSaveAnyway") ' another contact has the number
+        Dim r = WebApp.Query("SELECT PersonID, DefaultRoleID FROM tblCtcPersons WHERE DisplayName = @p0", name).Rows(0)
+        Return Tuple.Create(CInt(r(0)), CInt(r(1)))
+    End Function
+
+    ''' <summary>A new contact group made on EditTagName.aspx, as a user does; returns its name.</summary>
+    Private Shared Function NewGroup(tag As String) As String
+        Dim app = New WebApp().Login()
+        app.Get("EditTagName.aspx")
+        app.PostBack(F("txtTagName", tag, "txtDispOrder", "3"), "btnSave")
+        Return tag
+    End Function
+
+    ''' <summary>The check box of the contact group in a page's group list (dgTags).</summary>
+    Private Shared Function TagBox(html As String, tag As String) As String
+        Return Regex.Match(html, "name=""(dgTags\$ctl\d+\$cbxTag)"" /></td><td>" & tag & "<").Groups(1).Value
     End Function
 
     Private Shared Function Uid() As String
@@ -147,7 +161,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M11_M13_M14_M15_TemplateEmailToAGroupIsQueuedPerRecipient()
-        Dim tag = "grp" & Uid()
+        Dim tag = NewGroup("grp" & Uid())
         Dim a = NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
         NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
         NewPerson("Nomail " & tag, Nothing, Nothing, tag)
@@ -198,7 +212,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M16_M18_M19_M20_TemplateSmsToAGroupIsQueuedPerMobile()
-        Dim tag = "sms" & Uid()
+        Dim tag = NewGroup("sms" & Uid())
         NewPerson("Cara " & tag, Nothing, "81000001", tag)
         Dim d = NewPerson("Dan " & tag, Nothing, "82345678", tag)
         Dim app = New WebApp().Login()
@@ -241,17 +255,20 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M21_SmsSchedulerSendsToTheShortlist()
-        Dim p = NewPerson("Short " & Uid(), Nothing, "83456789")
-        WebApp.Query("INSERT INTO tblCtcShortlist (LoginID, RoleID, SearchID) VALUES (1, @p0, 0); SELECT 1", p.Item2)
+        Dim name = "Short " & Uid(), p = NewPerson(name, Nothing, "83456789")
         Dim subj = "SL " & Uid()
         Dim app = New WebApp().Login()
+        Dim search = Function() app.Get("SearchBasic.aspx?bp=SearchResult.aspx") & app.PostBack(F("ddlSearch1", "tlk|DisplayName|FirstName|MiddleName|LastName|OtherName", "txtSearch1", name, "rblSearchOptions", "1"), "btnSearch")
+        search()
+        app.PostBack(Nothing, "btnSaveSL") ' the search bar puts the found contact on the shortlist
         app.Get("SMSScheduler.aspx")
         Dim html = app.PostBack(F("rblType", "rbnshortlist", "txtSubject", subj, "txtmsg", "to the shortlist"), "btnSend")
         Assert.Contains("Your request is being processed.", html)
         Dim row = Sent(subj).Rows.Cast(Of DataRow).Single(Function(r) CInt(r("RoleID")) = p.Item2 AndAlso CStr(r("ContactedVia")) = "83456789")
         Assert.Equal("C", Handled(CInt(row("ContactInfoID"))))
         Assert.Matches("SMS to 83456789 from .*: to the shortlist", File.ReadAllText(ServiceLog))
-        WebApp.Query("DELETE FROM tblCtcShortlist WHERE RoleID = @p0; SELECT 1", p.Item2)
+        search()
+        app.PostBack(Nothing, "btnRemoveSL")
     End Sub
 
     <Fact>
@@ -293,11 +310,11 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M26_RecipientListShowsTheTaggedPeopleFilteredByASecondTag()
-        Dim tag = "rl" & Uid()
+        Dim tag = NewGroup("rl" & Uid())
         NewPerson("Eve " & tag, Nothing, Nothing, tag)
-        Dim f = NewPerson("Fay " & tag, Nothing, Nothing, tag)
-        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1); SELECT 1", f.Item2, tag & "x")
+        Dim fay = NewPerson("Fay " & tag, Nothing, Nothing, tag), second = NewGroup(tag & "x")
         Dim app = New WebApp().Login()
+        app.PostBack(F(TagBox(app.Get("NewTag.aspx?RoleID=" & fay.Item2), second), "on"), "btnAddTag") ' the role's Add Group popup
         Dim html = app.Get("Page_RecipientList.aspx?tn=" & tag)
         Assert.Contains("Eve " & tag, html)
         Assert.Contains("Fay " & tag, html)
@@ -306,11 +323,13 @@ Public Class CommsTests
         Assert.DoesNotContain("Fay " & tag, html)
     End Sub
 
-    ''' <summary>A queued e-mail to a new person: its ContactInfoID.</summary>
+    ''' <summary>An e-mail to a new person queued on SingleContact.aspx for a later date: its ContactInfoID.</summary>
     Private Shared Function QueuedEmail() As Integer
-        Dim p = NewPerson("Hook " & Uid(), "hook@example.com")
-        Dim c = CInt(WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium, OStatus, RecCount) VALUES ('hook', 'Email', 'P', 1); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
-        Return CInt(WebApp.Query("INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactedVia) VALUES (@p0, @p1, 'P', 'hook@example.com'); SELECT CAST(SCOPE_IDENTITY() AS int)", c, p.Item2).Rows(0)(0))
+        Dim p = NewPerson("Hook " & Uid(), "hook@example.com"), subj = "hook " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SingleContact.aspx?PID=" & p.Item1)
+        app.PostBack(F("ddlType", "Email", "txtSubject", subj, "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/", "txtTargetDate", Later, "txtTargetTime", "09:00"), "btnSend")
+        Return CInt(Sent(subj).Rows(0)("ContactInfoID"))
     End Function
 
     <Fact>
@@ -423,7 +442,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M12_ExportListsTheRecipientsAndAnUploadedFileExcludesOne()
-        Dim tag = "exc" & Uid()
+        Dim tag = NewGroup("exc" & Uid())
         NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
         NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
         Dim app = New WebApp().Login()
@@ -439,7 +458,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M17_SmsExportListsTheMobilesAndAnUploadedFileExcludesOne()
-        Dim tag = "exs" & Uid()
+        Dim tag = NewGroup("exs" & Uid())
         NewPerson("Cara " & tag, Nothing, "81000011", tag)
         NewPerson("Dan " & tag, Nothing, "82000022", tag)
         Dim app = New WebApp().Login()
@@ -455,7 +474,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M11_M16_RecipientListPagesForwardAndBack()
-        Dim tag = "pg" & Uid()
+        Dim tag = NewGroup("pg" & Uid())
         For i = 1 To 12
             NewPerson(String.Format("P{0:00} {1}", i, tag), "p" & i & "." & tag & "@example.com", "8100" & (1000 + i), tag)
         Next
@@ -540,7 +559,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M12_UploadWithOtherColumnsIsRefusedAndExcludesNobody()
-        Dim tag = "exw" & Uid()
+        Dim tag = NewGroup("exw" & Uid())
         NewPerson("Eve " & tag, "eve." & tag & "@example.com", Nothing, tag)
         Dim app = New WebApp().Login()
         Step1(app, "Email", tag)
@@ -552,7 +571,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M11_M15_QueuedMassEmailIsDeliveredAndTheNextSendCanBeMade()
-        Dim tag = "dlv" & Uid()
+        Dim tag = NewGroup("dlv" & Uid())
         NewPerson("Fay " & tag, "fay." & tag & "@example.com", Nothing, tag)
         Dim app = New WebApp().Login()
         For Each round In {"one", "two"}
