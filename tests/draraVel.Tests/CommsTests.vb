@@ -376,18 +376,21 @@ Public Class CommsTests
         Assert.Contains("Father: Tom " & u & "<br>Mother: Ann<br>Baby: Zoe<br>Date of birth: 1 Dec 2026<br>Order of birth: 2<br>Delivery address: KK Hospital<br>Contact: 91234567<br>Expected date of birth: 3 Dec 2026", mail.Item2)
     End Sub
 
-    ''' <summary>A new calendar category and one calendar entry under it for the role on the date; returns the category id.</summary>
-    Private Shared Function Achievement(rid As Integer, subject As String, on_ As Date, Optional cat As Integer = 0) As Integer
+    ''' <summary>A new calendar category (no page makes one) and one calendar entry under it on the date, saved on CalendarDetails.aspx with the person picked as attendee (none: the admin's own); returns the category id.</summary>
+    Private Shared Function Achievement(who As Tuple(Of String, Integer), subject As String, on_ As Date, Optional cat As Integer = 0) As Integer
         If cat = 0 Then cat = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES ('E', @p0, @p0, '', 9); SELECT CAST(SCOPE_IDENTITY() AS int)", "Cat " & Uid()).Rows(0)(0))
-        WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Message, Medium, Category, TargetDate) VALUES (1, @p0, 'Done', 'Calendar', @p1, @p2); INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status) VALUES (SCOPE_IDENTITY(), @p3, 'C'); SELECT 1", subject, cat, on_, rid)
+        Dim app = New WebApp().Login(), day = on_.ToString("d MMM yyyy")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(day & " 10:00"))
+        If who IsNot Nothing Then app.PostBack(F("txtNewRecipient$actb", who.Item1, "txtNewRecipient$actb$hfld", CStr(who.Item2)), Nothing, "txtNewRecipient$actb")
+        app.PostBack(F("txtSubject", subject, "dtStart", day & " 10:00", "dtEnd", day & " 11:00", "iddlCategory", CStr(cat)), "btnSaveDetails")
         Return cat
     End Function
 
     <Fact>
     Public Sub M07_AchievementsListShowsAllThenFiltersByDate()
-        Dim p = NewPerson("Ach " & Uid())
-        Dim cat = Achievement(p.Item2, "Old prize", #1/10/2020#)
-        Achievement(p.Item2, "New prize", #6/1/2026#, cat)
+        Dim name = "Ach " & Uid(), p = NewPerson(name), who = Tuple.Create(name, p.Item2)
+        Dim cat = Achievement(who, "Old prize", #1/10/2020#)
+        Achievement(who, "New prize", #6/1/2026#, cat)
         Dim app = New WebApp().Login()
         Dim html = app.Get("ContactInfo2.aspx?PID=" & p.Item1 & "&Cat=" & cat)
         Assert.Contains("Old prize", html)
@@ -401,8 +404,8 @@ Public Class CommsTests
     <Fact>
     Public Sub M08_MyAchievementsListsTheLoginsOwnEntriesAndSearchesText()
         Dim u = Uid()
-        Dim cat = Achievement(1, "Marathon " & u, Today)
-        Achievement(1, "Chess " & u, Today, cat)
+        Dim cat = Achievement(Nothing, "Marathon " & u, Today)
+        Achievement(Nothing, "Chess " & u, Today, cat)
         Dim app = New WebApp().Login()
         Dim html = app.Get("ContactInfo3.aspx?Cat=" & cat)
         Assert.Contains("Marathon " & u, html)
