@@ -253,22 +253,26 @@ Public Class CommsTests
         Return "P"
     End Function
 
+    ''' <summary>Finds the contacts by name in the search bar (SearchBasic) and saves them onto (btnSaveSL) or removes them from (btnRemoveSL) the shortlist.</summary>
+    Private Shared Sub Shortlist(app As WebApp, name As String, button As String)
+        app.Get("SearchBasic.aspx?bp=SearchResult.aspx")
+        app.PostBack(F("ddlSearch1", "tlk|DisplayName|FirstName|MiddleName|LastName|OtherName", "txtSearch1", name, "rblSearchOptions", "1"), "btnSearch")
+        app.PostBack(Nothing, button)
+    End Sub
+
     <Fact>
     Public Sub M21_SmsSchedulerSendsToTheShortlist()
         Dim name = "Short " & Uid(), p = NewPerson(name, Nothing, "83456789")
         Dim subj = "SL " & Uid()
         Dim app = New WebApp().Login()
-        Dim search = Function() app.Get("SearchBasic.aspx?bp=SearchResult.aspx") & app.PostBack(F("ddlSearch1", "tlk|DisplayName|FirstName|MiddleName|LastName|OtherName", "txtSearch1", name, "rblSearchOptions", "1"), "btnSearch")
-        search()
-        app.PostBack(Nothing, "btnSaveSL") ' the search bar puts the found contact on the shortlist
+        Shortlist(app, name, "btnSaveSL")
         app.Get("SMSScheduler.aspx")
         Dim html = app.PostBack(F("rblType", "rbnshortlist", "txtSubject", subj, "txtmsg", "to the shortlist"), "btnSend")
         Assert.Contains("Your request is being processed.", html)
         Dim row = Sent(subj).Rows.Cast(Of DataRow).Single(Function(r) CInt(r("RoleID")) = p.Item2 AndAlso CStr(r("ContactedVia")) = "83456789")
         Assert.Equal("C", Handled(CInt(row("ContactInfoID"))))
         Assert.Matches("SMS to 83456789 from .*: to the shortlist", File.ReadAllText(ServiceLog))
-        search()
-        app.PostBack(Nothing, "btnRemoveSL")
+        Shortlist(app, name, "btnRemoveSL")
     End Sub
 
     <Fact>
@@ -382,7 +386,7 @@ Public Class CommsTests
         Dim app = New WebApp().Login(), day = on_.ToString("d MMM yyyy")
         app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(day & " 10:00"))
         If who IsNot Nothing Then app.PostBack(F("txtNewRecipient$actb", who.Item1, "txtNewRecipient$actb$hfld", CStr(who.Item2)), Nothing, "txtNewRecipient$actb")
-        app.PostBack(F("txtSubject", subject, "dtStart", day & " 10:00", "dtEnd", day & " 11:00", "iddlCategory", CStr(cat)), "btnSaveDetails")
+        app.PostBack(F("txtSubject", subject, "txtRemarks", "Done", "dtStart", day & " 10:00", "dtEnd", day & " 11:00", "iddlCategory", CStr(cat)), "btnSaveDetails")
         Return cat
     End Function
 
@@ -418,11 +422,19 @@ Public Class CommsTests
     <Fact>
     Public Sub M09_CommsHomeListsCompletedAndUpcomingMassSends()
         Dim u = Uid()
-        For Each c In {Tuple.Create("Done " & u, #1/5/2026#, "C"), Tuple.Create("Later " & u, #1/5/2099#, "P")}
-            WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Medium, Direction, RecCount, TargetDate) VALUES (1, @p0, 'Email', 'O', 2, @p1); " &
-                         "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactDate) SELECT SCOPE_IDENTITY(), 1, @p2, @p1 UNION ALL SELECT SCOPE_IDENTITY(), 1, @p2, @p1; SELECT 1", c.Item1, c.Item2, c.Item3)
-        Next
+        NewPerson("Ann " & u, "ann." & u & "@example.com")
+        NewPerson("Bob " & u, "bob." & u & "@example.com")
         Dim app = New WebApp().Login()
+        Shortlist(app, u, "btnSaveSL")
+        ' a mass e-mail to the shortlist sent today (the comms service delivers it) and one scheduled for 2099
+        For Each c In {Tuple.Create("Done " & u, Today.ToString("d MMM yyyy")), Tuple.Create("Later " & u, "5 Jan 2099")}
+            app.Get("EventScheduler.aspx?MS=Email")
+            Dim form = F("grpWhen", "rbnMS", "grpSpecial", "rbnFSD", "grpURL", "rbnKBURL", "txtSubject", c.Item1, "rtaEdit$txt", "Hello", "txtReplyAdd", "me@example.com", "ddlTagNames", "Shortlist", "txtTargetDate", c.Item2, "txtTargetTime", "00:00")
+            app.PostBack(form, "rtaEdit$btnSave")
+            Assert.Contains("Your request is being processed", app.PostBack(form, "btnSend"))
+        Next
+        Shortlist(app, u, "btnRemoveSL")
+        AwaitDelivery("Done " & u)
         Dim html = app.Get("CommsHome.aspx")
         Assert.Contains("Email Done " & u & " (", html)
         Assert.Contains("Email Later " & u & " (", html)
