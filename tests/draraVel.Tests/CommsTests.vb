@@ -9,7 +9,7 @@ Public Class CommsTests
         Dim app = New WebApp().Login()
         Dim html = app.Get("AddNewPerson.aspx"), form = F("txtDisplayName", name, "txtFirstName", name, "txtPEmail", email, "txtPMobile", mobile)
         If tag IsNot Nothing Then form(TagBox(html, tag)) = "on"
-        If app.PostBack(form, "btnSave").Contains("id=""dgDupRec""") Then app.PostBack(Nothing, "btnSaveAnyway") ' another contact has the number
+        If app.PostBack(form, "btnSave").Contains("id=""dgDupRec""") Then app.PostBack(Nothing, "btnSaveAnyway") ' another contact has the e-mail or number
         Dim r = WebApp.Query("SELECT PersonID, DefaultRoleID FROM tblCtcPersons WHERE DisplayName = @p0", name).Rows(0)
         Return Tuple.Create(CInt(r(0)), CInt(r(1)))
     End Function
