@@ -4,13 +4,27 @@ Imports System.Net
 
 Public Class CommsTests
 
-    ''' <summary>A person with one role (the default role), optionally tagged; returns (PersonID, RoleID).</summary>
+    ''' <summary>A person added on AddNewPerson.aspx with one role (the default role) holding the e-mail and mobile, optionally in contact groups; returns (PersonID, RoleID).</summary>
     Private Shared Function NewPerson(name As String, Optional email As String = Nothing, Optional mobile As String = Nothing, Optional tag As String = Nothing) As Tuple(Of Integer, Integer)
-        Dim pid = CInt(WebApp.Query("INSERT INTO tblCtcPersons (DisplayName, FirstName) VALUES (@p0, @p0); SELECT CAST(SCOPE_IDENTITY() AS int)", name).Rows(0)(0))
-        Dim rid = CInt(WebApp.Query("INSERT INTO tblCtcRoles (PersonID, Email1, Mobile) VALUES (@p0, @p1, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", pid, email, mobile).Rows(0)(0))
-        WebApp.Query("UPDATE tblCtcPersons SET DefaultRoleID = @p0 WHERE PersonID = @p1; SELECT 1", rid, pid)
-        If tag IsNot Nothing Then WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1); SELECT 1", rid, tag)
-        Return Tuple.Create(pid, rid)
+        Dim app = New WebApp().Login()
+        Dim html = app.Get("AddNewPerson.aspx"), form = F("txtDisplayName", name, "txtFirstName", name, "txtPEmail", email, "txtPMobile", mobile)
+        If tag IsNot Nothing Then form(TagBox(html, tag)) = "on"
+        If app.PostBack(form, "btnSave").Contains("id=""dgDupRec""") Then app.PostBack(Nothing, "btnSaveAnyway") ' another contact has the e-mail or number
+        Dim r = WebApp.Query("SELECT PersonID, DefaultRoleID FROM tblCtcPersons WHERE DisplayName = @p0", name).Rows(0)
+        Return Tuple.Create(CInt(r(0)), CInt(r(1)))
+    End Function
+
+    ''' <summary>A new contact group made on EditTagName.aspx, as a user does; returns its name.</summary>
+    Private Shared Function NewGroup(tag As String) As String
+        Dim app = New WebApp().Login()
+        app.Get("EditTagName.aspx")
+        app.PostBack(F("txtTagName", tag, "txtDispOrder", "3"), "btnSave")
+        Return tag
+    End Function
+
+    ''' <summary>The check box of the contact group in a page's group list (dgTags).</summary>
+    Private Shared Function TagBox(html As String, tag As String) As String
+        Return Regex.Match(html, "name=""(dgTags\$ctl\d+\$cbxTag)"" /></td><td>" & tag & "<").Groups(1).Value
     End Function
 
     Private Shared Function Uid() As String
@@ -147,7 +161,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M11_M13_M14_M15_TemplateEmailToAGroupIsQueuedPerRecipient()
-        Dim tag = "grp" & Uid()
+        Dim tag = NewGroup("grp" & Uid())
         Dim a = NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
         NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
         NewPerson("Nomail " & tag, Nothing, Nothing, tag)
@@ -198,7 +212,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M16_M18_M19_M20_TemplateSmsToAGroupIsQueuedPerMobile()
-        Dim tag = "sms" & Uid()
+        Dim tag = NewGroup("sms" & Uid())
         NewPerson("Cara " & tag, Nothing, "81000001", tag)
         Dim d = NewPerson("Dan " & tag, Nothing, "82345678", tag)
         Dim app = New WebApp().Login()
@@ -239,19 +253,26 @@ Public Class CommsTests
         Return "P"
     End Function
 
+    ''' <summary>Finds the contacts by name in the search bar (SearchBasic) and saves them onto (btnSaveSL) or removes them from (btnRemoveSL) the shortlist.</summary>
+    Private Shared Sub Shortlist(app As WebApp, name As String, button As String)
+        app.Get("SearchBasic.aspx?bp=SearchResult.aspx")
+        app.PostBack(F("ddlSearch1", "tlk|DisplayName|FirstName|MiddleName|LastName|OtherName", "txtSearch1", name, "rblSearchOptions", "1"), "btnSearch")
+        app.PostBack(Nothing, button)
+    End Sub
+
     <Fact>
     Public Sub M21_SmsSchedulerSendsToTheShortlist()
-        Dim p = NewPerson("Short " & Uid(), Nothing, "83456789")
-        WebApp.Query("INSERT INTO tblCtcShortlist (LoginID, RoleID, SearchID) VALUES (1, @p0, 0); SELECT 1", p.Item2)
+        Dim name = "Short " & Uid(), p = NewPerson(name, Nothing, "83456789")
         Dim subj = "SL " & Uid()
         Dim app = New WebApp().Login()
+        Shortlist(app, name, "btnSaveSL")
         app.Get("SMSScheduler.aspx")
         Dim html = app.PostBack(F("rblType", "rbnshortlist", "txtSubject", subj, "txtmsg", "to the shortlist"), "btnSend")
         Assert.Contains("Your request is being processed.", html)
         Dim row = Sent(subj).Rows.Cast(Of DataRow).Single(Function(r) CInt(r("RoleID")) = p.Item2 AndAlso CStr(r("ContactedVia")) = "83456789")
         Assert.Equal("C", Handled(CInt(row("ContactInfoID"))))
         Assert.Matches("SMS to 83456789 from .*: to the shortlist", File.ReadAllText(ServiceLog))
-        WebApp.Query("DELETE FROM tblCtcShortlist WHERE RoleID = @p0; SELECT 1", p.Item2)
+        Shortlist(app, name, "btnRemoveSL")
     End Sub
 
     <Fact>
@@ -293,11 +314,11 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M26_RecipientListShowsTheTaggedPeopleFilteredByASecondTag()
-        Dim tag = "rl" & Uid()
+        Dim tag = NewGroup("rl" & Uid())
         NewPerson("Eve " & tag, Nothing, Nothing, tag)
-        Dim f = NewPerson("Fay " & tag, Nothing, Nothing, tag)
-        WebApp.Query("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1); SELECT 1", f.Item2, tag & "x")
+        Dim fay = NewPerson("Fay " & tag, Nothing, Nothing, tag), second = NewGroup(tag & "x")
         Dim app = New WebApp().Login()
+        app.PostBack(F(TagBox(app.Get("NewTag.aspx?RoleID=" & fay.Item2), second), "on"), "btnAddTag") ' the role's Add Group popup
         Dim html = app.Get("Page_RecipientList.aspx?tn=" & tag)
         Assert.Contains("Eve " & tag, html)
         Assert.Contains("Fay " & tag, html)
@@ -306,11 +327,13 @@ Public Class CommsTests
         Assert.DoesNotContain("Fay " & tag, html)
     End Sub
 
-    ''' <summary>A queued e-mail to a new person: its ContactInfoID.</summary>
+    ''' <summary>An e-mail to a new person queued on SingleContact.aspx for a later date: its ContactInfoID.</summary>
     Private Shared Function QueuedEmail() As Integer
-        Dim p = NewPerson("Hook " & Uid(), "hook@example.com")
-        Dim c = CInt(WebApp.Query("INSERT INTO tblCtcContact (Subject, Medium, OStatus, RecCount) VALUES ('hook', 'Email', 'P', 1); SELECT CAST(SCOPE_IDENTITY() AS int)").Rows(0)(0))
-        Return CInt(WebApp.Query("INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactedVia) VALUES (@p0, @p1, 'P', 'hook@example.com'); SELECT CAST(SCOPE_IDENTITY() AS int)", c, p.Item2).Rows(0)(0))
+        Dim p = NewPerson("Hook " & Uid(), "hook@example.com"), subj = "hook " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SingleContact.aspx?PID=" & p.Item1)
+        app.PostBack(F("ddlType", "Email", "txtSubject", subj, "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/", "txtTargetDate", Later, "txtTargetTime", "09:00"), "btnSend")
+        Return CInt(Sent(subj).Rows(0)("ContactInfoID"))
     End Function
 
     <Fact>
@@ -357,18 +380,21 @@ Public Class CommsTests
         Assert.Contains("Father: Tom " & u & "<br>Mother: Ann<br>Baby: Zoe<br>Date of birth: 1 Dec 2026<br>Order of birth: 2<br>Delivery address: KK Hospital<br>Contact: 91234567<br>Expected date of birth: 3 Dec 2026", mail.Item2)
     End Sub
 
-    ''' <summary>A new calendar category and one calendar entry under it for the role on the date; returns the category id.</summary>
-    Private Shared Function Achievement(rid As Integer, subject As String, on_ As Date, Optional cat As Integer = 0) As Integer
+    ''' <summary>A new calendar category (no page makes one) and one calendar entry under it on the date, saved on CalendarDetails.aspx with the person picked as attendee (none: the admin's own); returns the category id.</summary>
+    Private Shared Function Achievement(who As Tuple(Of String, Integer), subject As String, on_ As Date, Optional cat As Integer = 0) As Integer
         If cat = 0 Then cat = CInt(WebApp.Query("INSERT INTO tblCtcCategories (Scope, Category, TabCaption, RelativeURL, SortOrder) VALUES ('E', @p0, @p0, '', 9); SELECT CAST(SCOPE_IDENTITY() AS int)", "Cat " & Uid()).Rows(0)(0))
-        WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Message, Medium, Category, TargetDate) VALUES (1, @p0, 'Done', 'Calendar', @p1, @p2); INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status) VALUES (SCOPE_IDENTITY(), @p3, 'C'); SELECT 1", subject, cat, on_, rid)
+        Dim app = New WebApp().Login(), day = on_.ToString("d MMM yyyy")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(day & " 10:00"))
+        If who IsNot Nothing Then app.PostBack(F("txtNewRecipient$actb", who.Item1, "txtNewRecipient$actb$hfld", CStr(who.Item2)), Nothing, "txtNewRecipient$actb")
+        app.PostBack(F("txtSubject", subject, "txtRemarks", "Done", "dtStart", day & " 10:00", "dtEnd", day & " 11:00", "iddlCategory", CStr(cat)), "btnSaveDetails")
         Return cat
     End Function
 
     <Fact>
     Public Sub M07_AchievementsListShowsAllThenFiltersByDate()
-        Dim p = NewPerson("Ach " & Uid())
-        Dim cat = Achievement(p.Item2, "Old prize", #1/10/2020#)
-        Achievement(p.Item2, "New prize", #6/1/2026#, cat)
+        Dim name = "Ach " & Uid(), p = NewPerson(name), who = Tuple.Create(name, p.Item2)
+        Dim cat = Achievement(who, "Old prize", #1/10/2020#)
+        Achievement(who, "New prize", #6/1/2026#, cat)
         Dim app = New WebApp().Login()
         Dim html = app.Get("ContactInfo2.aspx?PID=" & p.Item1 & "&Cat=" & cat)
         Assert.Contains("Old prize", html)
@@ -382,8 +408,8 @@ Public Class CommsTests
     <Fact>
     Public Sub M08_MyAchievementsListsTheLoginsOwnEntriesAndSearchesText()
         Dim u = Uid()
-        Dim cat = Achievement(1, "Marathon " & u, Today)
-        Achievement(1, "Chess " & u, Today, cat)
+        Dim cat = Achievement(Nothing, "Marathon " & u, Today)
+        Achievement(Nothing, "Chess " & u, Today, cat)
         Dim app = New WebApp().Login()
         Dim html = app.Get("ContactInfo3.aspx?Cat=" & cat)
         Assert.Contains("Marathon " & u, html)
@@ -396,11 +422,19 @@ Public Class CommsTests
     <Fact>
     Public Sub M09_CommsHomeListsCompletedAndUpcomingMassSends()
         Dim u = Uid()
-        For Each c In {Tuple.Create("Done " & u, #1/5/2026#, "C"), Tuple.Create("Later " & u, #1/5/2099#, "P")}
-            WebApp.Query("INSERT INTO tblCtcContact (ContactPerson, Subject, Medium, Direction, RecCount, TargetDate) VALUES (1, @p0, 'Email', 'O', 2, @p1); " &
-                         "INSERT INTO tblCtcContactInfo (ContactID, RoleID, Status, ContactDate) SELECT SCOPE_IDENTITY(), 1, @p2, @p1 UNION ALL SELECT SCOPE_IDENTITY(), 1, @p2, @p1; SELECT 1", c.Item1, c.Item2, c.Item3)
-        Next
+        NewPerson("Ann " & u, "ann." & u & "@example.com")
+        NewPerson("Bob " & u, "bob." & u & "@example.com")
         Dim app = New WebApp().Login()
+        Shortlist(app, u, "btnSaveSL")
+        ' a mass e-mail to the shortlist sent today (the comms service delivers it) and one scheduled for 2099
+        For Each c In {Tuple.Create("Done " & u, Today.ToString("d MMM yyyy")), Tuple.Create("Later " & u, "5 Jan 2099")}
+            app.Get("EventScheduler.aspx?MS=Email")
+            Dim form = F("grpWhen", "rbnMS", "grpSpecial", "rbnFSD", "grpURL", "rbnKBURL", "txtSubject", c.Item1, "rtaEdit$txt", "Hello", "txtReplyAdd", "me@example.com", "ddlTagNames", "Shortlist", "txtTargetDate", c.Item2, "txtTargetTime", "00:00")
+            app.PostBack(form, "rtaEdit$btnSave")
+            Assert.Contains("Your request is being processed", app.PostBack(form, "btnSend"))
+        Next
+        Shortlist(app, u, "btnRemoveSL")
+        AwaitDelivery("Done " & u)
         Dim html = app.Get("CommsHome.aspx")
         Assert.Contains("Email Done " & u & " (", html)
         Assert.Contains("Email Later " & u & " (", html)
@@ -423,7 +457,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M12_ExportListsTheRecipientsAndAnUploadedFileExcludesOne()
-        Dim tag = "exc" & Uid()
+        Dim tag = NewGroup("exc" & Uid())
         NewPerson("Anna " & tag, "anna." & tag & "@example.com", Nothing, tag)
         NewPerson("Ben " & tag, "ben." & tag & "@example.com", Nothing, tag)
         Dim app = New WebApp().Login()
@@ -439,7 +473,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M17_SmsExportListsTheMobilesAndAnUploadedFileExcludesOne()
-        Dim tag = "exs" & Uid()
+        Dim tag = NewGroup("exs" & Uid())
         NewPerson("Cara " & tag, Nothing, "81000011", tag)
         NewPerson("Dan " & tag, Nothing, "82000022", tag)
         Dim app = New WebApp().Login()
@@ -455,7 +489,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M11_M16_RecipientListPagesForwardAndBack()
-        Dim tag = "pg" & Uid()
+        Dim tag = NewGroup("pg" & Uid())
         For i = 1 To 12
             NewPerson(String.Format("P{0:00} {1}", i, tag), "p" & i & "." & tag & "@example.com", "8100" & (1000 + i), tag)
         Next
@@ -540,7 +574,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M12_UploadWithOtherColumnsIsRefusedAndExcludesNobody()
-        Dim tag = "exw" & Uid()
+        Dim tag = NewGroup("exw" & Uid())
         NewPerson("Eve " & tag, "eve." & tag & "@example.com", Nothing, tag)
         Dim app = New WebApp().Login()
         Step1(app, "Email", tag)
@@ -552,7 +586,7 @@ Public Class CommsTests
 
     <Fact>
     Public Sub M11_M15_QueuedMassEmailIsDeliveredAndTheNextSendCanBeMade()
-        Dim tag = "dlv" & Uid()
+        Dim tag = NewGroup("dlv" & Uid())
         NewPerson("Fay " & tag, "fay." & tag & "@example.com", Nothing, tag)
         Dim app = New WebApp().Login()
         For Each round In {"one", "two"}
