@@ -111,14 +111,15 @@ Public Class WebApp
     End Function
 
     ''' <summary>
-    ''' Opens a viewer page (an .htm whose script posts JSON.stringify({...}) to JSON.ashx?Action=...) and makes the call its
+    ''' Opens a viewer page (an .htm whose script calls loadTabs('action', {...}, ...) of TabViewer.js) and makes the JSON.ashx call its
     ''' script makes for the page's query string: each property is a number or +q.get('key') (that key's number, 0 when absent).
     ''' </summary>
     Public Function ViewerJson(path As String) As String
         Dim html = [Get](path), q = System.Web.HttpUtility.ParseQueryString(New Uri(LastUrl).Query)
-        Dim props = Regex.Matches(Regex.Match(html, "JSON\.stringify\(\{([^}]*)\}\)").Groups(1).Value, "(\w+): (?:\+q\.get\('(\w+)'\)|(\d+))").Cast(Of Match)()
+        Dim loadCall = Regex.Match(html, "loadTabs\('(\w+)', \{([^}]*)\}")
+        Dim props = Regex.Matches(loadCall.Groups(2).Value, "(\w+): (?:\+q\.get\('(\w+)'\)|(\d+))").Cast(Of Match)()
         Dim data = "{" & String.Join(",", props.Select(Function(m) """" & m.Groups(1).Value & """:" & If(m.Groups(2).Success, CStr(Val(q(m.Groups(2).Value))), m.Groups(3).Value))) & "}"
-        Return Json(Regex.Match(html, "JSON\.ashx\?Action=(\w+)").Groups(1).Value, data)
+        Return Json(loadCall.Groups(1).Value, data)
     End Function
 
     ''' <summary>Posts back the last page's form as multipart/form-data with one file (an upload), plus its hidden and given fields and the button.</summary>
