@@ -14,7 +14,7 @@
     <asp:LinkButton ID="LastPage" runat="server" Text="Last Page"></asp:LinkButton>
     <asp:DataGrid ID="dgRecipient" runat="server" AutoGenerateColumns="false" AllowSorting="true" DataKeyField="RoleID">
         <Columns>
-            <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnDispName" runat="server" Text="View"></igs:RedirectLinkButton></ItemTemplate></asp:TemplateColumn>
+            <asp:TemplateColumn><ItemTemplate><igs:RedirectLinkButton ID="lbnDispName" runat="server" Text="View" URL='<%# "ParticularsSummary.aspx?PID=" + Eval("PersonID") %>'></igs:RedirectLinkButton></ItemTemplate></asp:TemplateColumn>
             <asp:BoundColumn DataField="DisplayName" HeaderText="Name" SortExpression="DisplayName"></asp:BoundColumn>
             <asp:BoundColumn DataField="Organisation" HeaderText="Organisation" SortExpression="Organisation"></asp:BoundColumn>
         </Columns>

@@ -322,6 +322,8 @@ Public Class CommsTests
         Dim html = app.Get("Page_RecipientList.aspx?tn=" & tag)
         Assert.Contains("Eve " & tag, html)
         Assert.Contains("Fay " & tag, html)
+        Dim view = Regex.Match(html, "__doPostBack\(&#39;([^&]*lbnDispName)&#39;,&#39;&#39;\)"">View</a></td><td>Eve " & tag).Groups(1).Value
+        Assert.Contains("Eve " & tag & " Details", app.PostBack(F(), Nothing, view)) ' a row's View link opens the person's summary
         html = app.Get("Page_RecipientList.aspx?tn=" & tag & "&ftn=" & tag & "x&fc=NOT%20IN")
         Assert.Contains("Eve " & tag, html)
         Assert.DoesNotContain("Fay " & tag, html)
