@@ -94,7 +94,7 @@
     <ic:SingleClickButton ID="btnCancel" runat="server" Text="Cancel"></ic:SingleClickButton>
     <asp:Label ID="Seperator" runat="server"></asp:Label>
     <ic:SingleClickConfirmationButton ID="btnDeleteEvent" runat="server" Text="Delete Event"></ic:SingleClickConfirmationButton>
-    <input type="button" id="btnClose" runat="server" />
+    <input type="button" id="btnClose" runat="server" value="Close" onclick="self.close();" />
     <asp:Label ID="lblErrorMsg" runat="server"></asp:Label>
 </form>
 </body>
