@@ -48,13 +48,11 @@ Public Class CalendarTests
 
     ''' <summary>Adds a person on AddNewPerson.aspx, as a user does (with the given further fields); returns the person's role.</summary>
     Private Shared Function NewColleague(app As WebApp, name As String, Optional more As Dictionary(Of String, String) = Nothing) As Integer
-        app.Get("AddNewPerson.aspx")
         Dim f As New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}}
         If more IsNot Nothing Then
             For Each kv In more : f(kv.Key) = kv.Value : Next
         End If
-        app.PostBack(f, "btnSave")
-        Return CInt(WebApp.Query("SELECT MIN(R.RoleID) FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE P.DisplayName=@p0", name).Rows(0)(0))
+        Return CInt(WebApp.Query("SELECT MIN(RoleID) FROM tblCtcRoles WHERE PersonID = @p0", app.AddPerson(f)).Rows(0)(0))
     End Function
 
     ''' <summary>Picks the person in the open editor's attendee box (the picker posts back with the picked role).</summary>

@@ -6,12 +6,8 @@ Public Class CommsTests
 
     ''' <summary>A person added on AddNewPerson.aspx with one role (the default role) holding the e-mail and mobile, optionally in contact groups; returns (PersonID, RoleID).</summary>
     Private Shared Function NewPerson(name As String, Optional email As String = Nothing, Optional mobile As String = Nothing, Optional tag As String = Nothing) As Tuple(Of Integer, Integer)
-        Dim app = New WebApp().Login()
-        Dim html = app.Get("AddNewPerson.aspx"), form = F("txtDisplayName", name, "txtFirstName", name, "txtPEmail", email, "txtPMobile", mobile)
-        If tag IsNot Nothing Then form(TagBox(html, tag)) = "on"
-        If app.PostBack(form, "btnSave").Contains("id=""dgDupRec""") Then app.PostBack(Nothing, "btnSaveAnyway") ' another contact has the e-mail or number
-        Dim r = WebApp.Query("SELECT PersonID, DefaultRoleID FROM tblCtcPersons WHERE DisplayName = @p0", name).Rows(0)
-        Return Tuple.Create(CInt(r(0)), CInt(r(1)))
+        Dim pid = New WebApp().Login().AddPerson(F("txtDisplayName", name, "txtFirstName", name, "txtPEmail", email, "txtPMobile", mobile), tag)
+        Return Tuple.Create(pid, CInt(WebApp.Query("SELECT DefaultRoleID FROM tblCtcPersons WHERE PersonID = @p0", pid).Rows(0)(0)))
     End Function
 
     ''' <summary>A new contact group made on EditTagName.aspx, as a user does; returns its name.</summary>
@@ -20,11 +16,6 @@ Public Class CommsTests
         app.Get("EditTagName.aspx")
         app.PostBack(F("txtTagName", tag, "txtDispOrder", "3"), "btnSave")
         Return tag
-    End Function
-
-    ''' <summary>The check box of the contact group in a page's group list (dgTags).</summary>
-    Private Shared Function TagBox(html As String, tag As String) As String
-        Return Regex.Match(html, "name=""(dgTags\$ctl\d+\$cbxTag)"" /></td><td>" & tag & "<").Groups(1).Value
     End Function
 
     Private Shared Function Uid() As String
@@ -318,7 +309,7 @@ Public Class CommsTests
         NewPerson("Eve " & tag, Nothing, Nothing, tag)
         Dim fay = NewPerson("Fay " & tag, Nothing, Nothing, tag), second = NewGroup(tag & "x")
         Dim app = New WebApp().Login()
-        app.PostBack(F(TagBox(app.Get("NewTag.aspx?RoleID=" & fay.Item2), second), "on"), "btnAddTag") ' the role's Add Group popup
+        app.PostBack(F(WebApp.TagBox(app.Get("NewTag.aspx?RoleID=" & fay.Item2), second), "on"), "btnAddTag") ' the role's Add Group popup
         Dim html = app.Get("Page_RecipientList.aspx?tn=" & tag)
         Assert.Contains("Eve " & tag, html)
         Assert.Contains("Fay " & tag, html)

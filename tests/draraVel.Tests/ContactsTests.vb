@@ -10,9 +10,7 @@ Public Class ContactsTests
 
     ''' <summary>Adds a person through AddNewPerson.aspx and returns the new PersonID.</summary>
     Private Shared Function AddPerson(app As WebApp, name As String, Optional org As String = "") As Integer
-        app.Get("AddNewPerson.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}, {"txtOrganisation", org}}, "btnSave")
-        Return CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", name))
+        Return app.AddPerson(New Dictionary(Of String, String) From {{"txtDisplayName", name}, {"txtLastName", name}, {"txtOrganisation", org}})
     End Function
 
     ''' <summary>The posted name of a control in the grid row that shows the given text (other tests add fields and groups).</summary>

@@ -36,10 +36,8 @@ Public Class PortalTests
     ''' <summary>A person with a personal role (e-mail Email, ID no Key), added on AddNewPerson.aspx, and, through LoginDetails as admin, a login (first tried with the username Taken, when given).</summary>
     Private Shared Function NewPersonWithLogin(tag As String, Optional status As String = "A", Optional taken As String = Nothing) As Integer
         Dim w = New WebApp().Login()
-        w.Get("AddNewPerson.aspx")
-        w.PostBack(New Dictionary(Of String, String) From {{"txtID", "K" & tag}, {"txtFirstName", "Pat"}, {"txtLastName", "Lo" & tag}, {"txtDisplayName", "Pat Lo" & tag},
-            {"txtPEmail", "pl" & tag & "@ex.com"}, {"txtPCity", "Here"}}, "btnSave")
-        Dim pid = CInt(WebApp.Query("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", "Pat Lo" & tag).Rows(0)(0))
+        Dim pid = w.AddPerson(New Dictionary(Of String, String) From {{"txtID", "K" & tag}, {"txtFirstName", "Pat"}, {"txtLastName", "Lo" & tag}, {"txtDisplayName", "Pat Lo" & tag},
+            {"txtPEmail", "pl" & tag & "@ex.com"}, {"txtPCity", "Here"}})
         w.Get("LoginDetails.aspx?PID=" & pid)
         If taken IsNot Nothing Then
             w.PostBack(New Dictionary(Of String, String) From {{"txtUsername2", taken}, {"txtPwd2", "pw12345"}, {"txtCfmPwd2", "pw12345"}, {"ddlStatus", status}}, "btnSave")

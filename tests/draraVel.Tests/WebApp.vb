@@ -19,6 +19,20 @@ Public Class WebApp
         Return Me
     End Function
 
+    ''' <summary>Adds a person on AddNewPerson.aspx as a user does: the given fields (and the contact group tick ticked in the page's
+    ''' group list), Save, and Save Anyway where the page lists likely duplicates. Returns the new PersonID (by its txtDisplayName).</summary>
+    Public Function AddPerson(fields As Dictionary(Of String, String), Optional tick As String = Nothing) As Integer
+        [Get]("AddNewPerson.aspx")
+        If tick IsNot Nothing Then fields(TagBox(LastHtml, tick)) = "on"
+        If PostBack(fields, "btnSave").Contains("id=""dgDupRec""") Then PostBack(Nothing, "btnSaveAnyway") ' another contact has the e-mail or number
+        Return CInt(Query("SELECT MAX(PersonID) FROM tblCtcPersons WHERE DisplayName = @p0", fields("txtDisplayName")).Rows(0)(0))
+    End Function
+
+    ''' <summary>The check box of the contact group in a page's group list (dgTags).</summary>
+    Public Shared Function TagBox(html As String, tag As String) As String
+        Return Regex.Match(html, "name=""(dgTags\$ctl\d+\$cbxTag)"" /></td><td>" & tag & "<").Groups(1).Value
+    End Function
+
     ''' <summary>Reads the program's database (the SQL Server stand-in) to check what a job wrote.</summary>
     Public Shared Function Query(sql As String, ParamArray args() As Object) As System.Data.DataTable
         Using cn As New System.Data.SqlClient.SqlConnection(ConnStr), cmd As New System.Data.SqlClient.SqlCommand(sql, cn)
