@@ -30,11 +30,7 @@
     <asp:Label ID="lblNoContact" runat="server"></asp:Label>
     <input type="hidden" id="hShowAll" runat="server" />
     <input type="hidden" id="hRefresh" runat="server" />
-    <script type="text/javascript">/* a contact's header row shows or hides its details row (showRow) */
-        function showRow(n) {
-            var r = document.getElementById('row' + n), a = document.getElementById('rowarrow' + n), hide = r.style.display != 'none';
-            r.style.display = hide ? 'none' : '';
-            if (a) a.style.transform = hide ? 'rotate(-90deg)' : ''; }</script>
+    <script type="text/javascript" src="CtcClient.js"></script>
 </form>
 </body>
 </html>

@@ -76,6 +76,7 @@
     <input type="hidden" id="hUnseen" runat="server" />
     <input type="hidden" id="hType" runat="server" />
     <asp:Literal ID="litPKey" runat="server"></asp:Literal>
+    <script type="text/javascript" src="CtcClient.js"></script>
     <script type="text/javascript">/* called by the page's own scripts (btnSend, btnTest, txtMsg, lbnPreview, ddlReport, rbnMS/rbnEV, rbnFSD/rbnFED, the URL radios) */
         function SetDisabled(ids, off) { for (var i = 0; i < ids.length; i++) { var c = document.getElementById(ids[i]); if (c) c.disabled = off; } }
         function CheckSend() {
@@ -95,16 +96,13 @@
             var t = document.getElementById('txtTestRecipient');
             if (t.value.replace(/\s/g, '') == '') { alert('Please enter the test recipient'); t.focus(); return false; }
             return true; }
-        function doWordCount() {
-            var t = document.getElementById('txtMsg').value, w = t.replace(/^\s+|\s+$/g, '');
-            document.getElementById('spnWordCount').innerHTML = (w == '' ? 0 : w.split(/\s+/).length) + ' words, ' + t.length + ' characters'; }
         function setReportURL(d) { document.getElementById('txtReportURL').value = d.selectedIndex > 0 ? d.value : ''; }
         function doPreview() {
             var r = document.getElementById('rbnReportURL'), k = document.getElementById('rbnKBURL');
             var u = document.getElementById(r && r.checked ? 'txtReportURL' : k && k.checked ? 'txtKBURL' : 'txtUrlMsg').value;
             if (u == '') { alert('Please enter the message URL'); return; }
             if (r && r.checked && typeof PKey != 'undefined') u += (u.indexOf('?') < 0 ? '?' : '&') + 'PKey=' + encodeURIComponent(PKey);
-            document.getElementById('frmPreview').src = (u.charAt(0) == '/' ? '/' + window.location.pathname.split('/')[1] : '') + u; }</script>
+            ShowPreview(u); }</script>
 </form>
 </body>
 </html>

@@ -19,7 +19,7 @@
     <asp:RegularExpressionValidator ID="revReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ValidationExpression="\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*" ErrorMessage="Please enter a valid reply address">*</asp:RegularExpressionValidator>
     <asp:RequiredFieldValidator ID="rfReplyAdd" runat="server" ControlToValidate="txtReplyAdd" Display="Dynamic" ErrorMessage="Please enter the reply address">*</asp:RequiredFieldValidator></td></tr></table>
     <table><tr><td id="tdMsg" runat="server"></td></tr></table>
-    <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview" CausesValidation="false" OnClientClick="var u = document.getElementById(document.getElementById('rbnKBURL').checked ? 'txtKBURL' : 'txtUrlMsg').value; document.getElementById('frmPreview').src = (u.charAt(0) == '/' ? '/' + window.location.pathname.split('/')[1] : '') + u; return false;"></asp:LinkButton>
+    <asp:LinkButton ID="lbnPreview" runat="server" Text="Preview" CausesValidation="false" OnClientClick="var u = document.getElementById(document.getElementById('rbnKBURL').checked ? 'txtKBURL' : 'txtUrlMsg').value; ShowPreview(u); return false;"></asp:LinkButton>
     <asp:RequiredFieldValidator ID="rfUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" Enabled="false" ErrorMessage="Please enter the URL"></asp:RequiredFieldValidator>
     <asp:RegularExpressionValidator ID="revUrlMsg" runat="server" ControlToValidate="txtUrlMsg" Display="Dynamic" ValidationExpression="https?://.+" ErrorMessage="Please enter a valid URL">*</asp:RegularExpressionValidator>
     <asp:RequiredFieldValidator ID="rfvKBURL" runat="server" ControlToValidate="txtKBURL" Display="Dynamic" Enabled="false" ErrorMessage="Please attach the file"></asp:RequiredFieldValidator>
@@ -34,6 +34,7 @@
     <ic:SingleClickConfirmationButton ID="btnTestSend" runat="server" Text="Test send"></ic:SingleClickConfirmationButton>
     <ic:SingleClickConfirmationButton ID="btnSend" runat="server" Text="Send"></ic:SingleClickConfirmationButton>
     <asp:Literal ID="litPKey" runat="server"></asp:Literal>
+    <script type="text/javascript" src="CtcClient.js"></script>
 </form>
 </body>
 </html>

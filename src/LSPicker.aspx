@@ -28,12 +28,8 @@
     <input type="hidden" id="hCLID" runat="server" />
     <asp:CheckBox ID="cbxAHide" runat="server"></asp:CheckBox>
     <asp:Button ID="btnViewTog" runat="server" Text="View Tog"></asp:Button>
-    <script type="text/javascript">/* btnViewTog hides or shows the search panels as the page does on the server (UpdateDisplay) */
-        function ChangeDisplay(b) {
-            var hide = document.getElementById('pnSearch').style.display != 'none', ids = ['pnSearch', 'pnTabs', 'pnList'], f = window.parent.document.getElementById('frmTop');
-            for (var i = 0; i < ids.length; i++) document.getElementById(ids[i]).style.display = hide ? 'none' : '';
-            b.value = hide ? 'Show' : 'Hide';
-            if (f) f.style.height = hide ? '49' : ''; }</script>
+    <script type="text/javascript" src="CtcClient.js"></script>
+    <script type="text/javascript">function ChangeDisplay(b) { TogglePanels(b, ['pnSearch', 'pnTabs', 'pnList'], '49'); }</script>
 </form>
 </body>
 </html>

@@ -73,11 +73,7 @@
     <asp:Button ID="btnFieldSave" runat="server" Text="Field Save"></asp:Button>
     <igs:RedirectButton ID="rbnAddField" runat="server" Text="Add Field"></igs:RedirectButton>
     <asp:Panel ID="pnFieldGrid" runat="server"></asp:Panel>
-    <script type="text/javascript">/* the address boxes call ChangeAddress: saving with cbxUpdateAll ticked copies the address to the organisation's other contacts */
-        var AddrAsked = false;
-        function ChangeAddress() {
-            var c = document.getElementById('cbxUpdateAll');
-            if (c && !c.checked && !AddrAsked) { AddrAsked = true; c.checked = confirm('The address has changed.\nUpdate the address of the other contacts of this organisation too?'); } }</script>
+    <script type="text/javascript" src="CtcClient.js"></script>
 </form>
 </body>
 </html>

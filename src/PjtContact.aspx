@@ -68,14 +68,7 @@
     <ic:SingleClickButton ID="btnPrint" runat="server" Text="Print" CausesValidation="false"></ic:SingleClickButton>
     <asp:Button ID="btnClose" runat="server" Text="Close" CausesValidation="false"></asp:Button>
     <asp:TextBox ID="txtReminderMassage" runat="server"></asp:TextBox>
-    <script type="text/javascript">/* called by the reminders' imgRemind */
-        var imgArray = new Array();
-        function showAdv(id, n) {
-            var t = document.getElementById(id), d = document.getElementById(id.replace('txtRemindTime', 'txtRemindDate'));
-            var v = prompt('Reminder ' + n + ' on (d MMM yyyy HH:mm)', (d.value + ' ' + t.value).replace(/^\s+|\s+$/g, ''));
-            if (v == null) return;
-            var m = /^\s*(.*?)\s*(\d{1,2}:\d\d)?\s*$/.exec(v);
-            d.value = m[1]; t.value = m[2] || ''; }</script>
+    <script type="text/javascript" src="CtcClient.js"></script>
 </form>
 </body>
 </html>

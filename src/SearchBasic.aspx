@@ -60,12 +60,8 @@
     <asp:CheckBox ID="cbxSaveSL" runat="server"></asp:CheckBox>
     <asp:CheckBox ID="cbxRemoveSL" runat="server"></asp:CheckBox>
     <asp:CheckBox ID="cbxIntersectSL" runat="server"></asp:CheckBox>
-    <script type="text/javascript">/* btnViewTog hides or shows the search panel as the page does on the server (UpdateDisplay) */
-        function ChangeDisplay(b) {
-            var hide = document.getElementById('pnSearch').style.display != 'none', ids = ['pnSearch'], f = window.parent.document.getElementById('frmTop');
-            for (var i = 0; i < ids.length; i++) document.getElementById(ids[i]).style.display = hide ? 'none' : '';
-            b.value = hide ? 'Show' : 'Hide';
-            if (f) f.style.height = hide ? '66' : ''; }</script>
+    <script type="text/javascript" src="CtcClient.js"></script>
+    <script type="text/javascript">function ChangeDisplay(b) { TogglePanels(b, ['pnSearch'], '66'); }</script>
 </form>
 </body>
 </html>

@@ -70,22 +70,13 @@
     <asp:TextBox ID="txtReminderMessage" runat="server"></asp:TextBox>
     <ic:SingleClickButton ID="btnNewReminder" runat="server" Text="New Reminder"></ic:SingleClickButton>
     <asp:TextBox ID="txtReminderMassage" runat="server"></asp:TextBox>
-    <script type="text/javascript">/* called by the page's own scripts (txtMsg, btnSend, the reminders' imgRemind) */
-        var imgArray = new Array();
-        function doWordCount() {
-            var t = document.getElementById('txtMsg').value, w = t.replace(/^\s+|\s+$/g, '');
-            document.getElementById('spnWordCount').innerHTML = (w == '' ? 0 : w.split(/\s+/).length) + ' words, ' + t.length + ' characters'; }
+    <script type="text/javascript" src="CtcClient.js"></script>
+    <script type="text/javascript">/* called by btnSend */
         function checkURL(base, f) {
             var u = document.getElementById('txtUrlMsg');
             if (!f || !u || f.value < 0) return true;
             if (u.value == '') { u.value = base + f.value; return true; }
-            return u.value.indexOf(base + f.value) >= 0 || confirm('The message URL does not link the saved message, which will be deleted.\nSend anyway?'); }
-        function showAdv(id, n) {
-            var t = document.getElementById(id), d = document.getElementById(id.replace('txtRemindTime', 'txtRemindDate'));
-            var v = prompt('Reminder ' + n + ' on (d MMM yyyy HH:mm)', (d.value + ' ' + t.value).replace(/^\s+|\s+$/g, ''));
-            if (v == null) return;
-            var m = /^\s*(.*?)\s*(\d{1,2}:\d\d)?\s*$/.exec(v);
-            d.value = m[1]; t.value = m[2] || ''; }</script>
+            return u.value.indexOf(base + f.value) >= 0 || confirm('The message URL does not link the saved message, which will be deleted.\nSend anyway?'); }</script>
 </form>
 </body>
 </html>
