@@ -529,7 +529,7 @@ Public Class AddNewOrg
 			Dim drv As Object = e.Item.DataItem
 			Dim CanView As Boolean = (drv("CanView") > 0)
 			Dim litDispName As Literal = e.Item.FindControl("litDispName")
-			litDispName.Text = IIf(CanView, Main.JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & drv("PersonID"), "InfoSummary" & drv("RoleID"), NZStr(drv("DisplayName"), "") & " (" & drv("PersonID") & ")", 420, 300, True, True, True, True, ""), "<span class='DisableStyle'>" & NZStr(drv("DisplayName"), "") & " (" & drv("PersonID") & ")</span>")
+			litDispName.Text = IIf(CanView, Main.JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & drv("PersonID"), "InfoSummary" & drv("RoleID"), System.Web.HttpUtility.HtmlEncode(NZStr(drv("DisplayName"), "")) & " (" & drv("PersonID") & ")", 420, 300, True, True, True, True, ""), "<span class='DisableStyle'>" & System.Web.HttpUtility.HtmlEncode(NZStr(drv("DisplayName"), "")) & " (" & drv("PersonID") & ")</span>")
 		End If
 	End Sub
 
@@ -555,7 +555,7 @@ Public Class AddNewOrg
 		Dim strPType As String = dgDupRec.Items(dgIndex).Cells(2).Text
 		Dim iLoginID As Integer = NZInt(CType(dgDupRec.Items(dgIndex).FindControl("hLoginID"), HtmlInputHidden).Value, -1)
 		' Empty DataGrid values come through as "&nbsp;" and are treated as blank.
-		Dim strName1 As String = ScriptQuotes(Trim(IIf(CInt(ViewState("Type")) = Contact_Type.Person, IIf(strDispName <> "&nbsp;", strDispName, "") & IIf(strPType <> "Individual", ", " & strPType, ""), IIf(strPType <> "Individual", strPType, IIf(strDispName <> "&nbsp;", strDispName, ""))) & IIf(Request.QueryString("shid") = 1, " (" & dgDupRec.DataKeys(dgIndex) & ")", "")))
+		Dim strName1 As String = ScriptQuotes(Trim(IIf(NZInt(Request.QueryString("type"), 0) = Contact_Type.Person, IIf(strDispName <> "&nbsp;", strDispName, "") & IIf(strPType <> "Individual", ", " & strPType, ""), IIf(strPType <> "Individual", strPType, IIf(strDispName <> "&nbsp;", strDispName, ""))) & IIf(Request.QueryString("shid") = 1, " (" & dgDupRec.DataKeys(dgIndex) & ")", "")))
 		Dim strMsg As String = "<script>"
 
 		strMsg &= "if (window.opener.document.forms[0]" & JSFormField(Request.QueryString("Tid")) & " != null) {window.opener.document.forms[0]" & JSFormField(Request.QueryString("Tid")) & ".value = '" & strName1 & "';"
