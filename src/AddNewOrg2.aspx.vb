@@ -606,8 +606,8 @@ Public Class AddNewOrg2
             Dim bCanView As Boolean = rowView("CanView") > 0
             Dim litDispName As Literal = e.Item.FindControl("litDispName")
 
-            litDispName.Text = IIf(bCanView, JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & e.Item.DataItem("PersonID"), "InfoSummary" & e.Item.DataItem("RoleID"), NZStr(e.Item.DataItem("DisplayName"), "") & " (" & e.Item.DataItem("PersonID") & ")", 420, 300, True, True, True, True, ""),
-                                   "<span class='DisableStyle'>" & NZStr(e.Item.DataItem("DisplayName"), "") & " (" & e.Item.DataItem("PersonID") & ")</span>")
+            litDispName.Text = IIf(bCanView, JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & e.Item.DataItem("PersonID"), "InfoSummary" & e.Item.DataItem("RoleID"), HttpUtility.HtmlEncode(NZStr(e.Item.DataItem("DisplayName"), "")) & " (" & e.Item.DataItem("PersonID") & ")", 420, 300, True, True, True, True, ""),
+                                   "<span class='DisableStyle'>" & HttpUtility.HtmlEncode(NZStr(e.Item.DataItem("DisplayName"), "")) & " (" & e.Item.DataItem("PersonID") & ")</span>")
 
         End If
     End Sub
@@ -638,7 +638,7 @@ Public Class AddNewOrg2
         Dim intLoginID As Integer = NZInt(CType(dgDupRec.Items(dgIndex).FindControl("hLoginID"), HtmlControls.HtmlInputHidden).Value, -1)
 
         ''for organisation, use
-        Dim strString As String = ScriptQuotes(Trim(IIf(Me.ViewState("Type") = RoleLink.ByOrganisation, IIf(strDisplayName <> "&nbsp;", strDisplayName, "") & IIf(strRoleType <> "Individual", ", " & strRoleType, ""), IIf(strRoleType <> "Individual", strRoleType, IIf(strDisplayName <> "&nbsp;", strDisplayName, ""))) & IIf(Request.QueryString("shid") = 1, " (" & dgDupRec.DataKeys(dgIndex) & ")", "")))
+        Dim strString As String = ScriptQuotes(Trim(IIf(Request.QueryString("type") = RoleLink.ByOrganisation, IIf(strDisplayName <> "&nbsp;", strDisplayName, "") & IIf(strRoleType <> "Individual", ", " & strRoleType, ""), IIf(strRoleType <> "Individual", strRoleType, IIf(strDisplayName <> "&nbsp;", strDisplayName, ""))) & IIf(Request.QueryString("shid") = 1, " (" & dgDupRec.DataKeys(dgIndex) & ")", "")))
         Dim strTmp As String
 
         strTmp = "<script>"
