@@ -512,7 +512,7 @@ Public Class AddNewPerson : Inherits System.Web.UI.Page
                             txtMiddleName.Text & " " & txtLastName.Text & " " & _
                             txtSuffix.Text), "\s+", " ")    'Replace multiple blanks into one.
                 If Len(sDefDName) > 0 Then
-                    ClientScript.RegisterStartupScript(Me.GetType(), "askforconfirmation", "<script>if (confirm('Display Name is not entered.\nDo you want to use the default: \'" & sDefDName & "\'?')) {document.getElementById('txtDisplayName').value = '" & sDefDName & "';__doPostBack('btnSave','');} else {document.getElementById('txtDisplayName').focus();}</script>")
+                    ClientScript.RegisterStartupScript(Me.GetType(), "askforconfirmation", "<script>if (confirm('Display Name is not entered.\nDo you want to use the default: \'" & System.Web.HttpUtility.JavaScriptStringEncode(sDefDName) & "\'?')) {document.getElementById('txtDisplayName').value = '" & System.Web.HttpUtility.JavaScriptStringEncode(sDefDName) & "';__doPostBack('btnSave','');} else {document.getElementById('txtDisplayName').focus();}</script>")
                 End If
             End If
         End If
@@ -527,8 +527,8 @@ Public Class AddNewPerson : Inherits System.Web.UI.Page
             Dim dr As Object = e.Item.DataItem
             Dim blnCanView As Boolean = (dr("CanView") > 0)
             Dim litDispName As Literal = e.Item.FindControl("litDispName")
-            litDispName.Text = IIf(blnCanView, IGWebAppSecure.Main.JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & dr("PersonID"), "InfoSummary" & dr("RoleID"), NZStr(dr("DisplayName"), "") & " (" & dr("PersonID") & ")", 420, 300, True, True, True, True, ""), _
-                                "<span class='DisableStyle'>" & NZStr(dr("DisplayName"), "") & " (" & dr("PersonID") & ")</span>")
+            litDispName.Text = IIf(blnCanView, IGWebAppSecure.Main.JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & dr("PersonID"), "InfoSummary" & dr("RoleID"), System.Web.HttpUtility.HtmlEncode(NZStr(dr("DisplayName"), "")) & " (" & dr("PersonID") & ")", 420, 300, True, True, True, True, ""), _
+                                "<span class='DisableStyle'>" & System.Web.HttpUtility.HtmlEncode(NZStr(dr("DisplayName"), "")) & " (" & dr("PersonID") & ")</span>")
         End If
     End Sub
 
@@ -549,7 +549,7 @@ Public Class AddNewPerson : Inherits System.Web.UI.Page
         Dim sDispName As String = CType(dgDupRec.Items.Item(dgIndex).FindControl("hDispName"), HtmlInputHidden).Value
         Dim sType As String = dgDupRec.Items.Item(dgIndex).Cells(2).Text
         Dim nLoginID As Integer = NZInt(CType(dgDupRec.Items.Item(dgIndex).FindControl("hLoginID"), HtmlInputHidden).Value, -1)
-        Dim sVal As String = ScriptQuotes(Trim(IIf(CInt(ViewState("Type")) = 0, IIf(sDispName <> "&nbsp;", sDispName, "") & IIf(sType <> "Individual", ", " & sType, ""), IIf(sType <> "Individual", sType, IIf(sDispName <> "&nbsp;", sDispName, ""))) & IIf(Request.QueryString("shid") = 1, " (" & dgDupRec.DataKeys.Item(dgIndex) & ")", "")))
+        Dim sVal As String = ScriptQuotes(Trim(IIf(NZInt(Request.QueryString("type"), 0) = 0, IIf(sDispName <> "&nbsp;", sDispName, "") & IIf(sType <> "Individual", ", " & sType, ""), IIf(sType <> "Individual", sType, IIf(sDispName <> "&nbsp;", sDispName, ""))) & IIf(Request.QueryString("shid") = 1, " (" & dgDupRec.DataKeys.Item(dgIndex) & ")", "")))
 
         Dim sScript As String
         sScript = "<script>" _
