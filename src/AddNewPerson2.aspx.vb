@@ -34,6 +34,7 @@ Partial Public Class AddNewPerson2
             dtgrouproles.Columns.Add(cltagnames)
 
             ViewState("dtgrouproles") = dtgrouproles
+            ViewState("Type") = NZInt(Request.QueryString("type"))
 
             txtRoleID.PickerImageUrl = Session("SkinPath") & "/images/findmatch.gif"
 
@@ -461,7 +462,7 @@ Partial Public Class AddNewPerson2
                 strDisp = System.Text.RegularExpressions.Regex.Replace(strDisp, "\s+", " ")
 
                 If Len(strDisp) > 0 Then
-                    Me.ClientScript.RegisterStartupScript(Me.GetType(), "askforconfirmation", "<script>if (confirm('Display Name is not entered.\nDo you want to use the default: \'" & strDisp & "\'?')) {document.getElementById('txtDisplayName').value = '" & strDisp & "';__doPostBack('btnSave','');} else {document.getElementById('txtDisplayName').focus();}</script>")
+                    Me.ClientScript.RegisterStartupScript(Me.GetType(), "askforconfirmation", "<script>if (confirm('Display Name is not entered.\nDo you want to use the default: \'" & System.Web.HttpUtility.JavaScriptStringEncode(strDisp) & "\'?')) {document.getElementById('txtDisplayName').value = '" & System.Web.HttpUtility.JavaScriptStringEncode(strDisp) & "';__doPostBack('btnSave','');} else {document.getElementById('txtDisplayName').focus();}</script>")
                 End If
             End If
         End If
@@ -476,7 +477,7 @@ Partial Public Class AddNewPerson2
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
             Dim hasRight As Boolean = (e.Item.DataItem("CanView") > 0)
             Dim lt As Literal = e.Item.FindControl("litDispName")
-            lt.Text = IIf(hasRight, IGWebAppSecure.Main.JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & e.Item.DataItem("PersonID"), "InfoSummary" & e.Item.DataItem("RoleID"), NZStr(e.Item.DataItem("DisplayName")) & " (" & e.Item.DataItem("PersonID") & ")", 420, 300, True, True, True, True, ""), "<span class='DisableStyle'>" & NZStr(e.Item.DataItem("DisplayName")) & " (" & e.Item.DataItem("PersonID") & ")</span>")
+            lt.Text = IIf(hasRight, IGWebAppSecure.Main.JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & e.Item.DataItem("PersonID"), "InfoSummary" & e.Item.DataItem("RoleID"), System.Web.HttpUtility.HtmlEncode(NZStr(e.Item.DataItem("DisplayName"))) & " (" & e.Item.DataItem("PersonID") & ")", 420, 300, True, True, True, True, ""), "<span class='DisableStyle'>" & System.Web.HttpUtility.HtmlEncode(NZStr(e.Item.DataItem("DisplayName"))) & " (" & e.Item.DataItem("PersonID") & ")</span>")
         End If
     End Sub
 
