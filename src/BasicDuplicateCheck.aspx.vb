@@ -51,9 +51,9 @@ Public Class BasicDuplicateCheck
             litDispName.Text = IIf(CanView, _
                 JSPopupWindowHTML("ParticularsSummary.aspx?PID=" & e.Item.DataItem("PersonID"), _
                             "InfoSummary" & e.Item.DataItem("RoleID"), _
-                            NZStr(e.Item.DataItem("DisplayName"), "") & " (" & e.Item.DataItem("PersonID") & ")", _
+                            System.Web.HttpUtility.HtmlEncode(NZStr(e.Item.DataItem("DisplayName"), "")) & " (" & e.Item.DataItem("PersonID") & ")", _
                             420, 300, True, True, True, True, ""), _
-                "<span class='DisableStyle'>" & NZStr(e.Item.DataItem("DisplayName"), "") & " (" & e.Item.DataItem("PersonID") & ")</span>")
+                "<span class='DisableStyle'>" & System.Web.HttpUtility.HtmlEncode(NZStr(e.Item.DataItem("DisplayName"), "")) & " (" & e.Item.DataItem("PersonID") & ")</span>")
             e.Item.Cells(2).Text = getNRIC(NZInt(e.Item.DataItem("PersonID"), 0))
         End If
     End Sub
@@ -127,7 +127,9 @@ Public Class BasicDuplicateCheck
 #End Region
 
     Protected Sub btnSaveAnyway_Click(sender As Object, e As EventArgs) Handles btnSaveAnyway.Click
+        lblError.Text = ""
         Dim nPID As Integer = SaveTempPersonalContactsToActual(TempPersonID, lblError.Text)
+        If lblError.Text <> "" Then Exit Sub
         Dim nRID As Integer = SaveTempRolesContactsToActual(nPID, TempRoleID, lblError.Text)
         ClientScript.RegisterClientScriptBlock(Me.GetType, "sendValues", "<script>alert('Succefully Save');parent.doCancel();</script>")
     End Sub
