@@ -191,7 +191,8 @@ CleanUp:
 #End Region
 
     Private Sub ictcPersonPicker_OnChange(sender As Object, e As EventArgs) Handles ictcPersonPicker.OnChange
-        SetControlsForScopeAndDate(CtcComms.getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), Nothing), Request.QueryString("Cal")))
+        Dim RID As Integer = CtcComms.getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), Nothing), Request.QueryString("Cal"))
+        SetControlsForScopeAndDate(If(ictcPersonPicker.RoleID > 0, ictcPersonPicker.RoleID, RID))
         LoadEvents()
     End Sub
 
