@@ -345,7 +345,7 @@ L1:
         Dim DateE As Date
 
         ' The scope label is refreshed before the reload so the heading matches the events shown.
-        SetControlsForScope(CtcComms.getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal")))
+        SetControlsForScope(IIf(ictcPersonPicker.RoleID > 0, ictcPersonPicker.RoleID, CtcComms.getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal"))))
 
         CalMonthDates_StartSun(DateS, DateE)
         LoadEvents(DateS, DateE)
