@@ -75,8 +75,10 @@ Public Class Calendar_AddReminders
                 ' Posting back 'ReloadReminders' refreshes the opener's reminder list before
                 ' the popup closes; the opener check avoids a script error if that window is
                 ' gone.
-                ClientScript.RegisterClientScriptBlock(Me.GetType, "abc", "<script>if (window.opener && !window.opener.closed){ window.opener.__doPostBack('ReloadReminders','') }" & vbCrLf &
+                If lRemID > 0 Then
+                    ClientScript.RegisterClientScriptBlock(Me.GetType, "abc", "<script>if (window.opener && !window.opener.closed){ window.opener.__doPostBack('ReloadReminders','') }" & vbCrLf &
                                        "self.close();</script>")
+                End If
             Else
                 lblErrMsg.Text = "<LI>Sorry, reminders cannot be in the past"
             End If
