@@ -60,7 +60,7 @@ Partial Public Class CalendarDetails
             End If
         End If
 
-        If ViewState("EditMode") = EditMode.Edit Then
+        If ViewState("EditMode") = EditMode.Edit AndAlso NZInt(ViewState("TempCID"), 0) > 0 Then
             'Register client script for LockCR here.
             ClientScript.RegisterClientScriptBlock(Me.GetType, _
                         "FlagAccess", _
@@ -598,7 +598,7 @@ Partial Public Class CalendarDetails
             lblErrMsg.Text = "An event needs at least one attendee<BR>"
         ElseIf dtStart.SelectedDate > dtEnd.SelectedDate Then
             lblErrMsg.Text = "The start date needs to be earlier than the end date<BR>"
-        ElseIf (Not dtValidFrom.IsEmpty Or Not dtValidUntil.IsEmpty) AndAlso (dtValidFrom.SelectedDate > dtValidUntil.SelectedDate) Then
+        ElseIf (Not dtValidFrom.IsEmpty AndAlso Not dtValidUntil.IsEmpty) AndAlso (dtValidFrom.SelectedDate > dtValidUntil.SelectedDate) Then
             lblErrMsg.Text = "The valid from date needs to be earlier than the valid until date<BR>"
         Else
             Return True
