@@ -37,14 +37,17 @@ Public Class ContactInfo
         dtbEnd.xDateTimeFormatInfo = DTFI
         dtbStart.xDateTimeFormatInfo = DTFI
 
-        If Not IsPostBack Then
-
-
-            If Not HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.View) Then
-                ClientScript.RegisterClientScriptBlock(Me.GetType(), "nopermission", _
-                    "<script>alert('You do not have permission to view this record.');top.close();</script>")
-                Exit Sub
+        If Not HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.View) Then
+            If IsPostBack Then
+                Response.Write("<script>alert('You do not have permission to view this record.');top.close();</script>")
+                Response.End()
             End If
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "nopermission", _
+                "<script>alert('You do not have permission to view this record.');top.close();</script>")
+            Exit Sub
+        End If
+
+        If Not IsPostBack Then
 
             ViewState("CanEdit") = HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.Edit)
 
@@ -119,7 +122,7 @@ Public Class ContactInfo
             ModuleLog("filtering", SeverityLvl.DebugInfo, Nothing, Nothing)
             If dtbStart.xIsEmpty = False And dtbEnd.xIsEmpty = False And dtbStart.xDate = dtbEnd.xDate Then
 
-                sqlQuery &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & CSprevContacts.xSelectedDate.ToString("dd MMM yyy") & "' "
+                sqlQuery &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.xDate.ToString("dd MMM yyy") & "' "
             Else
                 If dtbStart.xIsEmpty = False Then
                     sqlQuery &= " AND ContactedDate >= '" & dtbStart.xDate.ToString("dd MMM yyy") & "'"
@@ -187,7 +190,7 @@ Public Class ContactInfo
             'Append search Condition
             If dtbStart.xIsEmpty = False And dtbEnd.xIsEmpty = False And dtbStart.xDate = dtbEnd.xDate Then
 
-                sqlQuery &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & CSprevContacts.xSelectedDate.ToString("dd MMM yyy") & "' "
+                sqlQuery &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.xDate.ToString("dd MMM yyy") & "' "
             Else
                 If dtbStart.xIsEmpty = False Then
                     sqlQuery &= " AND ContactedDate >= '" & dtbStart.xDate.ToString("dd MMM yyy") & "'"
@@ -571,11 +574,11 @@ Public Class ContactInfo
     End Sub
 
     Private Sub ddlFilter_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles ddlFilter.SelectedIndexChanged
-        LoadContactedInfo()
+        LoadData()
     End Sub
 
     Private Sub ddlCategory_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles ddlCategory.SelectedIndexChanged
-        LoadContactedInfo()
+        LoadData()
     End Sub
 
     Private Sub CSprevContacts_OnDateChanged(sender As Object, e As System.EventArgs) Handles CSprevContacts.OnDateChanged
