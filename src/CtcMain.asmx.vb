@@ -7,7 +7,7 @@ Imports IGWebAppSecure.Main
 
 ''' <summary>
 ''' Sync endpoints for one user's events and tasks. Each Update method answers every input row with
-''' Action U (applied), F (check-out gave no id, Data holds the message), X (deleted or no longer on
+''' Action U (applied), F (not applied, Data holds the message), X (deleted or no longer on
 ''' the server for this role) or A (client should add it back).
 ''' </summary>
 <System.Web.Services.WebService(Namespace:="http://www.vendor.example/Calendar/CtcMain")>
@@ -492,16 +492,22 @@ L0:
         ResultRow("SynchID") = ClientContactID
         'Remove our record from Server
         Dim CountOfMatch As Integer = CtcComms.CountContactIDParticipants(ServerContactID, CurrentRoleID, "", "X")
+        Dim Removed As Boolean = True
         If (CountOfMatch = 1) Then
             ' Only one participant, so safe to mark as deleted
-            DelCR(ServerContactID, , ErrMsg)
+            Removed = DelCR(ServerContactID, , ErrMsg)
         ElseIf CountOfMatch > 1 Then
             'More than 1 participant, so remove current role from Participants
-            RemoveMeFromCR(ServerContactID, GetRolecipientString2("RoleID", -1), , ErrMsg)
+            Removed = RemoveMeFromCR(ServerContactID, GetRolecipientString2("RoleID", -1), , ErrMsg)
         End If
-        ' X is reported whatever DelCR or RemoveMeFromCR return, including a permission refusal.
+        ' X is reported only when DelCR or RemoveMeFromCR succeed; otherwise F with the message.
         ' It is also reported when the count is zero and nothing was done.
-        ResultRow("Action") = "X"
+        If Removed Then
+            ResultRow("Action") = "X"
+        Else
+            ResultRow("Action") = "F"
+            ResultRow("Data") = ErrMsg
+        End If
         Exit Sub
 L0:
         ErrMsg = "Process_ServerDelete Error " & Err.Number & ": " & Err.Description
