@@ -124,7 +124,7 @@ Friend Class DGPaging
 
         Dim strWhereHere, strSQL As String
 
-        strWhereHere = IIf(Len(strWhere) > 0, " WHERE " & mystrWhere, "")
+        strWhereHere = IIf(Len(mystrWhere) > 0, " WHERE " & mystrWhere, "")
         strSQL = "SELECT Count(DISTINCT PersonID) FROM " & strFrom & strWhereHere
 
         Return NZInt(ExecSQLScalar(strSQL, 240, False, ""), 0)
@@ -295,12 +295,20 @@ Friend Class DGPaging
     'Binds the page list, lblTotalPages and txtCurPage control
     Private Sub BindPaging()
 
+        Dim bOpened As Boolean = False
         On Error GoTo L1
 
         'Determine total record count
-        If Len(strPagingCnt) = 0 Then strPagingCnt = "SELECT Count(" & strKeyField & ") FROM " & strFrom & IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")
+        If Len(strPagingCnt) = 0 Then
+            If Len(strGroupBy) > 0 Then
+                strPagingCnt = "SELECT Count(*) FROM (SELECT " & strKeyField & " FROM " & strFrom & IIf(Len(strWhere) > 0, " WHERE " & strWhere, "") & " Group By " & strGroupBy & ") AS CntTbl"
+            Else
+                strPagingCnt = "SELECT Count(" & strKeyField & ") FROM " & strFrom & IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")
+            End If
+        End If
         Dim dbCom As New SqlCommand(strPagingCnt, SqlConnection1)
         SqlConnection1.Open()
+        bOpened = True
         Dim intRecCnt As Integer = dbCom.ExecuteScalar
         SqlConnection1.Close()
 
@@ -331,6 +339,7 @@ L0:     dbCom = Nothing
         Exit Sub
 
 L1:     ModuleLog("Pg Error: " & Err.Number & "/" & Err.Description & ", SQL:" & strPagingCnt, SeverityLvl.ErrorLogOnly, False, False)
+        If bOpened Then SqlConnection1.Close()
         PC.Visible = False
         GoTo L0
     End Sub
