@@ -168,6 +168,15 @@ Public Class EditTagName
         Return False
     End Function
 
+    Private Function GetLargerWindowScript() As String
+        Dim sTimeStamp As String = Format(Now(), "yyyyMMddHHmmssfff")
+        Dim thisPath As String = Replace(BizCubeMain.modPageHelper.EncodeJsStringNoOuterQuote(Request.RawUrl), "/EditTagName.aspx", "/EditTagNameDetails.aspx")
+        If Len(Me.ViewState("TN")) = 0 Then
+            thisPath = thisPath & "?TN=" & BizCubeMain.modPageHelper.EncodeJsStringNoOuterQuote(System.Web.HttpUtility.UrlEncode(txtTagName.Text)) & "&DO=" & modData.NZInt(txtDispOrder.Text, 0)
+        End If
+        Return "window.location.href='" & thisPath & "&Admin=1&" & sTimeStamp & "';"
+    End Function
+
     Private Sub LoadPermission()
         Dim tblPermission As New DataTable
         draraVel.GetTagPermissions(getUnMaskTagName(lblTagName.Text), tblPermission, lblError.Text)
@@ -311,7 +320,7 @@ Public Class EditTagName
             pbJS = "alert('Contact Group Added Successfully');if (window.opener != null) {window.opener.__doPostBack('','RELOADDG');}self.close();"
             bOK = (draraVel.AddNewTags2(txtTagName.Text, modData.NZInt(txtDispOrder.Text, 0), "Default", lblError.Text) > 0)
             If draraVel.HaveTagPermission(txtTagName.Text, draraVel.Permission.Security) Then
-                pbJS = "if (window.opener != null) {window.opener.__doPostBack('','RELOADDG');}if (confirm('Contact Group Added Successfully\nDo you wish to continue to edit this contact group?')) {" & MakeWindowLarger() & "} else {self.close();}"
+                pbJS = "if (window.opener != null) {window.opener.__doPostBack('','RELOADDG');}if (confirm('Contact Group Added Successfully\nDo you wish to continue to edit this contact group?')) {" & GetLargerWindowScript() & "} else {self.close();}"
             End If
         Else
             'Edit Mode
@@ -319,7 +328,9 @@ Public Class EditTagName
 
             bOK = (draraVel.UpdateTags(Me.ViewState("TN"), modData.NZInt(txtDispOrder.Text, 0), Nothing, lblError.Text) > 0)
 
-            setRolesBitMask(Me.ViewState("TN"), txtRoles.Text, txtDepth.Text, GetBitMask())
+            If modData.NZInt(Request.QueryString("Admin"), 0) = 1 Then
+                setRolesBitMask(Me.ViewState("TN"), txtRoles.Text, txtDepth.Text, GetBitMask())
+            End If
 
             ' Each security step runs only if the previous ones succeeded. ProcessSecurityMod
             ' comes last because it regenerates login security.
