@@ -113,13 +113,17 @@ Partial Public Class EmailMessaging2 : Inherits System.Web.UI.Page
                     'put into tblCtcContactInfo to queue the message for sending
                     SQL = "INSERT INTO tblCtcContactInfo (ContactID, ContactDate, Status, ContactedVia, RoleID)" &
                         " SELECT TOP 1 " & ConID & ", NULL, 'P', " & SQLQuotes(TestEmail.Text, modData.DBType.DBStringN) & ", ID FROM tblCtc_MiscEmail_CurrentSend"
-                    If (ExecSQLNonQuery(SQL, 240, False, "") <= 0) Then ModuleLog("!!! Err inserting records into tblCtcContactInfo: " & SQL, modLogging.SeverityLvl.ErrorNotify, False, False)
+                    If (ExecSQLNonQuery(SQL, 240, False, "") <= 0) Then
+                        ModuleLog("!!! Err inserting records into tblCtcContactInfo: " & SQL, modLogging.SeverityLvl.ErrorNotify, False, False)
+                        lblStatus.Text = "The test email could not be queued - please try again."
+                    Else
+                        lblStatus.Text = "Test email sent to " & Server.HtmlEncode(TestEmail.Text) & "! Please give the email service up to 5 minutes to process this."
+                    End If
                 Else
                     'failed to create the contact record, go no further
                     ModuleLog("!!! Err creating ContactID: " & SQL, modLogging.SeverityLvl.ErrorNotify, False, False)
+                    lblStatus.Text = "The test email could not be queued - please try again."
                 End If
-
-                lblStatus.Text = "Test email sent to " & Server.HtmlEncode(TestEmail.Text) & "! Please give the email service up to 5 minutes to process this."
             Else
                 lblStatus.Text = "There is no-one to send to in your list - please go back to the previous page to check!"
             End If
