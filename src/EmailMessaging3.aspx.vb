@@ -79,6 +79,11 @@ Public Class EmailMessaging3
             Dim ContactID As Integer = 0
             If SendCnt > 0 Then
                 Dim qry As String
+                ' Waits until no message of an earlier batch is still pending, since those read the send table.
+                If NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcContactInfo WHERE Status='P' AND ContactID IN (SELECT ContactID FROM tblCtc_MiscEmailSend)")) > 0 Then
+                    lblStatus.Text = "The previous batch is still being sent - please try again once it has finished."
+                    Exit Sub
+                End If
                 ' Clears the previous batch, so only one batch is ever held in the send table.
                 ExecSQLNonQuery("DELETE FROM tblCtc_MiscEmail_CurrentSend")
                 qry = "INSERT INTO tblCtc_MiscEmail_CurrentSend (ID,FullName,Salutation,Surname,PrintedName,COMPANY,EMAIL,GENDER,PI_RACE,PI_RELIGION,PI_LANG_PREF,CP_EXCL_ALL,CreatedBy) SELECT ID,FullName,Salutation,Surname,PrintedName,COMPANY,EMAIL,GENDER,PI_RACE,PI_RELIGION,PI_LANG_PREF,CP_EXCL_ALL,CreatedBy FROM tblCtc_MiscEmail"
