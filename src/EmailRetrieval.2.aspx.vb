@@ -155,22 +155,22 @@ Public Class EmailRetrieval_HOPE
                 sEmail2 = NZStr(dr("Email2"))
                 If Me.chkUserName.Checked Then SendUsername(NZInt(dr("PersonID")), iRoleID, NZInt(dr("LoginID")), NZStr(dr("DisplayName")), sEmail, sEmail2)
                 If Me.chkPwd.Checked Then SendPassword(NZInt(dr("PersonID")), iRoleID, NZInt(dr("LoginID")), NZStr(dr("DisplayName")), sEmail, sEmail2)
-                If Len(sEmail) > 0 AndAlso InStr(sEmailUsed, sEmail, vbTextCompare) = 0 Then
+                If Len(sEmail) > 0 AndAlso InStr(", " & sEmailUsed & ", ", ", " & sEmail & ", ", vbTextCompare) = 0 Then
                     sEmailUsed = sEmailUsed & IIf(Len(sEmailUsed) > 0, ", ", "") & sEmail
                     iRows = iRows + 1
                 End If
 
-                If Len(sEmail2) > 0 AndAlso InStr(sEmailUsed, sEmail2, vbTextCompare) = 0 Then
+                If Len(sEmail2) > 0 AndAlso InStr(", " & sEmailUsed & ", ", ", " & sEmail2 & ", ", vbTextCompare) = 0 Then
                     sEmailUsed = sEmailUsed & IIf(Len(sEmailUsed) > 0, ", ", "") & sEmail2
                     iRows = iRows + 1
                 End If
             Next
 
             If iRows > 1 Then
-                lblErrMsgs.Text = "Your request has been successfully sent to your emails (" & sEmailUsed & ")."
+                lblErrMsgs.Text = "Your request has been successfully sent to your registered emails."
                 lbldisplay.Text = "If this is not your valid email, please write to membership@organisation.example your request to change email address. The following details must be provided in the email: Full name, NRIC/FIN, Email address and Mobile no."
             ElseIf iRows = 1 Then
-                lblErrMsgs.Text = "Your request has been successfully sent to your email (" & sEmailUsed & ")."
+                lblErrMsgs.Text = "Your request has been successfully sent to your registered email."
                 lbldisplay.Text = "If this is not your valid email, please write to membership@organisation.example your request to change email address. The following details must be provided in the email: Full name, NRIC/FIN, Email address and Mobile no."
             Else
                 lblErrMsgs.Text = "No email address found to send to."
