@@ -181,13 +181,13 @@ Public Class EmailRetrieval
                     End If
                 End If
                 If Len(Email1) > 0 Then
-                    If InStr(DispAry, Email1, vbTextCompare) = 0 Then
+                    If InStr(", " & DispAry & ", ", ", " & Email1 & ", ", vbTextCompare) = 0 Then
                         DispAry = DispAry & IIf(Len(DispAry) > 0, ", ", "") & Email1
                         Count = Count + 1
                     End If
                 End If
                 If Len(Email2) > 0 Then
-                    If InStr(DispAry, Email2, vbTextCompare) = 0 Then
+                    If InStr(", " & DispAry & ", ", ", " & Email2 & ", ", vbTextCompare) = 0 Then
                         DispAry = DispAry & IIf(Len(DispAry) > 0, ", ", "") & Email2
                         Count = Count + 1
                     End If
@@ -195,9 +195,9 @@ Public Class EmailRetrieval
             Next
             If SearchSuccess Then
                 If Count > 1 Then
-                    lblErrMsgs.Text = "Your request has been successfully sent to your emails (" & DispAry & ")."
+                    lblErrMsgs.Text = "Your request has been successfully sent to the email addresses on file."
                 ElseIf Count = 1 Then
-                    lblErrMsgs.Text = "Your request has been successfully sent to your email (" & DispAry & ")."
+                    lblErrMsgs.Text = "Your request has been successfully sent to the email address on file."
                 Else
                     lblErrMsgs.Text = "No email address found to send to."
                 End If
@@ -212,5 +212,6 @@ Public Class EmailRetrieval
         Exit Sub
 L0:
         ModuleLog("draraVel.EmailRetrival" & Err.Number & ": " & Err.Description)
+        lblErrMsgs.Text = "Some errors were encountered processing this request:<br>Unexpected error occurred - please contact support for assistance. Thank you!"
     End Sub
 End Class
