@@ -99,7 +99,7 @@ Public Class EntityPicker
             End If
             If OrgEntityOnly = True Then
                 'Only consider Organisation Entity
-                MySQL = "SELECT TOP " & MaxItemsFound & " RoleID, SearchText FROM tblCtcEntityRoleSearch1 WHERE " & WhereSQL & " AND EntityType='O' ORDER BY SearchText"
+                MySQL = "SELECT TOP " & MaxItemsFound & " RoleID, SearchText FROM tblCtcEntityRoleSearch1 WHERE " & WhereSQL & StatusSQL & " AND EntityType='O' ORDER BY SearchText"
             Else
                 If OrgRole = True And IndRole = False Then
                     StatusSQL = StatusSQL & " AND IsOrganisationRole=1"
