@@ -117,7 +117,7 @@ Public Class EventScheduler
         rbnFSD.Checked = Not rbnFED.Checked 'Since I setup the 2 radio buttons such that only one of them can be checked, when I click on one, the other radio button is unchecked.
         'This doesn't apply to me here, since there's no mode and no way to select the other radio button to enable the textareas. Ergo, I need to manually make sure that one of them is always selected.
 
-        txtSubject.Text = Server.UrlDecode(txtSubject.Text)
+        If Not IsPostBack Then txtSubject.Text = Server.UrlDecode(txtSubject.Text)
 
         If Not IsPostBack Then
             ddlType.ConnectionString = ConnStr
@@ -206,7 +206,7 @@ Public Class EventScheduler
                 lblSvc.Visible = False
                 iddlSvc.Visible = False
 
-                If Not GetSvcIndices() Is Nothing And GetSvcIndices().Rows.Count > 1 Then
+                If Not GetSvcIndices() Is Nothing AndAlso GetSvcIndices().Rows.Count > 1 Then
                     lblSvc.Text = "Send via mail server"
                     iddlSvc.DataValueField = "SvcIndex"
                     iddlSvc.DataTextField = "Description"
@@ -562,7 +562,7 @@ Public Class EventScheduler
                                      IIf(GetDefaultEmailSettings.POPb4SMTP = True, GetDefaultEmailSettings.POPSvr, ""), lblError.Text)
                     End If
 
-                    If Not Cache("CID" & ViewState("TestSendCID")) Is Nothing Then Cache.Remove("CID" & ViewState("TestSendCID"))
+                    If Not Cache("CID" & ViewState("TestSendCID") & "-" & ViewState("TestSendCIID")) Is Nothing Then Cache.Remove("CID" & ViewState("TestSendCID") & "-" & ViewState("TestSendCIID"))
                     If Not Cache("URLCount" & ViewState("TestSendCID")) Is Nothing Then Cache.Remove("URLCount" & ViewState("TestSendCID"))
                 Case 2
                     If txtTestRecipient.Text.Trim.Length > 0 Then
@@ -739,7 +739,9 @@ Public Class EventScheduler
                                     strSDE, _
                                     strSDTN1, _
                                     strSDTN2, lblError.Text)
-                If ddlTagNames.SelectedValue = "Shortlist" And rbnEV.Checked Then
+                If NZInt(ViewState("SDID"), 0) <= 0 Then
+                    blnSuccess = False
+                ElseIf ddlTagNames.SelectedValue = "Shortlist" And rbnEV.Checked Then
                     blnSuccess = InsertShortlistSDRoles() > 0
                 Else
                     blnSuccess = True
