@@ -58,7 +58,7 @@ Public Class ExportContacts
 
         ' Returns one row per field slot, 1 to FieldCount, in SNO order. A slot with no header or
         ' alias is named "Field" plus its number, for example "Field3".
-        strSQL = "SELECT ISNULL(Header,ISNULL(Alias,'Field' + CAST(SNO AS NVARCHAR))) AS Alias, TableName, FieldName, Length, SNO, DispOrder FROM tblCtcSerialNo LEFT OUTER JOIN tblCtcIEMapFields ON tblCtcSerialNo.SNO = tblCtcIEMapFields.FieldOrder LEFT OUTER JOIN tblCtcLookup ON tblCtcLookup.LookupKey = tblCtcIEMapFields.Alias AND tblCtcLookup.LookupCat = 'IEMaps' WHERE (MapID = " & lngMapID & " OR MapID IS NULL) AND SNO <= (SELECT FieldCount FROM tblCtcIEMaps WHERE MapID = " & lngMapID & ") ORDER BY SNO"
+        strSQL = "SELECT ISNULL(Header,ISNULL(Alias,'Field' + CAST(SNO AS NVARCHAR))) AS Alias, TableName, FieldName, Length, SNO, DispOrder FROM tblCtcSerialNo LEFT OUTER JOIN tblCtcIEMapFields ON tblCtcSerialNo.SNO = tblCtcIEMapFields.FieldOrder AND tblCtcIEMapFields.MapID = " & lngMapID & " LEFT OUTER JOIN tblCtcLookup ON tblCtcLookup.LookupKey = tblCtcIEMapFields.Alias AND tblCtcLookup.LookupCat = 'IEMaps' WHERE (MapID = " & lngMapID & " OR MapID IS NULL) AND SNO <= (SELECT FieldCount FROM tblCtcIEMaps WHERE MapID = " & lngMapID & ") ORDER BY SNO"
         tblMapDetails = New DataTable
         Call ExecSQLDR(strSQL, tblMapDetails, 240, False, "")
 
@@ -128,8 +128,8 @@ Public Class ExportContacts
             ' Grouping by the person columns merges a person with several tagged roles into one
             ' row.
             strSelectList = strSelectList & "tblCtcPersons p INNER JOIN tblCtcRoles r ON r.PersonID = p.PersonID" _
-            & " INNER JOIN " & strRestrictTable & " ON ft.RoleID = r.RoleID AND " & strRestrictJoin _
-            & " GROUP BY " & Left(strSelectGrpList, Len(strSelectGrpList) - 2)
+            & " INNER JOIN " & strRestrictTable & " ON ft.RoleID = r.RoleID AND " & strRestrictJoin
+            If strSelectGrpList <> "" Then strSelectList = strSelectList & " GROUP BY " & Left(strSelectGrpList, Len(strSelectGrpList) - 2)
         End If
 
         ' Placed after the whole statement, so in the UNION case the sort applies to the combined
