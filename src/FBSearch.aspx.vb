@@ -8,7 +8,7 @@ Public Class FBSearch
         Dim strTp As String
 
         If Not IsPostBack Then
-            If Not Request.QueryString("tp") = "" Then
+            If Not Request.QueryString("tp") = "" AndAlso IsLocalPath(Request.QueryString("tp")) Then
                 ifrSearch.Attributes("src") = Request.QueryString("tp")
             End If
 
@@ -37,5 +37,15 @@ Public Class FBSearch
             hBp.Value = Replace(hBp.Value, "&", "?", 1, 1)
         End If
     End Sub
+
+    Private Function IsLocalPath(ByVal strUrl As String) As Boolean
+        For Each c As Char In strUrl
+            If Char.IsControl(c) Then Return False
+        Next
+        If strUrl.TrimStart().Replace("\"c, "/"c).StartsWith("//") Then Return False
+        Dim intColon As Integer = strUrl.IndexOf(":"c)
+        Dim intEnd As Integer = strUrl.IndexOfAny(New Char() {"/"c, "\"c, "?"c, "#"c})
+        Return intColon < 0 OrElse (intEnd >= 0 AndAlso intEnd < intColon)
+    End Function
 
 End Class
