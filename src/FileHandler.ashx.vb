@@ -72,6 +72,7 @@ L0:
         Exit Sub
 L0:
         ModuleLog("FileUpload.ashx.FileUpload() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
+        SendJSON(ResultCodes.FileProcessReadError, "File upload failed. Please retry.")
 
     End Sub
 
@@ -97,7 +98,7 @@ L0:
         End Select
 
         HttpContext.Current.Response.ContentType = GetMimeType(CompletePath)
-        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=" & "UTF-8''" & HttpUtility.UrlEncode(Path.GetFileName(CompletePath), System.Text.Encoding.UTF8))
+        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=" & "UTF-8''" & HttpUtility.UrlEncode(Path.GetFileName(CompletePath), System.Text.Encoding.UTF8).Replace("+", "%20"))
         RangeDownload(CompletePath, context)
 
     End Sub
@@ -127,6 +128,7 @@ L0:
 
 L0:
         ModuleLog("FileHandler.ashx DeleteFile() Err: " & Err.Number & " " & Err.Description, modLogging.SeverityLvl.ErrorNotify)
+        SendJSON(ResultCodes.FileProcessReadError, "File could not be deleted. Please retry.")
 
     End Sub
 
@@ -174,7 +176,7 @@ L0:
             endbytes = filesize - 1
             length = filesize
 
-            context.Response.AddHeader("Accept-Ranges", "0-" & filesize)
+            context.Response.AddHeader("Accept-Ranges", "bytes")
 
             ' if the HTTP_RANGE header is set, we're resuming the download
             If Not String.IsNullOrEmpty(context.Request.ServerVariables("HTTP_RANGE")) Then
@@ -189,13 +191,14 @@ L0:
                 ' Multiple ranges could be requested. For simplicity, we only care about the first range
                 If (RangeVal.IndexOf(",") > -1) Then
                     context.Response.AddHeader("Content-Range", "bytes " & startbytes & "-" & endbytes & "/" & filesize)
-                    Throw New HttpException(&H1A0, "Requested Range Not Satisfiable")
+                    context.Response.StatusCode = 416
+                    Exit Sub
                 End If
 
                 ' Did the user request any specific range
                 If (RangeVal.StartsWith("-")) Then
                     ' The user wants to have the last xxx bytes of the file. So we calculate the new startbytes like this
-                    newstartbytes = filesize - Convert.ToInt64(RangeVal.Substring(1))
+                    newstartbytes = Math.Max(0L, filesize - Convert.ToInt64(RangeVal.Substring(1)))
                 Else
                     ' If we have a range like 2000- the user wants to have everything starting from byte 2000 until the end 
                     Dim rangeArr() As String = RangeVal.Split(Convert.ToChar("-"))
@@ -209,7 +212,8 @@ L0:
 
                 If (newstartbytes > newEndbytes OrElse newstartbytes > filesize - 1 OrElse newEndbytes >= filesize) Then
                     context.Response.AddHeader("Content-Range", "bytes " & startbytes & "-" & endbytes & "/" & filesize)
-                    Throw New HttpException(&H1A0, "Requested Range Not Satisfiable")
+                    context.Response.StatusCode = 416
+                    Exit Sub
                 End If
                 startbytes = newstartbytes
                 endbytes = newEndbytes
