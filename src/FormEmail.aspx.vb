@@ -100,8 +100,8 @@ Public Class FormEmail
         Dim Err As String = ""
         If Not SendEmailFromTemplateFile(Subject, TemplateFilePath, Tokens, TokenContent, "", "",
                                          FromEmail, ToEmail, CCEmail, BCCEmail, -1, Err) Then
-            DisplayMessage("An unexpected error has occurred during form submission. Please try again and inform support if this happens again.")
             ModuleLog("FormEmail.aspx Err: " & Err, modLogging.SeverityLvl.ErrorLogOnly, False, False)
+            DisplayMessage("An unexpected error has occurred during form submission. Please try again and inform support if this happens again.")
         Else
             If Len(SuccessRedirectURL) > 0 Then
                 Response.Redirect(SuccessRedirectURL)
