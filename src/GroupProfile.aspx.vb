@@ -47,7 +47,7 @@ Public Class GroupProfile
         End If
         If Page.IsPostBack Then
             Dim arg As String = Request.Item(postEventArgumentID)
-            If arg = "MyCustomArgument" And hHaveChanged.Value = "1" Then
+            If arg = "MyCustomArgument" And hHaveChanged.Value = "1" AndAlso iCtcGroups.CanAccessGroup(IGWebAppSecure.Main.GetCurrentLoginID(), GroupID, Permission.Edit) Then
                 Call Me.btnSave_Click(sender, e)
             End If
         End If
