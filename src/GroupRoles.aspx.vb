@@ -353,6 +353,7 @@ SkipDelBtn:
                 If iCtcGroups.AddPersonToGroupRole(txtRoleID.RoleID, GroupID, ddlRoles.SelectedValue, lblError.Text) > 0 Then
                     ' Cleared after success so the same person is not assigned again by accident.
                     txtRoleID.RoleID = 0
+                    ViewState.Remove("txtRoleID")
                     LoadPersonsInRole(DGPaging2.Paging.RegenGridOnly)
                     lblError.Text = "Assigned to role successfully.<br/>" & lblError.Text
                 End If
