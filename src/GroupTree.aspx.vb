@@ -183,6 +183,8 @@ Public Class GroupTree
     Private Sub lbnDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lbnDelete.Click
         Dim objNode As Telerik.WebControls.RadTreeNode
 
+        If Not iCtcGroupRoles.IsMasterGroupAdmin(IGWebAppSecure.GetCurrentLoginID) Then Exit Sub
+
         If rtvGroups.SelectedNodes.Count > 0 Then
             For Each objNode In rtvGroups.SelectedNodes
                 If DeleteGroup(objNode.Value, lblError.Text) > 0 Then
@@ -196,6 +198,8 @@ Public Class GroupTree
         Dim intGroupID As Integer
         Dim objTempNode As Telerik.WebControls.RadTreeNode
         Dim objNode As Telerik.WebControls.RadTreeNode
+
+        If Not iCtcGroupRoles.IsMasterGroupAdmin(IGWebAppSecure.GetCurrentLoginID) Then Exit Sub
 
         If rtvGroups.SelectedNodes.Count > 0 Then
             For Each objNode In rtvGroups.SelectedNodes
