@@ -209,7 +209,7 @@ Public Class IEMaps
         Dim strScript As String
         strScript = "<script>"
         strScript &= "if (window.opener && !window.opener.closed) {if (window.opener.document.forms[0].hRefresh != null) {window.opener.document.forms[0].hRefresh.value=" & ddlMaps.SelectedValue & ";window.opener.__doPostBack('hRefresh','" & ddlMaps.SelectedValue & "');}}"
-        If CDbl(ddlMaps.SelectedValue) = -1 Then
+        If CDbl(ddlMaps.SelectedValue) <> -1 Then
             strScript &= JSPopupWindowCall("MapSettings.aspx?MapID=" & Server.UrlEncode(ddlMaps.SelectedValue), "Advance" & ddlMaps.SelectedValue, 450, 450, True, True, True, True)
         End If
         strScript &= "self.close();"
