@@ -22,7 +22,7 @@ Public Class Img
         filePath = context.Server.MapPath("Blank.gif")
         If System.IO.File.Exists(filePath) = True Then
             System.Web.HttpContext.Current.Response.ContentType = GetMimeType(filePath)
-            System.Web.HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & System.Web.HttpUtility.UrlEncode(System.IO.Path.GetFileName(filePath), System.Text.Encoding.UTF8))
+            System.Web.HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & System.Web.HttpUtility.UrlEncode(System.IO.Path.GetFileName(filePath), System.Text.Encoding.UTF8).Replace("+", "%20"))
 
             Call RangeDownload(filePath, context)
         End If
@@ -53,7 +53,7 @@ Public Class Img
             startpos = 0
             endbyte = lFileSize - 1
             contentLength = lFileSize
-            context.Response.AddHeader("Accept-Ranges", "0-" & lFileSize)
+            context.Response.AddHeader("Accept-Ranges", "bytes")
             If (Not String.IsNullOrEmpty(context.Request.ServerVariables("HTTP_RANGE"))) Then
                 Dim reqStart As Long = startpos
                 Dim reqEnd As Long = endbyte
@@ -67,6 +67,7 @@ Public Class Img
                 ' Suffix form: with a 43-byte file, "-10" gives bytes 33 to 42.
                 If (rangeEnd.StartsWith("-")) Then
                     reqStart = lFileSize - Convert.ToInt64(rangeEnd.Substring(1))
+                    If reqStart < 0 Then reqStart = 0
 
                 Else
                     range = rangeEnd.Split(Convert.ToChar("-"))
