@@ -195,7 +195,7 @@ Public Class ImportContacts
                                 If dr("DispOrder") >= 2 And dr("DispOrder") <= 6 Then
                                     ' Name parts are joined with single spaces, so "Ann" and "Lee"
                                     ' give "Ann Lee".
-                                    strName &= IIf(strName <> "", " ", "") & Left(.Item(dr("FieldOrder") - 1), dr("Length"))
+                                    strName &= IIf(strName <> "", " ", "") & If(IsNumeric(dr("Length")), Left(NZStr(.Item(dr("FieldOrder") - 1), ""), dr("Length")), NZStr(.Item(dr("FieldOrder") - 1), ""))
                                 End If
                                 ' Values are cut to the field's Length when one is set. With
                                 ' Length 50, a 60-character cell keeps its first 50 characters.
@@ -353,7 +353,7 @@ Public Class ImportContacts
                 If intRoleFlds = 0 And (Not blnFname Or intRole2Flds = 0) Then
                     intRoleID = NZInt(ExecSQLScalar("INSERT INTO tblCtcRoles (CreatedBy,PersonID) VALUES(" & GetCurrentLoginID() & ", " & intPersonID & ");SELECT SCOPE_IDENTITY() as RoleID;", 240, False, ""), 0)
                     If intRoleID = 0 Then
-                        lblError.Text = "Error importing New Contact's Personal Role for row " & CStr(i + 1) & "<br>"
+                        lblError.Text &= "Error importing New Contact's Personal Role for row " & CStr(i + 1) & "<br>"
                     End If
                 End If
             ElseIf strSQL <> "" And intPersonCnt <= 1 Then
@@ -366,7 +366,7 @@ Public Class ImportContacts
                 If intRoleFlds > 0 Then
                     intRoleID = NZInt(ExecSQLScalar(strInsert1 & strValues1 & GetCurrentLoginID() & ", " & intPersonID & ");SELECT SCOPE_IDENTITY() as RoleID;", 240, False, ""), 0)
                     If intRoleID = 0 Then
-                        lblError.Text = "Error importing New Contact's Role for row " & CStr(i + 1) & "<br>"
+                        lblError.Text &= "Error importing New Contact's Role for row " & CStr(i + 1) & "<br>"
                     End If
                 End If
             ElseIf strSet1 <> "" And intRoleCnt <= 1 Then
@@ -377,7 +377,7 @@ Public Class ImportContacts
                 If intRole2Flds > 0 Then
                     intRole2ID = NZInt(ExecSQLScalar(strInsert2 & strValues2 & GetCurrentLoginID() & ", " & intPersonID & ");SELECT SCOPE_IDENTITY() as RoleID;", 240, False, ""), 0)
                     If intRole2ID = 0 Then
-                        lblError.Text = "Error importing New Contact's Role for row " & CStr(i + 1) & "<br>"
+                        lblError.Text &= "Error importing New Contact's Role for row " & CStr(i + 1) & "<br>"
                     End If
                 End If
             ElseIf strSet2 <> "" And intRole2Cnt <= 1 Then
