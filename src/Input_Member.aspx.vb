@@ -235,6 +235,8 @@ Public Class Input_Member
                     lblError.Text += "Unable to save attendance person details.<br>"
                     dim_index += 1
                 End If
+            Else
+                dim_index += 1
             End If
 
 
@@ -291,9 +293,8 @@ Public Class Input_Member
         End If
 
         If Len(txtBDYear.Text) > 0 Then
-            ' This accepts 1900, or any digit string of four or more characters starting with 1 or
-            ' 2, e.g. 1850. An empty year is allowed.
-            Dim m As Match = Regex.Match(txtBDYear.Text, "^[1]+[9]+[0]+[0]$|^[1-2]+[0-9]+[0-9]+[0-9]$")
+            ' This accepts four-digit years from 1900 to 2999. An empty year is allowed.
+            Dim m As Match = Regex.Match(txtBDYear.Text, "^19[0-9]{2}$|^2[0-9]{3}$")
             If Not m.Success Then
                 lblError.Text += "Birth year must be numeric value between 1900 & 2999.<br>"
                 dim_index += 1
@@ -350,9 +351,8 @@ Public Class Input_Member
             dim_index += 1
         End If
 
-        ' Only emptiness is checked here. Input such as "()-" passes both checks, then becomes
-        ' empty once digits are kept.
-        If Len(txtMobile.Text) <= 0 Then
+        ' Only the digits count here, so input such as "()-" is treated as empty.
+        If Len(CleanPhoneNumbers(txtMobile.Text)) <= 0 Then
             lblError.Text += "Please fill in mobile number.<br>"
             dim_index += 1
         End If
