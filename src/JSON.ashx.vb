@@ -61,7 +61,11 @@ Public Class JSON
                     If (HasProperty(myWebPart, "PickerType") = True) Then
                         PickerType = myWebPart.PickerType
                     End If
-                    GetContactDetails(myWebPart.PersonID, PickerType)
+                    If draraVel.HavePersonPermission(NZInt(myWebPart.PersonID, 0), draraVel.Permission.View) Then
+                        GetContactDetails(myWebPart.PersonID, PickerType)
+                    Else
+                        SendJSON(ResultCodes.ValidationBaseError + 2, "No permission to view person information.")
+                    End If
                 Case "updatecurrentlogindetails"
                     Dim CurrentPersonID As Integer = NZInt(GetCurrentPersonID())
                     UpdateEntityDetails(myWebPart, CurrentPersonID, "PickPerson")
@@ -70,7 +74,11 @@ Public Class JSON
                     If (HasProperty(myWebPart, "PickerType") = True) Then
                         PickerType = myWebPart.PickerType
                     End If
-                    UpdateEntityDetails(myWebPart, myWebPart.PersonID, PickerType)
+                    If Not CanAccessPerson(GetCurrentLoginID, myWebPart.PersonID, Permission.Edit) Then
+                        SendJSON(ResultCodes.ValidationBaseError + 1, "No permission to update data.")
+                    Else
+                        UpdateEntityDetails(myWebPart, myWebPart.PersonID, PickerType)
+                    End If
                 Case "getentityotherdetails"
                     Dim PickerType As String = "PickPerson"
                     If (HasProperty(myWebPart, "PickerType") = True) Then
@@ -111,6 +119,8 @@ Public Class JSON
                         Else
                             SendJSON(ResultCodes.ValidationBaseError + 1, "Error on sending password")
                         End If
+                    Else
+                        SendJSON(ResultCodes.ValidationBaseError + 2, "Unable to send password")
                     End If
                 Case "subscribemailinglist"
                     subscribemailinglist(myWebPart)
@@ -710,8 +720,6 @@ ErrHandler:
 
                 roleid = ExecSQLScalar(Sql)
 
-                UpdateEntityDetails(Data, personid, "PickPerson")
-
             Else
 
                 personid = InsertEntity(Data)
@@ -862,8 +870,6 @@ ErrHandler:
                 Sql = "SELECT TOP 1 RoleID FROM vwCtcPRoles WHERE LEN(ISNULL(Organisation,''))=0 AND PersonID=" & SQLQuotes(personid, DBStringN)
 
                 roleid = ExecSQLScalar(Sql)
-
-                UpdateEntityDetails(Data, personid, "PickPerson")
 
             Else
 
@@ -1058,6 +1064,7 @@ ErrHandler:
                 "", _
                 "") = True) Then
                 ModuleLog("Email Sent", SeverityLvl.DebugInfo, False)
+                Return True
             Else
                 ModuleLog("Error sending email", SeverityLvl.ErrorNotify, False)
             End If
@@ -1106,6 +1113,8 @@ ErrHandler:
             Else
                 SendJSON(ResultCodes.Success, "success")
             End If
+        Else
+            SendJSON(ResultCodes.ValidationBaseError + 1, "failed")
         End If
     End Sub
 
@@ -1133,7 +1142,11 @@ ErrHandler:
                 Else
                     SendJSON(ResultCodes.ValidationBaseError + 1, "failed")
                 End If
+            Else
+                SendJSON(ResultCodes.Success, "success")
             End If
+        Else
+            SendJSON(ResultCodes.ValidationBaseError + 2, "failed")
         End If
     End Sub
     ''' <summary>
@@ -1787,6 +1800,10 @@ ErrHandler:
     End Sub
 
     Private Sub InsUpdRoleData(Data As Object)
+        If Not CanAccessPerson(GetCurrentLoginID, Data.PID, Permission.Edit) Then
+            SendJSON(ResultCodes.ValidationBaseError + 1, "No permission to update data.")
+            Exit Sub
+        End If
         Dim divSql As String
         Dim RoleID As Integer
 
