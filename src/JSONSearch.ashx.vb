@@ -34,15 +34,15 @@ ErrorHandler:
 
     Private Sub DoSearch(ByVal Data As Object)
         Dim SearchSQL As String = ""
-        If HasProperty(Data, "GeneralSearch") Then SearchSQL = "INSERT INTO tblCtcSearchEntity_Results (SearchID,RoleID) SELECT @SearchID,RoleID FROM (" & General_SearchSQL(Data.GeneralSearch) & ") Res; IF @@ROWCOUNT<=0 GOTO EXIT_OK;" & vbCrLf
-        If HasProperty(Data, "TagNameSearch") Then
+        If HasProperty(Data, "GeneralSearch") AndAlso Len(General_SearchSQL(Data.GeneralSearch)) > 0 Then SearchSQL = "INSERT INTO tblCtcSearchEntity_Results (SearchID,RoleID) SELECT @SearchID,RoleID FROM (" & General_SearchSQL(Data.GeneralSearch) & ") Res; IF @@ROWCOUNT<=0 GOTO EXIT_OK;" & vbCrLf
+        If HasProperty(Data, "TagNameSearch") AndAlso Len(TagName_SearchSQL(Data.TagNameSearch)) > 0 Then
             If Len(SearchSQL) <= 0 Then
                 SearchSQL = "INSERT INTO tblCtcSearchEntity_Results (SearchID,RoleID) SELECT @SearchID,RoleID FROM (" & TagName_SearchSQL(Data.TagNameSearch) & ") Res; IF @@ROWCOUNT<=0 GOTO EXIT_OK;" & vbCrLf
             Else
                 SearchSQL &= "DELETE FROM tblCtcSearchEntity_Results WHERE SearchID=@SearchID AND RoleID NOT IN (" & TagName_SearchSQL(Data.TagNameSearch) & "); IF NOT EXISTS (SELECT TOP 1 1 FROM tblCtcSearchEntity_Results WHERE SearchID=@SearchID) GOTO EXIT_OK;" & vbCrLf
             End If
         End If
-        If HasProperty(Data, "GroupSearch") Then
+        If HasProperty(Data, "GroupSearch") AndAlso Len(Group_SearchSQL(Data.GroupSearch)) > 0 Then
             If Len(SearchSQL) <= 0 Then
                 SearchSQL = "INSERT INTO tblCtcSearchEntity_Results (SearchID,RoleID) SELECT @SearchID,RoleID FROM (" & Group_SearchSQL(Data.GroupSearch) & ") Res; IF @@ROWCOUNT<=0 GOTO EXIT_OK;" & vbCrLf
             Else
