@@ -193,7 +193,7 @@ Public Class LSPicker
     End Sub
 
     Private Sub SendData(Optional ByVal CSID As Integer = 0, Optional ByVal Hide As Boolean = False)
-        UpdateDisplay(cbxAHide.Checked)
+        UpdateDisplay(Hide)
         If CSID <> 0 Then
             litScript.Text = "var newpage = window.parent.frames['SearchResult'].document.location.href.replace(/^([^?]+)\?.+$/,'$1').replace('PleaseWait.aspx','" & HttpUtility.JavaScriptStringEncode(CStr(ViewState("BP"))) & "') + window.parent.frames['SearchBar'].document.location.search" & IIf(CSID <> 0, " + '&csid=" & CSID & "'", "") & ";" & _
                                 "window.parent.frames['SearchResult'].document.location.replace((newpage.indexOf('?')==-1)?newpage.replace(/\&/,'?'):newpage);"
