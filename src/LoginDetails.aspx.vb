@@ -51,7 +51,11 @@ Public Class LoginDetails
 
             ' Clicking, rather than setting checked, also runs the checkbox's onclick handler, so
             ' the username field matches the box.
-            ClientScript.RegisterStartupScript(Page.GetType, "lockUN", "document.getElementById('cbxUsername').click();", True)
+            If IsPostBack Then
+                ClientScript.RegisterStartupScript(Page.GetType, "lockUN", "SetUsernameReadonly(document.getElementById('cbxUsername').checked);", True)
+            Else
+                ClientScript.RegisterStartupScript(Page.GetType, "lockUN", "document.getElementById('cbxUsername').click();", True)
+            End If
         Else
             btnSave.Text = "Create"
         End If
