@@ -39,6 +39,7 @@ Public Class MapSettings
     End Sub
 
     Private Sub LoadData()
+        lblError.Text = ""
         ' Parse throws on a missing or non-numeric MapID. From Page_Load that ends in the alert
         ' that closes the window.
         Dim lngMapID As Long = Long.Parse(ddlMaps.SelectedValue, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture)
