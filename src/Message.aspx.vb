@@ -49,9 +49,9 @@ Public Class Message
                 ModuleLog("Message.aspx No access - to view, use:" & vbCrLf & AppProtocol & AppIP & AppName & "/draraVel/Contacts/Message.aspx?CIID=" & ContactInfoID & "&SC=" & CurrentSC, SeverityLvl.DebugInfo, True, True)
                 GoTo ErrShow
             End If
-            ' The key is the ContactID, so one cached body serves every ContactInfoID of the
-            ' contact.
-            Dim strMsg As String = NZStr(HttpContext.Current.Cache("CID" & CStr(ContactID)), "")
+            ' The key is the ContactID and the ContactInfoID, so each recipient of the contact
+            ' has their own cached body.
+            Dim strMsg As String = NZStr(HttpContext.Current.Cache("CID" & CStr(ContactID) & "-" & CStr(ContactInfoID)), "")
 
             If Len(strMsg) = 0 Then
                 Dim strRedirect As String = "/draraVel/Contacts/Message.aspx?CIID=" & CStr(ContactInfoID) & "&SC=" & CurrentSC
@@ -76,7 +76,7 @@ Public Class Message
                         ' Appends P1, turns every ? into &, then turns the first & back into ?.
                         ' This leaves exactly one ?. For example, "/r.aspx" becomes
                         ' "/r.aspx?P1=42", and "/r.aspx?a=1" becomes "/r.aspx?a=1&P1=42".
-                        If InStr("&P1=", "", vbTextCompare) <= 0 Or InStr("?P1=", "", vbTextCompare) <= 0 Then strURL = Replace(Replace(strURL & "&P1=" & RoleID, "?", "&"), "&", "?", 1, 1)
+                        If InStr(strURL, "&P1=", vbTextCompare) <= 0 AndAlso InStr(strURL, "?P1=", vbTextCompare) <= 0 Then strURL = Replace(Replace(strURL & "&P1=" & RoleID, "?", "&"), "&", "?", 1, 1)
                         ModuleLog("zzzMessage.aspx getAttachmentBodyViaImpersonation2 BEGIN ContactInfoID: " & ContactInfoID & ", strURL: " & strURL, SeverityLvl.DebugInfo, True, True)
                         strMsg = getAttachmentBodyViaImpersonation2(ContactPerson, AppProtocol & AppIP, AppName, strURL & "&PKey=" & Server.UrlEncode(GenPKey), False, "", EmailAppProtocol & EmailAppIP, EmailAppName, AppProtocol & AppIP & AppName & strRedirect)
                         ModuleLog("zzzMessage.aspx getAttachmentBodyViaImpersonation2 END ContactInfoID: " & ContactInfoID, SeverityLvl.DebugInfo, True, True)
@@ -107,7 +107,7 @@ Public Class Message
                     ModuleLog("Caching ContactID:" & ContactID, SeverityLvl.DebugInfo, False, True)
                     ' Sliding 10-minute expiry, also dropped when the "CtcMsg" file dependency for
                     ' this contact changes.
-                    HttpContext.Current.Cache.Insert("CID" & CStr(ContactID), strMsg, GetCacheFileDependency("CtcMsg", CStr(ContactID), ""), Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(10))
+                    HttpContext.Current.Cache.Insert("CID" & CStr(ContactID) & "-" & CStr(ContactInfoID), strMsg, GetCacheFileDependency("CtcMsg", CStr(ContactID), ""), Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(10))
                 Else
                     ModuleLog("Report detected, no caching is done", SeverityLvl.DebugInfo, False, True)
                 End If
