@@ -29,13 +29,14 @@ Public Class ORoleDetails
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.Load
         lblError.Text = ""
         PersonID = NZInt(Request.QueryString("PID"), 0)
+        'Check for security
+        If Not HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.View) Then
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "nopermission", "<script>alert('You do not have permission to view this record.');top.close();</script>")
+            If IsPostBack Then Response.Write("<script>alert('You do not have permission to view this record.');top.close();</script>") : Response.End()
+            Exit Sub
+        End If
+        ViewState("CanEdit") = HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.Edit)
         If Not IsPostBack Then
-            'Check for security
-            If Not HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.View) Then
-                ClientScript.RegisterClientScriptBlock(Me.GetType(), "nopermission", "<script>alert('You do not have permission to view this record.');top.close();</script>")
-                Exit Sub
-            End If
-            ViewState("CanEdit") = HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.Edit)
             ViewState("Tel") = Request.QueryString("Tel")
             ViewState("CIID") = Request.QueryString("CIID")
             ViewState("RID") = Request.QueryString("RID")
@@ -127,7 +128,7 @@ Public Class ORoleDetails
         Dim sCountry As String = ""
         Dim sLoginID As String = ""
 
-        If GetEntityType(PersonID) <> "O" Then btnDeleteRole.Visible = iRoleID <> -1
+        If GetEntityType(PersonID) <> "O" Then btnDeleteRole.Visible = iRoleID <> -1 And CBool(ViewState("CanEdit"))
 
         If iRoleID <> -1 Then
 
@@ -578,6 +579,7 @@ Public Class ORoleDetails
     End Sub
 
     Private Sub btnDeleteRole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDeleteRole.Click
+        If Not CBool(ViewState("CanEdit")) Then Exit Sub
         If DeleteRoleContact(NZInt(ViewState("RID"), 0), lblError.Text) > 0 Then
             hHaveChanged.Value = 0
             ViewState("RID") = ""
@@ -684,6 +686,10 @@ Public Class ORoleDetails
                 End If
             Next
             dgTag.Visible = True
+            If strerror <> "" Then
+                ClientScript.RegisterClientScriptBlock(Me.GetType(), "tagerror", "<script>alert('" & strerror & "');</script>")
+                LoadTag(NZInt(ViewState("RID"), 0))
+            End If
             LoadField(NZInt(ViewState("RID"), 0))
         End If
         grouproles.Text = ""
