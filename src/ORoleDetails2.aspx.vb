@@ -684,11 +684,21 @@ Public Class ORoleDetails2
             dgTag.DataSource = dtTag
             dgTag.DataBind()
 
+            Dim failed As New System.Collections.Generic.List(Of Integer)
             For Each dgi In dgTag.Items
                 If AddRoleTags(NZInt(ViewState("RID"), 0), NZStr(dgTag.DataKeys(dgi.ItemIndex), ""), Nothing) <= 0 Then
                     strError &= IIf(strError <> "", "\n", "") & "Error Inserting \'" & ScriptQuotes(NZStr(dgi.Cells(0).Text, "")) & "\' contact group."
+                    failed.Add(dgi.ItemIndex)
                 End If
             Next
+            If strError <> "" Then
+                For i As Integer = failed.Count - 1 To 0 Step -1
+                    dtTag.Rows.RemoveAt(failed(i))
+                Next
+                dgTag.DataSource = dtTag
+                dgTag.DataBind()
+                Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "grouperror", "<script>alert('" & strError & "');</script>")
+            End If
 
             dgTag.Visible = True
         End If
