@@ -320,6 +320,7 @@ Partial Class ORoleDetails2DALVOFEN
                     If iSlashPos > 1 Then
 
 
+                        LastFirstWord = Left(NZStr(dr("TagName"), ""), iSlashPos - 1)
                         dr.BeginEdit()
                         dr("TagName") = Mid(NZStr(dr("TagName"), ""), iSlashPos + 1)
                         dr.EndEdit()
@@ -355,6 +356,7 @@ Partial Class ORoleDetails2DALVOFEN
         dgTag.DataSource = dtTag
         dgTag.DataBind()
         dgTag.Visible = (dtTag.Rows.Count <> 0)
+        ViewState("dttag") = dtTag
 
     End Sub
 
@@ -550,6 +552,9 @@ Partial Class ORoleDetails2DALVOFEN
     Private Sub dgTag_ItemCommand(ByVal source As System.Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgTag.ItemCommand
         Select Case UCase(e.CommandName)
             Case "DELETE"
+                If Not CBool(Me.ViewState("CanEdit")) Then
+                    Exit Sub
+                End If
                 Dim iReturn As Integer = DeleteRoleTags2(NZInt(Me.ViewState("RID"), 0), NZStr(dgTag.DataKeys(e.Item.ItemIndex), ""), lblError.Text, Nothing)
                 If iReturn > 0 Then
                     dtTag = CType(ViewState("dttag"), DataTable)
@@ -561,6 +566,9 @@ Partial Class ORoleDetails2DALVOFEN
     End Sub
 
     Private Sub btnsaveroles_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnsaveroles.Click
+        If Not CBool(Me.ViewState("CanEdit")) Then
+            Exit Sub
+        End If
         If Len(grouproles.Text) > 0 Then
             Dim dr As DataRow
             Dim strError As String = ""
@@ -582,10 +590,14 @@ Partial Class ORoleDetails2DALVOFEN
             dgTag.DataBind()
 
             For Each dgi In dgTag.Items()
-                If AddRoleTags(NZInt(Me.ViewState("RID"), 0), NZStr(dgTag.DataKeys(dgi.ItemIndex), ""), Nothing) <= 0 Then
+                If NZStr(dgTag.DataKeys(dgi.ItemIndex), "") <> "" AndAlso AddRoleTags(NZInt(Me.ViewState("RID"), 0), NZStr(dgTag.DataKeys(dgi.ItemIndex), ""), Nothing) <= 0 Then
                     strError &= IIf(strError <> "", "\n", "") & "Error Inserting \'" & ScriptQuotes(NZStr(dgi.Cells(0).Text, "")) & "\' contact group."
                 End If
             Next
+
+            If strError <> "" Then
+                Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "adderror", "<script>alert('" & strError & "');</script>")
+            End If
 
             dgTag.Visible = True
 
