@@ -46,7 +46,7 @@ Public Class OrganisationDetails
 
             btnSave.Attributes.Add("onClick", "closing=0;" & _
                     "if (document.getElementById('txtDisplayName').value == '') {" & _
-                        "var strDisplayName = document.getElementById('txtTitle').value + ' ' + document.getElementById('txtLastName').value + ' ' + document.getElementById('txtMiddleName').value + ' ' + document.getElementById('txtFirstName').value + ' ' + document.getElementById('txtSuffix').value;" & _
+                        "var strDisplayName = document.getElementById('txtTitle').value;" & _
                         "strDisplayName = strDisplayName.replace('  ',' ').replace(/^\s+/gi,'').replace(/\s+$/gi,'');" & _
                         "if (confirm('Display Name is not entered.\nDo you want to use the default: \'' + strDisplayName + '\'?')) {" & _
                             "document.getElementById('txtDisplayName').value = strDisplayName;" & _
@@ -82,6 +82,9 @@ Public Class OrganisationDetails
                                 strSex, strDateOfBirthDD, strDateOfBirthMM, txtBirthdayYY.Text, _
                                 txtRemarks.Text, _
                                 sLoginID, sByCreated, sWhenCreated, sByModified, sWhenModified, lblError.Text)
+        If rblSex.Items.FindByValue(strSex) IsNot Nothing Then rblSex.SelectedValue = strSex
+        If ddlBirthdayDD.Items.FindByValue(strDateOfBirthDD) IsNot Nothing Then ddlBirthdayDD.SelectedValue = strDateOfBirthDD
+        If ddlBirthdayMM.Items.FindByValue(strDateOfBirthMM) IsNot Nothing Then ddlBirthdayMM.SelectedValue = strDateOfBirthMM
 
         hChangeLog.Value = IIf(IsDate(sWhenModified), "Modifi", "Creat") & "ed by " & IGWebAppSecure.Main.GetDisplayName(CInt(IIf(IsNumeric(sByModified), NZInt(sByModified, 0), NZInt(sByCreated, 0)))) & " dtd " & IIf(IsDate(sWhenModified), sWhenModified, sWhenCreated)
 
@@ -97,7 +100,7 @@ Public Class OrganisationDetails
         End If
 
         iAge = Age(ddlBirthdayDD.SelectedValue, ddlBirthdayMM.SelectedValue, txtBirthdayYY.Text)
-        lblAge.Text = CStr(IIf(Len(txtBirthdayYY.Text) > 0, "Current Age: " & CStr(iAge), ""))
+        lblAge.Text = CStr(IIf(Len(txtBirthdayYY.Text) > 0 And iAge <> Integer.MinValue, "Current Age: " & CStr(iAge), ""))
     End Sub
 
     Private Sub EnablePartControls()
@@ -113,7 +116,7 @@ Public Class OrganisationDetails
     End Sub
 
     Private Sub btnSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSave.Click
-        If PartOk() Then
+        If HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.Edit) AndAlso PartOk() Then
             DoUpdatePart()
 
             hHaveChanged.Value = CStr(0)
@@ -194,6 +197,7 @@ Public Class OrganisationDetails
                     Age = CInt(DateDiff("YYYY", dtmBegin, Now) - 1)
             End Select
         Catch ex As Exception
+            Age = Integer.MinValue
         End Try
     End Function
 
