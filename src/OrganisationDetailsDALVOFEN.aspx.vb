@@ -40,7 +40,7 @@ Public Class OrganisationDetailsDALVOFEN
             txtDisplayName.Attributes.Add("onChange", "document.getElementById('hHaveChanged').value=1;document.getElementById('hNameChange').value=1;")
             txtID.Attributes.Add("onChange", "document.getElementById('hHaveChanged').value=1;")
 
-            btnSave.Attributes.Add("onClick", "closing=0;if (document.getElementById('txtDisplayName').value == '') {var strDisplayName = document.getElementById('txtTitle').value + ' ' + document.getElementById('txtLastName').value + ' ' + document.getElementById('txtMiddleName').value + ' ' + document.getElementById('txtFirstName').value + ' ' + document.getElementById('txtSuffix').value;strDisplayName = strDisplayName.replace('  ',' ').replace(/^\s+/gi,'').replace(/\s+$/gi,'');if (confirm('Display Name is not entered.\nDo you want to use the default: \'' + strDisplayName + '\'?')) {document.getElementById('txtDisplayName').value = strDisplayName;return true;} else {document.getElementById('txtDisplayName').focus();return false;}}")
+            btnSave.Attributes.Add("onClick", "closing=0;if (document.getElementById('txtDisplayName').value == '') {var strDisplayName = document.getElementById('txtLastName').value;strDisplayName = strDisplayName.replace('  ',' ').replace(/^\s+/gi,'').replace(/\s+$/gi,'');if (confirm('Display Name is not entered.\nDo you want to use the default: \'' + strDisplayName + '\'?')) {document.getElementById('txtDisplayName').value = strDisplayName;return true;} else {document.getElementById('txtDisplayName').focus();return false;}}")
 
             LoadParticulars(NZInt(Request.QueryString("PID"), 0))
             EnablePartControls()
@@ -112,6 +112,10 @@ Public Class OrganisationDetailsDALVOFEN
         Dim strLastName, strDisplayName, strID, strKeyType As String
 
         iPersonID = NZInt(Request.QueryString("PID"), 0)
+        If Not CanAccessPerson(NZInt(IGWebAppSecure.Main.GetCurrentLoginID(), 0), iPersonID, Permission.Edit) Then
+            lblError.Text &= "You do not have permission to edit this record.<br>"
+            Exit Sub
+        End If
         strLastName = Trim(txtLastName.Text)
         strDisplayName = Trim(txtDisplayName.Text)
         strID = CStr(IIf(Len(Trim(txtID.Text)) > 0, Trim(txtID.Text), " "))
