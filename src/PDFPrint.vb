@@ -138,18 +138,18 @@ Module PDFPrint
         Height -= 2 * VPad
 
         'Write the ID in a smaller font
-        Pe = New Label(ID, XPos, YPos, Width, Height, Fnt, FontSize - 2, TextAlign.Justify)
+        Pe = GetTextLabel(ID, XPos, YPos, Width, Height, Fnt, FontSize - 2, RgbColor.Black, Line_Height, TextAlign.Justify, True)
         If Not Pe Is Nothing Then CurPage.Elements.Add(Pe)
 
         'Write the name in the bold font
-        Pe = GetTextLabel(Name, XPos, YPos, Width, Height, FntB, FontSize, RgbColor.Black, Actual_Height, TextAlign.Center, True)
+        Pe = GetTextLabel(Name, XPos, YPos, Width, Height - Line_Height, FntB, FontSize, RgbColor.Black, Actual_Height, TextAlign.Center, True)
         If Not Pe Is Nothing Then CurPage.Elements.Add(Pe)
 
         YPos += 1
         Actual_Height += 1
 
         'Write the address in the normal font
-        Pe = GetTextLabel(Address, XPos, YPos, Width, Height - Actual_Height, Fnt, FontSize, RgbColor.Black, , TextAlign.Center)
+        Pe = GetTextLabel(Address, XPos, YPos, Width, Height - Line_Height - Actual_Height, Fnt, FontSize, RgbColor.Black, , TextAlign.Center)
         If Not Pe Is Nothing Then CurPage.Elements.Add(Pe)
 
     End Sub
@@ -180,10 +180,10 @@ Module PDFPrint
 
         GetTextLabel = Nothing
         Line_Height = GetHeight(Fnt, FontSize)
-        ' The \ operator rounds both values to whole numbers before dividing, so the line count is
-        ' approximate. For example, 52.26 \ 9.37 becomes 52 \ 9 = 5 lines. Text that does not fit
+        ' The line count is the number of whole lines that fit in the height. For example,
+        ' 52.26 / 9.37 = 5.58 gives 5 lines. Text that does not fit
         ' in that many lines stays in Data for the caller.
-        Line_Cnt = MaxHeight \ Line_Height
+        Line_Cnt = CInt(Math.Floor(MaxHeight / Line_Height))
 
         Line_Def = ""
 
@@ -296,7 +296,7 @@ Module PDFPrint
                             Optional ByVal Orientation As PageOrientation = PageOrientation.Portrait, _
                             Optional ByVal AddGrid As Boolean = False) As Page
         ' Margins are set to zero so that label positions are measured from the page edge.
-        Dim CurPage As New Page(PageSize.Letter, PageOrientation.Portrait)
+        Dim CurPage As New Page(Size, Orientation)
         CurPage.Dimensions.LeftMargin = 0
         CurPage.Dimensions.RightMargin = 0
         CurPage.Dimensions.TopMargin = 0
