@@ -501,6 +501,10 @@ Partial Public Class PRoleDetails
             Next
 
             dgTag.Visible = True
+            If sscript <> "" Then
+                ClientScript.RegisterClientScriptBlock(Me.GetType, "tagerr", "<script>alert('" & sscript & "');</script>")
+                LoadTag(NZInt(ViewState("RID"), 0))
+            End If
             LoadField(NZInt(ViewState("RID"), 0))
         End If
         grouproles.Text = ""
