@@ -84,7 +84,7 @@ Partial Class PRoleDetails3
             reqarg = NZStr(Request.Item(postEventSourceID), "")
             reqarg1 = NZStr(Request.Item(postEventArgumentID), "")
 
-            If reqarg = "RoleTagRemove" Then
+            If reqarg = "RoleTagRemove" And ViewState!CanEdit = True Then
                 Call _RemoveRoleCustom(reqarg1, lblError.Text)
             End If
 
@@ -639,6 +639,11 @@ Partial Class PRoleDetails3
             Next
 
             dgTag.Visible = True
+
+            If sError <> "" Then
+                ClientScript.RegisterClientScriptBlock(Me.GetType(), "tagerror", "<script>alert('" & sError & "');</script>")
+                LoadTag(NZInt(ViewState!RID, 0))
+            End If
         End If
 
         grouproles.Text = ""
