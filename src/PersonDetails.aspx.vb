@@ -50,7 +50,7 @@ Public Class PersonDetails
                 txtBirthdayYY.Attributes.Add("onChange", "document.getElementById('hHaveChanged').value=1;")
                 txtRemarks.Attributes.Add("onChange", "document.getElementById('hHaveChanged').value=1;")
 
-                btnSave.Attributes.Add("onClick", "closing=0;" & "if (document.getElementById('txtDisplayName').value == '') {var strDisplayName = document.getElementById('txtTitle').value + ' ' + document.getElementById('txtLastName').value + ' ' + document.getElementById('txtMiddleName').value + ' ' + document.getElementById('txtFirstName').value + ' ' + document.getElementById('txtSuffix').value;strDisplayName = strDisplayName.replace('  ',' ').replace(/^\s+/gi,'').replace(/\s+$/gi,'');if (confirm('Display Name is not entered.\nDo you want to use the default: \'' + strDisplayName + '\'?')) {document.getElementById('txtDisplayName').value = strDisplayName;return true;} else {document.getElementById('txtDisplayName').focus();return false;}}")
+                btnSave.Attributes.Add("onClick", "closing=0;" & "if (document.getElementById('txtDisplayName').value == '') {var strDisplayName = (document.querySelector('#rblTitle :checked') || {value:''}).value + ' ' + document.getElementById('txtLastName').value + ' ' + document.getElementById('txtMiddleName').value + ' ' + document.getElementById('txtFirstName').value + ' ' + document.getElementById('txtSuffix').value;strDisplayName = strDisplayName.replace('  ',' ').replace(/^\s+/gi,'').replace(/\s+$/gi,'');if (confirm('Display Name is not entered.\nDo you want to use the default: \'' + strDisplayName + '\'?')) {document.getElementById('txtDisplayName').value = strDisplayName;return true;} else {document.getElementById('txtDisplayName').focus();return false;}}")
 
                 LoadParticulars(NZInt(Request.QueryString("PID")))
                 EnablePartControls()
@@ -112,7 +112,7 @@ Public Class PersonDetails
         txtMiddleName.Text = strMiddleName
         txtFirstName.Text = strFirstName
 
-        hChangeLog.Value = IIf(IsDate(dtModifyDate), "Modifi", "Creat") & "ed by " & GetDisplayName(IIf(IsNumeric(strModiBy), NZInt(strModiBy), NZInt(strCreatedBy))) & " dtd " & IIf(IsDate(dtModifyDate), dtModifyDate, strModifyDate)
+        hChangeLog.Value = IIf(dtModifyDate <> Date.MinValue, "Modifi", "Creat") & "ed by " & GetDisplayName(IIf(IsNumeric(strModiBy), NZInt(strModiBy), NZInt(strCreatedBy))) & " dtd " & IIf(dtModifyDate <> Date.MinValue, dtModifyDate, strModifyDate)
         ViewState("LID") = NZInt(intLID)
 
         AssignDDLValue(strTitle, rblTitle, True)
@@ -131,7 +131,7 @@ Public Class PersonDetails
 
         Dim intAge As Integer
         intAge = Age(ddlBirthdayDD.SelectedValue, ddlBirthdayMM.SelectedValue, txtBirthdayYY.Text)
-        lblAge.Text = IIf(NZInt(txtBirthdayYY.Text, 0) > 0, "Current Age: " & intAge, "")
+        lblAge.Text = IIf(NZInt(txtBirthdayYY.Text, 0) > 0 AndAlso intAge >= 0, "Current Age: " & intAge, "")
 
         LblEntityKeyType.Text = IIf(Trim(strIDCode) = "X", "Unrecognised ID no", strIDCode)
     End Sub
@@ -286,6 +286,7 @@ Public Class PersonDetails
                 Age = NZInt(ExecSQLScalar("SELECT [dbo].[fnCtc_GetAge] (" & SQLQuotes(sDate, DBType.DBDate) & ",GETDATE())"), 0)
             End If
         Catch ex As Exception
+            Age = -1
         End Try
     End Function
 End Class
