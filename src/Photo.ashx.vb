@@ -97,7 +97,7 @@ Err_Renamed:
         End If
 
         msg = ""
-        If AttachPhoto(ImgPath, PID, bDontChkSecurity Or NZInt(context.Request.QueryString("DontChkSecurity"), 0) <> 0, 0, msg) Then
+        If AttachPhoto(ImgPath, PID, bDontChkSecurity, 0, msg) Then
             SendJSON(ResultCodes.Success, "", "", True, True)
         Else
             SendJSON(ResultCodes.ProcessingErr, "Error attaching image (" & msg & ")", "", True, True)
@@ -159,7 +159,7 @@ Err_Renamed:
             If PID > 0 Then
 
                 'Prevent bots from guessing PIDs unless explicitly grand specific access by adding ".aspx?ID=PID&DontChkSecurity=2"
-                If Not (bDontChkSecurity Or NZInt(context.Request.QueryString("DontChkSecurity"), 0) <> 0) AndAlso Not CanAccessPerson(GetCurrentLoginID(), PID, Permission.View) Then GoTo Err_NoFile
+                If Not bDontChkSecurity AndAlso Not CanAccessPerson(GetCurrentLoginID(), PID, Permission.View) Then GoTo Err_NoFile
 
                 Dim SQL As String = "SELECT TOP 1 FilePath FROM tblKBUploadFiles WHERE FileID=[dbo].[fnCtc_GetPersonPhotoFileID](" & PID & ")"
                 ImgPath = NZStr(ExecSQLScalar(SQL, 240, False, ""), "")
@@ -174,7 +174,7 @@ Err_NoFile:
         Exit Sub
 DownloadImg:
         HttpContext.Current.Response.ContentType = GetMimeType(ImgPath)
-        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" + HttpUtility.UrlEncode(Path.GetFileName(ImgPath), System.Text.Encoding.UTF8))
+        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" + HttpUtility.UrlEncode(Path.GetFileName(ImgPath), System.Text.Encoding.UTF8).Replace("+", "%20"))
         RangeDownload(ImgPath, context)
     End Sub
 
@@ -205,7 +205,7 @@ DownloadImg:
             length = fileSize
 
             'Tell the client that we support resuming downloads
-            context.Response.AddHeader("Accept-Ranges", "0-" & fileSize)
+            context.Response.AddHeader("Accept-Ranges", "bytes")
             If Not String.IsNullOrEmpty(context.Request.ServerVariables("HTTP_RANGE")) Then
                 Dim start As Long = startByte
                 Dim [end] As Long = endByte
@@ -216,11 +216,13 @@ DownloadImg:
                 If (rangeValue.IndexOf(",") > -1) Then
                     'Inform the client that we cannot satisfy the requested range
                     context.Response.AddHeader("Content-Range", "bytes " & startByte & "-" & endByte & "/" & fileSize)
-                    Throw New HttpException(416, "Requested Range Not Satisfiable")
+                    context.Response.StatusCode = 416
+                    context.ApplicationInstance.CompleteRequest()
+                    Exit Sub
                 End If
                 If rangeValue.StartsWith("-") Then
                     'The last N bytes
-                    start = fileSize - Convert.ToInt64(rangeValue.Substring(1))
+                    start = Math.Max(0L, fileSize - Convert.ToInt64(rangeValue.Substring(1)))
                 Else
                     ' Range  [x-y] , [x- ]
                     Dim ranges As String() = rangeValue.Split(Convert.ToChar("-"))
@@ -235,7 +237,9 @@ DownloadImg:
                 If start > [end] OrElse start > fileSize - 1 OrElse [end] >= fileSize Then
                     'Inform the client that we cannot satisfy the requested range
                     context.Response.AddHeader("Content-Range", "bytes " & startByte & "-" & endByte & "/" & fileSize)
-                    Throw New HttpException(416, "Requested Range Not Satisfiable")
+                    context.Response.StatusCode = 416
+                    context.ApplicationInstance.CompleteRequest()
+                    Exit Sub
                 End If
                 startByte = start
                 endByte = [end]
