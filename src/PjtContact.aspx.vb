@@ -102,7 +102,7 @@ Public Class PjtContact
 
         Me.lblName.Text = Server.HtmlEncode(CStr(Me.ViewState("PJID")))
         Me.btnPrint.Visible = NZInt(Me.ViewState("CID"), 0) > 0
-        If NZInt(Me.ViewState("DCID") > 0, 0) Then Me.ViewState("CID") = Me.ViewState("DCID")
+        If NZInt(Me.ViewState("DCID"), 0) > 0 Then Me.ViewState("CID") = Me.ViewState("DCID")
         If NZInt(Me.ViewState("CID"), 0) > 0 Then
             '-- display required contact record
 
@@ -316,6 +316,7 @@ Public Class PjtContact
                                               IIf(drRow("Medium") = "Email", GetDefaultEmailSettings.SMTPEmailAddr, Nothing), Nothing, Nothing, Me.ViewState("CID"), Me.ViewState("PJID"), "Default", "")
                 End If
             Next
+            LoadReminder()
         Else
             Me.lblError.Text &= "Error saving your request. Please contact the system administrator for help.<br>"
         End If
@@ -414,6 +415,7 @@ Public Class PjtContact
                 Next
                 drRow("Index") = dtReminder.Rows.Count
                 drRow("Edit") = 1
+                drRow("ContactInfoID") = DBNull.Value
                 dtReminder.Rows.Add(drRow)
             Case "Update"
                 bOK = True
