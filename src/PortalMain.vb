@@ -67,6 +67,7 @@ Module PortalMain
             End If
             If Len(MsgBody) = 0 Then
                 ModuleLog("GetVerificationMessage()> Cannot find email template file/file is empty, path> " & MailTemplate, SeverityLvl.DebugInfo, False)
+                ErrMsg = "Error retrieving message template."
                 Return False
             Else
                 Dim verifyCode As String = EncryptAES(LoginID)
@@ -91,6 +92,7 @@ Module PortalMain
             End If
         Catch ex As Exception
             ModuleLog("GetVerificationMessage()> ex.Message> " & ex.Message, SeverityLvl.ErrorLogOnly, False)
+            ErrMsg = UnknownError
             Return False
         End Try
     End Function
@@ -125,7 +127,7 @@ Module PortalMain
         Dim reader As IO.StreamReader = Nothing
         Dim RST As DataTable = Nothing
         Dim RST2 As DataTable = Nothing
-        ExecSQLDR("SELECT Title,FirstName FROM tblSecTmpSignup WHERE  EmailUsed=" & SQLQuotes2(EmailUsed, DBType.DBStringN), RST2)
+        ExecSQLDR("SELECT Title,FirstName FROM tblSecTmpSignup WHERE  LoginID=" & LoginID, RST2)
         MsgBody = ""
         Try
             MailTemplate = Web.HttpContext.Current.Request.PhysicalApplicationPath & "Templates\EmailWelcome.htm"
@@ -137,13 +139,14 @@ Module PortalMain
             End If
             If Len(MsgBody) = 0 Then
                 ModuleLog("GetSignupSuccessMessage()> Cannot find email template file/file is empty, path> " & MailTemplate, SeverityLvl.ErrorLogOnly, False)
+                ErrMsg = "Error retrieving message template."
                 Return False
             Else
                 Dim password As String = ""
                 If Len(PasswordUsed) > 0 Then password = DecryptAES(PasswordUsed)
                 If RST2.Rows.Count > 0 Then
-                    MsgBody = Replace(MsgBody, "««Title»»", RST2.Rows(0).Item("Title"))
-                    MsgBody = Replace(MsgBody, "««FirstName»»", RST2.Rows(0).Item("FirstName"))
+                    MsgBody = Replace(MsgBody, "««Title»»", NZStr(RST2.Rows(0).Item("Title"), ""))
+                    MsgBody = Replace(MsgBody, "««FirstName»»", NZStr(RST2.Rows(0).Item("FirstName"), ""))
                 End If
 
                 MsgBody = Replace(MsgBody, "««Name»»", NameUsed)
@@ -157,6 +160,7 @@ Module PortalMain
             End If
         Catch ex As Exception
             ModuleLog("GetSignupSuccessMessage()> ex.Message> " & ex.Message, SeverityLvl.ErrorLogOnly, False)
+            ErrMsg = UnknownError
             Return False
         End Try
     End Function
