@@ -35,6 +35,10 @@ Partial Public Class Profile1
     End Sub
 
     Private Sub btnSubmit_Click(sender As Object, e As EventArgs) Handles btnSubmit.Click
+        If IGWebAppSecure.Main.GetCurrentLoginID() <= 0 Then
+            Response.Redirect("PortalLogin.aspx")
+            Exit Sub
+        End If
         Page.Validate()
         ' The summary is shown only when validation fails.
         vsThisPage.ShowSummary = Not Page.IsValid
@@ -54,6 +58,14 @@ Partial Public Class Profile1
         Dim sMsg As String = String.Empty
         ' Names, identity number and birth date are saved to the person record.
         UpdatePersonEntity(lngPersonID, strNRIC, strPassportID, strTitle, strFirstName, Nothing, strLastName, Nothing, Nothing, Nothing, Nothing, strDOBDD, strDOBMM, strDOBYY, Nothing, LoginID, False, sMsg)
+        If Not String.IsNullOrEmpty(sMsg) Then
+            Dim cvPerson As New CustomValidator()
+            cvPerson.IsValid = False
+            cvPerson.ErrorMessage = sMsg
+            Page.Validators.Add(cvPerson)
+            vsThisPage.ShowSummary = True
+            Exit Sub
+        End If
 
         Dim lngRecordID = lngRoleID
         Dim strAddrpart2 = txtAddrP2.Text
