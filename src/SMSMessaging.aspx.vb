@@ -121,7 +121,7 @@ Public Class SMSMessaging
                 For i = 0 To UBound(Excl_Ar)
                     If Len(Trim(Excl_Ar(i))) > 0 Then OrClause &= IIf(Len(OrClause) > 0, " OR ", "") & "CP_EXCL_ALL LIKE " & modData.SQLQuotes("%" & Trim(Excl_Ar(i)) & "%", modData.DBType.DBStringN)
                 Next
-                SQLState = "DELETE FROM tblCtc_MiscSMS WHERE (" & OrClause & ")"
+                SQLState = "DELETE FROM tblCtc_MiscSMS WHERE (" & IIf(Len(OrClause) > 0, OrClause, "1=0") & ")"
                 ModuleLog("SMSMessaging RecalcData() Remove exclusion codes:" & SQLState, SeverityLvl.DebugInfo)
                 ModuleLog("Rows affected: " & ExecSQLNonQuery(SQLState), SeverityLvl.DebugInfo)
             End If
@@ -196,7 +196,7 @@ Public Class SMSMessaging
         Dim sqlstring As String = ""
         'Save the output template here if allowed by the owner
         sqlstring = "UPDATE tblCtc_MiscSMSTemplates SET Description=" & _
-            modData.SQLQuotes(Description.Text, modData.DBType.DBStringN) & _
+            modData.SQLQuotes(Replace(Description.Text, "<br />", vbCrLf), modData.DBType.DBStringN) & _
             IIf(Criteria_Date1.Visible, ",Criteria_Date1=" & modData.SQLQuotes(Criteria_Date1.Text, modData.DBType.DBDate), ",Criteria_Date1=NULL") & _
             IIf(Criteria_Date2.Visible, ",Criteria_Date2=" & modData.SQLQuotes(Criteria_Date2.Text, modData.DBType.DBDate), ",Criteria_Date2=NULL") & _
             IIf(Criteria_Num1.Visible, ",Criteria_Num1=" & modData.SQLQuotes(Criteria_Num1.Text, modData.DBType.DBNumeric), ",Criteria_Num1=NULL") & _
@@ -459,11 +459,12 @@ Public Class SMSMessaging
             Dim File As String = FU.PostedFile.FileName
             Dim Extension As String = Path.GetExtension(FU.PostedFile.FileName)
             Dim FullName As String = ImptPath & "\ExcludeSMSList_" & Format(Now, "yyyyMMddHHmmss") & Extension
-            ' A save failure is swallowed, and the File.Exists check below then skips the import
-            ' without a message.
+            ' A save failure shows a message, and the File.Exists check below then skips the
+            ' import.
             Try
                 FU.PostedFile.SaveAs(FullName)
             Catch ex As Exception 'Access denied locally
+                lblStatus.Text = "Unable to save the uploaded file - the exclusion list was not imported!"
             End Try
             If System.IO.File.Exists(FullName) Then
                 Dim iCntBasic As Integer = 0, iCntAdv As Integer = 0
