@@ -88,6 +88,7 @@ Public Class SMSMessaging2
             strSQL = "SELECT COUNT(*) FROM vwCtc_MiscSMS"
             intCnt = NZInt(ExecSQLScalar(strSQL, 240, False, ""), 0)
             Dim intContactID As Integer = 0
+            Dim blnQueued As Boolean = False
             If intCnt > 0 Then
                 ' Clear existing records
                 ExecSQLNonQuery("DELETE FROM tblCtc_MiscSMS_CurrentSend", 240, False, "")
@@ -114,13 +115,19 @@ Public Class SMSMessaging2
                         & " FROM tblCtc_MiscSMS_CurrentSend"
                     If ExecSQLNonQuery(strSQL, 240, False, "") <= 0 Then
                         ModuleLog("!!! Err inserting records into tblCtcContactInfo: " & strSQL, modLogging.SeverityLvl.ErrorNotify, False, False)
+                    Else
+                        blnQueued = True
                     End If
                 Else
                     ModuleLog("!!! Err creating ContactID: " & strSQL, modLogging.SeverityLvl.ErrorNotify, False, False)
                 End If
 
                 ' HtmlEncode keeps the typed number from being rendered as markup.
-                lblStatus.Text = "Test SMS sent to " & Server.HtmlEncode(TestMobile.Text) & "! Please give the SMS service up to 5 minutes to process this."
+                If blnQueued Then
+                    lblStatus.Text = "Test SMS sent to " & Server.HtmlEncode(TestMobile.Text) & "! Please give the SMS service up to 5 minutes to process this."
+                Else
+                    lblStatus.Text = "The test SMS could not be queued - please try again."
+                End If
             Else
                 lblStatus.Text = "There is no-one to send to in your list - please go back to the previous page to check!"
             End If
