@@ -34,9 +34,8 @@ Public Class SMSScheduler
     ''' </summary>
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         lblError.Text = ""
-        ' This runs on every request, postbacks included, so the subject is URL-decoded again on
-        ' each round trip.
-        txtSubject.Text = Server.UrlDecode(txtSubject.Text)
+        ' This runs on the first request only, so the subject is URL-decoded once.
+        If IsPostBack = False Then txtSubject.Text = Server.UrlDecode(txtSubject.Text)
 
         If IsPostBack = False Then
             Dim iPID As Integer = GetCurrentPersonID()
@@ -152,7 +151,7 @@ Public Class SMSScheduler
 
     ''' <summary>
     ''' This builds the vwCtcPRoles filter for the chosen group. It returns an empty string when no
-    ''' group ID is set, whatever the text box holds. Callers then add no WHERE clause.
+    ''' group ID is set, whatever the text box holds. Callers then select nothing.
     ''' </summary>
     Private Function GetGroupContactInfo() As String
         Dim sWhere As String = ""
@@ -200,6 +199,7 @@ Public Class SMSScheduler
         Dim sSelectSQL As String = ""
         Dim sFilter As String = GetGroupContactInfo()
         Dim iRoleCount As Integer
+        If Len(sFilter) = 0 Then Exit Sub
 
         ' Rows without a mobile get status F and rows with one get P. The mobile goes into
         ' ContactedVia.
@@ -227,6 +227,7 @@ Public Class SMSScheduler
     Private Function GetCountGroupContact() As Integer
         Dim sSQL As String = ""
         Dim sFilter As String = GetGroupContactInfo()
+        If Len(sFilter) = 0 Then Return 0
         sSQL = "SELECT COUNT (vwCtcPRoles.RoleID) FROM vwCtcPRoles"
 
         sSQL &= IIf(Len(sFilter) > 0, " WHERE " & sFilter, "")
