@@ -57,7 +57,7 @@ Public Class SearchResult
         pDG.strKeyField = "SR.RoleID"
 
         'Sort within each individual grouped by Role
-        pDG.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
+        pDG.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
 
         ' Counts are only recalculated when paging is regenerated; page moves keep the previous
         ' label text.
@@ -161,8 +161,8 @@ Public Class SearchResult
     End Sub
 
     Protected Sub ddlExport_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddlExport.SelectedIndexChanged
-        ' Any error jumps past ReloadPage, so the dropdown keeps its selection and the error is
-        ' only logged.
+        ' Any error jumps past ReloadPage to the handler, which logs it, shows a message and
+        ' resets the dropdown.
         On Error GoTo ErrorHandler
 
         'Check for export code
@@ -221,6 +221,8 @@ ReloadPage:
 
 ErrorHandler:
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text &= "<br/>Unable to complete the export."
+        ddlExport.SelectedIndex = 0
     End Sub
 
     Private Sub FirstPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FirstPage.Click
