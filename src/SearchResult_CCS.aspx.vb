@@ -62,9 +62,9 @@ Public Class SearchResult_CCS
         paging.strFrom = "vwCtcSearchResults SR INNER JOIN tblCtcShortlist SL ON SL.RoleID = SR.RoleID"
         paging.strWhere = "SL.SearchID = " & NZInt(Me.ViewState("CSID"), 0) & " AND SL.LoginID = " & GetCurrentLoginID()
         paging.strKeyField = "SR.RoleID"
-        ' RoleID breaks ties in the same direction so pages stay stable when names repeat, e.g.
-        ' "DisplayName ASC, SR.RoleID ASC".
-        paging.strOrderBy = Me.ViewState.Item("strOrderBy") & Me.ViewState("strOrderDir") & ", SR.RoleID" & Me.ViewState("strOrderDir")
+        ' PersonID and RoleID break ties in the same direction so pages stay stable when names repeat, e.g.
+        ' "DisplayName ASC, SR.PersonID ASC, SR.RoleID ASC".
+        paging.strOrderBy = Me.ViewState.Item("strOrderBy") & Me.ViewState("strOrderDir") & ", SR.PersonID" & Me.ViewState("strOrderDir") & ", SR.RoleID" & Me.ViewState("strOrderDir")
 
         ' Counts are recalculated only when paging is regenerated. Page moves leave the labels as
         ' they were.
@@ -212,8 +212,10 @@ Public Class SearchResult_CCS
         Exit Sub
 
 ErrorHandler:
-        ' An error is only logged. No message is shown, and the selection is not reset.
+        ' An error is logged, a message is shown, and the selection is reset.
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text &= "<br/>Unable to export results into excel file."
+        ddlExport.SelectedIndex = 0
     End Sub
 
     Private Sub FirstPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FirstPage.Click
