@@ -82,12 +82,12 @@ Public Class SearchResult_admin_RMS
         objPaging.strFrom = "vwCtcSearchResultsAdmin SR INNER JOIN tblCtcShortlist SL ON SL.RoleID = SR.RoleID"
         objPaging.strWhere = "SL.SearchID = " & NZInt(ViewState("CSID"), 0) & " AND SL.LoginID = " & Main.GetCurrentLoginID()
         objPaging.strKeyField = "SR.RoleID"
-        ' RoleID breaks ties in the same direction, so rows with equal sort values keep a fixed
+        ' PersonID and RoleID break ties in the same direction, so rows with equal sort values keep a fixed
         ' order across pages.
-        objPaging.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
+        objPaging.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
 
-        ' Counts are only requeried when paging is regenerated, not on page moves or merge and
-        ' delete refreshes.
+        ' Counts are only requeried when paging is regenerated, not on page moves or merge
+        ' refreshes.
         If PagingOpt = DGPaging.Paging.RegenPaging Then
             ' DISTINCT PersonID counts a person with several roles once. A NULL EntityType counts
             ' as an individual.
@@ -237,7 +237,10 @@ Public Class SearchResult_admin_RMS
                 DeletePersonContact(intPersonID, lblError.Text)
 
                 lblError.Text &= "Delete record executed."
-                LoadData(DGPaging.Paging.RegenGridOnly)
+                Dim strDeleteMsg As String = lblError.Text
+                lblError.Text = ""
+                LoadData(DGPaging.Paging.RegenPaging)
+                lblError.Text &= strDeleteMsg
 
         End Select
     End Sub
@@ -304,7 +307,7 @@ Public Class SearchResult_admin_RMS
         End If
 
         ' Resetting to the first entry lets the same export be picked again and still raise
-        ' SelectedIndexChanged. Errors jump past this reset, and the handler only logs them.
+        ' SelectedIndexChanged. Errors jump past this reset; the handler logs them, shows a message and resets.
         ddlExport.SelectedIndex = 0
 
         Exit Sub
@@ -312,6 +315,8 @@ Public Class SearchResult_admin_RMS
 Err_Handler:
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & _
             ", Description: " & Err.Description, SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text &= "<br/>Unable to export results into excel file."
+        ddlExport.SelectedIndex = 0
     End Sub
 
     Private Sub FirstPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FirstPage.Click
