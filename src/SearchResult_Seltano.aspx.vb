@@ -70,9 +70,9 @@ Public Class SearchResult_Seltano
         DG.strWhere = "SL.SearchID = " & NZInt(ViewState("CSID"), 0) & " AND SL.LoginID = " & GetCurrentLoginID()
         DG.strKeyField = "SR.RoleID"
 
-        ' RoleID is added in the same direction as a tie-breaker so paging order stays stable,
-        ' e.g. "DisplayName ASC, SR.RoleID ASC".
-        DG.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
+        ' PersonID and RoleID are added in the same direction as tie-breakers so paging order stays stable,
+        ' e.g. "DisplayName ASC, SR.PersonID ASC, SR.RoleID ASC".
+        DG.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
 
         If PagingOpt = Paging.RegenPaging Then
             ' Counting distinct PersonID counts a person with several roles once. A null
@@ -234,9 +234,11 @@ Public Class SearchResult_Seltano
 
         Exit Sub
 
-' Errors are only logged; the user sees no message.
+' Errors are logged, the user sees a message and the export selection is reset.
 localerror:
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text = lblError.Text & "<br/>Unable to export results into excel file."
+        ddlExport.SelectedIndex = 0
 
 
     End Sub
