@@ -72,9 +72,9 @@ Public Class SearchResult_admin_
         g.strFrom = "vwCtcSearchResultsAdmin SR INNER JOIN tblCtcShortlist SL ON SL.RoleID = SR.RoleID"
         g.strWhere = "SL.SearchID = " & NZInt(ViewState("CSID"), 0) & " AND SL.LoginID = " & GetCurrentLoginID()
         g.strKeyField = "SR.RoleID"
-        ' RoleID is the tie-breaker, in the same direction, so paging stays stable when display
-        ' names repeat. Example: "DisplayName ASC, SR.RoleID ASC".
-        g.strOrderBy = CStr(ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir"))
+        ' PersonID and RoleID are the tie-breakers, in the same direction, so paging stays stable when display
+        ' names repeat. Example: "DisplayName ASC, SR.PersonID ASC, SR.RoleID ASC".
+        g.strOrderBy = CStr(ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir"))
         If PagingOpt = DGPaging.Paging.RegenPaging Then
             ' Counting distinct PersonID counts a person with several roles once. A NULL
             ' EntityType counts as an individual.
@@ -182,12 +182,15 @@ Public Class SearchResult_admin_
                 End If
                 DeletePersonContact(iPersonID, lblError.Text)
                 lblError.Text &= "Delete record executed."
-                LoadData(DGPaging.Paging.RegenGridOnly)
+                Dim strDeleteMsg As String = lblError.Text
+                lblError.Text = ""
+                LoadData(DGPaging.Paging.RegenPaging)
+                lblError.Text &= strDeleteMsg
         End Select
     End Sub
 
     Protected Sub ddlExport_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddlExport.SelectedIndexChanged
-        ' Any failure is only logged. No message is shown, and the list is not reset.
+        ' Any failure is logged, a message is shown, and the list is reset.
         On Error GoTo L0
         ' The shared handler deals with some options and returns True for them. The rest are
         ' handled below.
@@ -215,6 +218,8 @@ Public Class SearchResult_admin_
         ddlExport.SelectedIndex = 0
         Exit Sub
 L0:     ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text &= "<br/>Unable to export results into excel file."
+        ddlExport.SelectedIndex = 0
     End Sub
 
     Private Sub FirstPage_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles FirstPage.Click
