@@ -75,9 +75,9 @@ Public Class SearchResult_admin_Seltano
         objPage.strFrom = "vwCtcSearchResultsAdmin SR INNER JOIN tblCtcShortlist SL ON SL.RoleID = SR.RoleID"
         objPage.strWhere = "SL.SearchID = " & NZInt(ViewState("CSID"), 0) & " AND SL.LoginID = " & Main.GetCurrentLoginID()
         objPage.strKeyField = "SR.RoleID"
-        ' RoleID in the same direction breaks ties, so rows with equal sort values keep a stable
-        ' order across pages, e.g. "DisplayName ASC, SR.RoleID ASC".
-        objPage.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
+        ' PersonID and RoleID in the same direction break ties, so rows with equal sort values keep a stable
+        ' order across pages, e.g. "DisplayName ASC, SR.PersonID ASC, SR.RoleID ASC".
+        objPage.strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
 
         ' Counts are only recomputed when paging is regenerated; page moves and merges keep the
         ' labels from the last count.
@@ -215,13 +215,15 @@ Public Class SearchResult_admin_Seltano
 
                 DeletePersonContact(strPID, lblError.Text)
                 lblError.Text &= "Delete record executed."
-
-                LoadData(DGPaging.Paging.RegenGridOnly) 'load latest data
+                Dim strDeleteMsg As String = lblError.Text
+                lblError.Text = ""
+                LoadData(DGPaging.Paging.RegenPaging) 'load latest data
+                lblError.Text &= strDeleteMsg
         End Select
     End Sub
 
     Protected Sub ddlExport_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ddlExport.SelectedIndexChanged
-' Errors are only logged. The label shows nothing and the dropdown is not reset.
+' Errors are logged, a message is shown and the dropdown is reset.
 On Error GoTo ErrHandler
         'first check if user choose to export to module
         If SearchExport_ProcessExport(ddlExport, Me.Page) Then
@@ -272,6 +274,8 @@ On Error GoTo ErrHandler
         Exit Sub
 ErrHandler:
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & ", Description: " & Err.Description, SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text &= "<br/>Unable to export results into excel file."
+        ddlExport.SelectedIndex = 0
     End Sub
 
 #Region " Paging event "
