@@ -78,10 +78,11 @@ Public Class SearchResult_admin_ccs
             .strFrom = "vwCtcSearchResultsAdmin SR INNER JOIN tblCtcShortlist SL ON SL.RoleID = SR.RoleID"
             .strWhere = "SL.SearchID = " & NZInt(ViewState("CSID"), 0) & " AND SL.LoginID = " & GetCurrentLoginID()
             .strKeyField = "SR.RoleID"
-            ' RoleID breaks ties in the same direction as the chosen column, so paging stays
-            ' stable. For example "DisplayName" with " ASC" gives "DisplayName ASC, SR.RoleID
-            ' ASC". The direction values carry their own leading space.
-            .strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
+            ' PersonID then RoleID break ties in the same direction as the chosen column, so a
+            ' person's roles stay together and paging stays stable. For example "DisplayName"
+            ' with " ASC" gives "DisplayName ASC, SR.PersonID ASC, SR.RoleID ASC". The
+            ' direction values carry their own leading space.
+            .strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
 
             ' Counts are refreshed only when paging is regenerated. Grid-only reloads leave the
             ' labels as they were.
@@ -216,7 +217,10 @@ Public Class SearchResult_admin_ccs
 
                 DeletePersonContact(intPersonID, lblError.Text)
                 lblError.Text &= "Delete record executed."
-                LoadData(DGPaging.Paging.RegenGridOnly)
+                Dim strDeleteMsg As String = lblError.Text
+                lblError.Text = ""
+                LoadData(DGPaging.Paging.RegenPaging)
+                lblError.Text &= strDeleteMsg
         End Select
     End Sub
 
@@ -265,13 +269,15 @@ Public Class SearchResult_admin_ccs
         End If
 
         ' Resetting the selection lets the same option fire SelectedIndexChanged again. An error
-        ' skips this reset.
+        ' resets it in the handler below.
         ddlExport.SelectedIndex = 0
 
         Exit Sub
-' Errors are only logged. No message reaches the page.
+' Errors are logged and a message is shown on the page.
 ErrHandler:
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & Err.Number & ", Description: " & Err.Description)
+        lblError.Text &= "<br/>Unable to export results into excel file."
+        ddlExport.SelectedIndex = 0
     End Sub
 
     Private Sub FirstPage_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles FirstPage.Click
