@@ -224,6 +224,9 @@ Public Class Input_PRC
                     lblError.Text &= "Unable to save person details.<br>"
                     ErrCount += 1
                 End If
+            Else
+                lblError.Text &= "Unable to create person.<br>"
+                ErrCount += 1
             End If
 
             lblError.Text &= "<br>"
@@ -303,7 +306,7 @@ Public Class Input_PRC
         End If
 
         If cbPRC.Checked Then
-            If Not Len(Trim(dtePRCDate.Text)) > 0 And IsDate(dtePRCDate.xDate) Then
+            If Not (Len(Trim(dtePRCDate.Text)) > 0 And dtePRCDate.xDate <> DateTime.MinValue) Then
                 lblError.Text &= "Please input valid PRC date.<br>"
                 ErrCount += 1
             End If
