@@ -162,6 +162,10 @@ Public Class Signup
                         End If
                     End If
                 End If
+                If Not DoSignup Then
+                    ExecSQLNonQuery("DELETE FROM tblSecTmpSignup WHERE LoginID=" & CStr(LoginID))
+                    ExecSQLNonQuery("DELETE FROM tblSecLogins WHERE LoginID=" & CStr(LoginID))
+                End If
             End If
             If Not DoSignup Then
                 ModuleLog("Signup failed!", SeverityLvl.DebugInfo)
