@@ -24,6 +24,13 @@ Public Class SubGroup
     Protected Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
         lblError.Text = String.Empty
         If Page.IsValid Then
+            For Each tr As GridViewRow In dgRoles.Rows
+                If NZBool(tr.Cells(4).Text, False) And DirectCast(tr.FindControl("actbDef"), draraVelPickerACTB).RoleID < 1 Then
+                    lblError.Text = NZStr(tr.Cells(1).Text, "") & " is required <BR>"
+                    Exit Sub
+                End If
+            Next
+
             If SubGroupID < 1 Then
                 SubGroupID = iCtcGroups.CreateGroup(txtName.Text, txtDesc.Text, NZStr(ddlGroupType.SelectedValue, "") & "." & getMaxGroupID(), NZStr(ddlGroupType.SelectedValue, ""), Nothing, lblError.Text)
                 iCtcGroups.CreateGroupHierarchy(GroupID, SubGroupID, lblError.Text)
