@@ -41,12 +41,16 @@ Partial Class Task_AddReminders
         Dim RecordDate As DateTime = Now
         ' RecordDate is read once, so a reminder set for a time earlier than this moment is
         ' refused.
-        If dtRemindDate.SelectedDate < RecordDate Then
+        If Not dtRemindDate.SelectedDate.HasValue Then
+            lblErrMsg.Text = "<LI>Sorry, please enter the reminder date"
+        ElseIf dtRemindDate.SelectedDate < RecordDate Then
             lblErrMsg.Text = "<LI>Sorry, reminders cannot be in the past"
         ElseIf Len(Trim(txtReminderMsg.Text)) = 0 Then
             lblErrMsg.Text = "<LI>Sorry, please enter your reminder message"
         Else
+            lblErrMsg.Text = ""
             NewRID = NewReminder(TCID, iddlMethod.SelectedValue, iddlRecipient.SelectedValue, CDate(dtRemindDate.SelectedDate), txtReminderMsg.Text, "DefaultEvent", lblErrMsg.Text)
+            If Len(lblErrMsg.Text) > 0 Then Exit Sub
             ' The opener posts back only if it is still open, so a closed parent raises no script
             ' error; the pop-up closes either way.
             Call ClientScript.RegisterClientScriptBlock(Me.GetType(), "abc", "<script>if (window.opener && !window.opener.closed){ window.opener.__doPostBack('ReloadReminders','') }" & vbCrLf & "self.close();</script>")
