@@ -170,7 +170,7 @@ Public Class TimesheetReport2
         sFilt = "(tcc.Category LIKE " & SQLQuotes(iddlFilterBy.SelectedValue, DBType.DBStringN) &
                 IIf(iddlFilterBy.SelectedValue = "%", " OR tcc.Category IS NULL", "") & ") " &
                 "AND tcc.Medium = 'Calendar' " &
-                "AND tcc.TargetDate <= " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, Nothing)), DBType.DBDate) & " " &
+                "AND tcc.TargetDate < " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, Date.MaxValue.Date.AddDays(-1))), DBType.DBDate) & " " &
                 "AND tcc.EndDate >= " & SQLQuotes(dtStartDate.SelectedDate, DBType.DBDate)
 
         'Filter by requested Client
