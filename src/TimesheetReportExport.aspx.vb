@@ -67,6 +67,7 @@ Public Class TimesheetReportExport
                     ' Counted in UTF-8 to match ContentEncoding above. It is taken from the same
                     ' string that was written, so the length agrees with the body.
                     .Response.AddHeader("Content-Length", CStr(System.Text.Encoding.UTF8.GetByteCount(oStringWriter.ToString())))
+                    .Response.End()
                 End With
             End With
         End If
