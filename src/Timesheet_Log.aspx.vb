@@ -137,12 +137,16 @@ Public Class Timesheet_Log
     End Sub
     Private Sub dgTimesheet_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgTimesheet.EditCommand
         Dim dt As DataTable = CType(ViewState("dt"), DataTable)
-        ' Removes the blank row so that only the chosen entry is in edit mode.
-        dt.Rows.RemoveAt(0)
+        ' Removes the blank row, if present, so that only the chosen entry is in edit mode.
+        If dt.Rows.Count > 0 AndAlso dt.Rows(0)("ContactID") = -1 Then
+            dt.Rows.RemoveAt(0)
 
-        ' Removing row 0 moves every later row up by one, so the clicked item's index is reduced
-        ' to match.
-        dgTimesheet.EditItemIndex = e.Item.ItemIndex - 1
+            ' Removing row 0 moves every later row up by one, so the clicked item's index is reduced
+            ' to match.
+            dgTimesheet.EditItemIndex = e.Item.ItemIndex - 1
+        Else
+            dgTimesheet.EditItemIndex = e.Item.ItemIndex
+        End If
 
         BindDg()
     End Sub
