@@ -187,12 +187,16 @@ Public Class Timesheet_Log2
         'When cancelling an add row
         dt = ViewState("dt")
 
-        ' Row 0 is taken to be the placeholder that NewEvent inserts. Removing it shifts every
+        ' When row 0 is the placeholder that NewEvent inserts, it is removed. Removing it shifts every
         ' real row up by one, so the clicked grid index is reduced by one to stay on the same
         ' entry.
-        dt.Rows.RemoveAt(0)
+        If dt.Rows.Count > 0 AndAlso dt.Rows(0)("ContactID") = -1 Then
+            dt.Rows.RemoveAt(0)
 
-        dgTimesheet.EditItemIndex = e.Item.ItemIndex - 1
+            dgTimesheet.EditItemIndex = e.Item.ItemIndex - 1
+        Else
+            dgTimesheet.EditItemIndex = e.Item.ItemIndex
+        End If
 
         BindDg()
     End Sub
