@@ -145,9 +145,9 @@ Public Class TimesheetReportRMS
         ModuleLog("GenSQL dtEndDate.SelectedDate:" & dtEndDate.SelectedDate, SeverityLvl.ErrorNotify, False, False)
 
         ' Keeps every entry whose span overlaps the chosen range. The end date is moved one day on
-        ' so entries timed during the end day still count. An empty end date falls back to
-        ' Date.MinValue.
-        Filt1 = "[From Date] <= " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, Date.MinValue)), DBType.DBDate) & " AND [To Date] >= " & SQLQuotes(dtStartDate.SelectedDate, DBType.DBDate)
+        ' so entries timed during the end day still count. An empty end date leaves the range
+        ' open at the end.
+        Filt1 = "[From Date] < " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, Date.MaxValue.Date.AddDays(-1))), DBType.DBDate) & " AND [To Date] >= " & SQLQuotes(dtStartDate.SelectedDate, DBType.DBDate)
         ' "%" is the "Any" item added in LoadCategories, and it means no category filter.
         If Len(iddlFilterBy.SelectedValue) > 0 AndAlso iddlFilterBy.SelectedValue <> "%" Then
             Filt1 = Filt1 & " AND Category = " & SQLQuotes(iddlFilterBy.SelectedValue, DBType.DBStringN)
