@@ -13,7 +13,7 @@ Public Class ViewPDF
         Dim FilePath As String = NZStr(ExecSQLScalar("SELECT [dbo].[fnCtc_GetMedDocPath](" & ScanID & ", " & GetCurrentLoginID() & ")"), "")
         If Len(FilePath) <= 0 Then context.Response.ContentType = "text/plain" : context.Response.Write("Invalid parameters 2") : Exit Sub
         HttpContext.Current.Response.ContentType = "application/pdf"
-        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & HttpUtility.UrlEncode(IO.Path.GetFileName(FilePath), System.Text.Encoding.UTF8))
+        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & HttpUtility.UrlEncode(IO.Path.GetFileName(FilePath), System.Text.Encoding.UTF8).Replace("+", "%20"))
         Dim Fil As FileInfo = New FileInfo(FilePath)
         HttpContext.Current.Response.WriteFile(Fil.FullName)
     End Sub
