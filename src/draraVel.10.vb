@@ -47,7 +47,7 @@ Partial Public Module draraVel
             strError &= "Error inserting new records into tblCtcPersons."
         Else
             ' Clear User Role Cache for LoginID of Person
-            If LoginID > 0 AndAlso HttpContext.Current.Cache("RolecipientString" & LoginID) IsNot Nothing Then
+            If NZInt(LoginID, 0) > 0 AndAlso HttpContext.Current.Cache("RolecipientString" & LoginID) IsNot Nothing Then
                 HttpContext.Current.Cache.Remove("RolecipientString" & LoginID)
             End If
             ' Both the login-keyed and the person-keyed role entries are dropped so role data is
@@ -78,7 +78,7 @@ Partial Public Module draraVel
             strError &= "Error inserting new records into tblCtcPersons (2)."
         Else
             ' Clear User Role Cache for LoginID of Person
-            If LoginID > 0 AndAlso HttpContext.Current.Cache("RolecipientString" & LoginID) IsNot Nothing Then
+            If NZInt(LoginID, 0) > 0 AndAlso HttpContext.Current.Cache("RolecipientString" & LoginID) IsNot Nothing Then
                 HttpContext.Current.Cache.Remove("RolecipientString" & LoginID)
             End If
             If HttpContext.Current.Cache("RolecipientStringP" & PersonID) IsNot Nothing Then
@@ -116,7 +116,7 @@ Partial Public Module draraVel
             strError &= "Error inserting new records into tblCtcPersons."
         Else
             ' Clear User Role Cache for LoginID of Person
-            If LoginID > 0 AndAlso HttpContext.Current.Cache("RolecipientString" & LoginID) IsNot Nothing Then
+            If NZInt(LoginID, 0) > 0 AndAlso HttpContext.Current.Cache("RolecipientString" & LoginID) IsNot Nothing Then
                 HttpContext.Current.Cache.Remove("RolecipientString" & LoginID)
             End If
             If HttpContext.Current.Cache("RolecipientStringP" & PersonID) IsNot Nothing Then
