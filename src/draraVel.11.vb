@@ -142,10 +142,14 @@ Partial Public Module draraVel
         Dim Result As Integer
 
         strOutList = _GetRelation(RelLookUpID)
-        ' The lookup must return four pipe-separated fields. If there is no set-up row, or any of
-        ' the four columns is NULL, the SQL concatenation yields NULL and NZStr gives "". Split
-        ' then returns one element, and reading ArrOut(1) throws.
+        ' The lookup must return four pipe-separated fields. If there is no set-up row, or either
+        ' key column is NULL, the SQL concatenation yields NULL and NZStr gives "". Split
+        ' then returns one element, and the function stops with an error.
         ArrOut = Split(strOutList, "|")
+        If UBound(ArrOut) < 3 Then
+            strError &= "Error reading relationship set-up from tblCtcRelationSetUp."
+            Exit Function
+        End If
         strKeyAB = NZStr(ArrOut(0), "")
         strKeyBA = NZStr(ArrOut(1), "")
         strSexA = NZStr(ArrOut(2), "")
@@ -169,8 +173,8 @@ Partial Public Module draraVel
 
         ' The Sex updates run before the relationship insert, so they stay applied even when the
         ' insert affects no rows.
-        _UpdateGender(strSexA, RoleID_A)
-        _UpdateGender(strSexB, RoleID_B)
+        If strSexA <> "" Then _UpdateGender(strSexA, RoleID_A)
+        If strSexB <> "" Then _UpdateGender(strSexB, RoleID_B)
 
         ' Both inserts run as one batch, so a full success normally reports 2 rows affected. Zero
         ' makes the function return 0.
@@ -200,7 +204,7 @@ Partial Public Module draraVel
     End Function
     Private Function _GetRelation(ByVal RelLookUpID As Integer) As String
         Dim strSQL As String
-        strSQL = "SELECT RelKeyAB +'|'+ RelKeyBA +'|'+ RelSexA +'|'+ RelSexB as Relationship FROM tblCtcRelationSetUp" &
+        strSQL = "SELECT RelKeyAB +'|'+ RelKeyBA +'|'+ ISNULL(RelSexA,'') +'|'+ ISNULL(RelSexB,'') as Relationship FROM tblCtcRelationSetUp" &
                     " WHERE RelLookUpID= " & RelLookUpID
 
         Return NZStr(ExecSQLScalar(strSQL, 240, False, ""), "")
