@@ -121,7 +121,7 @@ Partial Public Module draraVel
     Private Function _AddRolesTagFields(ByVal FieldName As String) As Integer
         ' This adds the field to every role that holds a tag containing it. Roles that already
         ' hold the field are skipped.
-        Dim SQL As String = "INSERT INTO tblCtcRoleData (RoleID, FieldName, CreatedBy) SELECT RoleID, FieldName, " & IGWebAppSecure.Main.GetCurrentLoginID() & " FROM tblCtcRoleTags RT INNER JOIN tblCtcTagFieldNames TFN ON RT.TagName = TFN.TagName WHERE FieldName = " & SQLQuotes2(FieldName, DBStringN) & " AND RoleID NOT IN (SELECT RoleID FROM tblCtcRoleData WHERE FieldName = " & SQLQuotes2(FieldName, DBStringN) & ")"
+        Dim SQL As String = "INSERT INTO tblCtcRoleData (RoleID, FieldName, CreatedBy) SELECT DISTINCT RoleID, FieldName, " & IGWebAppSecure.Main.GetCurrentLoginID() & " FROM tblCtcRoleTags RT INNER JOIN tblCtcTagFieldNames TFN ON RT.TagName = TFN.TagName WHERE FieldName = " & SQLQuotes2(FieldName, DBStringN) & " AND RoleID NOT IN (SELECT RoleID FROM tblCtcRoleData WHERE FieldName = " & SQLQuotes2(FieldName, DBStringN) & ")"
         _AddRolesTagFields = ExecSQLNonQuery(SQL)
     End Function
 
@@ -251,9 +251,9 @@ Partial Public Module draraVel
     End Function
 
     Private Function _DeleteTags(ByVal TagName As String, ByRef strError As String) As Integer
-        ' This delete of target mods runs unconditionally, before the in-use check below. A
-        ' tag still held by a role keeps its other rows but loses these.
-        Dim SQL As String = "DELETE FROM tblCtcTagNamesTargetMod WHERE TagName = " & SQLQuotes2(TagName, DBStringN) & ";"
+        ' This delete of target mods runs before the block below and is skipped, like it,
+        ' while any role in tblCtcRoleTags still uses the tag.
+        Dim SQL As String = "IF NOT EXISTS (SELECT RoleID FROM tblCtcRoleTags WHERE TagName = " & SQLQuotes2(TagName, DBStringN) & ") DELETE FROM tblCtcTagNamesTargetMod WHERE TagName = " & SQLQuotes2(TagName, DBStringN) & ";"
         ExecSQLNonQuery(SQL)
 
         ' Child rows are deleted before the tblCtcTagNames row, inside one BEGIN...END. The
