@@ -184,7 +184,7 @@ ErrorHandler:
         ' 65535 also passes the check at the authentication step and falls into Case Else. That is
         ' why the credentials sit in Username/Password, where _SendEmailSystemWebMail reads them
         ' back.
-        If SMTPAuth = 65535.0 Then Result = _SendEmailSystemWebMail(Msg) Else Result = Msg.Send()
+        If NZInt(SMTPAuth, 0) = 65535 Then Result = _SendEmailSystemWebMail(Msg) Else Result = Msg.Send()
 
 ' This point is reached both after the send and from the error handler. Remarks are always
 ' written, but the status changes only when Result is True.
@@ -378,7 +378,7 @@ ErrorHandler:
             Msg.MessageId = MessageID
             Msg.Logging = (DebugLevel > 0)
             Msg.LogPath = LogDir & "\iCtcEmailLog_" & Format(Today, "d MMM yyyy") & ".txt"
-            If SMTPAuth = 65535.0 Then
+            If NZInt(SMTPAuth, 0) = 65535 Then
                 ModuleLog("_SendEmailSystemWebMail - SMTPAuth: " & SMTPAuth, SeverityLvl.DebugInfo)
                 _SendEmailEmbedViaImpersonation4 = _SendEmailSystemWebMail(Msg)
             Else
@@ -447,6 +447,8 @@ ErrorHandler:
             ' result message.
             ModuleLog("Error in _SendEmailSystemWebMail, Message:" & ex.Message & vbCrLf & "Stack:" & ex.StackTrace, SeverityLvl.DebugInfo)
         Finally
+            SysMailMsg.Dispose()
+            SmtpMail.Dispose()
             SmtpMail = Nothing
         End Try
         Return Result
@@ -462,12 +464,13 @@ ErrorHandler:
         writer.Write(message)
         writer.Close()
 exit_save:
+        If writer IsNot Nothing Then writer.Dispose()
         writer = Nothing
         Exit Sub
 err_save:
         ' Write failures are only logged, and the caller is not told.
         ModuleLog("Err SaveEmailBody No/Desc - " & Err.Number & "/" & Err.Description, SeverityLvl.DebugInfo)
-        GoTo exit_save
+        Resume exit_save
     End Sub
 
 End Module
