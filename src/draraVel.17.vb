@@ -137,7 +137,7 @@ ErrHandler:
                       IIf(FileID Is Nothing, "", ", FileID = " & IIf(IsNumeric(FileID), NZInt(FileID, 0), "NULL")) & _
                       IIf(OContactID Is Nothing, "", ", OContactID = " & IIf(IsNumeric(OContactID), NZInt(OContactID, 0), "NULL")) & _
                       IIf(strProjectID Is Nothing, "", ", ProjectID = " & IIf(strProjectID = "", "NULL", SQLQuotes2(strProjectID, DBType.DBStringN))) & _
-                      IIf(Status Is Nothing, "", ", OStatus = " & IIf(Status = "", "NULL", SQLQuotes2(Status, DBType.DBStringN))) & _
+                      IIf(Status Is Nothing, "", ", OStatus = " & IIf(Status = "", "NULL", SQLQuotes2(Left(Status, 1), DBType.DBStringN))) & _
                       IIf(SvcIndex Is Nothing, "", ", SendViaSvcIndex = " & IIf(IsNumeric(SvcIndex), NZInt(SvcIndex, 0), "NULL"))
 
 
