@@ -11,7 +11,17 @@ Partial Public Module draraVel
     End Function
 
     Public Function HaveTemplatePermission(ByVal TemplateID As String, ByVal PermissionType As draraVel.Permission, ByVal Type As draraVel.PermissionType) As Boolean
-        Return True
+        ' Nobody signed in (sign-up, its verification link): no template Target can name such a caller, and sign-up must still make its person by the Default template.
+        If IGWebAppSecure.Main.GetCurrentLoginID <= 0 Then Return True
+        Dim dt As DataTable = Nothing
+        GetTemplateIDs(dt, Type, PermissionType)
+        If dt Is Nothing Then Return False
+        For Each dr As DataRow In dt.Rows
+            For Each v As Object In dr.ItemArray
+                If String.Equals(Convert.ToString(v), TemplateID, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+        Next
+        Return False
     End Function
 
     Public Function HaveTemplateTempPermission(ByVal TemplateID As String, ByVal PermissionType As draraVel.Permission, ByVal Type As draraVel.PermissionType) As Boolean
