@@ -278,7 +278,7 @@ Partial Public Module draraVel
         End If
     End Function
 
-    Public Function GetPersonID(ByVal RoleID As Integer, Optional ByVal strError As String = Nothing) As Integer
+    Public Function GetPersonID(ByVal RoleID As Integer, Optional ByRef strError As String = Nothing) As Integer
         If HaveRolePermission(RoleID, Permission.View) Then
             Return _GetPersonID(RoleID, strError)
         Else
