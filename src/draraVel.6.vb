@@ -266,19 +266,19 @@ Partial Public Module draraVel
     If Trim(MTel2) <> "" Then
       SQLCheckDupField = CheckDupField("Tel1|Tel2|Mobile|Fax", Trim(MTel2))
       SQLComp = SQLComp + " + CASE WHEN " & SQLCheckDupPDN & " AND " & SQLCheckDupField & " THEN 40 WHEN " & SQLCheckDupField & " THEN 20 ELSE 0 END"
-      Tot = Tot + 100
+      Tot = Tot + 40
     End If
 
     If Trim(MMobile) <> "" Then
       SQLCheckDupField = CheckDupField("Tel1|Tel2|Mobile|Fax", Trim(MMobile))
       SQLComp = SQLComp + " + CASE WHEN " & SQLCheckDupPDN & " AND " & SQLCheckDupField & " THEN 200 WHEN " & SQLCheckDupField & " THEN 100 ELSE 0 END"
-      Tot = Tot + 40
+      Tot = Tot + 200
     End If
 
     If Trim(MFax) <> "" Then
       SQLCheckDupField = CheckDupField("Tel1|Tel2|Mobile|Fax", Trim(MFax))
       SQLComp = SQLComp + " + CASE WHEN " & SQLCheckDupPDN & " AND " & SQLCheckDupField & " THEN 40 WHEN " & SQLCheckDupField & " THEN 20 ELSE 0 END"
-      Tot = Tot + 100
+      Tot = Tot + 40
     End If
 
     '--------------------------------------------------------------------------------------------------------------
@@ -494,7 +494,7 @@ Partial Public Module draraVel
       CallString = CallString & ")"
       ' Setting the Cache indexer stores the entry without an expiry. The list stays as first
       ' built for this login while it remains in cache.
-      HttpContext.Current.Cache("RolecipientString" & LoginID) = CallString
+      If dtLevel.Rows.Count > 0 Then HttpContext.Current.Cache("RolecipientString" & LoginID) = CallString
     Else
       CallString = CStr(HttpContext.Current.Cache("RolecipientString" & LoginID))
     End If
