@@ -52,7 +52,7 @@ Partial Public Module draraVel
 
             strRolecipientString &= ")"
 
-            Current.Cache("RolecipientStringP" & PersonID) = strRolecipientString
+            If dtRoles.Rows.Count > 0 Then Current.Cache("RolecipientStringP" & PersonID) = strRolecipientString
         Else
             strRolecipientString = Current.Cache("RolecipientStringP" & PersonID)
         End If
@@ -254,7 +254,7 @@ L1:
 
         ' Rows are copied from every permission of the template of type Contact, and each Target
         ' goes through GenCreatorParserSQL. A template with no Contact rows inserts nothing.
-        strSQL = "IF (EXISTS (SELECT ContactID FROM tblCtcContact WHERE ContactID = " & ContactID & ") OR " & _
+        strSQL = "IF (EXISTS (SELECT ContactID FROM tblCtcContact WHERE ContactID = " & ContactID & ") AND " & _
                      "EXISTS (SELECT TemplateID FROM tblCtcTemplateSecurity WHERE TemplateID = " & SQLQuotes2(TemplateID, DBType.DBStringN) & " AND Type = " & SQLQuotes2("Contact", DBType.DBStringN) & ")) " & _
                  "INSERT INTO tblCtcContactSecurity (ContactID, Permission, Target) " & _
                  "SELECT " & ContactID & ", Permission, " & GenCreatorParserSQL("Target") & " " & _
@@ -281,7 +281,7 @@ L1:
 
         ' Only Target is rewritten, and only on existing permission rows that the template also
         ' has. Permissions missing from the contact are not added.
-        strSQL = "IF (EXISTS (SELECT ContactID FROM tblCtcContact WHERE ContactID = " & ContactID & ") OR " & _
+        strSQL = "IF (EXISTS (SELECT ContactID FROM tblCtcContact WHERE ContactID = " & ContactID & ") AND " & _
                      "EXISTS (SELECT TemplateID FROM tblCtcTemplateSecurity WHERE TemplateID = " & SQLQuotes2(TemplateID, DBType.DBStringN) & " AND Type = " & SQLQuotes2("Contact", DBType.DBStringN) & ")) " & _
                  "UPDATE tblCtcContactSecurity " & _
                  "SET Target = " & GenCreatorParserSQL("TS.Target") & " " & _
