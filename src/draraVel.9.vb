@@ -301,13 +301,13 @@ Partial Public Module draraVel
     End Function
 
     ''' <summary>
-    ''' A value comes back only when tblCtcFieldNamesSecurity has a ReadOnly row for FieldName
-    ''' whose Target condition matches the current login. Otherwise the result is the same as
+    ''' A value comes back only when tblCtcFieldNamesSecurity has a ReadOnly row for the matched
+    ''' field name whose Target condition matches the current login. Otherwise the result is the same as
     ''' for a field the role does not have.
     ''' </summary>
     Private Function _GetRoleData(RoleID As Integer, FieldName As String, MatchCond As draraVelPickerTextBox.Matching, AutoWildCard As Boolean) As String
         Return NZStr(ExecSQLScalar( _
-            "SELECT TOP 1 RD.FieldData FROM tblCtcRoleData RD INNER JOIN tblCtcFieldNamesSecurity FNS ON RD.FieldName = FNS.FieldName AND Permission = " & PermissionLevel.ReadOnly & " AND FNS.FieldName = " & SQLQuotes2(FieldName, DBType.DBStringN) & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
+            "SELECT TOP 1 RD.FieldData FROM tblCtcRoleData RD INNER JOIN tblCtcFieldNamesSecurity FNS ON RD.FieldName = FNS.FieldName AND Permission = " & PermissionLevel.ReadOnly & " AND FNS.FieldName " & IIf(MatchCond = draraVelPickerTextBox.Matching.ExactMatch, "=", "LIKE") & " " & SQLQuotes2(IIf(AutoWildCard, "%" & FieldName & "%", FieldName), DBType.DBStringN) & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
             " WHERE RD.RoleID = " & RoleID & _
             " AND RD.FieldName " & IIf(MatchCond = draraVelPickerTextBox.Matching.ExactMatch, "=", "LIKE") & " " & SQLQuotes2(IIf(AutoWildCard, "%" & FieldName & "%", FieldName), DBType.DBStringN), _
             240, False, ""), "")
@@ -322,7 +322,7 @@ Partial Public Module draraVel
     ''' </summary>
     Private Function _GetPersonData(RoleID As Integer, FieldName As String, MatchCond As draraVelPickerTextBox.Matching, AutoWildCard As Boolean) As String
         Return NZStr(ExecSQLScalar( _
-            "SELECT TOP 1 RD.FieldData FROM tblCtcRoleData RD INNER JOIN tblCtcFieldNamesSecurity FNS ON RD.FieldName = FNS.FieldName AND Permission = " & PermissionLevel.ReadOnly & " AND FNS.FieldName = " & SQLQuotes2(FieldName, DBType.DBStringN) & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
+            "SELECT TOP 1 RD.FieldData FROM tblCtcRoleData RD INNER JOIN tblCtcFieldNamesSecurity FNS ON RD.FieldName = FNS.FieldName AND Permission = " & PermissionLevel.ReadOnly & " AND FNS.FieldName " & IIf(MatchCond = draraVelPickerTextBox.Matching.ExactMatch, "=", "LIKE") & " " & SQLQuotes2(IIf(AutoWildCard, "%" & FieldName & "%", FieldName), DBType.DBStringN) & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
             " INNER JOIN tblCtcRoles R ON RD.RoleID = R.RoleID WHERE R.PersonID IN (" & _
             "SELECT PersonID FROM tblCtcRoles WHERE RoleID = " & _
             RoleID & ")" & _
