@@ -530,6 +530,7 @@ Partial Class PRoleDetails2
                 End If
 
             Next
+            If sError <> "" Then ClientScript.RegisterClientScriptBlock(Me.GetType(), "tagerror", "<script>alert('" & sError & "');</script>")
 
             dgTag.Visible = True
 
