@@ -14,12 +14,12 @@ Public Class draraVelAPI
     End Function
 
     ''' <summary>
-    ''' The caller's DataSet is passed ByRef and gains a new table. GetPotentialDup fills Tables(0),
-    ''' which is that new table only if DS arrived with no tables. A DS of Nothing throws here.
+    ''' The caller's DataSet is passed ByRef and gains a new table, which GetPotentialDup fills.
+    ''' A DS of Nothing throws here.
     ''' </summary>
     <WebMethod(True, BufferResponse:=True)> Public Function WSGetPotentialDuplicate(ByRef DS As DataSet) As Integer
         DS.Tables.Add(New DataTable)
-        Dim intReturn As Integer = draraVel.GetPotentialDup(DS.Tables(0))
+        Dim intReturn As Integer = draraVel.GetPotentialDup(DS.Tables(DS.Tables.Count - 1))
         Return intReturn
     End Function
 
