@@ -28,7 +28,7 @@ Partial Public Module draraVel
                                   , Amount, InfoID, FileID, OContactID, strProjectID, Status, TemplateID, strError)
 
         Dim draraVelInfoID As Integer
-        draraVelInfoID = _CreateContactInfo(draraVelID, RoleID, ContactDate, Status, ContactedVia, Remarks, strError)
+        If draraVelID > 0 Then draraVelInfoID = _CreateContactInfo(draraVelID, RoleID, ContactDate, Status, ContactedVia, Remarks, strError)
         ' And does not short-circuit, but both operands are plain comparisons, so nothing extra
         ' runs.
         If draraVelID > 0 And draraVelInfoID > 0 Then
@@ -63,7 +63,7 @@ ErrHandler:
                                   , Amount, InfoID, FileID, OContactID, strProjectID, Status, TemplateID, strError)
 
         Dim draraVelInfoID As Integer
-        draraVelInfoID = _CreateContactInfo(draraVelID, RoleID, ContactDate, Status, Nothing, Remarks, strError)
+        If draraVelID > 0 Then draraVelInfoID = _CreateContactInfo(draraVelID, RoleID, ContactDate, Status, Nothing, Remarks, strError)
 
         If defaultContactVia Then
             UpdateContactViaCIID2(draraVelInfoID, Medium, strError)
