@@ -428,6 +428,7 @@ Partial Public Module draraVel
     Public Function UpdateContactFollowup(ByVal ContactFollowupID As Integer, ByVal RoleID As Integer, ByVal ContactDate As Date, ByVal Message As String, ByVal Data1 As String, ByVal Data2 As String) As Boolean
         Dim strSQL As String
         strSQL = "UPDATE tblCtcContactFollowup SET RoleID=" & RoleID & ",Message=" & SQLQuotes(Message, DBType.DBStringN) & ",ContactDate=" & SQLQuotes(ContactDate, DBType.DBDate) & _
+                    ",Data1=" & SQLQuotes(Data1, DBType.DBStringN) & ",Data2=" & SQLQuotes(Data2, DBType.DBStringN) & _
                     ",ModifiedDate=GETDATE(),ModifiedBy=" & IGWebAppSecure.Main.GetCurrentLoginID() & " WHERE ContactFollowupID=" & ContactFollowupID
 
         Return ExecSQLNonQuery(strSQL, 240, False, "") > 0
