@@ -104,8 +104,8 @@ Public Class draraVelPickerACTB
         Get
             On Error Resume Next
             EnsureChildControls()
-            Type = CType(ViewState("PickerType"), PickerType)
             Type = PickerType.PickOrganisation ' default
+            If ViewState("PickerType") IsNot Nothing Then Type = CType(ViewState("PickerType"), PickerType)
         End Get
         Set(ByVal Value As PickerType)
             On Error Resume Next
@@ -117,8 +117,8 @@ Public Class draraVelPickerACTB
         Get
             On Error Resume Next
             EnsureChildControls()
-            RetType = CType(ViewState("PickerReturnType"), PickerReturnType)
             RetType = PickerReturnType.ReturnRoleID ' default
+            If ViewState("PickerReturnType") IsNot Nothing Then RetType = CType(ViewState("PickerReturnType"), PickerReturnType)
         End Get
         Set(ByVal Value As PickerReturnType)
             On Error Resume Next
@@ -130,8 +130,8 @@ Public Class draraVelPickerACTB
         Get
             On Error Resume Next
             EnsureChildControls()
-            EnforceSecurity = CType(ViewState("EnforceSecurity"), SecurityOptions)
             EnforceSecurity = SecurityOptions.EnforceContactPermissions ' default
+            If ViewState("EnforceSecurity") IsNot Nothing Then EnforceSecurity = CType(ViewState("EnforceSecurity"), SecurityOptions)
         End Get
         Set(ByVal Value As SecurityOptions)
             On Error Resume Next
@@ -150,8 +150,8 @@ Public Class draraVelPickerACTB
     <Bindable(True), Category("Behavior")> Public Property ShowID() As Boolean
         Get
             On Error Resume Next
-            ShowID = ViewState("ShowID")
             ShowID = True ' default
+            If ViewState("ShowID") IsNot Nothing Then ShowID = ViewState("ShowID")
         End Get
         Set(ByVal Value As Boolean)
             ViewState("ShowID") = Value
@@ -431,6 +431,7 @@ Public Class draraVelPickerACTB
     ''' as in Page_Load, do not change the search.
     ''' </summary>
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        MyBase.OnInit(e)
         EnsureChildControls()
         actb.ScriptPath = "~/Scripts/iCtcACTB.js"
         actb.connStr = connStr
@@ -481,7 +482,7 @@ Public Class draraVelPickerACTB
                 actb.strDisplay &= "+' ('+CAST(PR.RoleID AS NVARCHAR)+')'"
             End If
         Else
-            actb.strFrom &= " AND PR.LoginID IS NOT NULL"
+            actb.strWhere &= IIf(Len(actb.strWhere) > 0, " AND", "") & " PR.LoginID IS NOT NULL"
             actb.strKeyField = "PR.LoginID"
             If (ShowID) Then
                 actb.strDisplay &= "+' ('+CAST(PR.LoginID AS NVARCHAR)+')'"
@@ -521,6 +522,7 @@ Public Class draraVelPickerACTB
     ''' during load.
     ''' </summary>
     Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
+        MyBase.OnPreRender(e)
         EnsureChildControls()
         imgAdd.URL = ResolveUrl("~/draraVel/Contacts/AddNewPerson.aspx?" & PopUpQueryString())
         ' RID is spliced into a single-quoted script string the same way, so the id is read from
