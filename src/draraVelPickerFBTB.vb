@@ -163,8 +163,8 @@ Imports System.ComponentModel
     <Bindable(True), Category("Behavior")> Property ShowTextbox() As Boolean
         Get
             On Error Resume Next
-            ' When unset, this returns False. Render reads the ViewState entry directly, so
-            ' the display textbox is hidden unless this is set to True.
+            ' When unset, this returns True, and Render shows the display textbox.
+            If ViewState("ShowTextbox") Is Nothing Then Return True
             Return ViewState("ShowTextbox")
 
             Return True
@@ -382,7 +382,7 @@ StopLoop:
     <Bindable(True), Category("SearchOptions")> Property AutoWildCard() As Boolean
         Get
             On Error Resume Next
-
+            If ViewState("AWC") Is Nothing Then Return True
             Return ViewState("AWC")
 
             Return True
@@ -395,7 +395,7 @@ StopLoop:
     <Bindable(True), Category("SearchOptions")> Property GroupBySearchField() As Boolean
         Get
             On Error Resume Next
-
+            If ViewState("GBSF") Is Nothing Then Return True
             Return ViewState("GBSF")
 
             Return True
@@ -536,7 +536,7 @@ StopCheck:
         End If
         txtDisplay.Height = Me.Height
         txtDisplay.CssClass = Me.CssClass
-        If ViewState("ShowTextbox") Then
+        If ShowTextbox Then
             txtDisplay.Style.Remove("Display")
         Else
             txtDisplay.Style.Add("Display", "None")
@@ -626,7 +626,7 @@ StopCheck:
 
     Private Function PopUpCode() As String
         ' The window name matches the iframe's name and id, draraVelPicker.
-        Dim serPath As String = Current.Request.ApplicationPath & "/draraVel/Contacts/Search/FBSearch.aspx?" & PopUpQueryString()
+        Dim serPath As String = Current.Request.ApplicationPath.TrimEnd("/"c) & "/draraVel/Contacts/Search/FBSearch.aspx?" & PopUpQueryString()
         PopUpCode = IGWebAppSecure.Main.JSPopupWindowCall(serPath, "draraVelPicker", FrameWidth, FrameHeight, True, True, True, True)
         If WindowStyle = WindowType.iFrame Then PopUpCode &= "ShowFrame();"
     End Function ' PopUpCode
@@ -642,8 +642,9 @@ StopCheck:
     End Function ' PopUpQueryString
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
         ' Set on every load so the shown name changes only through the picker.
-        txtDisplay.ReadOnly = True
+        txtDisplay.Attributes("readonly") = "readonly"
         If Not DataTextBox Is Nothing Then
             ' The flag resets to 0 on each load and becomes 1 on any keyup. Enter in the
             ' linked textbox clicks the search image instead of submitting the form.
@@ -675,7 +676,7 @@ StopCheck:
     End Sub ' imgSearch_Clicked
 
     ''' <summary>
-    ''' With LIKE and wildcards, a tblCtcRoleData field name is wrapped in % signs. For the
+    ''' With LIKE and wildcards, tblCtcRoleData search data is wrapped in % signs. For the
     ''' other tables, each "|"-separated field name goes through MakeFieldNameSafe. With an
     ''' exact match or no wildcard, Field is used unchanged.
     ''' </summary>
@@ -692,7 +693,7 @@ StopCheck:
             operator1 = "LIKE"
             If AddWildCard Then
                 If Table = tblName.tblCtcRoleData Then
-                    Field = "%" & Field & "%"
+                    Data = "%" & Data & "%"
                 Else
                     ' Make sure all the field names are safe
                     fldNos = ""
@@ -765,7 +766,7 @@ StopCheck:
                 RaiseEvent OnChange(Me, System.EventArgs.Empty)
             Else
                 ' otherwise display search results
-                strQString = Current.Request.ApplicationPath & "/draraVel/Contacts/Search/FBSearch.aspx?tp=SearchURL.aspx&bp=ResultURL.aspx&gsid=1&" & PopUpQueryString()
+                strQString = Current.Request.ApplicationPath.TrimEnd("/"c) & "/draraVel/Contacts/Search/FBSearch.aspx?tp=SearchURL.aspx&bp=ResultURL.aspx&gsid=1&" & PopUpQueryString()
                 Current.Response.Write("<script>" & IGWebAppSecure.Main.JSPopupWindowCall(strQString, "draraVelPicker", FrameWidth, FrameHeight, True, True, True, True) & "</script>")
             End If
         End If
@@ -780,6 +781,7 @@ StopCheck:
     ''' skin path.
     ''' </summary>
     Protected Overrides Sub OnInit(ByVal e As System.EventArgs)
+        MyBase.OnInit(e)
         EnsureChildControls()
         img.CausesValidation = False
         imgClear.CausesValidation = False
