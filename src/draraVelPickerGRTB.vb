@@ -210,11 +210,8 @@ Public Class draraVelPickerGRTB
        End Get
        Set(ByVal Value As String)
            EnsureChildControls()
-           ' The value is kept only when Type is already PickCustom, so Type must be set before
-           ' TableName. Otherwise the name is dropped and OnInit throws for a custom picker.
-           If Type = PickerType.PickCustom Then
-               ViewState("tblName") = Value
-           End If
+           ' The value is kept whatever the Type, and OnInit only uses it for a custom picker.
+           ViewState("tblName") = Value
        End Set
    End Property
    <Bindable(False), Category("DataBase"), Description("Define the Sort Order to be display, Default is ORDER BY Display field")>
@@ -327,6 +324,7 @@ Public Class draraVelPickerGRTB
        MyBase.Render(output) 'render the control on the page
    End Sub
    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+       MyBase.OnInit(e)
        'add control adjustments to ensure child controls
        EnsureChildControls()
        actb.ScriptPath = "~/Scripts/iCtcACTB.js"
@@ -370,5 +368,6 @@ Public Class draraVelPickerGRTB
    End Sub
    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
        EnsureChildControls() 'be sure to call this method in OnPreRender
+       MyBase.OnPreRender(e)
    End Sub
 End Class
