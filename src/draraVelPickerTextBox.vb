@@ -149,6 +149,7 @@ Public Class draraVelPickerTextBox : Inherits WebControl : Implements INamingCon
     Public Property ShowTextbox() As Boolean
         Get
             On Error Resume Next
+            If ViewState("ShowTextbox") Is Nothing Then Return True
             Return ViewState("ShowTextbox")
             Return True
         End Get
@@ -400,6 +401,7 @@ L0:
     Public Property AutoWildCard() As Boolean
         Get
             On Error Resume Next
+            If ViewState("AWC") Is Nothing Then Return True
             Return ViewState("AWC")
             Return True
         End Get
@@ -412,6 +414,7 @@ L0:
     Public Property GroupBySearchField() As Boolean
         Get
             On Error Resume Next
+            If ViewState("GBSF") Is Nothing Then Return True
             Return ViewState("GBSF")
             Return True
         End Get
@@ -486,7 +489,7 @@ L0:
         txtDisplay.CssClass = CssClass
 
         ' show/hide textbox
-        If ViewState("ShowTextbox") Then
+        If ShowTextbox Then
             txtDisplay.Style.Remove("Display")
         Else
             txtDisplay.Style.Add("Display", "None")
@@ -511,7 +514,7 @@ L0:
             If PickerAddVisible = True Then
                 imgAdd.Redirect = True
                 imgAdd.AutoPostBack = False
-                imgAdd.URL = HttpContext.Current.Request.ApplicationPath & "/draraVel/Contacts/AddNewPerson.aspx?" & PopUpQueryString()
+                imgAdd.URL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/draraVel/Contacts/AddNewPerson.aspx?" & PopUpQueryString()
                 imgAdd.IsPopup = True
                 imgAdd.Resizable = True
                 imgAdd.Scrollable = True
@@ -583,7 +586,7 @@ L0:
     Private Function PopUpCode() As String
         Dim url As String
         Dim code As String
-        url = HttpContext.Current.Request.ApplicationPath & "/draraVel/Contacts/Search/Search.aspx?tp=LSPicker.aspx&bp=LSResult.aspx&" & PopUpQueryString() & "&addid=" & imgAdd.ClientID
+        url = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/draraVel/Contacts/Search/Search.aspx?tp=LSPicker.aspx&bp=LSResult.aspx&" & PopUpQueryString() & "&addid=" & imgAdd.ClientID
         code = JSPopupWindowCall(url, "draraVelPicker", 800, 550, True, True, True, True)
         Return code
     End Function
@@ -596,7 +599,8 @@ L0:
     End Function
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
-        txtDisplay.ReadOnly = True
+        MyBase.OnLoad(e)
+        txtDisplay.Attributes("readonly") = "readonly"
 
         ' DATATEXTBOX EVENTS
         If DataTextBox IsNot Nothing Then
@@ -631,7 +635,7 @@ L0:
             strOperator = "LIKE"
             If bAddWildCard Then
                 If eTable = tblName.tblCtcRoleData Then
-                    strField = "%" & strField & "%"
+                    strData = "%" & strData & "%"
                 Else
                     Dim strSplit As String, strTempField As String = ""
                     Dim sSplit() As String = Split(strField, "|")
@@ -677,14 +681,14 @@ L0:
                 ' raise onchange event
                 RaiseEvent OnChange(Me, EventArgs.Empty)
             Else
-                strURL = HttpContext.Current.Request.ApplicationPath & "/draraVel/Contacts/Search/Search.aspx?tp=LSPicker.aspx&bp=LSResult.aspx&gsid=1&" & PopUpQueryString() & "&addid=" & imgAdd.ClientID
+                strURL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/draraVel/Contacts/Search/Search.aspx?tp=LSPicker.aspx&bp=LSResult.aspx&gsid=1&" & PopUpQueryString() & "&addid=" & imgAdd.ClientID
                 HttpContext.Current.Response.Write("<script>" & JSPopupWindowCall(strURL, "draraVelPicker", 800, 550, True, True, True, True) & "</script>")
             End If
         End If
     End Sub
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
-
+        MyBase.OnInit(e)
         'we don't wannt to validate the button (for being clicked when page is invalid)
         EnsureChildControls()
         img.CausesValidation = False
