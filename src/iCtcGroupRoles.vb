@@ -87,14 +87,14 @@ Module iCtcGroupRoles
                 AllowedRoleDelRequest = Split(NZStr(DT.Rows.Item(0).Item("AllowedRoleDelRequest"), ""), "|")
 
                 ' The positions must match the reads from the cache above. A "|" inside
-                ' EditPersonURL would shift every later index.
+                ' EditPersonURL would shift every later index, so such a URL is not cached.
                 objTmp = IIf(CanViewGroup, "1|", "0|") & IIf(CanAddGroupRole, "1|", "0|") & IIf(CanEditDelGroupRole, "1|", "0|") & IIf(CanRemoveAllGroupRolesFrPerson, "1|", "0|") & IIf(CanSelectPerson, "1|", "0|") & EditPersonURL & "|" & EditPersonURL_Width & "|" & EditPersonURL_Height & "|" & NZStr(DT.Rows.Item(0).Item("AllowedRoleAssgn"), "")
                 ' The entry expires after 10 minutes without use, or earlier when the CTCG
                 ' dependency for this group changes.
-                HttpContext.Current.Cache.Insert(CacheKey, objTmp, GetCacheFileDependency("CTCG", GroupID, ""), System.Web.Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(10))
+                If InStr(EditPersonURL, "|") = 0 Then HttpContext.Current.Cache.Insert(CacheKey, objTmp, GetCacheFileDependency("CTCG", GroupID, ""), System.Web.Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(10))
                 'save 2 cache
                 RoleDelRequestObjTmp = RoleDelRequestDesc & IIf(CanRequestRemoveAllGroupRolesFrPerson, "|1|", "|0|") & NZStr(DT.Rows.Item(0).Item("AllowedRoleDelRequest"), "")
-                HttpContext.Current.Cache.Insert(CacheKey2, RoleDelRequestObjTmp, GetCacheFileDependency("CTCG2", GroupID, ""), System.Web.Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(10))
+                If InStr(RoleDelRequestDesc, "|") = 0 Then HttpContext.Current.Cache.Insert(CacheKey2, RoleDelRequestObjTmp, GetCacheFileDependency("CTCG2", GroupID, ""), System.Web.Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(10))
             End If
         End If
     End Sub
