@@ -226,7 +226,7 @@ Public Module iCtcGroups
             Dim Sql As String = String.Empty
 
             AddUpdField(strUpdate, NZInt(GroupRoleBitMask), "GroupRoleBitMask", DBType.DBNumeric)
-            AddUpdField(strUpdate, NZInt(GroupDepthAcess), "GroupDepthAcess", DBType.DBNumeric)
+            AddUpdField(strUpdate, NZInt(GroupDepthAcess), "GroupDepthAccess", DBType.DBNumeric)
 
             Sql = "UPDATE tblCtcGroupRoles SET " & strUpdate & _
                   " WHERE GroupID = " & GroupID & _
@@ -571,10 +571,10 @@ Public Module iCtcGroups
             " FROM tblCtcGroupsLayout GL)"
 
         RebuildGroupsLayout = ExecSQLNonQuery(Sql, 240)
-        ' This holds the number of direct links inserted. With no hierarchy rows it is 0: the
-        ' error text is appended and the branch build, with its RoleGDA and permission rebuild, is
-        ' skipped.
-        If RebuildGroupsLayout > 0 Then
+        ' This holds the number of direct links inserted. With no hierarchy rows it is 0, no
+        ' error is reported and the branch build, with its RoleGDA and permission rebuild, still
+        ' runs.
+        If RebuildGroupsLayout > 0 OrElse NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcGroupHierarchy", 240), 0) = 0 Then
             ' building all children branches
             BuildGroupsLayoutBranches()
         Else
@@ -920,6 +920,8 @@ Public Module iCtcGroups
             ' TabKey is numbered per Module ("Group." plus GroupType), so each group type has its
             ' own key sequence.
             TabKey = GetNextNo2("TabKey", "tblMainTabs", "WHERE Module = " & SQLQuotes2(ModulePrefix & GroupType))
+            strFields = ""
+            strInsert = ""
 
             AddInsertField(strFields, strInsert, ModulePrefix & GroupType, "Module", DBType.DBStringN)
             AddInsertField(strFields, strInsert, NZInt(TabKey), "TabKey", DBType.DBNumeric)
