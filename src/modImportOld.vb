@@ -60,9 +60,9 @@ Module modImportOld
                 ' Catch returns False.
                 Select Case ExcelExt
                     Case ".xls"
-                        ExcelConnStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & UploadedFilePath & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
+                        ExcelConnStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & UploadedFilePath & ";Extended Properties=""Excel 8.0;HDR=" & IIf(ColNamesInFirstRow, "Yes", "No") & ";IMEX=2"""
                     Case ".xlsx", ".xlsm"
-                        ExcelConnStr = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & UploadedFilePath & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                        ExcelConnStr = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & UploadedFilePath & ";Extended Properties=""Excel 12.0;HDR=" & IIf(ColNamesInFirstRow, "Yes", "No") & ";IMEX=2"""
                 End Select
 
                 MyExcelConn = New OleDb.OleDbConnection(ExcelConnStr)
@@ -127,13 +127,13 @@ Module modImportOld
                                         RecsInserted += 1
                                         Dim FieldValueAry As String = String.Empty
 
-                                        ' This check runs before each row, so it stops once ten
-                                        ' inserts in a row have failed. A successful insert resets
+                                        ' This check runs before each row, so it stops once
+                                        ' ExitOnConsecutiveErrorCnt inserts in a row have failed. A successful insert resets
                                         ' the count. Rows inserted before the stop stay in the
                                         ' table.
-                                        If ErrorCount = 10 Then
+                                        If ErrorCount = ExitOnConsecutiveErrorCnt Then
                                             strError = "<li>Unable to process any further, terminated after " & ExitOnConsecutiveErrorCnt & " consecutive import errors.</li>"
-                                            ModuleLog("modImport> ImportData> Break after 10 consecutive errors", SeverityLvl.ErrorNotify)
+                                            ModuleLog("modImport> ImportData> Break after " & ExitOnConsecutiveErrorCnt & " consecutive errors", SeverityLvl.ErrorNotify)
                                             Return False
                                         End If
 
