@@ -37,6 +37,13 @@ Public Module modPhotoUpdate
                 ErrMsg = "Invalid photo file type"
                 Return False
         End Select
+        Try
+            Using imgChk As Image = Image.FromFile(FullFilePath)
+            End Using
+        Catch ex As Exception
+            ErrMsg = "Invalid photo file"
+            Return False
+        End Try
 
         ' DontChkSecurity=True skips the edit-permission check entirely.
         If Not DontChkSecurity Then
