@@ -14,9 +14,9 @@ Public Class test
 
     Private Sub txtRole_TextChanged(sender As Object, e As EventArgs) Handles txtRole.TextChanged
         ddlRole.Visible = True
-        ' Matches the typed text anywhere in DisplayName and wraps each occurrence in <b> tags for
-        ' display.
-        Dim strSQL = "SELECT REPLACE(DisplayName," & SQLQuotes2(txtRole.Text, modData.DBType.DBStringN) & ",'<b>'+" & SQLQuotes2(txtRole.Text, modData.DBType.DBStringN) & "+'</b>') AS DisplayName, RoleID FROM vwCtcPRolesOrganisation WHERE DisplayName LIKE " & SQLQuotes2("%" & txtRole.Text & "%", modData.DBType.DBStringN) & " ORDER BY DisplayName"
+        ' Matches the typed text anywhere in DisplayName; the list shows the plain DisplayName
+        ' because option text is encoded.
+        Dim strSQL = "SELECT DisplayName, RoleID FROM vwCtcPRolesOrganisation WHERE DisplayName LIKE " & SQLQuotes2("%" & txtRole.Text & "%", modData.DBType.DBStringN) & " ORDER BY DisplayName"
         Dim dt As New DataTable
         ' With no matches, the visible list keeps its earlier items.
         If ExecSQLDR(strSQL, dt, 240, False, "") > 0 Then
