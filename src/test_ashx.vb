@@ -27,7 +27,7 @@ Private Sub SendFile(ByVal FullFilePath As String, ByRef context As System.Web.H
     ModuleLog("GetCommsEmail.ashx SendFile Filename: " & sFileName, modLogging.SeverityLvl.ErrorNotify, False, False)
     'Set response mime type.
     System.Web.HttpContext.Current.Response.ContentType = GetMimeType(sFileName)
-    System.Web.HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename=" & System.Web.HttpUtility.UrlEncode(sFileName))
+    System.Web.HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename=" & System.Web.HttpUtility.UrlEncode(sFileName).Replace("+", "%20"))
     'Add file info into a new object.
     Dim file As System.IO.FileInfo = New System.IO.FileInfo(FullFilePath)
 
@@ -89,7 +89,7 @@ Private Sub RangeDownload(fullpath As String, context As System.Web.HttpContext)
         'Read the file size and convert them to Long data type:
         length = fileSize
         'Specifies what portion of an entity that the server should return to the client
-        context.Response.AddHeader("Accept-Ranges", "0-" & fileSize)
+        context.Response.AddHeader("Accept-Ranges", "bytes")
 
         'Check whether client http request has range header
         If Not String.IsNullOrEmpty(context.Request.ServerVariables("HTTP_RANGE")) Then
@@ -106,7 +106,7 @@ Private Sub RangeDownload(fullpath As String, context As System.Web.HttpContext)
             ' The first request will always be 0-, this means its the initial request. 
             'When the user skips some portion, the BREAK occures and the new start region is calculated from the HTTP_RANGE header.
             If strRange.StartsWith("-") Then
-                lStartBytes = fileSize - Convert.ToInt64(strRange.Substring(1))
+                lStartBytes = Math.Max(0L, fileSize - Convert.ToInt64(strRange.Substring(1)))
             Else
                 Dim offsets As String() = strRange.Split(New [Char]() {Convert.ToChar("-")})
                 lStartBytes = Convert.ToInt64(offsets(0))
