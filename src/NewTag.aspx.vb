@@ -33,13 +33,13 @@ Public Class NewTag
         Dim CommandString As String
         If IsTrusted Then
             CommandString = "SELECT CHARINDEX('\',ISNULL(MaskRoleTagName,TN.TagName)) AS SlashPos, ISNULL(MaskRoleTagName,TN.TagName) as TagName, ISNULL(MaskRoleTagName,TN.TagName) AS FullTagName " _
-                & "FROM tblCtcTagNames TN INNER JOIN tblCtcTagNamesSecurity TNS ON TN.TagName = TNS.TagName AND Permission = " & PermissionType.View & " AND " & Session("recipientstring") _
+                & "FROM tblCtcTagNames TN INNER JOIN tblCtcTagNamesSecurity TNS ON TN.TagName = TNS.TagName AND Permission = " & Permission.View & " AND " & Session("recipientstring") _
                 & " LEFT OUTER JOIN vwCtcMaskRoleTagName ON TN.TagName = vwCtcMaskRoleTagName.TagName WHERE TN.TagName NOT IN (SELECT TagName FROM tblCtcRoleTags WHERE RoleID = " & NZInt(Request.QueryString("RoleID"), 0) _
                 & ")  " _
                 & " ORDER BY CHARINDEX('\',ISNULL(MaskRoleTagName,TN.TagName)) DESC, DispOrder, ISNULL(MaskRoleTagName,TN.TagName)"
         Else
             CommandString = "SELECT CHARINDEX('\',TN.TagName) AS SlashPos, TN.TagName, TN.TagName AS FullTagName " _
-                & "FROM tblCtcTagNames TN INNER JOIN tblCtcTagNamesSecurity TNS ON TN.TagName = TNS.TagName AND Permission = " & PermissionType.View & " AND " & Session("recipientstring") _
+                & "FROM tblCtcTagNames TN INNER JOIN tblCtcTagNamesSecurity TNS ON TN.TagName = TNS.TagName AND Permission = " & Permission.View & " AND " & Session("recipientstring") _
                 & " WHERE TN.TagName NOT IN (SELECT TagName FROM tblCtcRoleTags WHERE RoleID = " & NZInt(Request.QueryString("RoleID"), 0) _
                 & ") ORDER BY CHARINDEX('\',TN.TagName) DESC, DispOrder, TN.TagName"
         End If

@@ -217,7 +217,7 @@ Partial Public Class ProjectContactInfo
                        "OStatus"
         ' The security join keeps only Read grants for the current login. The info join keeps only
         ' the Requestor role.
-        GP.strFrom = "tblCtcContact tcc LEFT OUTER JOIN tblCtcContactSecurity tccs ON tcc.ContactID = tccs.ContactID AND Permission = " & PermissionType.Read & " AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID, "Target") & _
+        GP.strFrom = "tblCtcContact tcc LEFT OUTER JOIN tblCtcContactSecurity tccs ON tcc.ContactID = tccs.ContactID AND Permission = " & Permission.View & " AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID, "Target") & _
                             " LEFT OUTER JOIN tblCtcContactInfo tcci ON tcc.ContactID = tcci.ContactID AND " & GetRolecipientString2("RoleID", iGlobal.iGlobalRoleID.Requestor)
         ' A row shows when the user is its Requestor. Unless Myself is chosen, a Read grant is
         ' also enough. Only rows with a null OContactID are listed.
@@ -233,7 +233,7 @@ Partial Public Class ProjectContactInfo
         ' CanEdit is 1 when the user has a FullControl grant or is the Requestor, and is worked
         ' out on the outer query aliased OA.
         GP.strExtFields = "CASE WHEN tccs2.ContactID IS NOT NULL OR tcci2.ContactID IS NOT NULL THEN 1 ELSE 0 END AS CanEdit"
-        GP.strExtJoin = " LEFT OUTER JOIN tblCtcContactSecurity tccs2 ON OA.ContactID = tccs2.ContactID AND Permission = " & PermissionType.FullControl & " AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID, "Target") & _
+        GP.strExtJoin = " LEFT OUTER JOIN tblCtcContactSecurity tccs2 ON OA.ContactID = tccs2.ContactID AND Permission = " & Permission.Edit & " AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID, "Target") & _
                             " LEFT OUTER JOIN tblCtcContactInfo tcci2 ON tcci2.ContactID = OA.ContactID AND " & GetRolecipientString2("RoleID", iGlobal.iGlobalRoleID.Requestor)
         GP.strExtOrderBy = Split(ViewState("strOrderBy"), "|")(1) & ViewState("strOrderDir")
 

@@ -268,8 +268,6 @@ ErrHandler:
     Person = 2
     TagName = 3
     Tab = 4
-    'permission levels some pages take from here: View and Read list, FullControl gives CanEdit
-    View = Permission.View : Read = Permission.View : FullControl = Permission.Edit
   End Enum
 
   Public Enum PersonRoleContactReturn As Integer
