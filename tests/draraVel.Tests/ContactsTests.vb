@@ -75,6 +75,14 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub C04_AnApostropheInTheNameKeepsTheDefaultDisplayNameOffer()
+        Dim app = New WebApp().Login()
+        app.Get("AddNewPerson.aspx")
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtFirstName", "Al"}, {"txtLastName", "O'Neil"}}, "btnSave")
+        Assert.Contains("document.getElementById('txtDisplayName').value = 'Al O\u0027Neil';", html)
+    End Sub
+
+    <Fact>
     Public Sub C01_AddNewOrganisationSavesItsThreeRoles()
         Dim app = New WebApp().Login()
         Dim org = "Globex " & Uniq()
@@ -368,6 +376,20 @@ Public Class ContactsTests
         Assert.Contains(">Main</option>", app.Get("ORoleDetails2.aspx?PID=" & pid))
         Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtCity", "Logo Town"}, {"hHaveChanged", "1"}}, "btnSave"))
         Assert.Equal("Logo Town", Scalar("SELECT City FROM tblCtcRoles WHERE PersonID = @p0 AND OrgType = 'Main'", pid))
+    End Sub
+
+    <Fact>
+    Public Sub C13_OrganisationDetailsShowsTheStoredSexAndBirthday()
+        Dim app = New WebApp().Login()
+        Dim org = "Gb " & Uniq()
+        app.Get("AddNewOrg.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}}, "btnSave")
+        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", org))
+        app.Get("OrganisationDetails.aspx?PID=" & pid)
+        app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", org}, {"rblSex", "F"}, {"ddlBirthdayDD", "5"}, {"ddlBirthdayMM", "3"}, {"txtBirthdayYY", "1990"}}, "btnSave")
+        Dim html = app.Get("OrganisationDetails.aspx?PID=" & pid)
+        Assert.Contains("value=""F"" checked=""checked""", html)
+        Assert.Contains("<option selected=""selected"" value=""3"">Mar</option>", html)
     End Sub
 
     <Fact>
