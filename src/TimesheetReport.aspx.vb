@@ -164,7 +164,7 @@ Public Class TimesheetReport
         ' with EndDate >= start, any entry overlapping the range matches. "Any" sends "%" to LIKE,
         ' which with the IS NULL clause also takes entries without a category.
         FilterDateAndCat = "(tcc.Category LIKE " & SQLQuotes(iddlFilterBy.SelectedValue, DBType.DBStringN) & IIf(iddlFilterBy.SelectedValue = "%", " OR tcc.Category IS NULL", "") & ")" _
-            & " AND tcc.Medium = 'Calendar' AND tcc.TargetDate <= " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, #12:00:00 AM#)), DBType.DBDate) _
+            & " AND tcc.Medium = 'Calendar' AND tcc.TargetDate < " & SQLQuotes(DateAdd(DateInterval.Day, 1, NZDate(dtEndDate.SelectedDate, Date.MaxValue.Date.AddDays(-1))), DBType.DBDate) _
             & " AND tcc.EndDate >= " & SQLQuotes(dtStartDate.SelectedDate, DBType.DBDate)
 
         FilterFromMulti = ""
