@@ -90,7 +90,7 @@ Public Class TaskDetails
         End If
 
         ' it cant be also while duplicating - hence the check for Edit Mode
-        If ViewState("EditMode") = EditMode.Edit Then
+        If ViewState("EditMode") = EditMode.Edit AndAlso NZInt(ViewState("TempCID"), 0) > 0 Then
             Dim sScript As String
             ' ViewState keeps EditMode across postbacks, so the lock refresh is re-registered on
             ' every request while editing. Copies and new tasks never get it.
