@@ -60,7 +60,7 @@ Public Class CalendarDetails_RMS
                     RedirectToModPage()
             End Select
         End If
-        If ViewState("EditMode") = EditMode.Edit Then ClientScript.RegisterClientScriptBlock(Me.GetType(), "FlagAccess", "<script>RefreshLock(" & CtcComms.RecordLockDurationMSecs & ", " & NZInt(Request.QueryString("CID"), 0) & ")</script>")
+        If ViewState("EditMode") = EditMode.Edit AndAlso NZInt(ViewState("TempCID"), 0) > 0 Then ClientScript.RegisterClientScriptBlock(Me.GetType(), "FlagAccess", "<script>RefreshLock(" & CtcComms.RecordLockDurationMSecs & ", " & NZInt(Request.QueryString("CID"), 0) & ")</script>")
     End Sub
 
 #Region " Tab Navigation "
