@@ -367,7 +367,7 @@ SkipLoadEvent:
 
     Private Sub ictcPersonPicker_OnChange(sender As Object, e As EventArgs) Handles ictcPersonPicker.OnChange
         Dim CalStartDate, CalEndDate As Date
-        SetControlsForScope(getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal")))
+        SetControlsForScope(IIf(ictcPersonPicker.RoleID > 0, ictcPersonPicker.RoleID, getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal"))))
         CalMonthDates_StartMon(CalEndDate, CalStartDate)
         LoadEvents(CalEndDate, CalStartDate)
     End Sub
