@@ -335,7 +335,7 @@ PROC_ERR:
         Dim StartDate As Date
         CalWeekDates(StartDate, EndDate)
 
-        SetControlsForScopeAndDate(StartDate, EndDate, getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal")))
+        SetControlsForScopeAndDate(StartDate, EndDate, IIf(ictcPersonPicker.RoleID > 0, ictcPersonPicker.RoleID, getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal"))))
         LoadEvents(StartDate, EndDate)
 
     End Sub
