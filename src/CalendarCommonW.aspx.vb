@@ -340,9 +340,8 @@ L1:
         Dim EndDate As Date
 
         CalWeekDates(StartDate, EndDate)
-        ' The scope header and add links use the role from the query string. The picked person
-        ' only changes which events LoadEvents fetches, through the picker's RoleID.
-        SetControlsForScopeAndDate(StartDate, EndDate, getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal")))
+        ' The scope header and add links follow the picked person whose events LoadEvents fetches.
+        SetControlsForScopeAndDate(StartDate, EndDate, IIf(ictcPersonPicker.RoleID > 0, ictcPersonPicker.RoleID, getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal"))))
         LoadEvents(StartDate, EndDate)
     End Sub
 
