@@ -401,6 +401,16 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
+    Public Sub K25_TaskReminderWithoutADateIsRefused()
+        Dim app = New WebApp().Login()
+        app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day))
+        Dim popup As New WebApp With {.Cookies = app.Cookies}
+        popup.Get(PopupUrl(app, "Task_AddReminders.aspx"))
+        Dim f As New Dictionary(Of String, String) From {{"dtRemindDate", ""}, {"iddlMethod", "Email"}, {"iddlRecipient", "Myself"}, {"txtReminderMsg", "call them"}}
+        Assert.Contains("Sorry, please enter the reminder date", popup.PostBack(f, "btnAddRemind"))
+    End Sub
+
+    <Fact>
     Public Sub K30_OneOffMassEmailIsQueuedForTheTagGroupAtItsTime()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Newsletter")

@@ -68,6 +68,18 @@ Public Class TimesheetTests
     End Sub
 
     <Fact>
+    Public Sub T07_EditingASecondEntryOpensThatEntryAndKeepsTheFirst()
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        LogEntry(w, "F" & t, "05:00", "05:10")
+        LogEntry(w, "G" & t, "05:20", "05:30")
+        w.PostBack(Nothing, Nothing, RowLinks(w.LastHtml, "F" & t)(0))   ' Edit
+        w.PostBack(Nothing, Nothing, RowLinks(w.LastHtml, "G" & t)(0))   ' Edit another without cancelling
+        Assert.Contains("value=""G" & t & """", w.LastHtml)
+        Assert.Contains("F" & t & "</span>", w.LastHtml)
+    End Sub
+
+    <Fact>
     Public Sub T08_LogWithCompanyTakesTheTitleFromTheDetails()
         Dim t = U()
         Dim w = New WebApp().Login()
@@ -137,6 +149,16 @@ Public Class TimesheetTests
             Assert.Contains("R" & t, text)
             Assert.Contains("First project", text)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub T14_RmsReportWithoutAnEndDateListsTheEntriesFromTheStart()
+        Dim t = U()
+        Dim w = New WebApp().Login()
+        LogEntry(w, "S" & t, "16:00", "16:15")
+        w.Get("Timesheet_Report_RMS.aspx")
+        w.PostBack(New Dictionary(Of String, String) From {{"iddlFilterBy", "%"}, {"dtStartDate", Now.ToString("yyyy-MM-dd")}, {"dtEndDate", ""}}, "btnShow")
+        Assert.Contains("S" & t, w.LastHtml)
     End Sub
 
     ''' <summary>The seed's project (09_seed.sql): the admin may see it and is its contact (Attendee).</summary>
