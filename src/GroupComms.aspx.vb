@@ -54,9 +54,8 @@ Public Class GroupComms
             Response.End()
         End If
 
-        ' This runs on every request, postbacks included, so the subject is URL-decoded again each
-        ' time the page posts back.
-        txtSubject.Text = Server.UrlDecode(txtSubject.Text)
+        ' This runs on the first request only, so the subject is URL-decoded once.
+        If Not IsPostBack Then txtSubject.Text = Server.UrlDecode(txtSubject.Text)
 
         If Not IsPostBack Then
             Dim flagEmailAddress As Boolean
