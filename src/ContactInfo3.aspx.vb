@@ -30,6 +30,7 @@ Public Class ContactInfo3
         dtbEnd.xDateTimeFormatInfo = DTFI
         dtbStart.xDateTimeFormatInfo = DTFI
         CategoryFilter = Request.QueryString("Cat")
+        If IsPostBack AndAlso HavePersonPermission(PID, Permission.View) = False Then Response.Write("<script>alert('You do not have permission to view this record.');top.close();</script>") : Response.End()
         If Not IsPostBack Then
             'Permission Check
             'Check View
@@ -97,7 +98,7 @@ Public Class ContactInfo3
         If hShowAll.Value = "1" Then
         Else
             If Not dtbStart.xIsEmpty And Not dtbEnd.xIsEmpty And dtbStart.xDate = dtbEnd.xDate Then
-                dateRange &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & CSprevContacts.xSelectedDate.ToString("dd MMM yyy") & "' "
+                dateRange &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.xDate.ToString("dd MMM yyy") & "' "
             Else
                 If Not dtbStart.xIsEmpty Then dateRange &= " AND ContactedDate >= '" & dtbStart.xDate.ToString("dd MMM yyy") & "'"
                 If Not dtbEnd.xIsEmpty Then dateRange &= " AND DATEADD(dd,-1,ContactedDate) < '" & dtbEnd.xDate.ToString("dd MMM yyy") & "'"
@@ -149,7 +150,7 @@ Public Class ContactInfo3
             'Shows list according to filter criteria
             If Not dtbStart.xIsEmpty And Not dtbEnd.xIsEmpty And dtbStart.xDate = dtbEnd.xDate Then
 
-                dateRange &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & CSprevContacts.xSelectedDate.ToString("dd MMM yyy") & "' "
+                dateRange &= " AND CONVERT(nvarchar ,ContactedDate,106) = '" & dtbStart.xDate.ToString("dd MMM yyy") & "' "
             Else
 
                 If Not dtbStart.xIsEmpty Then dateRange &= " AND ContactedDate >= '" & dtbStart.xDate.ToString("dd MMM yyy") & "'"
