@@ -88,7 +88,7 @@ Partial Public Class EmailMessaging
             For i As Integer = 0 To UBound(arrCode)
                 If Len(Trim(arrCode(i))) > 0 Then strCodeMatch = strCodeMatch & IIf(Len(strCodeMatch) > 0, " OR ", "") & "CP_EXCL_ALL LIKE " & SQLQuotes("%" & Trim(arrCode(i)) & "%", DBType.DBStringN)
             Next
-            Sql = "DELETE FROM tblCtc_MiscEmail WHERE (" & strCodeMatch & ")"
+            Sql = "DELETE FROM tblCtc_MiscEmail WHERE (" & IIf(Len(strCodeMatch) > 0, strCodeMatch, "1=0") & ")"
             ModuleLog("EmailMessaging RecalcData() Remove exclusion codes:" & Sql, SeverityLvl.DebugInfo, False, False)
             ModuleLog("Rows affected: " & ExecSQLNonQuery(Sql, 240, False, ""), SeverityLvl.DebugInfo, False, False)
         End If
@@ -99,7 +99,7 @@ Partial Public Class EmailMessaging
             For i As Integer = 0 To UBound(arrEmail)
                 If Len(Trim(arrEmail(i))) > 0 Then strEmailMatch = strEmailMatch & IIf(Len(strEmailMatch) > 0, " OR ", "") & "EMAIL LIKE " & SQLQuotes("%" & Trim(arrEmail(i)) & "%", DBType.DBStringN)
             Next
-            Sql = "DELETE FROM tblCtc_MiscEmail WHERE (" & strEmailMatch & ")"
+            Sql = "DELETE FROM tblCtc_MiscEmail WHERE (" & IIf(Len(strEmailMatch) > 0, strEmailMatch, "1=0") & ")"
             ModuleLog("EmailMessaging RecalcData() Remove email domains:" & Sql, SeverityLvl.DebugInfo, False, False)
             ModuleLog("Rows affected: " & ExecSQLNonQuery(Sql, 240, False, ""), SeverityLvl.DebugInfo, False, False)
         End If
@@ -168,7 +168,7 @@ Partial Public Class EmailMessaging
 
         Dim strSQL As String = ""
 
-        strSQL = "UPDATE tblCtc_MiscEmailTemplates SET Description=" & SQLQuotes(Me.Description.Text, DBType.DBStringN) & IIf(Me.Criteria_Date1.Visible, ",Criteria_Date1=" & SQLQuotes(Me.Criteria_Date1.Text, DBType.DBDate), ",Criteria_Date1=NULL") & IIf(Me.Criteria_Date2.Visible, ",Criteria_Date2=" & SQLQuotes(Me.Criteria_Date2.Text, DBType.DBDate), ",Criteria_Date2=NULL") & IIf(Me.Criteria_Num1.Visible, ",Criteria_Num1=" & SQLQuotes(Me.Criteria_Num1.Text, DBType.DBNumeric), ",Criteria_Num1=NULL") & IIf(Me.Criteria_Num2.Visible, ",Criteria_Num2=" & SQLQuotes(Me.Criteria_Num2.Text, DBType.DBNumeric), ",Criteria_Num2=NULL") & IIf(Me.Criteria_DropDown1.Visible, ",Criteria_DropDown1=" & SQLQuotes(Me.Criteria_DropDown1.SelectedValue, DBType.DBStringN), ",Criteria_DropDown1=NULL") & IIf(Me.Criteria_DropDown2.Visible, ",Criteria_DropDown2=" & SQLQuotes(Me.Criteria_DropDown2.SelectedValue, DBType.DBStringN), ",Criteria_DropDown2=NULL") & IIf(Me.Criteria_Text1.Visible, ",Criteria_Text1=" & SQLQuotes(Me.Criteria_Text1.Text, DBType.DBStringN), ",Criteria_Text1=NULL") & IIf(Me.Criteria_Text2.Visible, ",Criteria_Text2=" & SQLQuotes(Me.Criteria_Text2.Text, DBType.DBStringN), ",Criteria_Text2=NULL") & IIf(Me.Criteria_ExclCode.Visible, ",Criteria_ExclCode=" & SQLQuotes(Me.Criteria_ExclCode.Text, DBType.DBStringN), ",Criteria_ExclCode=NULL") & IIf(Me.Criteria_ExclEmail.Visible, ",Criteria_ExclEmail=" & SQLQuotes(Me.Criteria_ExclEmail.Text, DBType.DBStringN), ",Criteria_ExclEmail=NULL") & IIf(Me.Criteria_RemoveDuplicates.Visible, ",Criteria_RemoveDuplicates=" & IIf(Me.Criteria_RemoveDuplicates.Checked, "1", "0"), ",Criteria_RemoveDuplicates=NULL") & ",ModifiedBy=" & NZInt(IGWebAppSecure.Main.GetCurrentLoginID(), 0) & ",ModifiedDate=GETDATE() FROM tblCtc_MiscEmailTemplates WHERE EmailTemplateID=" & NZInt(Me.ddlTemplate.SelectedValue, 0)
+        strSQL = "UPDATE tblCtc_MiscEmailTemplates SET Description=" & SQLQuotes(Replace(Me.Description.Text, "<br />", vbCrLf), DBType.DBStringN) & IIf(Me.Criteria_Date1.Visible, ",Criteria_Date1=" & SQLQuotes(Me.Criteria_Date1.Text, DBType.DBDate), ",Criteria_Date1=NULL") & IIf(Me.Criteria_Date2.Visible, ",Criteria_Date2=" & SQLQuotes(Me.Criteria_Date2.Text, DBType.DBDate), ",Criteria_Date2=NULL") & IIf(Me.Criteria_Num1.Visible, ",Criteria_Num1=" & SQLQuotes(Me.Criteria_Num1.Text, DBType.DBNumeric), ",Criteria_Num1=NULL") & IIf(Me.Criteria_Num2.Visible, ",Criteria_Num2=" & SQLQuotes(Me.Criteria_Num2.Text, DBType.DBNumeric), ",Criteria_Num2=NULL") & IIf(Me.Criteria_DropDown1.Visible, ",Criteria_DropDown1=" & SQLQuotes(Me.Criteria_DropDown1.SelectedValue, DBType.DBStringN), ",Criteria_DropDown1=NULL") & IIf(Me.Criteria_DropDown2.Visible, ",Criteria_DropDown2=" & SQLQuotes(Me.Criteria_DropDown2.SelectedValue, DBType.DBStringN), ",Criteria_DropDown2=NULL") & IIf(Me.Criteria_Text1.Visible, ",Criteria_Text1=" & SQLQuotes(Me.Criteria_Text1.Text, DBType.DBStringN), ",Criteria_Text1=NULL") & IIf(Me.Criteria_Text2.Visible, ",Criteria_Text2=" & SQLQuotes(Me.Criteria_Text2.Text, DBType.DBStringN), ",Criteria_Text2=NULL") & IIf(Me.Criteria_ExclCode.Visible, ",Criteria_ExclCode=" & SQLQuotes(Me.Criteria_ExclCode.Text, DBType.DBStringN), ",Criteria_ExclCode=NULL") & IIf(Me.Criteria_ExclEmail.Visible, ",Criteria_ExclEmail=" & SQLQuotes(Me.Criteria_ExclEmail.Text, DBType.DBStringN), ",Criteria_ExclEmail=NULL") & IIf(Me.Criteria_RemoveDuplicates.Visible, ",Criteria_RemoveDuplicates=" & IIf(Me.Criteria_RemoveDuplicates.Checked, "1", "0"), ",Criteria_RemoveDuplicates=NULL") & ",ModifiedBy=" & NZInt(IGWebAppSecure.Main.GetCurrentLoginID(), 0) & ",ModifiedDate=GETDATE() FROM tblCtc_MiscEmailTemplates WHERE EmailTemplateID=" & NZInt(Me.ddlTemplate.SelectedValue, 0)
         Call ExecSQLNonQuery(strSQL, 240, False, "")
 
         Return True
@@ -388,7 +388,7 @@ Partial Public Class EmailMessaging
             Try
                 FU.PostedFile.SaveAs(strSave)
             Catch ex As Exception
-
+                Me.lblStatus.Text = "Unable to save the uploaded file - the exclusion list was not imported!"
             End Try
 
             If IO.File.Exists(strSave) Then
