@@ -65,6 +65,10 @@ Public Class SMSMessaging3
             Dim intCnt As Integer
             Dim intContactID As Integer = 0
             If SendCnt > 0 Then
+                If NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcContactInfo WHERE Status='P' AND ContactID IN (SELECT ContactID FROM tblCtc_MiscSMSSend)")) > 0 Then
+                    lblStatus.Text = "The previous batch is still being sent - please try again once it has finished."
+                    Exit Sub
+                End If
                 ' Clear existing records
                 ExecSQLNonQuery("DELETE FROM tblCtc_MiscSMS_CurrentSend", 240, False, "")
                 'Add the newly selected persons
