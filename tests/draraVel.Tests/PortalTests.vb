@@ -164,7 +164,7 @@ Public Class PortalTests
         w.PostBack(New Dictionary(Of String, String) From {{"chkUserName", "on"}, {"txtSearch", "K1"}}, "btnSearch")
         Assert.Equal("No matching record found.", Span(w.LastHtml, "lblErrMsgs"))
         w.PostBack(New Dictionary(Of String, String) From {{"chkUserName", "on"}, {"chkPwd", "on"}, {"txtSearch", "K" & t}}, "btnSearch")
-        Assert.Equal("Your request has been successfully sent to your email (pl" & t & "@ex.com).", Span(w.LastHtml, "lblErrMsgs"))
+        Assert.Equal("Your request has been successfully sent to the email address on file.", Span(w.LastHtml, "lblErrMsgs"))
         Dim mails = MailTo("pl" & t & "@ex.com", 2)
         Assert.Contains(mails, Function(m) m.Contains("Your draraVel username is: pl" & t))
         ' The reset link sets a new password, which then signs in.
@@ -180,7 +180,7 @@ Public Class PortalTests
         Dim w As New WebApp()
         w.Get("EmailRetrieval.2.aspx")
         w.PostBack(New Dictionary(Of String, String) From {{"chkUserName", "on"}, {"txtSearch", "pl" & t & "@ex.com"}}, "btnSearch")
-        Assert.Equal("Your request has been successfully sent to your email (pl" & t & "@ex.com).", Span(w.LastHtml, "lblErrMsgs"))
+        Assert.Equal("Your request has been successfully sent to your registered email.", Span(w.LastHtml, "lblErrMsgs"))
         Assert.Contains("write to membership@", Span(w.LastHtml, "lbldisplay"))
         Assert.Contains("Your draraVel username is: pl" & t, MailTo("pl" & t & "@ex.com").Single())
     End Sub
