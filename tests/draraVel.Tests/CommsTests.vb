@@ -267,6 +267,18 @@ Public Class CommsTests
     End Sub
 
     <Fact>
+    Public Sub M21_SmsSchedulerWithoutAChosenGroupReachesNoOneAndKeepsThePlusInTheSubject()
+        Dim u = Uid(), subj = "Q+A " & u
+        Dim app = New WebApp().Login()
+        app.Get("SMSScheduler.aspx")
+        app.PostBack(F("rblType", "rbngroup"), Nothing, "rblType$1")
+        app.PostBack(F("rblType", "rbngroup", "grtbGroups$actb", "typed " & u, "cbxGroupMembers", "on", "txtSubject", subj, "txtmsg", "nobody " & u), "btnSend")
+        Dim c = WebApp.Query("SELECT C.Subject, (SELECT COUNT(*) FROM tblCtcContactInfo CI WHERE CI.ContactID = C.ContactID) FROM tblCtcContact C WHERE C.Message = @p0", "nobody " & u).Rows(0)
+        Assert.Equal(subj, c(0))
+        Assert.Equal(0, CInt(c(1)))
+    End Sub
+
+    <Fact>
     Public Sub M22_SmsSchedulerTestSendGoesToEachTypedNumber()
         Dim subj = "TS " & Uid()
         Dim app = New WebApp().Login()

@@ -224,6 +224,18 @@ Public Class TimesheetTests
         Assert.Contains("ProjectContactView.aspx?PJID=" & p & "&amp;CID=" & cid, w.LastHtml)
     End Sub
 
+    <Fact>
+    Public Sub T02_SavingTwiceKeepsOneReminder()
+        Dim w = New WebApp().Login()
+        Dim cid = NewMeeting(w, Project, "Twice " & U())
+        Dim rid = WebApp.Query("SELECT RoleID FROM vwCtcPRoles WHERE DisplayName=@p0", Attendee).Rows(0)(0).ToString()
+        w.Get("Projects/PjtContact.aspx?PJID=" & Project & "&CID=" & cid & "&M=Mtg")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", Attendee}, {"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}}, "btnNewReminder")
+        w.PostBack(Nothing, "btnSend")
+        w.PostBack(Nothing, "btnSend")
+        Assert.Equal(1, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE OContactID=@p0", cid).Rows.Count)
+    End Sub
+
     ''' <summary>Saves an event of the project from the listing's New Event page, Days from today at 10:00.</summary>
     Private Shared Sub NewProjectEvent(w As WebApp, p As String, subject As String, days As Integer)
         Dim d = Today.AddDays(days).ToString("d MMM yyyy", Globalization.CultureInfo.InvariantCulture)
