@@ -201,7 +201,8 @@ Public Class ContactsTests
         app.Get("EditTagName.aspx")
         Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtTagName", g}, {"txtDispOrder", "7"}}, "btnSave")
         Assert.Equal(7, CInt(Scalar("SELECT DispOrder FROM tblCtcTagNames WHERE TagName = @p0", g)))
-        ' The admin holds Security on the new group, so its details page (Admin=1) opens.
+        ' The admin holds Security on the new group, so the confirm offers its details page (Admin=1).
+        html = app.Get(New Uri(New Uri(app.LastUrl), Regex.Match(html, "confirm\('Contact Group Added Successfully[^)]*\)\) \{window\.location\.href='([^']*)'").Groups(1).Value).ToString())
         Assert.Contains("EditTagNameDetails.aspx?TN=", app.LastUrl)
         Assert.Contains(g, html)
         html = app.PostBack(New Dictionary(Of String, String) From {{InRow(html, "dgFieldNames", "cbxField", ">Notes<"), "on"}}, "btnSave")
