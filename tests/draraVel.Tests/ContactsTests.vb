@@ -517,6 +517,16 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub C35_MemberBornBefore1900IsRefused()
+        Dim app = New WebApp().Login()
+        Dim last = "Im" & Letters()
+        app.Get("Input_Member.aspx?GroupID=1")
+        Assert.Contains("Birth year must be numeric value between 1900", app.PostBack(New Dictionary(Of String, String) From {{P & "txtSurname", last}, {P & "txtGivenName", "Bo"}, {P & "rblGender", "F"},
+            {P & "ddlBDDay", "5"}, {P & "iddlBDMonth", "3"}, {P & "txtBDYear", "1850"}, {P & "txtMobile", "91234567"}}, "ctl00$btnSearch"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+    End Sub
+
+    <Fact>
     Public Sub C30_GroupRoleNameDepthAndBitmaskAreSaved()
         Dim app = New WebApp().Login()
         Dim gid = GroupsTests.NewTeam(app, "Grp " & Uniq())

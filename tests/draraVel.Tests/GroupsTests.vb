@@ -53,6 +53,17 @@ Public Class GroupsTests
     End Sub
 
     <Fact>
+    Public Sub G19_SaveWithoutTheLeaderMakesNoGroup()
+        Dim app = New WebApp().Login()
+        Dim name = Uniq("NoLeader")
+        app.Get("SubGroup.aspx?GroupID=1")
+        app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}}, Nothing, "ddlGroupType")
+        Assert.Contains("Leader is required", app.PostBack(New Dictionary(Of String, String) From {{"ddlGroupType", "Team"}, {"txtName", name}, {"dgRoles$ctl02$chkCreate", "on"},
+                        {"dgRoles$ctl02$actbDef$actb", ""}, {"dgRoles$ctl02$actbDef$actb$hfld", ""}}, "btnSave"))
+        Assert.Equal(0, CInt(WebApp.Query("SELECT COUNT(*) FROM tblCtcGroups WHERE GroupName = @p0", name).Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub G02_G03_RelatedGroupsShowsParentChildrenAndRefreshes()
         Dim app = New WebApp().Login()
         Dim parentName = Uniq("Parent")
