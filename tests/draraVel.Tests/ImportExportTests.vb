@@ -206,6 +206,16 @@ Public Class ImportExportTests
         Assert.Contains("<Email1>bob" & t & "@x.test</Email1>", xml)
     End Sub
 
+    <Fact>
+    Public Sub I06_ExportThroughAMapWithoutPersonColumnsServesTheFile()
+        Dim app = New WebApp().Login()
+        Dim outMap = NewMap(app, "Export " & Tag(), "ContactGroup=999|tblCtcRoleTags|TagName|300", "E")
+        app.Get("ExportContacts.aspx")
+        Dim csv = app.PostBack(New Dictionary(Of String, String) From {{"ddlMaps", outMap.ToString()}, {"ddlTagNames", "-1"}, {"ddlExportType", "CSV"}}, "btnExport")
+        Assert.Contains("download.aspx", app.LastUrl)
+        Assert.StartsWith("ContactGroup", csv)
+    End Sub
+
     Private Shared Function PdfText(pdf As Byte()) As String
         Dim f = Path.GetTempFileName()
         File.WriteAllBytes(f, pdf)
