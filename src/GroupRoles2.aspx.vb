@@ -274,6 +274,7 @@ Public Class GroupRoles2
                 If iCtcGroups.AddPersonToGroupRole(txtRoleID.RoleID, GroupID, ddlRoles.SelectedValue, lblError.Text) > 0 Then
                     ' The picker is cleared only after a successful assignment.
                     txtRoleID.RoleID = 0
+                    ViewState.Remove("txtRoleID")
                     LoadPersonsInRole(DGPaging2.Paging.RegenGridOnly)
                     lblError.Text = "Assigned to role successfully." & "<br/>" & lblError.Text
                 End If
