@@ -174,8 +174,8 @@ Public Class ApiTests
         Dim mail = MailTo(email, "Reset your draraVel password")
         Assert.Contains("Dear P " & email, mail)
         Assert.Matches("RKey=\w+&Cancel=1", mail)
-        ' an unknown address gets no answer at all (the code sends none)
-        Assert.Equal("", app.Json("resetpassword", "{""Email"":""none" & U() & "@ex.test""}"))
+        ' an unknown address is told so
+        Assert.Contains("Unable to send password", app.Json("resetpassword", "{""Email"":""none" & U() & "@ex.test""}"))
     End Sub
 
     <Fact>
@@ -185,8 +185,8 @@ Public Class ApiTests
         Assert.Contains("""success""", app.Json("unsubscribemailinglist", "{""Email"":""" & email & """}"))
         Dim tags = WebApp.Query("SELECT T.TagName FROM tblCtcRoleTags T INNER JOIN tblCtcRoles R ON R.RoleID=T.RoleID WHERE R.Email1=@p0 ORDER BY T.TagName", email)
         Assert.Equal({"Mailing List", "Unsubscribed"}, tags.Rows.Cast(Of Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
-        ' an address not on file, or already unsubscribed, gets no answer
-        Assert.Equal("", app.Json("unsubscribemailinglist", "{""Email"":""" & email & """}"))
+        ' an address already unsubscribed is answered as done
+        Assert.Contains("""success""", app.Json("unsubscribemailinglist", "{""Email"":""" & email & """}"))
     End Sub
 
     <Fact>
