@@ -94,6 +94,14 @@ Public Class ApiTests
     End Sub
 
     <Fact>
+    Public Sub A06_SignUpOfAListedAddressKeepsThePersonAndAnswersOnce()
+        Dim app As New WebApp(), email = "sl" & U() & "@ex.test"
+        Assert.Contains("""success""", app.Json("subscribemailinglist", "{""Email1"":""" & email & """,""DisplayName"":""ML"",""FirstName"":""Kim""}"))
+        Assert.StartsWith("{""d"":{""RetVal"":-1,""RetMsg"":""Signup Success", app.Json("registernewlogin", "{""Email1"":""" & email & """,""DisplayName"":""Bo Tan"",""FirstName"":""Bo""}"))
+        Assert.Equal("Kim", WebApp.Query("SELECT P.FirstName FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON R.PersonID=P.PersonID WHERE R.Email1=@p0", email).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub A07_SmsSignUpQueuesTheCredentialsBySms()
         Dim app As New WebApp(), user = "sms" & U()
         Dim r = app.Json("registernewloginsms", "{""Username"":""" & user & """,""Email1"":""" & user & "@ex.test"",""DisplayName"":""S " & user & """,""Mobile"":""9" & user.Length & "1234"",""Message"":""Hi {{Username}}/{{Password}}""}")

@@ -293,6 +293,17 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
+    Public Sub I16_I18_UploadThatIsNoImageIsRefusedAsPhoto()
+        Dim app = New WebApp().Login(), t = Tag()
+        Import(app, NewMap(app, "NoImg " & t, PersonMap), "p.xlsx", Workbook({"First", "Last", "Email", "Group"}, {"Pat", "NoImg" & t, "ni" & t & "@x.test", ""}), "People$")
+        Dim pid = CInt(WebApp.Query("SELECT PersonID FROM tblCtcPersons WHERE LastName = @p0", "NoImg" & t).Rows(0)(0))
+        Dim guid = Upload(app, "scan.png", Text.Encoding.UTF8.GetBytes("not a picture")).Replace(".png", "")
+        app.Download("Photo.ashx?Action=assignphoto&PID=" & pid & "&TmpImgGUID=" & guid)
+        Assert.Contains("Error attaching image (Invalid photo file)", app.LastHtml)
+        Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblKBUploadFiles WHERE FileName = @p0", guid & ".png").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub I16_I17_I18_TempUploadBecomesThePersonsPhoto()
         Dim app = New WebApp().Login(), t = Tag()
         Dim id = NewMap(app, "Photo " & t, PersonMap)
