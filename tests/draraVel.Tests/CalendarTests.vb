@@ -1,15 +1,17 @@
 Public Class CalendarTests
-    Private Const Day As String = "16 Dec 2026"
+    Private Shared ReadOnly Day As String = WebApp.DayText(0)
 
     ''' <summary>Saves a new event from CalendarDetails.aspx and returns its ContactID.</summary>
-    Private Shared Function NewEvent(app As WebApp, subject As String, Optional start As String = Day & " 10:00", Optional [end] As String = Day & " 11:00") As Integer
+    Private Shared Function NewEvent(app As WebApp, subject As String, Optional start As String = Nothing, Optional [end] As String = Nothing) As Integer
+        start = If(start, Day & " 10:00") : [end] = If([end], Day & " 11:00")
         app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(start))
         app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"dtStart", start}, {"dtEnd", [end]}}, "btnSaveDetails")
         Dim dt = WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subject)
         Return If(dt.Rows.Count = 1, CInt(dt.Rows(0)(0)), 0)
     End Function
 
-    Private Shared Function NewTask(app As WebApp, subject As String, Optional due As String = Day & " 17:00") As String
+    Private Shared Function NewTask(app As WebApp, subject As String, Optional due As String = Nothing) As String
+        due = If(due, Day & " 17:00")
         Dim f = Typed(app.Get("TaskDetails.aspx?Date=" & Uri.EscapeDataString(Day)), "dtToBeginOnDate", Day & " 09:00", "dtDueDate", due)
         f("txtSubject") = subject : f("iddlStatus") = "P"
         Return app.PostBack(f, "btnSaveDetails")
@@ -74,7 +76,7 @@ Public Class CalendarTests
         Dim row = WebApp.Query("SELECT Medium, OStatus, TargetDate, EndDate FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)
         Assert.Equal("Calendar", row("Medium"))
         Assert.Equal("P", row("OStatus"))
-        Assert.Equal(New DateTime(2026, 12, 16, 10, 0, 0), CDate(row("TargetDate")))
+        Assert.Equal(WebApp.DayAt(0, 10), CDate(row("TargetDate")))
         Assert.Equal(1, WebApp.Query("SELECT RoleID FROM tblCtcContactInfo WHERE ContactID=@p0", cid).Rows.Count)
     End Sub
 
@@ -160,8 +162,8 @@ Public Class CalendarTests
         Assert.Contains("__doPostBack('ReloadTasks'", NewTask(app, subj))
         Dim row = WebApp.Query("SELECT Medium, OStatus, TargetDate, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
         Assert.Equal("Task", row("Medium"))
-        Assert.Equal(New DateTime(2026, 12, 16, 9, 0, 0), CDate(row("TargetDate")))
-        Assert.Equal(New DateTime(2026, 12, 16, 17, 0, 0), CDate(row("EndDate")))
+        Assert.Equal(WebApp.DayAt(0, 9), CDate(row("TargetDate")))
+        Assert.Equal(WebApp.DayAt(0, 17), CDate(row("EndDate")))
         Assert.Contains(subj, app.Get("CalendarW.aspx?Date=" & Uri.EscapeDataString(Day)))
     End Sub
 
@@ -186,9 +188,9 @@ Public Class CalendarTests
     Public Sub K27_CheckClashListsOverlappingEvents()
         Dim app = New WebApp().Login()
         Dim subj = Uniq("Clashing")
-        Dim cid = NewEvent(app, subj, "17 Dec 2026 09:00", "17 Dec 2026 10:00")
+        Dim cid = NewEvent(app, subj, WebApp.DayText(1) & " 09:00", WebApp.DayText(1) & " 10:00")
         Dim rid = CInt(WebApp.Query("SELECT RoleID FROM tblCtcContactInfo WHERE ContactID=@p0", cid).Rows(0)(0))
-        Dim html = app.Get("CheckClash.aspx?sdt=" & Uri.EscapeDataString("17 Dec 2026 09:30") & "&edt=" & Uri.EscapeDataString("17 Dec 2026 11:00") & "&rids=" & rid)
+        Dim html = app.Get("CheckClash.aspx?sdt=" & Uri.EscapeDataString(WebApp.DayText(1) & " 09:30") & "&edt=" & Uri.EscapeDataString(WebApp.DayText(1) & " 11:00") & "&rids=" & rid)
         Assert.Contains("Overlapping", html)
         Assert.Contains(subj, html)
     End Sub
@@ -242,7 +244,7 @@ Public Class CalendarTests
         Dim html = app.Get("CalendarCommon.aspx?RID=" & RoleOf(cid) & "&Date=" & Uri.EscapeDataString(Day))
         Assert.Contains("10:00-11:00 " & subj, html)
         Assert.Contains("CalendarCommonDetails.aspx?CID=" & cid, html)
-        Assert.DoesNotContain(subj, app.Get("CalendarCommon.aspx?RID=" & RoleOf(cid) & "&Date=" & Uri.EscapeDataString("17 Dec 2026")))
+        Assert.DoesNotContain(subj, app.Get("CalendarCommon.aspx?RID=" & RoleOf(cid) & "&Date=" & Uri.EscapeDataString(WebApp.DayText(1))))
     End Sub
 
     <Fact>
@@ -259,16 +261,16 @@ Public Class CalendarTests
     Public Sub K32_K33_RegistrationWindowAndRepeatTypeAreStoredAndShownAgain()
         Dim app = New WebApp().Login()
         app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
-        Assert.Contains(">Weekly on Wednesday<", app.LastHtml)
+        Assert.Contains(">Weekly on " & WebApp.DayAt(0, 0).DayOfWeek.ToString() & "<", app.LastHtml)
         Dim subj = Uniq("Course")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}, {"dtValidFrom", "1 Dec 2026 00:00"}, {"dtValidUntil", "14 Dec 2026 00:00"}, {"ddlERepType", "2"}}, "btnSaveDetails")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}, {"dtValidFrom", WebApp.DayText(-15) & " 00:00"}, {"dtValidUntil", WebApp.DayText(-2) & " 00:00"}, {"ddlERepType", "2"}}, "btnSaveDetails")
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
-        Assert.Equal(New DateTime(2026, 12, 14), CDate(WebApp.Query("SELECT ValidTo FROM tblCtcEventReg WHERE ContactID=@p0", cid).Rows(0)(0)))
+        Assert.Equal(WebApp.DayAt(-2, 0), CDate(WebApp.Query("SELECT ValidTo FROM tblCtcEventReg WHERE ContactID=@p0", cid).Rows(0)(0)))
         Assert.Equal("2", WebApp.Query("SELECT RepeatType FROM tblCtcContactRepeats WHERE RepeatContactID=@p0", cid).Rows(0)(0).ToString())
         Dim html = app.Get("CalendarDetails.aspx?CID=" & cid)
-        Assert.Contains("value=""1 Dec 2026 00:00"" name=""dtValidFrom""", html)
+        Assert.Contains("value=""" & WebApp.DayText(-15) & " 00:00"" name=""dtValidFrom""", html)
         Assert.Contains("selected=""selected"" value=""2""", html)
-        html = app.PostBack(New Dictionary(Of String, String) From {{"dtValidFrom", "20 Dec 2026 00:00"}}, "btnSaveDetails")
+        html = app.PostBack(New Dictionary(Of String, String) From {{"dtValidFrom", WebApp.DayText(4) & " 00:00"}}, "btnSaveDetails")
         Assert.Contains("The valid from date needs to be earlier than the valid until date", html)
     End Sub
 
@@ -320,7 +322,7 @@ Public Class CalendarTests
         Dim r = WebApp.Query("SELECT ContactID, Misc, TargetDate FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
         Assert.Equal("Everyone|120", r("Misc"))
         Assert.Equal(2, WebApp.Query("SELECT RoleID FROM tblCtcContactInfo WHERE ContactID=@p0", r("ContactID")).Rows.Count)   ' the reminder goes to every attendee
-        Assert.Equal(New DateTime(2026, 12, 16, 8, 0, 0), CDate(r("TargetDate")))
+        Assert.Equal(WebApp.DayAt(0, 8), CDate(r("TargetDate")))
         app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnSaveDetails")
         app.Get("CalendarDetails.aspx?CID=" & cid) : app.PostBack(Nothing, "btnDeleteEvent")
         Assert.Equal(1, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE OContactID=@p0", cid).Rows.Count)
@@ -335,12 +337,12 @@ Public Class CalendarTests
         Assert.Equal(cid.ToString() & "/7", m.Groups(1).Value & "/" & m.Groups(2).Value)
         ' the page's FollowUp opens location.pathname?FCID=..&intvl=..
         Dim html = app.Get(New Uri(app.LastUrl).AbsolutePath & "?FCID=" & m.Groups(1).Value & "&intvl=" & m.Groups(2).Value)
-        Assert.Equal("23 Dec 2026 10:00", Shown(html, "dtStart"))
+        Assert.Equal(WebApp.DayText(7) & " 10:00", Shown(html, "dtStart"))
         Dim subj = Uniq("Review follow-up")
         app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Shown(html, "dtStart")}, {"dtEnd", Shown(html, "dtEnd")}}, "btnSaveDetails")
         Dim row = WebApp.Query("SELECT TargetDate, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
-        Assert.Equal(New DateTime(2026, 12, 23, 10, 0, 0), CDate(row("TargetDate")))
-        Assert.Equal(New DateTime(2026, 12, 23, 11, 0, 0), CDate(row("EndDate")))
+        Assert.Equal(WebApp.DayAt(7, 10), CDate(row("TargetDate")))
+        Assert.Equal(WebApp.DayAt(7, 11), CDate(row("EndDate")))
     End Sub
 
     <Fact>
@@ -373,7 +375,7 @@ Public Class CalendarTests
         app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"iddlCategory", catId.ToString()}, {"iddlStatus", "P"}, {"dtToBeginOnDate", Shown(html, "dtToBeginOnDate")}, {"dtDueDate", Shown(html, "dtDueDate")}}, "btnSaveDetails")
         Dim row = WebApp.Query("SELECT Category, EndDate FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)
         Assert.Equal(catId.ToString(), row("Category").ToString())
-        Assert.Equal(New DateTime(2026, 12, 16, 17, 0, 0), CDate(row("EndDate")))
+        Assert.Equal(WebApp.DayAt(0, 17), CDate(row("EndDate")))
     End Sub
 
     <Fact>
@@ -397,7 +399,7 @@ Public Class CalendarTests
         Dim r = WebApp.Query("SELECT Medium, Misc, TargetDate, Message FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)
         Assert.Equal("Email", r("Medium"))
         Assert.Equal("Myself", r("Misc"))
-        Assert.Equal(New DateTime(2026, 12, 16, 9, 0, 0), CDate(r("TargetDate")))
+        Assert.Equal(WebApp.DayAt(0, 9), CDate(r("TargetDate")))
     End Sub
 
     <Fact>
@@ -416,7 +418,7 @@ Public Class CalendarTests
         Dim subj = Uniq("Newsletter")
         app.Get("EventScheduler.aspx?MS=Email")
         Dim f = SchedFields(subj)
-        f("txtTargetDate") = "20 Dec 2026" : f("txtTargetTime") = "09:00" : f("txtReplyAdd") = "me at example.com"
+        f("txtTargetDate") = WebApp.DayText(4) : f("txtTargetTime") = "09:00" : f("txtReplyAdd") = "me at example.com"
         app.PostBack(f, "rtaEdit$btnSave")
         Assert.Contains("Please enter a valid reply e-mail address", app.PostBack(f, "btnSend"))
         Assert.Equal(0, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows.Count)
@@ -426,7 +428,7 @@ Public Class CalendarTests
         Assert.Equal("Email", r("Medium"))
         Assert.Equal("P", r("OStatus"))
         Assert.Equal("Contact Admin", r("RoleTag"))
-        Assert.Equal(New DateTime(2026, 12, 20, 9, 0, 0), CDate(r("TargetDate")))
+        Assert.Equal(WebApp.DayAt(4, 9), CDate(r("TargetDate")))
     End Sub
 
     <Fact>
@@ -436,7 +438,7 @@ Public Class CalendarTests
         Dim mobile = "9" & New Random().Next(1000000, 9999999).ToString()
         Assert.Contains("Test Send SMS", app.Get("EventScheduler.aspx?MS=SMS"))
         Dim f As New Dictionary(Of String, String) From {{"grpWhen", "rbnMS"}, {"grpSpecial", "rbnFSD"}, {"grpURL", "rbnKBURL"}, {"txtSubject", subj}, {"txtMsg", ""},
-            {"ddlTagNames", "Contact Admin"}, {"txtTargetDate", "20 Dec 2026"}, {"txtTargetTime", "09:00"}, {"txtTestRecipient", mobile}}
+            {"ddlTagNames", "Contact Admin"}, {"txtTargetDate", WebApp.DayText(4)}, {"txtTargetTime", "09:00"}, {"txtTestRecipient", mobile}}
         Assert.Contains("Please enter the message", app.PostBack(f, "btnTest"))
         f("txtMsg") = "Meet at 9 " & subj
         Assert.Contains("is being sent successfully to " & mobile, app.PostBack(f, "btnTest"))
@@ -446,7 +448,7 @@ Public Class CalendarTests
         Assert.Equal("SMS", r("Medium"))
         Assert.Equal(f("txtMsg"), r("Message"))
         Assert.Equal("Contact Admin", r("RoleTag"))
-        Assert.Equal(New DateTime(2026, 12, 20, 9, 0, 0), CDate(r("TargetDate")))
+        Assert.Equal(WebApp.DayAt(4, 9), CDate(r("TargetDate")))
     End Sub
 
     <Fact>
@@ -496,16 +498,16 @@ Public Class CalendarTests
         Dim t = ds.Tables.Add("Table1")
         For Each c In {"Action", "RowID", "Subject", "Message"} : t.Columns.Add(c) : Next
         t.Columns.Add("StartDate", GetType(DateTime)) : t.Columns.Add("EndDate", GetType(DateTime))
-        t.Rows.Add("U", "0|56", subj, "synced", New DateTime(2026, 12, 18, 9, 0, 0), New DateTime(2026, 12, 18, 10, 0, 0))
+        t.Rows.Add("U", "0|56", subj, "synced", WebApp.DayAt(2, 9), WebApp.DayAt(2, 10))
         ds.AcceptChanges()
         Dim schema As New IO.StringWriter(), rows As New IO.StringWriter()
         ds.WriteXmlSchema(schema) : ds.WriteXml(rows, Data.XmlWriteMode.DiffGram)
         Dim dsXml = Regex.Replace(schema.ToString() & rows.ToString(), "<\?xml[^>]*\?>", "").Replace("<NewDataSet>", "<NewDataSet xmlns="""">")
-        Dim result = Soap(app, "UpdateMyEventList", "<DSUpdates>" & dsXml & "</DSUpdates><SetServerModifiedDate>2026-12-15T00:00:00</SetServerModifiedDate>")
+        Dim result = Soap(app, "UpdateMyEventList", "<DSUpdates>" & dsXml & "</DSUpdates><SetServerModifiedDate>" & WebApp.DayAt(-1, 0).ToString("s") & "</SetServerModifiedDate>")
         Assert.Contains("<Action>U</Action>", result)
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
         Assert.Contains("<ContactID>" & cid & "</ContactID>", result)
-        Dim pulled = Soap(app, "GetMyEventListModified", "<FromDate>2026-12-18T00:00:00</FromDate><ModifiedDate>2000-01-01T00:00:00</ModifiedDate><OStatus>P</OStatus><ExcludeOStatus></ExcludeOStatus>")
+        Dim pulled = Soap(app, "GetMyEventListModified", "<FromDate>" & WebApp.DayAt(2, 0).ToString("s") & "</FromDate><ModifiedDate>2000-01-01T00:00:00</ModifiedDate><OStatus>P</OStatus><ExcludeOStatus></ExcludeOStatus>")
         Assert.Contains("<Subject>" & subj & "</Subject>", pulled)
     End Sub
 
@@ -514,7 +516,7 @@ Public Class CalendarTests
         Dim app = New WebApp().Login()
         Dim subj = Uniq("RMS visit")
         app.Get("CalendarDetails_RMS.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
-        Assert.Contains(">Yearly on Dec 16<", app.LastHtml)
+        Assert.Contains(">Yearly on " & WebApp.DayAt(0, 0).ToString("MMM d", Globalization.CultureInfo.InvariantCulture) & "<", app.LastHtml)
         app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}, {"txtRemarks", "rem"}, {"txtDescription", "desc"}, {"txtTransCnt", "3"}}, "btnSaveDetails")
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
         Assert.Equal("rem•desc•3", WebApp.Query("SELECT Message FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)(0))

@@ -531,20 +531,20 @@ Public Class CommsTests
         Dim app = New WebApp().Login()
         app.Get("SingleContact.aspx?PID=" & p.Item1)
         app.PostBack(F("ddlType", "SMS"), Nothing, "ddlType")
-        Dim add = Function(msg As String) app.PostBack(F("ddlType", "SMS", "txtRoleID$hfld", CStr(who.Item2), "txtRoleID$txtDisplay", "Colleague", "txtReminderDate", "20 Dec 2026", "txtReminderTime", "09:00", "ddlRemindVia", "Email", "txtReminderMessage", msg), "btnNewReminder")
-        Assert.Contains("Please pick a person to add to reminder.", app.PostBack(F("ddlType", "SMS", "txtReminderDate", "20 Dec 2026"), "btnNewReminder"))
+        Dim add = Function(msg As String) app.PostBack(F("ddlType", "SMS", "txtRoleID$hfld", CStr(who.Item2), "txtRoleID$txtDisplay", "Colleague", "txtReminderDate", WebApp.DayText(4), "txtReminderTime", "09:00", "ddlRemindVia", "Email", "txtReminderMessage", msg), "btnNewReminder")
+        Assert.Contains("Please pick a person to add to reminder.", app.PostBack(F("ddlType", "SMS", "txtReminderDate", WebApp.DayText(4)), "btnNewReminder"))
         add("Call back")
         Dim html = add("Drop me")
         html = app.PostBack(F("ddlType", "SMS"), Nothing, RowCmd(html, "Drop me", "Delete"))
         Assert.DoesNotContain("Drop me", html)
         html = app.PostBack(F("ddlType", "SMS"), Nothing, RowCmd(html, "Call back", "Edit"))
         Dim row = Regex.Match(RowCmd(html, "Call back", "Update"), "^dgReminders\$ctl\d+").Value
-        html = app.PostBack(F("ddlType", "SMS", row & "$txtRemindDate", "21 Dec 2026", row & "$txtRemindTime", "10:30", row & "$ddlVia", "SMS", row & "$txtReminderMsg", "Call back soon"), Nothing, RowCmd(html, "Call back", "Update"))
-        Assert.Contains("21 Dec 2026 10:30", html)
+        html = app.PostBack(F("ddlType", "SMS", row & "$txtRemindDate", WebApp.DayText(5), row & "$txtRemindTime", "10:30", row & "$ddlVia", "SMS", row & "$txtReminderMsg", "Call back soon"), Nothing, RowCmd(html, "Call back", "Update"))
+        Assert.Contains(WebApp.DayText(5) & " 10:30", html)
         app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello"), "btnSend")
         Dim r = WebApp.Query("SELECT C.Medium, C.Message, C.TargetDate, CI.RoleID, C.OContactID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Subject = @p0", "Re: " & subj)
         Assert.Equal(1, r.Rows.Count)
-        Assert.Equal({"SMS", "Call back soon", "2026-12-21 10:30", CStr(who.Item2), CStr(Sent(subj).Rows(0)("ContactID"))},
+        Assert.Equal({"SMS", "Call back soon", WebApp.DayAt(5, 10, 30).ToString("yyyy-MM-dd HH:mm"), CStr(who.Item2), CStr(Sent(subj).Rows(0)("ContactID"))},
                      {r.Rows(0)(0), r.Rows(0)(1), CDate(r.Rows(0)(2)).ToString("yyyy-MM-dd HH:mm"), CStr(r.Rows(0)(3)), CStr(r.Rows(0)(4))})
     End Sub
 
@@ -553,8 +553,8 @@ Public Class CommsTests
         Dim app = New WebApp().Login()
         Dim ev = Function()
                      Dim subj = "Locked " & Uid()
-                     app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString("17 Dec 2026 10:00"))
-                     app.PostBack(F("txtSubject", subj, "dtStart", "17 Dec 2026 10:00", "dtEnd", "17 Dec 2026 11:00"), "btnSaveDetails")
+                     app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(WebApp.DayText(1) & " 10:00"))
+                     app.PostBack(F("txtSubject", subj, "dtStart", WebApp.DayText(1) & " 10:00", "dtEnd", WebApp.DayText(1) & " 11:00"), "btnSaveDetails")
                      Dim id = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject = @p0", subj).Rows(0)(0))
                      WebApp.Query("INSERT INTO tblCtcTempContact (ContactID, CheckoutID) VALUES (@p0, 999999); SELECT 1", id) ' held by another login
                      Return id

@@ -167,7 +167,7 @@ Public Class TimesheetTests
     ''' <summary>Records a meeting of the project from PjtContact.aspx; returns its ContactID (0 when none was stored).</summary>
     Private Shared Function NewMeeting(w As WebApp, p As String, subject As String) As Integer
         w.Get("Projects/PjtContact.aspx?PJID=" & p & "&M=Mtg")
-        w.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"txtTargetDate", "20 Dec 2026"}, {"txtTargetTime", "09:30"}}, "btnSend")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"txtTargetDate", WebApp.DayText(4)}, {"txtTargetTime", "09:30"}}, "btnSend")
         Dim dt = WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE ProjectID=@p0 AND Subject=@p1", p, subject)
         Return If(dt.Rows.Count = 1, CInt(dt.Rows(0)(0)), 0)
     End Function
@@ -181,7 +181,7 @@ Public Class TimesheetTests
         Assert.True(cid > 0)
         Dim row = WebApp.Query("SELECT Medium, TargetDate FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)
         Assert.Equal("Mtg", row("Medium"))
-        Assert.Equal(New DateTime(2026, 12, 20, 9, 30, 0), CDate(row("TargetDate")))
+        Assert.Equal(WebApp.DayAt(4, 9, 30), CDate(row("TargetDate")))
         Assert.Equal(1, WebApp.Query("SELECT 1 FROM tblCtcContactInfo CI INNER JOIN vwCtcPRoles R ON R.RoleID=CI.RoleID WHERE CI.ContactID=@p0 AND R.DisplayName=@p1 AND CI.Status='C'", cid, Attendee).Rows.Count)
         ' edit: the stored meeting opens with its subject and saves a new one
         w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
@@ -207,16 +207,16 @@ Public Class TimesheetTests
         Dim cid = NewMeeting(w, p, subj)
         Dim rid = WebApp.Query("SELECT RoleID FROM vwCtcPRoles WHERE DisplayName=@p0", Attendee).Rows(0)(0).ToString()
         w.Get("Projects/PjtContact.aspx?PJID=" & p & "&CID=" & cid & "&M=Mtg")
-        w.PostBack(New Dictionary(Of String, String) From {{"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}}, "btnNewReminder")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtReminderDate", WebApp.DayText(3)}, {"txtReminderTime", "08:00"}}, "btnNewReminder")
         Assert.Contains("Please pick a person to add to reminder.", w.LastHtml)
-        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", Attendee}, {"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}, {"txtReminderMessage", "Bring slides"}}, "btnNewReminder")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", Attendee}, {"txtReminderDate", WebApp.DayText(3)}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}, {"txtReminderMessage", "Bring slides"}}, "btnNewReminder")
         Assert.Contains("Bring slides", w.LastHtml)
         w.PostBack(Nothing, "btnSend")
         Dim r = WebApp.Query("SELECT C.Subject, C.Medium, C.TargetDate, CI.RoleID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID=C.ContactID WHERE C.OContactID=@p0", cid).Rows
         Assert.Equal(1, r.Count)
         Assert.Equal("Re: " & subj, r(0)("Subject"))
         Assert.Equal("Email", r(0)("Medium"))
-        Assert.Equal(New DateTime(2026, 12, 19, 8, 0, 0), CDate(r(0)("TargetDate")))
+        Assert.Equal(WebApp.DayAt(3, 8), CDate(r(0)("TargetDate")))
         Assert.Equal(rid, r(0)("RoleID").ToString())
         ' T03: Print hands the ProjectContactView page to the print job and sends it back ready to print
         w.PostBack(Nothing, "btnPrint")
@@ -230,7 +230,7 @@ Public Class TimesheetTests
         Dim cid = NewMeeting(w, Project, "Twice " & U())
         Dim rid = WebApp.Query("SELECT RoleID FROM vwCtcPRoles WHERE DisplayName=@p0", Attendee).Rows(0)(0).ToString()
         w.Get("Projects/PjtContact.aspx?PJID=" & Project & "&CID=" & cid & "&M=Mtg")
-        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", Attendee}, {"txtReminderDate", "19 Dec 2026"}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}}, "btnNewReminder")
+        w.PostBack(New Dictionary(Of String, String) From {{"txtRoleID$hfld", rid}, {"txtRoleID$txtDisplay", Attendee}, {"txtReminderDate", WebApp.DayText(3)}, {"txtReminderTime", "08:00"}, {"ddlRemindVia", "Email"}}, "btnNewReminder")
         w.PostBack(Nothing, "btnSend")
         w.PostBack(Nothing, "btnSend")
         Assert.Equal(1, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE OContactID=@p0", cid).Rows.Count)

@@ -28,6 +28,15 @@ Public Class WebApp
         Return CInt(Query("SELECT MAX(PersonID) FROM tblCtcPersons WHERE DisplayName = @p0", fields("txtDisplayName")).Rows(0)(0))
     End Function
 
+    ''' <summary>The date n days after tomorrow as the pages' date boxes take it ("16 Dec 2026"): dates move with the clock, so a reminder or send set for them is never in the past.</summary>
+    Public Shared Function DayText(n As Integer) As String
+        Return DayAt(n, 0).ToString("d MMM yyyy", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Public Shared Function DayAt(n As Integer, hour As Integer, Optional minute As Integer = 0) As DateTime
+        Return Date.Today.AddDays(1 + n).AddHours(hour).AddMinutes(minute)
+    End Function
+
     ''' <summary>The check box of the contact group in a page's group list (dgTags).</summary>
     Public Shared Function TagBox(html As String, tag As String) As String
         Return Regex.Match(html, "name=""(dgTags\$ctl\d+\$cbxTag)"" /></td><td>" & tag & "<").Groups(1).Value
