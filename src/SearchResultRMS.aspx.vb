@@ -86,9 +86,9 @@ Public Class SearchResultRMS
             ' which selects the shortlist itself.
             .strWhere = "SL.SearchID = " & NZInt(ViewState("CSID"), 0) & " AND SL.LoginID = " & GetCurrentLoginID()
             .strKeyField = "SR.RoleID"
-            ' RoleID is added as a tiebreaker in the same direction, e.g. "DisplayName ASC,
-            ' SR.RoleID ASC". This keeps page boundaries stable when sort values tie.
-            .strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
+            ' PersonID and RoleID are added as tiebreakers in the same direction, e.g. "DisplayName ASC,
+            ' SR.PersonID ASC, SR.RoleID ASC". This keeps page boundaries stable when sort values tie.
+            .strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", SR.PersonID" & ViewState("strOrderDir") & ", SR.RoleID" & ViewState("strOrderDir")
         End With
         ' Counts are only refreshed when paging is regenerated. Page navigation keeps the labels
         ' from the previous request.
@@ -251,9 +251,10 @@ L1:
         ddlExport.SelectedIndex = 0
         Exit Sub
 L0:
-        ' Any error is logged only, and the code then continues at L1 so the dropdown is still
+        ' Any error is logged and shown, and the code then continues at L1 so the dropdown is still
         ' reset.
         ModuleLog("SearchResult.aspx ddlExport_SelectedIndexChanged: " & CStr(Err.Number) & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorLogOnly, False, False)
+        lblError.Text &= "<br/>Unable to export results into excel file."
         GoTo L1
 
     End Sub
