@@ -437,7 +437,7 @@ Public Class draraVelPickerGroupRole
     ''' example in markup. Setting them later in the page cycle is not seen.
     ''' </summary>
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
-
+        MyBase.OnInit(e)
         EnsureChildControls()
         actb.ScriptPath = "~/Scripts/iCtcACTB.js"
         actb.connStr = connStr
@@ -518,6 +518,7 @@ Public Class draraVelPickerGroupRole
 
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         EnsureChildControls()
+        MyBase.OnPreRender(e)
     End Sub
 
 
