@@ -527,6 +527,14 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub C36_PrcTickedWithAnImpossibleDateIsRefused()
+        Dim app = New WebApp().Login(), last = "Prc" & Letters()
+        app.Get("Search_Step2_PRC.aspx?GroupID=1")
+        Assert.Contains("Please input valid PRC date.", app.PostBack(New Dictionary(Of String, String) From {{P & "txtSurname", last}, {P & "cbPRC", "on"}, {P & "dtePRCDate", "31 Feb 2020"}}, "ctl00$btnSearch"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblCtcPersons WHERE LastName = @p0", last)))
+    End Sub
+
+    <Fact>
     Public Sub C30_GroupRoleNameDepthAndBitmaskAreSaved()
         Dim app = New WebApp().Login()
         Dim gid = GroupsTests.NewTeam(app, "Grp " & Uniq())

@@ -248,6 +248,12 @@ Public Class SearchTests
         Assert.Contains("""Orientation""", app.Get("JSONSearch.ashx?Action=getachievements"))
         Assert.Contains("Nothing to search.", app.Get("JSONSearch.ashx?Action=search"))
     End Sub
+
+    <Fact>
+    Public Sub S36_JSONSearchWithOnlyBlankCriteriaHasNothingToSearch()
+        Dim app = New WebApp().Login()
+        Assert.Contains("Nothing to search.", app.Get("JSONSearch.ashx?Action=search&data=" & Uri.EscapeDataString("{""GeneralSearch"":[{""Field"":""DisplayName"",""Value"":""""}]}")))
+    End Sub
     <Fact>
     Public Sub S38_S39_EntityPickerAnswersTypeAheadAndDescription()
         Using wc As New System.Net.WebClient()
@@ -432,6 +438,27 @@ Public Class SearchTests
         Assert.Contains("Delete record executed.", app.PostBack(Nothing, Nothing, "dgResult$ctl01$lbnDelete"))
         Assert.Contains(">Seldel " & tag & " Bravo<", app.LastHtml)
         Assert.Empty(WebApp.Query("SELECT RoleID FROM tblCtcRoles WHERE RoleID = @p0", gone).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub S20_RMSAdminListDeletingTheLastContactSaysItWasDeleted()
+        Dim app = New WebApp().Login(), name = "Rmsdel " & Uid()
+        AddContact(app, name, Uid() & "@example.org")
+        Dim csid = SearchName(app, name, "SearchBasic.aspx?Admin=1&bp=SearchResult_RMS.aspx")
+        app.Get("SearchResult_RMS.aspx?Admin=1&csid=" & csid)
+        Dim html = app.PostBack(Nothing, Nothing, "dgResult$ctl01$lbnDelete")
+        Assert.Contains("No matching records found.", html)
+        Assert.Contains("Delete record executed.", html)
+    End Sub
+
+    <Fact>
+    Public Sub S21_SeltanoAdminListRecountsAfterADelete()
+        Dim app = New WebApp().Login(), tag = Uid()
+        AddContact(app, "Selcnt " & tag & " Alpha", Uid() & "@example.org")
+        AddContact(app, "Selcnt " & tag & " Bravo", Uid() & "@example.org")
+        Dim csid = SearchName(app, "Selcnt " & tag, "SearchBasic.aspx?Admin=1&bp=SearchResult_admin_Seltano.aspx")
+        Assert.Contains(">2 Individuals<", app.Get("SearchResult_admin_Seltano.aspx?Admin=1&csid=" & csid))
+        Assert.Contains(">1 Individual<", app.PostBack(Nothing, Nothing, "dgResult$ctl01$lbnDelete"))
     End Sub
 
     <Fact>
