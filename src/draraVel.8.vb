@@ -56,7 +56,7 @@ Partial Public Module draraVel
             IIf(FileID Is Nothing, "", ", FileID = " & IIf(IsNumeric(FileID), NZInt(FileID), "NULL")) & _
             IIf(OContactID Is Nothing, "", ", OContactID = " & IIf(IsNumeric(OContactID), NZInt(OContactID), "NULL")) & _
             IIf(strProjectID Is Nothing, "", ", ProjectID = " & IIf(strProjectID = "", "NULL", SQLQuotes2(strProjectID, DBType.DBStringN))) & _
-            IIf(Status Is Nothing, "", ", OStatus = " & IIf(Status = "", "NULL", SQLQuotes2(Status, DBType.DBStringN)))
+            IIf(Status Is Nothing, "", ", OStatus = " & IIf(Status = "", "NULL", SQLQuotes2(Left(Status, 1), DBType.DBStringN)))
 
         ' The update runs only when at least one column was given; otherwise rowAffected stays 0.
         If Len(strSQL) > 2 Then
