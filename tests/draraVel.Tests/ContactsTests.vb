@@ -60,6 +60,19 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub C02_OrganisationSharingOnlyAPhoneNumberIsListedAsALikelyDuplicate()
+        Dim app = New WebApp().Login()
+        Dim tel = CStr(60000000 + New Random().Next(9999999)), org = "Initech " & Uniq()
+        app.Get("AddNewOrg.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}, {"txtMTel1", tel}}, "btnSave")
+        app.Get("AddNewOrg.aspx")
+        ' the second phone is weighed as a phone (40), so one matching number still reaches the 10% list mark
+        Dim html = app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", "Umbrella " & Uniq()}, {"txtMTel2", tel}}, "btnSave")
+        Assert.Contains("id=""dgDupRec""", html)
+        Assert.Contains(org, html)
+    End Sub
+
+    <Fact>
     Public Sub C04_OrganisationDetailsWithoutOrganisationAndFutureBirthYearAreRefused()
         Dim app = New WebApp().Login()
         Dim name = "Bad " & Uniq()
