@@ -127,7 +127,7 @@ PROC_ERR:
 
         Dim ViewingOthersSchd As Boolean
         Dim MCnt As Integer
-        Dim NDyyrs As Date
+        Dim DayOfEvent As Date
         Dim MDStart As Date
         Dim MDEnd As Date
         Dim idc As Integer
@@ -162,11 +162,11 @@ PROC_ERR:
                 MCnt = DateDiff(DateInterval.Day, CDate(Format(MDStart, "d MMM yyyy")), CDate(Format(MDEnd, "d MMM yyyy")))
 
                 For idc = 0 To MCnt
-                    NDyyrs = DateAdd(DateInterval.Day, idc, MDStart)
+                    DayOfEvent = DateAdd(DateInterval.Day, idc, MDStart)
                     ' EndDate is the following Monday and is exclusive. Days of a multi-day event
                     ' that fall outside the shown week are skipped, while its other days still
                     ' print.
-                    If NDyyrs < EndDate And NDyyrs >= StartDate Then
+                    If DayOfEvent < EndDate And DayOfEvent >= StartDate Then
                         Dim Prd As String
                         ' With MCnt 2 the three days read "09:00 onwards", "Whole day", "until
                         ' 17:00". A single-day event is "Whole day" only when both its times match
@@ -191,9 +191,9 @@ PROC_ERR:
                         If ViewingOthersSchd Then
                             ' ZFlag is read only on this path. The own-calendar column list does
                             ' not select it, so the other call passes 0.
-                            Call WriteEvent(NDyyrs, NZInt(dtblCR.Rows(intRow1)("ContactID"), 0), Prd, NZStr(dtblCR.Rows(intRow1)("Subject"), ""), CShort(NZInt(dtblCR.Rows(intRow1)("ZFlag"), 0)), True)
+                            Call WriteEvent(DayOfEvent, NZInt(dtblCR.Rows(intRow1)("ContactID"), 0), Prd, NZStr(dtblCR.Rows(intRow1)("Subject"), ""), CShort(NZInt(dtblCR.Rows(intRow1)("ZFlag"), 0)), True)
                         Else
-                            Call WriteEvent(NDyyrs, NZInt(dtblCR.Rows(intRow1)("ContactID"), 0), Prd, NZStr(dtblCR.Rows(intRow1)("Subject"), ""), 0, False)
+                            Call WriteEvent(DayOfEvent, NZInt(dtblCR.Rows(intRow1)("ContactID"), 0), Prd, NZStr(dtblCR.Rows(intRow1)("Subject"), ""), 0, False)
                         End If
                     End If
                 Next
