@@ -406,7 +406,7 @@ Public Class ContactInfo3
         Dim li As ListItem
 
         iTP = System.Convert.ToInt32(System.Math.Ceiling(iRecords / iDetailsPerPage))
-        lblTotalPages.Text = CStr(CStr(iTP))
+        lblTotalPages.Text = CStr(iTP)
 
         For i = 1 To iTP
             li = New ListItem(CStr(i), CStr(i))
