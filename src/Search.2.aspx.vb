@@ -53,22 +53,22 @@ Partial Public Class SearchBasicCust
             ddlSearch1.ConnectionString = ConnStr
             ddlSearch1.SQLString = "SELECT LookupKey as dtf, 'tlk|' + Description as dvf, DispOrder FROM tblCtcLookup WHERE LookupCat = 'ContactSearch' UNION ALL " &
             "SELECT FN.FieldName as dtf, 'tfn|' + FN.FieldName + '|' + CAST(FieldType as nvarchar) as dvf, 200 as DispOrder " &
-            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & 4 & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
+            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & Permission.View & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
 
             ddlSearch2.ConnectionString = ConnStr
             ddlSearch2.SQLString = "SELECT LookupKey as dtf, 'tlk|' + Description as dvf, DispOrder FROM tblCtcLookup WHERE LookupCat = 'ContactSearch' UNION ALL " &
             "SELECT FN.FieldName as dtf, 'tfn|' + FN.FieldName + '|' + CAST(FieldType as nvarchar) as dvf, 200 as DispOrder " &
-            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & 4 & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
+            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & Permission.View & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
 
             ddlSearch3.ConnectionString = ConnStr
             ddlSearch3.SQLString = "SELECT LookupKey as dtf, 'tlk|' + Description as dvf, DispOrder FROM tblCtcLookup WHERE LookupCat = 'ContactSearch' UNION ALL " &
             "SELECT FN.FieldName as dtf, 'tfn|' + FN.FieldName + '|' + CAST(FieldType as nvarchar) as dvf, 200 as DispOrder " &
-            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & 4 & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
+            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & Permission.View & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
 
             ddlSearch4.ConnectionString = ConnStr
             ddlSearch4.SQLString = "SELECT LookupKey as dtf, 'tlk|' + Description as dvf, DispOrder FROM tblCtcLookup WHERE LookupCat = 'ContactSearch' UNION ALL " &
             "SELECT FN.FieldName as dtf, 'tfn|' + FN.FieldName + '|' + CAST(FieldType as nvarchar) as dvf, 200 as DispOrder " &
-            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & 4 & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
+            "FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & Permission.View & " AND " & Session("recipientstring") & " ORDER BY DispOrder, dtf"
 
             ddlTagNames.ConnectionString = ConnStr
 
