@@ -35,7 +35,7 @@ Public Class NewField
         Dim strSQL As String
         Dim dt As DataTable
         strSQL = "SELECT CHARINDEX('\',FN.FieldName) AS SlashPos, FN.FieldName, FieldType, FN.FieldName AS FullFieldName" & _
-            " FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & 2 & _
+            " FROM tblCtcFieldNames FN INNER JOIN tblCtcFieldNamesSecurity FNS ON FN.FieldName = FNS.FieldName AND Permission = " & Permission.Edit & _
             " AND " & Session("recipientstring") & _
             " WHERE FN.FieldName NOT IN (SELECT FieldName FROM tblCtcRoleData WHERE RoleID = " & NZInt(Request.QueryString("RoleID"), 0) & _
             ") ORDER BY CHARINDEX('\',FN.FieldName) DESC, FN.FieldName"
