@@ -139,7 +139,6 @@ Partial Public Class BasicAddPerson
         Dim intAgeYear As Integer
         Dim intAgeMonth As Integer
         Dim tempAge As Decimal
-        Dim dbReturn As String
 
         'if no AsOf date is specified, assume today
         If AsOf = CDate("#1/1/1700#") Then AsOf = Date.Now
@@ -162,8 +161,7 @@ Partial Public Class BasicAddPerson
             End If
         End If
 
-        dbReturn = intAgeYear
-        Return dbReturn
+        Return intAgeYear
 
     End Function
 
