@@ -319,11 +319,10 @@ Public Class TimesheetReport
     ''' Returns an empty string when no organisation is found, which the callers treat as no filter.
     ''' </summary>
     Private Function GetOrgName(RoleID As Integer) As String
-        Dim SQL As String, OrgName As String = "", ErrMsg As String = ""
+        Dim SQL As String, ErrMsg As String = ""
 
         SQL = "SELECT Organisation FROM tblCtcRoles WHERE RoleID=" & RoleID
-        OrgName = NZStr(ExecSQLScalar(SQL, 240, False, ErrMsg), "")
-        Return OrgName
+        Return NZStr(ExecSQLScalar(SQL, 240, False, ErrMsg), "")
     End Function
 
 End Class
