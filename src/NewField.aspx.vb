@@ -90,9 +90,9 @@ Public Class NewField
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
             Dim dr As Object = e.Item.DataItem
             Select Case NZInt(dr("FieldType"), 0)
-                Case 1
+                Case Field_Type.Dte
                     Dim txtDte As RadDatePicker = e.Item.FindControl("txtDte")
-                Case 6
+                Case Field_Type.LOV
                     Dim ddllv As DropDownList = e.Item.FindControl("ddllv")
                     ddllv.DataSource = Split(GetFieldValueList(ConnStr, NZStr(dgField.DataKeys(e.Item.ItemIndex), "")), "|")
                     ddllv.DataBind()
@@ -106,7 +106,7 @@ Public Class NewField
         Dim dgr As DataGridItem
         For Each dgr In dgField.Items
             Dim txtDte As RadDatePicker = CType(dgr.FindControl("txtDte"), RadDatePicker)
-            txtDte.Visible = (NZInt(dgr.Cells(2).Text, 0) = 1)
+            txtDte.Visible = (NZInt(dgr.Cells(2).Text, 0) = Field_Type.Dte)
         Next dgr
     End Sub
 
@@ -122,10 +122,10 @@ Public Class NewField
             strContent = ""
             lngFieldType = NZInt(dgr.Cells(2).Text, 0)
             Select Case lngFieldType
-                Case 1
+                Case Field_Type.Dte
                     Dim txtDte As RadDatePicker = CType(dgr.FindControl("txtDte"), RadDatePicker)
                     If Not txtDte.IsEmpty Then strContent = Format(txtDte.SelectedDate, "d MMM yyyy")
-                Case 6
+                Case Field_Type.LOV
                     Dim ddllv As DropDownList = CType(dgr.FindControl("ddllv"), DropDownList)
                     strContent = ddllv.SelectedValue
                 Case Else
@@ -133,11 +133,11 @@ Public Class NewField
                     strContent = txtTxt.Text
                     If strContent <> "" Then
                         Select Case lngFieldType
-                            Case 3
+                            Case Field_Type.Cur
                                 If IsNumeric(strContent) Then
                                     strContent = Format(NZDec(strContent, 0), "$#,##0.00")
                                 End If
-                            Case 5
+                            Case Field_Type.State
                                 strContent = UCase(strContent)
                         End Select
                     End If
