@@ -678,7 +678,7 @@ Public Class CalendarDetails_RMS
         Dim TempCID As Integer = NZInt(ViewState("TempCID"))
 
         For iTempIdx = 0 To dgSecurity.Items.Count - 1
-            TargetInfoID = CInt(NZInt(dgSecurity.DataKeys(iTempIdx)))
+            TargetInfoID = NZInt(dgSecurity.DataKeys(iTempIdx))
             With CType(dgSecurity.Items(iTempIdx).FindControl("txtTarget"), IGWebAppSecure.TargetPickerTextBox)
                 CtcComms.TempSecurityUpdate(TempCID, TargetInfoID, .Text, lblErrMsg.Text)
             End With
