@@ -429,7 +429,7 @@ Public Class GroupComms
         ' This message is set during the click, so the new count is shown on the button's next
         ' confirmation. The "\n" is a line break in the client-side string.
         btnSend.ConfirmationMessage = "Please confirm that you want this message to be sent out to " & _
-                                      NZStr(CStr(RepopulateTargetCount), "") & " recepients." & _
+                                      CStr(RepopulateTargetCount) & " recepients." & _
                                       "\nClick ""cancel"" if this is a mistake."
     End Function
 
