@@ -113,12 +113,12 @@ Public Class SearchBasic
             ddlTagNames.ConnectionString = ConnStr
 
             ddlGroupTypes.ConnectionString = ConnStr
-            ddlGroupTypes.SQLString = "SELECT DISTINCT GroupType FROM tblCtcGroups G INNER JOIN tblCtcRoleGDA GDA ON G.GroupID = GDA.GroupID AND " & GetRolecipientString2("RoleID", -1)
+            ddlGroupTypes.SQLString = "SELECT DISTINCT GroupType FROM tblCtcGroups G INNER JOIN tblCtcRoleGDA GDA ON G.GroupID = GDA.GroupID AND " & GetRolecipientString2("RoleID", iGlobal.iGlobalRoleID.Requestor)
 
             ddlGroups.ConnectionString = ConnStr
             ddlGroups.SQLString = "SELECT DISTINCT ISNULL(ChildLabel,GroupName) AS Label, G.GroupID " & _
                                   "FROM tblCtcGroups G LEFT OUTER JOIN tblCtcGroupHierarchy GH ON G.GroupID = GH.ChildGroupID " & _
-                                  "INNER JOIN tblCtcRoleGDA GDA ON G.GroupID = GDA.GroupID AND " & GetRolecipientString2("RoleID", -1)
+                                  "INNER JOIN tblCtcRoleGDA GDA ON G.GroupID = GDA.GroupID AND " & GetRolecipientString2("RoleID", iGlobal.iGlobalRoleID.Requestor)
 
             ddlGroupRole.ConnectionString = ConnStr
             ddlGroupRole.SQLString = "SELECT RoleName FROM vwCtcGroupRoleName ORDER BY RoleName"
