@@ -137,7 +137,6 @@ Partial Public Class BasicAddPerson
     Function GetAge(ByVal Birthdate As Date, Optional ByVal AsOf As Date = #1/1/1700#) As String
         Dim intMonthDiff As Integer
         Dim intAgeYear As Integer
-        Dim intAgeMonth As Integer
         Dim tempAge As Decimal
 
         'if no AsOf date is specified, assume today

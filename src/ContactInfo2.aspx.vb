@@ -219,7 +219,7 @@ Public Class ContactInfo2
         tableLeft.BackColor = Drawing.Color.Black
         tableLeft.Width = New Unit(100, UnitType.Percentage)
         tableLeft.CssClass = "tblPreviousContacts"
-        Dim cellLeft, cellInvisible As TableCell
+        Dim cellLeft As TableCell
         Dim rowLeft As TableRow
         Dim ctr As Integer = 0
         Dim img As System.Web.UI.WebControls.Image

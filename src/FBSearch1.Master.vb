@@ -52,8 +52,8 @@ Public Class FBSearch1
     End Sub
 
     Public Sub SelectRole(ByVal RoleID As Integer)
-        Dim strExp, strID, varParent, varCategory As String
-        Dim strDesc, strStaff, strSector, strPost As String
+        Dim strExp, strID As String
+        Dim strStaff, strSector, strPost As String
         Dim strScript As String = ""
         strID = ""
         strStaff = ""

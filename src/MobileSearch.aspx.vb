@@ -38,7 +38,6 @@ Partial Class MobileSearch
         Dim strResult As String
         Dim strPrevChar As String
         Dim drItem As DataRow
-        Dim strStatus As String
 
         ' Trimmed values are written back to the boxes so the page shows what was searched. Input
         ' of only spaces counts as empty.

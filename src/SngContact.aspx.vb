@@ -247,7 +247,7 @@ Public Class SngContact
     End Sub
 
     Private Sub LoadReminder()
-        Dim strSQL, strError As String
+        Dim strSQL As String
         Dim drV As New DataTable()
         Dim i As Integer
 
