@@ -28,7 +28,6 @@ Public Class FBResult
         strStaff = ""
         strPost = ""
         strSector = ""
-        Dim dblRoleID As Integer = CInt(RoleID)
         Dim strName As String = Nothing
         Dim strAka As String = Nothing
         Dim strAddress As String = Nothing
@@ -60,7 +59,7 @@ Public Class FBResult
         Dim strSectorD As String = Nothing
         Dim strAdmin As String = Nothing
 
-        Call GetRoleDetails(dblRoleID, strName, strAka, strAddress, strFinancier, strCategory, strStaff, strParent, strRole, strGroup, strBranch, strStream, strSector, strPost, strSkill, strAssociatedCo, strType, strProjectName, strDetails, strFinancialYears, strPaymentCurrency, strBudgetAmount, strApprovedContracts, strCurrency, strOfficer, strName2, strTitle, strEmail, strSalutation, strRemark1, strRemark2, strCountryD, strSectorD, strAdmin, strID)
+        Call GetRoleDetails(RoleID, strName, strAka, strAddress, strFinancier, strCategory, strStaff, strParent, strRole, strGroup, strBranch, strStream, strSector, strPost, strSkill, strAssociatedCo, strType, strProjectName, strDetails, strFinancialYears, strPaymentCurrency, strBudgetAmount, strApprovedContracts, strCurrency, strOfficer, strName2, strTitle, strEmail, strSalutation, strRemark1, strRemark2, strCountryD, strSectorD, strAdmin, strID)
 
         strExp = ScriptQuotes(Trim(IIf(CInt(Request.QueryString("type")) = 0, IIf(strStaff <> "&nbsp;", strStaff, "") & IIf(strPost <> "Individual", ", " & strPost, ""), IIf(strPost <> "Individual", strPost, IIf(strStaff <> "&nbsp;", strStaff, ""))) & IIf(Request.QueryString("shid") = 1, " (" & RoleID & ")", "")))
 
