@@ -69,7 +69,7 @@ Public Class LSResult
             If CType(Request.QueryString("ret"), Double) = 1 Then
                 .strWhere = "vwCtcPRoles.LoginID IS NOT NULL"
             End If
-            If NZInt(ViewState("CSID"), 0) <> -1 Then .strWhere &= IIf(.strWhere <> "", " AND ", "") & "(SearchID = " & IIf(NZInt(ViewState("CSID"), 0) < -1, CType(-1, Integer), NZInt(ViewState("CSID"), 0)) & " AND tblCtcShortlist.LoginID = " & IGWebAppSecure.Main.GetCurrentLoginID & ")"
+            If NZInt(ViewState("CSID"), 0) <> -1 Then .strWhere &= IIf(.strWhere <> "", " AND ", "") & "(SearchID = " & IIf(NZInt(ViewState("CSID"), 0) < -1, -1, NZInt(ViewState("CSID"), 0)) & " AND tblCtcShortlist.LoginID = " & IGWebAppSecure.Main.GetCurrentLoginID & ")"
             .strKeyField = "vwCtcPRoles.RoleID"
             .strOrderBy = ViewState("strOrderBy") & ViewState("strOrderDir") & ", vwCtcPRoles.PersonID" & ViewState("strOrderDir") & ", vwCtcPRoles.RoleID" & ViewState("strOrderDir")
             .GenGrid(PagingOpt, False)
