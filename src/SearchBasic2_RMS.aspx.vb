@@ -595,7 +595,7 @@ Public Class SearchBasic2_RMS
                                           " AND SearchID =" & NZInt(hCSID.Value, 0) & " )") - 1
 
             If i < 2 Then
-                rblSearchOptions.SelectedValue = CInt(1)
+                rblSearchOptions.SelectedValue = 1
             End If
 
 
