@@ -90,7 +90,7 @@ Public Class QuickSMS
         End If
 
         Dim lngMessageID As Integer = CreateSingleContact2(NZStr(GetCurrentLoginID(), ""), Nothing, Nothing, Nothing, Nothing, Nothing, "Quick Send SMS", _
-            txtMsg.Text, "SMS", Nothing, Nothing, "O", Nothing, strRoleID, Nothing, "P", Nothing, txtMobile.Text, 0, _
+            txtMsg.Text, "SMS", Nothing, Nothing, "O", Nothing, strRoleID, Nothing, "P", Nothing, txtMobile.Text, SingleContactReturn.ContactID, _
             Nothing, Nothing, Nothing, Nothing, Nothing, "Default", lblError.Text)
         ' Only a positive message ID wakes the SMS service and closes the window; otherwise the
         ' page stays open.
