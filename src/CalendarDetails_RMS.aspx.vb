@@ -378,29 +378,29 @@ Public Class CalendarDetails_RMS
                             DateDifference = DateDiff(DateInterval.Month, StartDate, EndDate) \ 2 * 2 + 2
                         Case DayInterval.Quadarly
                             DateDifference = DateDiff(DateInterval.Quarter, NZDate(Format(StartDate, "dd MMM yyyy")), DateAdd(DateInterval.Quarter, 1, EndDate))
-                        Case 168 '6mths
+                        Case DayInterval.SemiAnnually
                             DateDifference = DateDiff(DateInterval.Quarter, StartDate, EndDate) \ 2 * 2 + 2
                         Case DayInterval.Yearly
                             DateDifference = DateDiff(DateInterval.Year, NZDate(Format(StartDate, "dd MMM yyyy")), DateAdd(DateInterval.Year, 1, EndDate))
                     End Select
                 End If
                 Select Case Interval
-                    Case 1, 7 'Daily & Weekly
+                    Case DayInterval.Daily, DayInterval.Weekly
 
                         dtStart.SelectedDate = DateAdd(DateInterval.Day, DateDifference, StartDate)
                         dtEnd.SelectedDate = DateAdd(DateInterval.Day, DateDifference, EndDate)
 
-                    Case 28, 56 'Monthly,2 Mths
+                    Case DayInterval.Monthly, DayInterval.Bimonthly
                         dtStart.SelectedDate = DateAdd(DateInterval.Month, DateDifference, StartDate)
                         dtEnd.SelectedDate = DateAdd(DateInterval.Month, DateDifference, EndDate)
 
 
-                    Case 84, 168 '3 month/ 6month
+                    Case DayInterval.Quadarly, DayInterval.SemiAnnually
                         dtStart.SelectedDate = DateAdd(DateInterval.Quarter, DateDifference, StartDate)
                         dtEnd.SelectedDate = DateAdd(DateInterval.Quarter, DateDifference, EndDate)
 
 
-                    Case 365 'Yearly
+                    Case DayInterval.Yearly
                         dtStart.SelectedDate = DateAdd(DateInterval.Year, DateDifference, StartDate)
                         dtEnd.SelectedDate = DateAdd(DateInterval.Year, DateDifference, EndDate)
 
