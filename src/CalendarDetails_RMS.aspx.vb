@@ -321,7 +321,7 @@ Public Class CalendarDetails_RMS
 
                 'Load attendee data
                 LoadAttendees()
-            Case 0
+            Case EditMode.New
                 'Add the Project ID and add attendees from the project
                 ViewState("ProjectID") = NZStr(Request.QueryString("PJID"))
                 If Len(ViewState("ProjectID")) > 0 Then
