@@ -435,14 +435,14 @@ Partial Public Class SearchBasicCust
                 strSQL = "EXEC dbo.spCtc_SearchContacts " & NZInt(GetCurrentLoginID(), 0) & " ," & NZInt(hCSID.Value, 0)
                 ExecSQLNonQuery(strSQL, 240, False, "")
             End If
-            Dim tempii As Integer = GetNextNo2("Count(LoginID)", "tblCtcShortlist", "WHERE (LoginID = " & GetCurrentLoginID() & " AND SearchID =" & NZInt(hCSID.Value, 0) & " )") - 1
-            If tempii < 2 Then rblSearchOptions.SelectedValue = 1
+            Dim SLCount As Integer = GetNextNo2("Count(LoginID)", "tblCtcShortlist", "WHERE (LoginID = " & GetCurrentLoginID() & " AND SearchID =" & NZInt(hCSID.Value, 0) & " )") - 1
+            If SLCount < 2 Then rblSearchOptions.SelectedValue = 1
 
-            btnSaveSL.Visible = (tempii <> 0) And Not ViewState("Admin")
-            btnRemoveSL.Visible = (tempii <> 0) And Not ViewState("Admin")
-            btnIntersectSL.Visible = (tempii <> 0) And Not ViewState("Admin")
+            btnSaveSL.Visible = (SLCount <> 0) And Not ViewState("Admin")
+            btnRemoveSL.Visible = (SLCount <> 0) And Not ViewState("Admin")
+            btnIntersectSL.Visible = (SLCount <> 0) And Not ViewState("Admin")
 
-            SendData(hCSID.Value, tempii > 0 And cbxAHide.Checked)
+            SendData(hCSID.Value, SLCount > 0 And cbxAHide.Checked)
         Else
             ClientScript.RegisterClientScriptBlock(Me.GetType(), "ErrorSearch", "<script>alert('Please select a search criteria to perform search');</script>")
             SendData(hCSID.Value)
