@@ -53,7 +53,6 @@ Partial Public Class BasicAddPerson
         Dim FullName As String
         Dim email As String
         Dim txtPWD As String = String.Empty
-        Dim password As String = Nothing
         Dim bd As Integer = Nothing
         Dim bm As Integer = Nothing
         Dim by As Integer = Nothing
@@ -84,7 +83,6 @@ Partial Public Class BasicAddPerson
         Dim bd As String = IIf(ddlBirthdayDD.SelectedIndex = 0, 1, modData.NZInt(ddlBirthdayDD.SelectedValue, 0))
         Dim bm As String = IIf(ddlBirthdayMM.SelectedIndex = 0, 1, modData.NZInt(ddlBirthdayMM.SelectedValue, 0))
         Dim by As String = IIf(txtBirthdayYY.Text = "Year", Nothing, txtBirthdayYY.Text)
-        Dim sDOB As String = bd & "/" & bm & "/" & by
 
         'Check for Last Name
         If txtLastName.Text = "" Then
