@@ -41,7 +41,6 @@ Public Class CalendarCommonM
 
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim ReloadSchedule As Boolean
         Dim calStartDate, calEndDate, Date3, Date4, Date5, Date6 As Date
 
         ' Today is the fallback passed to NZDate when the query string carries no usable Date.
@@ -55,13 +54,11 @@ Public Class CalendarCommonM
             SetControlsForDate(calStartDate, calEndDate)
 
             SetControlsForScope(getCommonCalenderRoleID(NZInt(Request.QueryString("RID"), 0), Request.QueryString("Cal")))
-            ReloadSchedule = True
         Else
             ' These targets come from client-side postbacks. Both reload the same visible range.
             If Request("__EventTarget") = "ReloadSchd" Then
                 CalMonthDates_StartMon(Date3, Date4)
                 LoadEvents(Date3, Date4)
-                ReloadSchedule = True
             ElseIf Request("__EventTarget") = "ReloadTasks" Then
                 CalMonthDates_StartMon(Date5, Date6)
                 LoadEvents(Date5, Date6)
