@@ -69,7 +69,6 @@ Public Class CalendarWPrint
 
     Private Sub LoadEvents(ByVal StartDate As Date, ByVal EndDate As Date)
 
-        Dim lstEvt As New SortedList
         Dim dtEvt As DataTable = Nothing
         Dim ViewingOthersSchd As Boolean
         Dim dtlen As Integer
