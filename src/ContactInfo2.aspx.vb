@@ -230,10 +230,8 @@ Public Class ContactInfo2
 
         Dim sSQL As String = getSearchSQL()
         Dim dtLeftTA As New DataTable
-        Dim LeftTAcount As Integer = 0
         ExecSQLDR(sSQL, dtLeftTA)
         For Each dr In dtLeftTA.Rows
-            LeftTAcount += 1
             ctr = ctr + 1
             ctcPerson = GetDisplayName(NZInt(dr("ContactPerson"), 0))
             ctcThrough = dr("ContactedUnder")
