@@ -82,15 +82,12 @@ Public Class ContactInfo3
 
     Private Function countItems() As Integer ' count total number of contacts of a user in search
         Dim SQL As String
-        Dim SQLBuff As String
 
         SQL = "SELECT ContactInfoID "
         SQL += "FROM vwCtcContactedDetails "
         SQL += "WHERE PersonID = " & PID
         SQL += " AND Medium = " + SQLQuotes2(MediumFilter, modData.DBType.DBStringN)
         SQL += " AND Category = " & SQLQuotes2(CategoryFilter, modData.DBType.DBStringN)
-
-        SQLBuff = SQL
 
         Dim dateRange As String = ""
         Dim msgFilter As String = ""
@@ -120,7 +117,6 @@ Public Class ContactInfo3
 
     Private Function getSearchSQL() As String
         Dim SQL As String
-        Dim sWhere As String
         SQL = "  SELECT TOP " & iDetailsPerPage & " ContactInfoID, ContactPerson, ContactedDate, Subject, "
         SQL += " Message, Medium, Status, ContactedVia, Category, Remarks, ContactedUnder, RecCount, "
         SQL += " CASE WHEN ContactPerson <> " & GetCurrentLoginID() & " THEN 0 ELSE Editable END as Editable "
@@ -128,9 +124,6 @@ Public Class ContactInfo3
         SQL += "WHERE PersonID = " & PID
         SQL += " AND Medium = " + SQLQuotes2(MediumFilter, modData.DBType.DBStringN)
         SQL += " AND Category = " & SQLQuotes2(CategoryFilter, modData.DBType.DBStringN)
-
-        Dim SQLBuff As String = SQL
-        sWhere = ""
 
         Dim dateRange As String = ""
         Dim msgFilter As String = ""
@@ -236,7 +229,6 @@ Public Class ContactInfo3
         Dim trNextStep As TableRow
         Dim tdDate As TableCell
         Dim ibtnView As RedirectImageButton
-        Dim iSearchCount As Integer
 
         tblPreviousContacts = New Table
         tblPreviousContacts.CellPadding = 2
@@ -254,7 +246,6 @@ Public Class ContactInfo3
         For Each dr As DataRow In dtC.Rows
 
             i += 1
-            iSearchCount += 1
 
             sComm = Server.HtmlEncode(GetDisplayName(modData.NZInt(dr("ContactPerson"), 0)))
             sContactC = Server.HtmlEncode(CStr(dr("ContactedUnder")))
