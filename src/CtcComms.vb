@@ -2148,7 +2148,6 @@ Public Module CtcComms
     ''' </summary>
     Function CheckLock(ContactID As Integer, ByRef OwnerID As Integer, ByRef ErrMsg As String) As Integer
       Dim sqlStr As String = "SELECT TempCID, CheckoutID FROM tblCtcTempContact WHERE ContactID=" & ContactID
-      Dim vOwnerID As Integer = GetCurrentLoginID()
       Dim DT As DataTable = Nothing
 
       If ExecSQLDR(sqlStr, DT) = 1 Then
