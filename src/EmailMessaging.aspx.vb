@@ -382,7 +382,6 @@ Partial Public Class EmailMessaging
 
     Protected Sub btnExclude_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnExclude.Click
         If FU.PostedFile IsNot Nothing Then
-            Dim strFilename = FU.PostedFile.FileName
             Dim strExt = System.IO.Path.GetExtension(FU.PostedFile.FileName)
             Dim strSave As String = ImptPath & "\ExcludeEmailList_" & Format(Now(), "yyyyMMddHHmmss") & strExt
             Try
