@@ -292,10 +292,6 @@ Public Class GroupComms
 
         strSenderAdd = Trim(txtReplyAdd.Text) & "|" & Trim(txtSenderName.Text)
 
-        Dim strTF As String = ""
-        Dim strFC As String = ""
-        Dim strFRT As String = ""
-        Dim iRecCount As Integer = 0
         ' The count must be taken before the contact is created, so that a zero count stops here
         ' without creating a contact record.
         Dim intNewCount As Integer = RepopulateTargetCount()
