@@ -11,10 +11,7 @@ Public Class JSONSessionRW
 
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         On Error GoTo ErrorHandler
-        Dim IsJSONRequired As Boolean
-        Dim Data As Object, SuccessMsg As String, ErrMsg As String = String.Empty, ErrCode As ResultCodes
-        Dim Action As String = String.Empty
-        Dim RoleID As Integer = 0
+        Dim Data As Object
         'Preprocess Request - Dont try to parse Request data as JSON - Don't check UploadedDocIDs
         If Not PreprocessWebPart(context, Data, True, False, False) Then Exit Sub
         Select Case LCase(context.Request.Params("Action"))
