@@ -167,10 +167,9 @@ Public Class SearchBasic2_RMS
 
     Private Sub ResetSearch()
 
-        Dim intAffectedRows As Integer
         Dim strSQL As String
         strSQL = "DELETE FROM tblCtcShortlist WHERE (SearchID > " & NZInt(hCSID.Value, 0) & ") AND LoginID = " & GetCurrentLoginID()
-        intAffectedRows = ExecSQLNonQuery(strSQL, 240, False, "")
+        ExecSQLNonQuery(strSQL, 240, False, "")
 
     End Sub
 
