@@ -322,10 +322,10 @@ Public Class SngContact
             Dim strDate As String = CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "", Format(IIf(txtTargetTime.xIsEmpty, txtTargetDate.xDate, txtTargetTime.xDateTime), "d MMM yyyy HH:mm")), String)
             Dim strStatus As String = CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "P", "C"), String)
             Dim strRemark As String = lblError.Text
-            Dim bIgnoreRecCount As String = ddlContactedVia.SelectedValue
+            Dim strContactedVia As String = ddlContactedVia.SelectedValue
             Dim strInfoID As String = NZStr(rtaEdit.InfoID)
             Dim strFileID As String = NZStr(rtaEdit.FileID)
-            UpdateSingleContact2(draraVelInfoID, Nothing, Nothing, Nothing, Nothing, strTargetDate, strFromAddress, strSubject, strMessage, strMedium, strURL, Nothing, strDirection, Nothing, strPersonID, strDate, strStatus, strRemark, bIgnoreRecCount, Nothing, strInfoID, strFileID, Nothing, Nothing, Nothing, strError)
+            UpdateSingleContact2(draraVelInfoID, Nothing, Nothing, Nothing, Nothing, strTargetDate, strFromAddress, strSubject, strMessage, strMedium, strURL, Nothing, strDirection, Nothing, strPersonID, strDate, strStatus, strRemark, strContactedVia, Nothing, strInfoID, strFileID, Nothing, Nothing, Nothing, strError)
         Else
             ViewState("CIID") = CreateSingleContact2(NZStr(IGWebAppSecure.Main.GetCurrentLoginID), Nothing, Nothing, Nothing, Format(txtTargetTime.xDateTime, "d MMM yyyy HH:mm"), CType(IIf(ddlType.SelectedValue = "Email", txtReplyAdd.Text, Nothing), String), txtSubject.Text, txtMsg.Text, ddlType.SelectedValue, txtUrlMsg.Text, Nothing, "O", Nothing, ddlOrganisation.SelectedValue, CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", Nothing, Format(txtTargetTime.xDateTime, "d MMM yyyy HH:mm")), String), CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "P", "C"), String), lblError.Text, ddlContactedVia.SelectedValue, SingleContactReturn.Identity, Nothing, NZStr(rtaEdit.InfoID), NZStr(rtaEdit.FileID), Nothing, Nothing, "Default", strError)
             draraVelID = NZInt(ExecSQLScalar("SELECT ContactID FROM tblCtcContactInfo WHERE ContactInfoID = " & ViewState("CIID")))
