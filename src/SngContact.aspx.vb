@@ -318,14 +318,14 @@ Public Class SngContact
             Dim strMedium As String = ddlType.SelectedValue
             Dim strURL As String = txtUrlMsg.Text
             Dim strDirection As String = "O"
-            Dim strPersonID As String = ddlOrganisation.SelectedValue
+            Dim strRoleID As String = ddlOrganisation.SelectedValue
             Dim strDate As String = CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "", Format(IIf(txtTargetTime.xIsEmpty, txtTargetDate.xDate, txtTargetTime.xDateTime), "d MMM yyyy HH:mm")), String)
             Dim strStatus As String = CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "P", "C"), String)
             Dim strRemark As String = lblError.Text
             Dim strContactedVia As String = ddlContactedVia.SelectedValue
             Dim strInfoID As String = NZStr(rtaEdit.InfoID)
             Dim strFileID As String = NZStr(rtaEdit.FileID)
-            UpdateSingleContact2(draraVelInfoID, Nothing, Nothing, Nothing, Nothing, strTargetDate, strFromAddress, strSubject, strMessage, strMedium, strURL, Nothing, strDirection, Nothing, strPersonID, strDate, strStatus, strRemark, strContactedVia, Nothing, strInfoID, strFileID, Nothing, Nothing, Nothing, strError)
+            UpdateSingleContact2(draraVelInfoID, Nothing, Nothing, Nothing, Nothing, strTargetDate, strFromAddress, strSubject, strMessage, strMedium, strURL, Nothing, strDirection, Nothing, strRoleID, strDate, strStatus, strRemark, strContactedVia, Nothing, strInfoID, strFileID, Nothing, Nothing, Nothing, strError)
         Else
             ViewState("CIID") = CreateSingleContact2(NZStr(IGWebAppSecure.Main.GetCurrentLoginID), Nothing, Nothing, Nothing, Format(txtTargetTime.xDateTime, "d MMM yyyy HH:mm"), CType(IIf(ddlType.SelectedValue = "Email", txtReplyAdd.Text, Nothing), String), txtSubject.Text, txtMsg.Text, ddlType.SelectedValue, txtUrlMsg.Text, Nothing, "O", Nothing, ddlOrganisation.SelectedValue, CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", Nothing, Format(txtTargetTime.xDateTime, "d MMM yyyy HH:mm")), String), CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "P", "C"), String), lblError.Text, ddlContactedVia.SelectedValue, SingleContactReturn.Identity, Nothing, NZStr(rtaEdit.InfoID), NZStr(rtaEdit.FileID), Nothing, Nothing, "Default", strError)
             draraVelID = NZInt(ExecSQLScalar("SELECT ContactID FROM tblCtcContactInfo WHERE ContactInfoID = " & ViewState("CIID")))
@@ -336,7 +336,7 @@ Public Class SngContact
             If IsNumeric(drX("ContactInfoID")) Then 'Existing
                 Dim draraVelInfoID As Integer = CInt(drX("ContactInfoID"))
                 Dim strPermissionID As String = NZStr(IGWebAppSecure.Main.GetCurrentLoginID)
-                Dim strPersonID As String = NZStr(drX("RoleID"))
+                Dim strRoleID As String = NZStr(drX("RoleID"))
                 Dim strSubject As String = "Re: " & txtSubject.Text
                 Dim strMessage As String = drX("Message")
                 Dim strMedium As String = drX("Medium")
@@ -345,10 +345,10 @@ Public Class SngContact
                 Dim strStatus As String = drX("Status")
                 Dim strFromAddress As String = CType(IIf(drX("Medium") = "Email", GetDefaultEmailSettings.SMTPEmailAddr, Nothing), String)
                 Dim strParentID As String = NZStr(draraVelID)
-                UpdateReminderFromLoginID(draraVelInfoID, strPermissionID, strPersonID, strSubject, strMessage, strMedium, strURL, strTargetDate, strStatus, strFromAddress, Nothing, Nothing, strParentID, Nothing, Nothing, strError)
+                UpdateReminderFromLoginID(draraVelInfoID, strPermissionID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strStatus, strFromAddress, Nothing, Nothing, strParentID, Nothing, Nothing, strError)
             Else 'New
                 Dim strPermissionID As String = NZStr(IGWebAppSecure.Main.GetCurrentLoginID)
-                Dim strPersonID As String = NZStr(drX("RoleID"))
+                Dim strRoleID As String = NZStr(drX("RoleID"))
                 Dim strSubject As String = "Re: " & txtSubject.Text
                 Dim strMessage As String = NZStr(drX("Message"))
                 Dim strMedium As String = NZStr(drX("Medium"))
@@ -357,7 +357,7 @@ Public Class SngContact
                 Dim strFromAddress As String = CType(IIf(drX("Medium") = "Email", GetDefaultEmailSettings.SMTPEmailAddr, Nothing), String)
                 Dim strParentID As String = NZStr(draraVelID)
                 Dim strTemplate As String = "Default"
-                CreateReminderFromLoginID(strPermissionID, strPersonID, strSubject, strMessage, strMedium, strURL, strTargetDate, strFromAddress, Nothing, Nothing, strParentID, Nothing, strTemplate, strError)
+                CreateReminderFromLoginID(strPermissionID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strFromAddress, Nothing, Nothing, strParentID, Nothing, strTemplate, strError)
             End If
         Next
 
