@@ -335,7 +335,7 @@ Public Class SngContact
         For Each drX In drV.Rows
             If IsNumeric(drX("ContactInfoID")) Then 'Existing
                 Dim draraVelInfoID As Integer = CInt(drX("ContactInfoID"))
-                Dim strPermissionID As String = NZStr(IGWebAppSecure.Main.GetCurrentLoginID)
+                Dim strFromLoginID As String = NZStr(IGWebAppSecure.Main.GetCurrentLoginID)
                 Dim strRoleID As String = NZStr(drX("RoleID"))
                 Dim strSubject As String = "Re: " & txtSubject.Text
                 Dim strMessage As String = drX("Message")
@@ -345,9 +345,9 @@ Public Class SngContact
                 Dim strStatus As String = drX("Status")
                 Dim strFromAddress As String = CType(IIf(drX("Medium") = "Email", GetDefaultEmailSettings.SMTPEmailAddr, Nothing), String)
                 Dim strParentID As String = NZStr(draraVelID)
-                UpdateReminderFromLoginID(draraVelInfoID, strPermissionID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strStatus, strFromAddress, Nothing, Nothing, strParentID, Nothing, Nothing, strError)
+                UpdateReminderFromLoginID(draraVelInfoID, strFromLoginID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strStatus, strFromAddress, Nothing, Nothing, strParentID, Nothing, Nothing, strError)
             Else 'New
-                Dim strPermissionID As String = NZStr(IGWebAppSecure.Main.GetCurrentLoginID)
+                Dim strFromLoginID As String = NZStr(IGWebAppSecure.Main.GetCurrentLoginID)
                 Dim strRoleID As String = NZStr(drX("RoleID"))
                 Dim strSubject As String = "Re: " & txtSubject.Text
                 Dim strMessage As String = NZStr(drX("Message"))
@@ -357,7 +357,7 @@ Public Class SngContact
                 Dim strFromAddress As String = CType(IIf(drX("Medium") = "Email", GetDefaultEmailSettings.SMTPEmailAddr, Nothing), String)
                 Dim strParentID As String = NZStr(draraVelID)
                 Dim strTemplate As String = "Default"
-                CreateReminderFromLoginID(strPermissionID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strFromAddress, Nothing, Nothing, strParentID, Nothing, strTemplate, strError)
+                CreateReminderFromLoginID(strFromLoginID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strFromAddress, Nothing, Nothing, strParentID, Nothing, strTemplate, strError)
             End If
         Next
 
