@@ -22,7 +22,7 @@ Public Module modData
         DBShortDateTime = 8
         DBFunction = 9
     End Enum
-    ' Some files name these two kinds without "DBType." (draraVel.13.vb, JSON.ashx.vb, clsLabelsPDF.vb).
+    ' Some files name these two kinds without "DBType." (draraVel.TagsAndFields.vb, JSON.ashx.vb, clsLabelsPDF.vb).
     ' A project Import of draraVel.modData.DBType would also bring in System.Enum.Format and break Format().
     Public Const DBStringN As DBType = DBType.DBStringN
     Public Const DBNumeric As DBType = DBType.DBNumeric

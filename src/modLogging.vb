@@ -1,4 +1,4 @@
-' Logging for draraVel: the severity levels callers pass and Log, which ModuleLog (draraVel.16.vb)
+' Logging for draraVel: the severity levels callers pass and Log, which ModuleLog (draraVel.General.vb)
 ' hands its entries to. Entries go to a text file per application and day under LogDir.
 Imports System.IO
 
