@@ -17,9 +17,7 @@ Partial Public Module draraVel
         GetTemplateIDs(dt, Type, PermissionType)
         If dt Is Nothing Then Return False
         For Each dr As DataRow In dt.Rows
-            For Each v As Object In dr.ItemArray
-                If String.Equals(Convert.ToString(v), TemplateID, StringComparison.OrdinalIgnoreCase) Then Return True
-            Next
+            If String.Equals(NZStr(dr("TemplateID")), TemplateID, StringComparison.OrdinalIgnoreCase) Then Return True
         Next
         Return False
     End Function
