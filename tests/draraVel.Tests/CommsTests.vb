@@ -67,7 +67,7 @@ Public Class CommsTests
     End Function
 
     ''' <summary>A "Send After" date the comms service has not reached yet.</summary>
-    Private Shared ReadOnly Later As String = Today.AddDays(1).ToString("d MMM yyyy")
+    Private Shared ReadOnly Later As String = WebApp.DayText(0)
 
     <Fact>
     Public Sub M01_SendSmsToAPersonQueuesItForTheService()

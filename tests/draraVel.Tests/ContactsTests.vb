@@ -362,13 +362,18 @@ Public Class ContactsTests
         Assert.Equal({"ORG1 (Leader)", "ORG1 (Member)"}, tags.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
+    ''' <summary>Adds an organisation on AddNewOrg.aspx by its name alone; returns its PersonID.</summary>
+    Private Shared Function NewOrg(app As WebApp, org As String) As Integer
+        app.Get("AddNewOrg.aspx")
+        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}}, "btnSave")
+        Return CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", org))
+    End Function
+
     <Fact>
     Public Sub C13_C14_OrganisationParticularsAreSaved()
         Dim app = New WebApp().Login()
         Dim org = "Gx " & Uniq()
-        app.Get("AddNewOrg.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}}, "btnSave")
-        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", org))
+        Dim pid = NewOrg(app, org)
         app.Get("OrganisationDetails.aspx?PID=" & pid)
         Assert.Contains("Record updated successfully.", app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", org & " Ltd"}, {"txtRemarks", "rem"}}, "btnSave"))
         Assert.Equal("rem", Scalar("SELECT Remarks FROM tblCtcPersons WHERE PersonID = @p0 AND DisplayName = @p1", pid, org & " Ltd"))
@@ -396,9 +401,7 @@ Public Class ContactsTests
     Public Sub C13_OrganisationDetailsShowsTheStoredSexAndBirthday()
         Dim app = New WebApp().Login()
         Dim org = "Gb " & Uniq()
-        app.Get("AddNewOrg.aspx")
-        app.PostBack(New Dictionary(Of String, String) From {{"txtOrganisation", org}}, "btnSave")
-        Dim pid = CInt(Scalar("SELECT PersonID FROM tblCtcPersons WHERE DisplayName = @p0", org))
+        Dim pid = NewOrg(app, org)
         app.Get("OrganisationDetails.aspx?PID=" & pid)
         app.PostBack(New Dictionary(Of String, String) From {{"txtDisplayName", org}, {"rblSex", "F"}, {"ddlBirthdayDD", "5"}, {"ddlBirthdayMM", "3"}, {"txtBirthdayYY", "1990"}}, "btnSave")
         Dim html = app.Get("OrganisationDetails.aspx?PID=" & pid)
