@@ -233,8 +233,8 @@ Public Class ContactInfo2
         ExecSQLDR(sSQL, dtLeftTA)
         For Each dr In dtLeftTA.Rows
             ctr = ctr + 1
-            ctcPerson = GetDisplayName(NZInt(dr("ContactPerson"), 0))
-            ctcThrough = dr("ContactedUnder")
+            ctcPerson = Server.HtmlEncode(GetDisplayName(NZInt(dr("ContactPerson"), 0)))
+            ctcThrough = Server.HtmlEncode(dr("ContactedUnder"))
             tableCtc = New Table
             tableCtc.Width = New Unit(100, UnitType.Percentage)
             tableCtc.CellSpacing = 0
@@ -244,7 +244,7 @@ Public Class ContactInfo2
             cellLeft = New TableCell
             cellLeft.Width = New Unit(33, UnitType.Percentage)
 
-            Category = GetCategoryName(NZStr(dr("Category"), ""))
+            Category = Server.HtmlEncode(GetCategoryName(NZStr(dr("Category"), "")))
             Select Case LCase(NZStr(dr("Medium"), ""))
                 Case "calendar"
                     cellLeft.Text = "<span class='labelText'>Calendar Entry By</span><br><span class='dataText'>" & ctcPerson & "</span><br>" & _
@@ -252,14 +252,14 @@ Public Class ContactInfo2
                 Case "task"
                     cellLeft.Text = "<span class='labelText'>Task Entry By</span><br><span class='dataText'>" & ctcPerson & "</span><br>" & _
                              "<span class='labelText'>Category</span><br><span class='dataText'>" & Category & "</span><br>" & _
-                             "<span class='labelText'>Status</span><br><span class='dataText'>" & NZStr(dr("Status"), "") & "</span>"
+                             "<span class='labelText'>Status</span><br><span class='dataText'>" & Server.HtmlEncode(NZStr(dr("Status"), "")) & "</span>"
 
 
                 Case Else
                     cellLeft.Text = "<span class='labelText'>" & IIf(dr("RecCount") > 1, "Group ", "") & "Contact By</span><br><span class='dataText'>" & ctcPerson & "</span><br>" & _
                         "<span class='labelText'>Contacted As</span><br><span class='dataText'>" & ctcThrough & "</span><br>" & _
-                        "<span class='labelText'>Medium \ Category</span><br><span class='dataText'>" & NZStr(dr("Medium"), "") & IIf(Len(Category) > 0, " \ " & Category, "") & " (" & NZStr(dr("ContactedVia"), "") & ")</span><br>" & _
-                        "<span class='labelText'>Status</span><br><span class='dataText'>" & NZStr(dr("Status"), "") & "</span>"
+                        "<span class='labelText'>Medium \ Category</span><br><span class='dataText'>" & Server.HtmlEncode(NZStr(dr("Medium"), "")) & IIf(Len(Category) > 0, " \ " & Category, "") & " (" & Server.HtmlEncode(NZStr(dr("ContactedVia"), "")) & ")</span><br>" & _
+                        "<span class='labelText'>Status</span><br><span class='dataText'>" & Server.HtmlEncode(NZStr(dr("Status"), "")) & "</span>"
             End Select
 
 
@@ -268,8 +268,8 @@ Public Class ContactInfo2
             cellLeft = New TableCell
             cellLeft.RowSpan = 2
 
-            ctcDetails = Trim(NZStr(dr("Message"), ""))
-            ctcRemarks = Trim(NZStr(dr("Remarks"), ""))
+            ctcDetails = Server.HtmlEncode(Trim(NZStr(dr("Message"), "")))
+            ctcRemarks = Server.HtmlEncode(Trim(NZStr(dr("Remarks"), "")))
             cellLeft.Text = IIf(Len(ctcDetails) > 0, "<span class='labelText'>Details</span><br><div class='dataTextBox'>" & ctcDetails & "</div>", "") & _
                 IIf(Len(ctcRemarks) > 0, "<span class='labelText'>Remarks</span><br><div class='dataTextBox'>" & ctcRemarks & "</div>", "")
             rowLeft.Cells.Add(cellLeft)
@@ -303,7 +303,7 @@ Public Class ContactInfo2
             rowLeft.Controls.Add(cellLeft)
             cellLeft = New TableCell
 
-            cellLeft.Text = "Subject: " + Trim(NZStr(dr("Subject"), "")) + " (" + dr("Medium") + ")"
+            cellLeft.Text = "Subject: " + Server.HtmlEncode(Trim(NZStr(dr("Subject"), ""))) + " (" + Server.HtmlEncode(NZStr(dr("Medium"), "")) + ")"
             cellLeft.CssClass = "cellContactHeader1"
             rowLeft.Controls.Add(cellLeft)
 

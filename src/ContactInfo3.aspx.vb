@@ -277,8 +277,8 @@ Public Class ContactInfo3
             'Content
             tblCell = New TableCell
             tblCell.RowSpan = 2
-            Dim sMessage As String = Trim(NZStr(dr("Message"), ""))
-            Dim sRemarks As String = Trim(NZStr(dr("Remarks"), ""))
+            Dim sMessage As String = Server.HtmlEncode(Trim(NZStr(dr("Message"), "")))
+            Dim sRemarks As String = Server.HtmlEncode(Trim(NZStr(dr("Remarks"), "")))
             tblCell.Text = _
                 IIf(Len(sMessage) > 0, "<span class='labelText'>Details</span><br><div class='dataTextBox'>" & sMessage & "</div>", "") & _
                 IIf(Len(sRemarks) > 0, "<span class='labelText'>Remarks</span><br><div class='dataTextBox'>" & sRemarks & "</div>", "")

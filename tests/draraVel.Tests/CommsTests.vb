@@ -391,7 +391,7 @@ Public Class CommsTests
         Dim app = New WebApp().Login(), day = on_.ToString("d MMM yyyy")
         app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(day & " 10:00"))
         If who IsNot Nothing Then app.PostBack(F("txtNewRecipient$actb", who.Item1, "txtNewRecipient$actb$hfld", CStr(who.Item2)), Nothing, "txtNewRecipient$actb")
-        app.PostBack(F("txtSubject", subject, "txtRemarks", "Done", "dtStart", day & " 10:00", "dtEnd", day & " 11:00", "iddlCategory", CStr(cat)), "btnSaveDetails")
+        app.PostBack(F("txtSubject", subject, "txtRemarks", "Done & dusted", "dtStart", day & " 10:00", "dtEnd", day & " 11:00", "iddlCategory", CStr(cat)), "btnSaveDetails")
         Return cat
     End Function
 
@@ -404,6 +404,7 @@ Public Class CommsTests
         Dim html = app.Get("ContactInfo2.aspx?PID=" & p.Item1 & "&Cat=" & cat)
         Assert.Contains("Old prize", html)
         Assert.Contains("New prize", html)
+        Assert.Contains("<div class='dataTextBox'>Done &amp; dusted</div>", html)
         html = app.PostBack(F("dtbStart", "1 Jan 2026", "dtbEnd", ""), "btnFilter")
         Assert.Contains("New prize", html)
         Assert.DoesNotContain("Old prize", html)
@@ -418,6 +419,7 @@ Public Class CommsTests
         Dim app = New WebApp().Login()
         Dim html = app.Get("ContactInfo3.aspx?Cat=" & cat)
         Assert.Contains("Marathon " & u, html)
+        Assert.Contains("<div class='dataTextBox'>Done &amp; dusted</div>", html)
         html = app.PostBack(F("txtSearch", "Chess"), "btnFilter")
         Assert.Contains("Chess " & u, html)
         Assert.DoesNotContain("Marathon " & u, html)
