@@ -392,7 +392,7 @@ Public Class ORoleDetails
 
         hHaveChanged.Value = 0
         If hScript.Value <> "" Then
-            ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & hScript.Value & "</script>")
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
             hScript.Value = ""
         End If
     End Sub

@@ -382,7 +382,7 @@ Public Class ORoleDetails2
         If ViewState("CIID") <> "" Then DoUpdateContactInfo(NZInt(ViewState("RID"), 0))
         hHaveChanged.Value = 0
         If hScript.Value <> "" Then
-            Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & hScript.Value & "</script>")
+            Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
             hScript.Value = ""
         End If
     End Sub

@@ -379,7 +379,7 @@ Partial Class ORoleDetails2DALVOFEN
         hHaveChanged.Value = 0
 
         If hScript.Value <> "" Then
-            Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" + hScript.Value + "</script>")
+            Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" + HttpUtility.JavaScriptStringEncode(hScript.Value, True) + "</script>")
             hScript.Value = ""
         End If
 

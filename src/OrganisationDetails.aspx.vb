@@ -121,7 +121,7 @@ Public Class OrganisationDetails
 
             hHaveChanged.Value = CStr(0)
             If hScript.Value <> "" Then
-                ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & hScript.Value & "</script>")
+                ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
                 hScript.Value = ""
             End If
         End If

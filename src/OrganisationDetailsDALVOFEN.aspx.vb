@@ -101,8 +101,8 @@ Public Class OrganisationDetailsDALVOFEN
         DoUpdatePart()
         hHaveChanged.Value = CStr(0)
         If hScript.Value <> "" Then
-            ' After saving the record and run the script which user attempted to execute
-            Me.ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & hScript.Value & "</script>")
+            ' After saving, the posted text goes into the page as an encoded string, not as script to run
+            Me.ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
             hScript.Value = ""
         End If
     End Sub

@@ -346,7 +346,7 @@ Partial Public Class PRoleDetails
         End If
         hHaveChanged.Value = 0
         If hScript.Value <> "" Then
-            ClientScript.RegisterClientScriptBlock(Me.GetType, "doscript", "<script>" & hScript.Value & "</script>")
+            ClientScript.RegisterClientScriptBlock(Me.GetType, "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
             hScript.Value = ""
         End If
     End Sub

@@ -426,7 +426,7 @@ Partial Class PRoleDetails3
         hHaveChanged.Value = 0
 
         If hScript.Value <> "" Then
-            ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & hScript.Value & "</script>")
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
             hScript.Value = ""
         End If
     End Sub

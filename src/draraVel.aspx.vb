@@ -356,7 +356,7 @@ Partial Class PRoleDetails2
         hHaveChanged.Value = 0
 
         If hScript.Value <> "" Then
-            ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & hScript.Value & "</script>")
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "doscript", "<script>" & HttpUtility.JavaScriptStringEncode(hScript.Value, True) & "</script>")
             hScript.Value = ""
         End If
 
