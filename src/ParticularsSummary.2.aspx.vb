@@ -28,8 +28,8 @@ Public Class ParticularsSummary
 
         Else
             ' The client sets hRefresh to ask for a rebuild. It is reset to 0 so later postbacks
-            ' do not rebuild unless it is set again.
-            If NZInt(hRefresh.Value, 0) > 0 Then
+            ' do not rebuild unless it is set again. The rebuild is checked for View as the first load is.
+            If NZInt(hRefresh.Value, 0) > 0 AndAlso HavePersonPermission(NZInt(Request.QueryString("PID"), 0), Permission.View) Then
                 hRefresh.Value = 0
 
                 LoadData()
