@@ -10,7 +10,7 @@ Public Class Profile
         lblError.Text = ""
         GroupID = NZInt(Request.QueryString("GroupID"), 0)
         If Not IsPostBack Then
-            If GroupID > 0 Then
+            If GroupID > 0 AndAlso iCtcGroups.CanAccessGroup(IGWebAppSecure.Main.GetCurrentLoginID(), GroupID, Permission.View) Then
                 LoadData()
             Else
                 ClientScript.RegisterClientScriptBlock(Page.GetType(), "1", "alert('You do not have permission to view this page!');top.close();", True)

@@ -94,6 +94,12 @@ Public Class GroupsTests
         Assert.Contains("alert('Team Profile updated')", app.PostBack(New Dictionary(Of String, String) From {{"txtName", newName}, {"txtDescription", "New text"}}, Nothing, "lbnUpdate"))
         Assert.Equal(newName, WebApp.Query("SELECT GroupName FROM tblCtcGroups WHERE GroupID = @p0", id).Rows(0)(0))
         Assert.Contains("You do not have permission to view this page!", app.Get("Profile.aspx"))
+        ' a login outside the team may not read its profile
+        Dim user = Uniq("prof").Replace(" ", "")
+        NewLogin(user)
+        Dim html = New WebApp().Login(user, "pw12345").Get("Profile.aspx?GroupID=" & id)
+        Assert.Contains("You do not have permission to view this page!", html)
+        Assert.DoesNotContain(newName, html)
     End Sub
 
     <Fact>
