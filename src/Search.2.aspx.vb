@@ -38,7 +38,7 @@ Partial Public Class SearchBasicCust
             hCSID.Value = 0
             ViewState("CID") = "NS"
             ViewState("Admin") = (Request.QueryString("Admin") = "1")
-            ViewState("BP") = Request.QueryString("bp")
+            ViewState("BP") = HttpUtility.JavaScriptStringEncode(Request.QueryString("bp"))
 
 
             btnViewTog.Attributes.Add("onClick", "ChangeDisplay(this);return false;")

@@ -85,7 +85,7 @@ Public Class SearchBasic
             hCSID.Value = 0
             ViewState("CID") = "NS"
             ViewState("Admin") = (Request.QueryString("Admin") = "1")
-            ViewState("BP") = Request.QueryString("bp")
+            ViewState("BP") = HttpUtility.JavaScriptStringEncode(Request.QueryString("bp"))
             btnViewTog.Attributes.Add("onClick", "ChangeDisplay(this);return false;")
             btnClearSL.Attributes.Add("onClick", "window.parent.frames['SearchResult'].document.location.href = window.parent.frames['SearchResult'].document.location.href.replace('" & ViewState("BP") & "','PleaseWait.aspx')")
             btnViewSL.Attributes.Add("onClick", "window.parent.frames['SearchResult'].document.location.href = window.parent.frames['SearchResult'].document.location.href.replace('" & ViewState("BP") & "','PleaseWait.aspx')")
