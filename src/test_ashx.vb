@@ -8,7 +8,7 @@ Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.We
     Dim ContactID As Integer = NZInt(context.Request.Params("ContactID"), 0)
     Dim FilePath As String = ""
     ModuleLog("GetCommsEmail.ashx ContactID: " & ContactID, modLogging.SeverityLvl.ErrorNotify, False, False)
-    If ContactID > 0 Then
+    If ContactID > 0 AndAlso CtcComms.CheckPermission(ContactID, Permission.View) Then
         FilePath = NZStr(ExecSQLScalar("SELECT URL FROM tblCtcContact WHERE ContactID=" & ContactID & " AND URL LIKE '%.eml';", 240, False, ""), "")
         ModuleLog("GetCommsEmail.ashx FilePath: " & FilePath, modLogging.SeverityLvl.ErrorNotify, False, False)
     End If

@@ -256,7 +256,8 @@ Public Class ApiTests
         Dim f = Directory.GetFiles("/tmp/draraVel/mail", "*.eml").First(Function(x) File.ReadAllText(x).Contains("To: " & email))
         Dim cid = WebApp.Query("SELECT C.ContactID FROM tblCtcContact C INNER JOIN tblCtcContactInfo I ON I.ContactID=C.ContactID WHERE I.ContactedVia=@p0", email).Rows(0)(0)
         WebApp.Query("UPDATE tblCtcContact SET URL=@p0 WHERE ContactID=@p1", f, cid) ' as the mail service records the saved .eml
-        Assert.Contains("To: " & email, app.Get("GetCommsEmail.ashx?ContactID=" & cid))
+        Assert.Equal("No file found.", app.Get("GetCommsEmail.ashx?ContactID=" & cid)) ' nobody signed in
+        Assert.Contains("To: " & email, app.Login().Get("GetCommsEmail.ashx?ContactID=" & cid))
         Assert.Equal("No file found.", app.Get("GetCommsEmail.ashx?ContactID=0"))
     End Sub
 
