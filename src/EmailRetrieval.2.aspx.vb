@@ -55,8 +55,8 @@ Public Class EmailRetrieval_HOPE
         sURL = NZStr(ExecSQLScalar(sSQL))
 
         If Len(sURL) = 0 Then
-            'Assume it is in the same site. If we can, base it from the calling URL
-            sTmp = HttpContext.Current.Request.Url.AbsoluteUri
+            'Assume it is in the same site: the site's configured e-mail address with the calling path
+            sTmp = EmailAppProtocol & EmailAppIP & HttpContext.Current.Request.Url.PathAndQuery
             sURL = Replace(sTmp, "/draraVel/Contacts/EmailRetrieval.aspx", "/Security/PwdRetrieval.aspx", , , vbTextCompare)
 
             'If we are forcing HTTPS, replace our reset URL

@@ -46,7 +46,7 @@ Public Class EmailRetrieval
         SQL = "SELECT LookupValue FROM tblSecLookup WHERE LookupCat=N'Config' AND LookupKey=N'PwdResetURL'"
         GetResetURL = NZStr(ExecSQLScalar(SQL, 240, False, ""), "")
         If Len(GetResetURL) = 0 Then
-            url = System.Web.HttpContext.Current.Request.Url.AbsoluteUri
+            url = EmailAppProtocol & EmailAppIP & System.Web.HttpContext.Current.Request.Url.PathAndQuery
             GetResetURL = Replace(url, "/draraVel/Contacts/EmailRetrieval.aspx", "/Security/PwdRetrieval.aspx", , , vbTextCompare)
             SQL = "SELECT LookupValue FROM tblSecLookup WHERE LookupCat=N'Config' AND LookupKey=N'HTTPSOnly'"
             If NZInt(ExecSQLScalar(SQL, 240, False, ""), 0) > 0 Then

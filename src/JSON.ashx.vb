@@ -1692,7 +1692,7 @@ ErrHandler:
         Dim RetURL As String = NZStr(ExecSQLScalar("SELECT LookupValue FROM tblSecLookup " & _
               "WHERE LookupCat=N'Config' AND LookupKey=N'PwdResetURL'"), "")
         If (Len(RetURL) = 0) Then
-            Dim Url As String = HttpContext.Current.Request.Url.AbsoluteUri
+            Dim Url As String = EmailAppProtocol & EmailAppIP & HttpContext.Current.Request.Url.PathAndQuery
             RetURL = Replace(Url, "/draraVel/Contacts/EmailRetrieval.aspx", "/Security/PwdRetrieval.aspx", 1, -1, CompareMethod.Text)
             If NZInt(ExecSQLScalar("SELECT LookupValue FROM tblSecLookup " & _
                "WHERE LookupCat=N'Config' AND LookupKey=N'HTTPSOnly'"), 0) > 0 Then
