@@ -16,7 +16,7 @@ Module PortalMain
     Friend PendingVerification As String = "This record is already pending verification. Please check your email for the verification message or <a href='Signup2VerificationNotice.aspx'>click here</a> to proceed to the notification page, where you can request a resend of the verification message."
     Friend YourPassword As String = "To help manage your profile and communication preferences, you can login online with your email address and the following password <b>««Password»»</b>. You can also change your password on the profile page after logging in."
 
-    Private EncKey As String = "ChangeMeToSomethingElse"
+    Private EncKey As String = ConfigurationManager.AppSettings("SignupEncKey")
     Friend Function EncryptAES(Data As String) As String
         Dim AES As New RijndaelEnhanced(EncKey)
         Return AES.Encrypt(Data)
