@@ -633,9 +633,9 @@ Public Module CtcComms
         If Len(sb) > 0 Then DateFilterStr &= " AND LEN(tblCtcContact.OStatus) > 0 AND tblCtcContact.OStatus NOT IN (" & Left(sb, Len(sb) - 1) & ") "
       End If
 
-      If Len(ProjectID) > 0 Then sqlStr &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID)
-      If Len(Job) > 0 Then sqlStr &= " AND tblCtcContact.Job=" & SQLQuotes(Job)
-      If Len(Misc) > 0 Then sqlStr &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc)
+      If Len(ProjectID) > 0 Then DateFilterStr &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID)
+      If Len(Job) > 0 Then DateFilterStr &= " AND tblCtcContact.Job=" & SQLQuotes(Job)
+      If Len(Misc) > 0 Then DateFilterStr &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc)
 
       SelectFields = SanitizeField(SelectFields)
       OrderBy = SanitizeField(OrderBy)
@@ -728,6 +728,7 @@ Public Module CtcComms
             sqlWhere = "AnyRole1.RoleID=" & ForRoleID
           Else
             sqlFrom = "tblCtcContact INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & draraVel.Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+            sqlWhere = "SecChk.ContactID IS NOT NULL"
           End If
 
         Case SecurityModel.ParticipantNTarget
@@ -795,9 +796,9 @@ Public Module CtcComms
         If Len(sb) > 0 Then sqlWhere &= " AND tblCtcContact.OStatus NOT IN (" & Left(sb, Len(sb) - 1) & ") "
       End If
 
-      If Len(ProjectID) > 0 Then sqlFrom &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID)
-      If Len(Job) > 0 Then sqlFrom &= " AND tblCtcContact.Job=" & SQLQuotes(Job)
-      If Len(Misc) > 0 Then sqlFrom &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc)
+      If Len(ProjectID) > 0 Then sqlWhere &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID)
+      If Len(Job) > 0 Then sqlWhere &= " AND tblCtcContact.Job=" & SQLQuotes(Job)
+      If Len(Misc) > 0 Then sqlWhere &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc)
 
       sqlFields = SanitizeField(SelectFields)
       sqlOrderBy = SanitizeField(OrderBy)
@@ -905,9 +906,9 @@ Public Module CtcComms
         If Len(sb) > 0 Then DateFilterStr &= " AND tblCtcContact.OStatus NOT IN (" & Left(sb, Len(sb) - 1) & ") "
       End If
 
-      If Len(ProjectID) > 0 Then sqlFrom &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID)
-      If Len(Job) > 0 Then sqlFrom &= " AND tblCtcContact.Job=" & SQLQuotes(Job)
-      If Len(Misc) > 0 Then sqlFrom &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc)
+      If Len(ProjectID) > 0 Then DateFilterStr &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID)
+      If Len(Job) > 0 Then DateFilterStr &= " AND tblCtcContact.Job=" & SQLQuotes(Job)
+      If Len(Misc) > 0 Then DateFilterStr &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc)
 
       OrderBy = SanitizeField(OrderBy)
 
@@ -937,6 +938,8 @@ Public Module CtcComms
                               Nothing, MaxRecordsReturned, ErrMsg)
       sql(1) = " UNION ALL "
       sql(2) = GenCRPrivateListSQL(FromDate, ToDate, "Calendar", ForRoleID, ProjectID, Nothing, Nothing, OStatus, ExcludeOStatus, SecModel, DtFilter, Nothing, MaxRecordsReturned, ErrMsg)
+      ' No private list (ForRoleID is the current user's own role): the visible records stand alone.
+      If Len(sql(2)) = 0 Then sql(1) = ""
       sql(3) = " ORDER BY "
       ' The sort applies to the combined rows, so OrderBy must name columns present in both select
       ' lists.
@@ -1082,7 +1085,7 @@ Public Module CtcComms
         ' counts calendar dates. Example: 23:00 on one day to 01:00 two days later covers three
         ' dates (j runs from 0 to 2).
         Sdate = Format(NZDate(dt.Rows(i).Item("TargetDate"), Nothing), "dd MMM yyyy")
-        Edate = Format(NZDate(dt.Rows(i).Item("EndDate"), Nothing), "dd MMM yyyy")
+        Edate = Format(NZDate(dt.Rows(i).Item("EndDate"), Sdate), "dd MMM yyyy")
 
         For j = 0 To DateDiff(DateInterval.Day, Sdate, Edate, FirstDayOfWeek.Sunday)
           SD = Format(DateAdd(DateInterval.Day, j, Sdate), "dd MMM yyyy")
@@ -1117,7 +1120,7 @@ Public Module CtcComms
 
       For i = 0 To (dt.Rows.Count - 1)
         Sdate = Format(NZDate(dt.Rows(i).Item("TargetDate"), Nothing), "dd MMM yyyy")
-        Edate = Format(NZDate(dt.Rows(i).Item("EndDate"), Nothing), "dd MMM yyyy")
+        Edate = Format(NZDate(dt.Rows(i).Item("EndDate"), Sdate), "dd MMM yyyy")
 
         For j = 0 To DateDiff(DateInterval.Day, Sdate, Edate, FirstDayOfWeek.Sunday)
           SD = Format(DateAdd(DateInterval.Day, j, Sdate), "dd MMM yyyy")
@@ -1556,9 +1559,13 @@ Public Module CtcComms
       ' the session's recipient has no matching security row. Check-in uses the result as its
       ' target, so 0 and -1 mean different things.
       CheckTempPermissionCID = NZInt(ExecSQLScalar("SELECT ISNULL(tblCtcTempContact.ContactID, 0) FROM tblCtcTempContactSecurity INNER JOIN tblCtcTempContact ON tblCtcTempContactSecurity.TempCID = tblCtcTempContact.TempCID WHERE (tblCtcTempContactSecurity.TempCID=" & TempCID & ") AND (tblCtcTempContactSecurity.Permission=" & HasPerm & ") " & " AND " & HttpContext.Current.Session("RecipientString")), -1)
-      'a participant of the temp record may check it in as a new record
+      'a participant of the temp record checks it in to the record it was checked out from (0 for a new one)
       If CheckTempPermissionCID < 0 AndAlso IsTempParticipant(TempCID, RoleID) Then
-        CheckTempPermissionCID = 0
+        Using Conn As New SqlClient.SqlConnection(ConnStr), Cmd As New SqlClient.SqlCommand("SELECT ISNULL(ContactID, 0) FROM tblCtcTempContact WHERE TempCID = @TempCID", Conn)
+          Cmd.Parameters.AddWithValue("@TempCID", TempCID)
+          Conn.Open()
+          CheckTempPermissionCID = NZInt(Cmd.ExecuteScalar(), 0)
+        End Using
       End If
     End Function
 
@@ -1882,13 +1889,13 @@ Public Module CtcComms
       CopyCRToTempTable = 0
       TempCID = NZInt(ExecSQLScalar(sqlStr), 0)
       If TempCID > 0 Then
-        ' For an edit, creator tokens in the security targets are rewritten to the current user. A
-        ' copy keeps the targets exactly as stored.
+        ' For a copy, creator tokens in the security targets are rewritten to the current user. An
+        ' edit keeps the targets exactly as stored.
         sqlStr = "INSERT INTO tblCtcTempContactInfo (TempCID, RoleID, ContactDate, Status, ContactedVia, Remarks) " & _
                  "SELECT " & TempCID & ", RoleID, ContactDate, Status, ContactedVia, Remarks FROM tblCtcContactInfo " & _
                  "WHERE ContactID = " & ContactID & "; " & _
                  "INSERT INTO tblCtcTempContactSecurity (TempCID, Permission, Target) " & _
-                 "SELECT " & TempCID & ", Permission, " & IIf(MakeACopy, "Target", GenCreatorParserSQL("Target")) & " FROM tblCtcContactSecurity WHERE ContactID=" & ContactID
+                 "SELECT " & TempCID & ", Permission, " & IIf(MakeACopy, GenCreatorParserSQL("Target"), "Target") & " FROM tblCtcContactSecurity WHERE ContactID=" & ContactID
         Call ExecSQLNonQuery(sqlStr)
 
         If MaxDepth > 0 Then
@@ -1957,7 +1964,7 @@ Public Module CtcComms
                     "BCCAddress=tblCtcTempContact.BCCAddress, " & _
                     "ProjectID=tblCtcTempContact.ProjectID, " & _
                     "Amount=tblCtcTempContact.Amount, " & _
-                    "OContactID=" & IIf(OContactID > 0, OContactID, "NULL") & ", " & _
+                    "OContactID=" & IIf(OContactID > 0, OContactID, "tblCtcContact.OContactID") & ", " & _
                     "InfoID=tblCtcTempContact.InfoID, " & _
                     "FileID=tblCtcTempContact.FileID, " & _
                     "ReportID=tblCtcTempContact.ReportID, " & _

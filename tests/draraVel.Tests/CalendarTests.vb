@@ -152,6 +152,29 @@ Public Class CalendarTests
         Assert.Contains(subj, app.Get("CalendarCommonM.aspx" & q))
         Assert.Contains(subj, app.Get("CalendarCommonMSun.aspx" & q))
         Assert.Contains(subj, app.Get("CalendarCommonW.aspx" & q))
+        ' a colleague's shared calendar with oneself picked shows one's own events
+        app.Get("CalendarCommonM.aspx?RID=" & NewColleague(app, Uniq("Room")) & "&Date=" & Uri.EscapeDataString(Day))
+        Assert.Contains(subj, app.PostBack(New Dictionary(Of String, String) From {{"ictcPersonPicker$actb", "Administrator"}, {"ictcPersonPicker$actb$hfld", rid.ToString()}}, Nothing, "ictcPersonPicker$actb"))
+    End Sub
+
+    <Fact>
+    Public Sub K17_AnAttendeesEditUpdatesTheEventAndKeepsItsCreator()
+        Dim ann = Uniq("ann").Replace(" ", ""), ben = Uniq("ben").Replace(" ", "")
+        GroupsTests.NewLogin(ann)
+        Dim benRole = GroupsTests.NewLogin(ben)
+        Dim app = New WebApp().Login(ann, "pw12345")
+        Dim subj = Uniq("Plan")
+        app.Get("CalendarDetails.aspx?Date=" & Uri.EscapeDataString(Day & " 10:00"))
+        AddAttendee(app, ben, benRole)
+        ' only Ann, who makes it, may edit it; Ben is an attendee
+        app.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj}, {"dtStart", Day & " 10:00"}, {"dtEnd", Day & " 11:00"}, {"dgSecurity$ctl02$txtTarget", "c{" & ann & "}"}}, "btnSaveDetails")
+        Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
+        Dim attendee = New WebApp().Login(ben, "pw12345")
+        attendee.Get("CalendarDetails.aspx?CID=" & cid)
+        attendee.PostBack(New Dictionary(Of String, String) From {{"txtSubject", subj & " moved"}}, "btnSaveDetails")
+        Assert.Equal({cid}, WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject LIKE @p0", subj & "%").Rows.Cast(Of Data.DataRow).Select(Function(r) CInt(r(0))).ToArray())
+        Assert.Equal(subj & " moved", WebApp.Query("SELECT Subject FROM tblCtcContact WHERE ContactID=@p0", cid).Rows(0)(0))
+        Assert.Equal("c{" & ann & "}", WebApp.Query("SELECT Target FROM tblCtcContactSecurity WHERE ContactID=@p0 AND Permission=2", cid).Rows(0)(0))
     End Sub
 
     <Fact>
@@ -400,6 +423,10 @@ Public Class CalendarTests
         Assert.Equal("Email", r("Medium"))
         Assert.Equal("Myself", r("Misc"))
         Assert.Equal(WebApp.DayAt(0, 9), CDate(r("TargetDate")))
+        ' the sync service's edit of the reminder keeps it on its task
+        Dim rc = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE OContactID=@p0", cid).Rows(0)(0))
+        Assert.Contains("<Action>U</Action>", SyncEvent(app, rc & "|7", "Reminder", "call them today", WebApp.DayAt(0, 9), WebApp.DayAt(0, 9)))
+        Assert.Equal(cid.ToString(), WebApp.Query("SELECT OContactID FROM tblCtcContact WHERE ContactID=@p0", rc).Rows(0)(0).ToString())
     End Sub
 
     <Fact>
@@ -489,21 +516,26 @@ Public Class CalendarTests
         End Using
     End Function
 
+    ''' <summary>Sends one changed row (Action U) to CtcMain.asmx UpdateMyEventList as the sync client does; returns the response envelope.</summary>
+    Private Shared Function SyncEvent(app As WebApp, rowID As String, subject As String, message As String, start As DateTime, [end] As DateTime) As String
+        Dim ds As New Data.DataSet()
+        Dim t = ds.Tables.Add("Table1")
+        For Each c In {"Action", "RowID", "Subject", "Message"} : t.Columns.Add(c) : Next
+        t.Columns.Add("StartDate", GetType(DateTime)) : t.Columns.Add("EndDate", GetType(DateTime))
+        t.Rows.Add("U", rowID, subject, message, start, [end])
+        ds.AcceptChanges()
+        Dim schema As New IO.StringWriter(), rows As New IO.StringWriter()
+        ds.WriteXmlSchema(schema) : ds.WriteXml(rows, Data.XmlWriteMode.DiffGram)
+        Dim dsXml = Regex.Replace(schema.ToString() & rows.ToString(), "<\?xml[^>]*\?>", "").Replace("<NewDataSet>", "<NewDataSet xmlns="""">")
+        Return Soap(app, "UpdateMyEventList", "<DSUpdates>" & dsXml & "</DSUpdates><SetServerModifiedDate>" & WebApp.DayAt(-1, 0).ToString("s") & "</SetServerModifiedDate>")
+    End Function
+
     <Fact>
     Public Sub K34_K35_K36_SyncServiceGivesCategoriesTakesAnEventAndReturnsIt()
         Dim app = New WebApp().Login()
         Assert.Contains("<Category>Meeting</Category>", Soap(app, "GetMasterCategories", ""))
         Dim subj = Uniq("From phone")
-        Dim ds As New Data.DataSet()
-        Dim t = ds.Tables.Add("Table1")
-        For Each c In {"Action", "RowID", "Subject", "Message"} : t.Columns.Add(c) : Next
-        t.Columns.Add("StartDate", GetType(DateTime)) : t.Columns.Add("EndDate", GetType(DateTime))
-        t.Rows.Add("U", "0|56", subj, "synced", WebApp.DayAt(2, 9), WebApp.DayAt(2, 10))
-        ds.AcceptChanges()
-        Dim schema As New IO.StringWriter(), rows As New IO.StringWriter()
-        ds.WriteXmlSchema(schema) : ds.WriteXml(rows, Data.XmlWriteMode.DiffGram)
-        Dim dsXml = Regex.Replace(schema.ToString() & rows.ToString(), "<\?xml[^>]*\?>", "").Replace("<NewDataSet>", "<NewDataSet xmlns="""">")
-        Dim result = Soap(app, "UpdateMyEventList", "<DSUpdates>" & dsXml & "</DSUpdates><SetServerModifiedDate>" & WebApp.DayAt(-1, 0).ToString("s") & "</SetServerModifiedDate>")
+        Dim result = SyncEvent(app, "0|56", subj, "synced", WebApp.DayAt(2, 9), WebApp.DayAt(2, 10))
         Assert.Contains("<Action>U</Action>", result)
         Dim cid = CInt(WebApp.Query("SELECT ContactID FROM tblCtcContact WHERE Subject=@p0", subj).Rows(0)(0))
         Assert.Contains("<ContactID>" & cid & "</ContactID>", result)

@@ -232,7 +232,7 @@ Public Class GroupsTests
     End Sub
 
     ''' <summary>A person with a role and, made through LoginDetails by the admin, a (non-admin) login; returns its RoleID.</summary>
-    Private Shared Function NewLogin(user As String) As Integer
+    Friend Shared Function NewLogin(user As String) As Integer
         Dim rid = NewPerson(user)
         Dim app = New WebApp().Login()
         app.Get("LoginDetails.aspx?PID=" & CInt(WebApp.Query("SELECT PersonID FROM tblCtcRoles WHERE RoleID = @p0", rid).Rows(0)(0)))
