@@ -349,7 +349,7 @@ Partial Public Class SearchBasicCust
                 End If
 
                 ' Add optional Group Leaders, Group Members and Group non-member restriction in Staff search
-                If Len(strWhere2) > 0 And (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
+                If (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
                     If cbxGroupLeaders.Checked Then stMembers &= " OR GR.GroupRoleBitMask & 4 = 4"
                     If cbxGroupMembers.Checked Then stMembers &= " OR GR.GroupRoleBitMask & 2 = 2"
                     If cbxGroupNonMembers.Checked Then stMembers &= " OR GR.GroupRoleBitMask & 6 = 0"

@@ -359,7 +359,7 @@ Public Class SearchBasic
                 If Len(ddlGroupTypes.SelectedValue) > 0 Then sWhere = "G.GroupType = " & SQLQuotes2(ddlGroupTypes.SelectedValue, DBType.DBStringN)
                 If Len(ddlGroupRole.SelectedValue) > 0 Then sWhere &= IIf(sWhere <> "", " AND ", "") & "GR.RoleName=" & SQLQuotes2(ddlGroupRole.SelectedValue, DBType.DBStringN)
                 If NZInt(grtbGroups.GroupID, 0) > 0 Then sWhere &= IIf(sWhere <> "", " AND ", "") & "GL.ParentGroupID = " & SQLQuotes(grtbGroups.GroupID, DBType.DBStringN) & " AND " & IIf(cbxIncludeSubgroups.Checked, "GL.Matrix " & GetGroupDepthCondition(), "GL.Matrix = 0")
-                If Len(sWhere) > 0 And (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
+                If (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
                     If cbxGroupLeaders.Checked Then sWhere2 &= " OR GR.GroupRoleBitMask & 4 = 4"
                     If cbxGroupMembers.Checked Then sWhere2 &= " OR GR.GroupRoleBitMask & 2 = 2"
                     If cbxGroupNonMembers.Checked Then sWhere2 &= " OR GR.GroupRoleBitMask & 6 = 0"

@@ -297,7 +297,7 @@ Partial Class SearchBasic2
                 If NZInt(grtbGroups.GroupID, 0) > 0 Then
                     strSQLWhere &= IIf(strSQLWhere <> "", " AND ", "") & "GL.ParentGroupID = " & SQLQuotes(grtbGroups.GroupID, DBType.DBStringN) & " AND " & IIf(cbxIncludeSubgroups.Checked, "GL.Matrix " & ddlGroupDepth.SelectedValue, "GL.Matrix = 0")
                 End If
-                If Len(strSQLWhere) > 0 And (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
+                If (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
                     If cbxGroupLeaders.Checked Then strSQLGRWhere &= " OR GR.GroupRoleBitMask & 4 = 4"
                     If cbxGroupMembers.Checked Then strSQLGRWhere &= " OR GR.GroupRoleBitMask & 2 = 2"
                     If cbxGroupNonMembers.Checked Then strSQLGRWhere &= " OR GR.GroupRoleBitMask & 6 = 0"

@@ -416,8 +416,7 @@ Public Class SearchBasic2_RMS
                 End If
 
 
-                If Len(strWhere2) > 0 And _
-                    (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
+                If (cbxGroupLeaders.Checked Or cbxGroupMembers.Checked Or cbxGroupNonMembers.Checked) Then
 
                     If cbxGroupLeaders.Checked Then
                         strWhere3 = strWhere3 & " OR GR.GroupRoleBitMask & 4 = 4"

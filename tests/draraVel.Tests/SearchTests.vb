@@ -318,6 +318,20 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub S06_LeadersTickedAloneNarrowThePreviousStepToGroupLeaders()
+        Dim app = New WebApp().Login(), tag = Uid()
+        Dim lead = AddContact(app, "Lead " & tag, Uid() & "@example.org")
+        AddContact(app, "Lead " & tag & " Two", Uid() & "@example.org")
+        app.Get("GroupRoles.aspx?GroupID=" & GroupsTests.NewTeam(app, "Team " & tag))
+        app.PostBack(Fields("txtRoleID$actb", "Lead " & tag, "txtRoleID$actb$hfld", CStr(lead), "ddlRoles", "Leader"), "btnAssign")
+        For Each page In {"Search.2.aspx?bp=SearchResult.aspx", "SearchBasic.aspx?bp=SearchResult.aspx", "SearchBasic2.aspx?bp=SearchResult.aspx", "SearchBasic2_RMS.aspx?bp=SearchResult.aspx"}
+            SearchName(app, "Lead " & tag, page)
+            app.PostBack(Fields("ddlSearch1", "", "txtSearch1", "", "cbxGroupLeaders", "on", "rblSearchOptions", "2"), "btnSearch")
+            Assert.Equal({lead}, StepRoles(2))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub S06_S08_S10_AttendanceStepsNarrowThePreviousStep()
         Dim app = New WebApp().Login(), name = "Attn " & Uid()
         Dim rid = AddContact(app, name, Uid() & "@example.org")
