@@ -95,6 +95,14 @@ Public Class download
 
         System.Web.HttpContext.Current.Response.ContentType = "text/csv"
 
+        ' A value holding the delimiter or a quote is quoted, its quotes doubled, so it stays one cell.
+        For Each itm As System.Web.UI.WebControls.DataGridItem In dgExporter.Items
+          For Each cell As System.Web.UI.WebControls.TableCell In itm.Cells
+            Dim strValue As String = System.Web.HttpUtility.HtmlDecode(cell.Text)
+            If strValue.IndexOfAny({","c, """"c}) >= 0 Then cell.Text = System.Web.HttpUtility.HtmlEncode("""" & Replace(strValue, """", """""") & """")
+          Next
+        Next
+
         Dim stringWrite As New StringWriter()
         Dim htmlWrite As New HtmlTextWriter(stringWrite)
         dgExporter.RenderControl(htmlWrite)
