@@ -86,7 +86,7 @@ Public Class BasicDuplicateCheck
     '------------------------------------------
     Private Sub ReturnPickerValue(Optional ByVal dgIndex As Integer = 0)
         Dim DispName As String = CType(dgDupRec.Items(dgIndex).FindControl("hDispName"), HtmlInputHidden).Value
-        Dim RoleName As String = dgDupRec.Items(dgIndex).Cells(2).Text
+        Dim RoleName As String = dgDupRec.Items(dgIndex).Cells(3).Text
         Dim LoginID As Integer = NZInt(CType(dgDupRec.Items(dgIndex).FindControl("hLoginID"), HtmlInputHidden).Value, -1)
 
         'Build text

@@ -486,7 +486,7 @@ Public Class ContactsTests
         Dim html = app.Get("BasicDuplicateCheck.aspx?Tid=txtTo&hid=hTo&lid=hLid")
         Assert.Contains(last & " Al (", html)
         Dim pick = InRow(html, "dgDupRec", "cbxPick", last & " Al (")
-        Assert.Contains("['txtTo'].value = '" & last & " Al", app.PostBack(New Dictionary(Of String, String) From {{pick, "on"}}, Nothing, pick))
+        Assert.Contains("['txtTo'].value = '" & last & " Al, Personal';", app.PostBack(New Dictionary(Of String, String) From {{pick, "on"}}, Nothing, pick))
         ' Save Anyway keeps the second entry, with its gender and second phone, and clears its temporary rows.
         Dim saved = app.Cookies.GetCookies(New Uri(WebApp.BaseUrl))("TempPersonID").Value
         app.Get("BasicDuplicateCheck.aspx")
