@@ -388,7 +388,7 @@ Public Class GroupComms
                 End If
             Next
             ' The selected roles are joined with OR, for example "GR.RoleName=A OR GR.RoleName=B".
-            strWhere = " AND (" & strRoleGroup & ")"
+            strWhere = IIf(Len(strRoleGroup) > 0, " AND (" & strRoleGroup & ")", "")
 
             strSQL = strSQL & "GR.GroupID = " & SQLQuotes(GroupID, DBType.DBNumeric) & strWhere & ")"
 
@@ -412,7 +412,7 @@ Public Class GroupComms
                 strRoleGroup &= IIf(Len(strRoleGroup) > 0, " OR GR.RoleName=", "GR.RoleName=") & SQLQuotes(cblGroupRoleName.Items(I).Value, DBType.DBStringN)
             End If
         Next
-        strWhere = " AND (" & strRoleGroup & ")"
+        strWhere = IIf(Len(strRoleGroup) > 0, " AND (" & strRoleGroup & ")", "")
 
         ' DISTINCT applies to the single count row, so COUNT includes every joined row with a
         ' non-null RoleID, repeats included.

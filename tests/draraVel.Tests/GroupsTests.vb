@@ -195,21 +195,21 @@ Public Class GroupsTests
         Dim app = New WebApp().Login()
         app.Get("InitModule.ashx")
         Dim id = NewTeam(app, Uniq("Mail"))
-        Dim member = Uniq("Mo")
-        AddMember(app, id, NewPerson(member), member)
         Dim subject = Uniq("News")
         app.Get("GroupComms.aspx?GroupID=" & id)
         Dim f As New Dictionary(Of String, String) From {{"MsgSrc", "rbnExURL"}, {"txtSubject", subject}, {"txtSenderName", "Boss"}, {"txtTestSend", "t1@example.com,t2@example.com"}}
-        Assert.Contains("There are 0 contacts.", app.PostBack(f, "btnSend"))
+        Assert.Contains("There are 0 contacts.", app.PostBack(New Dictionary(Of String, String)(f) From {{"cblGroupRoleName$1", "Member"}}, "btnSend"))
+        Dim member = Uniq("Mo")
+        AddMember(app, id, NewPerson(member), member)
+        app.Get("GroupComms.aspx?GroupID=" & id)
         Assert.Contains("alert('Message Sent')", app.PostBack(f, "btnTestSend"))
         Dim test = WebApp.Query("SELECT CI.ContactedVia FROM tblCtcContactInfo CI INNER JOIN tblCtcContact C ON C.ContactID = CI.ContactID WHERE C.Subject = @p0 ORDER BY CI.ContactedVia", subject)
         Assert.Equal({"t1@example.com", "t2@example.com"}, test.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r(0))).ToArray())
-        f("cblGroupRoleName$1") = "Member"
+        ' no role ticked: the whole group, its creator and the member
         Assert.Contains("alert('Your request is being processed')", app.PostBack(f, "btnSend"))
-        Dim sent = WebApp.Query("SELECT C.FromAddress, C.RecCount, CI.ContactedVia, CI.Status FROM tblCtcContactInfo CI INNER JOIN tblCtcContact C ON C.ContactID = CI.ContactID WHERE C.Subject = @p0 AND C.RecCount < 0", subject)
-        Assert.Equal(1, sent.Rows.Count)
+        Dim sent = WebApp.Query("SELECT C.FromAddress, C.RecCount, CI.ContactedVia, CI.Status FROM tblCtcContactInfo CI INNER JOIN tblCtcContact C ON C.ContactID = CI.ContactID WHERE C.Subject = @p0 AND C.RecCount < 0 ORDER BY CI.ContactedVia", subject)
         Assert.Equal("admin@draravel.local|Boss", sent.Rows(0)("FromAddress"))
-        Assert.Equal(member.Replace(" ", "") & "@example.com", sent.Rows(0)("ContactedVia"))
+        Assert.Equal({"admin@draravel.local", member.Replace(" ", "") & "@example.com"}, sent.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r("ContactedVia"))).ToArray())
     End Sub
 
     <Fact>
