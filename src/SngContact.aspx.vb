@@ -330,6 +330,8 @@ Public Class SngContact
             ViewState("CIID") = CreateSingleContact2(NZStr(IGWebAppSecure.Main.GetCurrentLoginID), Nothing, Nothing, Nothing, Format(txtTargetTime.xDateTime, "d MMM yyyy HH:mm"), CType(IIf(ddlType.SelectedValue = "Email", txtReplyAdd.Text, Nothing), String), txtSubject.Text, txtMsg.Text, ddlType.SelectedValue, txtUrlMsg.Text, Nothing, "O", Nothing, ddlOrganisation.SelectedValue, CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", Nothing, Format(txtTargetTime.xDateTime, "d MMM yyyy HH:mm")), String), CType(IIf(ddlType.SelectedValue = "Email" Or ddlType.SelectedValue = "SMS" Or ddlType.SelectedValue = "Fax", "P", "C"), String), lblError.Text, ddlContactedVia.SelectedValue, SingleContactReturn.Identity, Nothing, NZStr(rtaEdit.InfoID), NZStr(rtaEdit.FileID), Nothing, Nothing, "Default", strError)
             draraVelID = NZInt(ExecSQLScalar("SELECT ContactID FROM tblCtcContactInfo WHERE ContactInfoID = " & ViewState("CIID")))
         End If
+        ' A refused create or update is shown, and no reminder is written for it.
+        If Len(strError) > 0 Then lblError.Text = strError : Exit Sub
 
         drV = ViewState("dtReminder")
         For Each drX In drV.Rows
@@ -360,6 +362,9 @@ Public Class SngContact
                 CreateReminderFromLoginID(strFromLoginID, strRoleID, strSubject, strMessage, strMedium, strURL, strTargetDate, strFromAddress, Nothing, Nothing, strParentID, Nothing, strTemplate, strError)
             End If
         Next
+        ' The saved reminders are read back with their ids, so another Send updates them instead of adding them again.
+        LoadReminder()
+        lblError.Text &= strError
 
     End Sub
 

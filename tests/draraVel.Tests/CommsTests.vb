@@ -544,10 +544,30 @@ Public Class CommsTests
         html = app.PostBack(F("ddlType", "SMS", row & "$txtRemindDate", WebApp.DayText(5), row & "$txtRemindTime", "10:30", row & "$ddlVia", "SMS", row & "$txtReminderMsg", "Call back soon"), Nothing, RowCmd(html, "Call back", "Update"))
         Assert.Contains(WebApp.DayText(5) & " 10:30", html)
         app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello"), "btnSend")
+        app.PostBack(F("ddlType", "SMS", "txtSubject", subj, "txtMsg", "Hello"), "btnSend")   ' a second Send updates the saved reminder
         Dim r = WebApp.Query("SELECT C.Medium, C.Message, C.TargetDate, CI.RoleID, C.OContactID FROM tblCtcContact C INNER JOIN tblCtcContactInfo CI ON CI.ContactID = C.ContactID WHERE C.Subject = @p0", "Re: " & subj)
         Assert.Equal(1, r.Rows.Count)
         Assert.Equal({"SMS", "Call back soon", WebApp.DayAt(5, 10, 30).ToString("yyyy-MM-dd HH:mm"), CStr(who.Item2), CStr(Sent(subj).Rows(0)("ContactID"))},
                      {r.Rows(0)(0), r.Rows(0)(1), CDate(r.Rows(0)(2)).ToString("yyyy-MM-dd HH:mm"), CStr(r.Rows(0)(3)), CStr(r.Rows(0)(4))})
+    End Sub
+
+    <Fact>
+    Public Sub M03_ARefusedUpdateIsShownAndWritesNoReminder()
+        Dim p = NewPerson("Rem " & Uid(), "rem@example.com")
+        Dim who = NewPerson("Colleague " & Uid())
+        Dim subj = "Locked " & Uid()
+        Dim app = New WebApp().Login()
+        app.Get("SingleContact.aspx?PID=" & p.Item1)
+        Dim mail = F("ddlType", "Email", "txtSubject", subj, "txtReplyAdd", "me@example.com", "txtUrlMsg", "http://example.com/", "txtTargetDate", Later, "txtTargetTime", "09:00")
+        app.PostBack(mail, "btnSend")
+        Dim user = "ed" & Uid()
+        GroupsTests.NewLogin(user)
+        Dim other = New WebApp().Login(user, "pw12345")   ' may not edit the administrator's record
+        other.Get("SingleContact.aspx?PID=" & p.Item1 & "&CIID=" & CInt(Sent(subj).Rows(0)("ContactInfoID")))
+        other.PostBack(F("txtRoleID$hfld", CStr(who.Item2), "txtRoleID$txtDisplay", "Colleague", "txtReminderDate", WebApp.DayText(4), "txtReminderTime", "09:00", "ddlRemindVia", "Email", "txtReminderMessage", "Call back"), "btnNewReminder")
+        mail("txtSubject") = subj & " changed"
+        Assert.Contains("You do not have sufficient permission to update this communication record.", other.PostBack(mail, "btnSend"))
+        Assert.Equal(0, WebApp.Query("SELECT COUNT(*) FROM tblCtcContact WHERE Subject = @p0", "Re: " & subj & " changed").Rows(0)(0))
     End Sub
 
     <Fact>
