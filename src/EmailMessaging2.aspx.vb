@@ -90,6 +90,11 @@ Partial Public Class EmailMessaging2 : Inherits System.Web.UI.Page
             Dim ConID As Integer = 0
 
             If (cnt > 0) Then
+                ' Waits until no message of an earlier batch is still pending, since those read the send table.
+                If NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcContactInfo WHERE Status='P' AND ContactID IN (SELECT ContactID FROM tblCtc_MiscEmailSend)")) > 0 Then
+                    lblStatus.Text = "The previous batch is still being sent - please try again once it has finished."
+                    Exit Sub
+                End If
                 'clear table
                 ExecSQLNonQuery("DELETE FROM tblCtc_MiscEmail_CurrentSend", 240, False, "")
 

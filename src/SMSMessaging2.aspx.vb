@@ -90,6 +90,11 @@ Public Class SMSMessaging2
             Dim intContactID As Integer = 0
             Dim blnQueued As Boolean = False
             If intCnt > 0 Then
+                ' Waits until no message of an earlier batch is still pending, since those read the send table.
+                If NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcContactInfo WHERE Status='P' AND ContactID IN (SELECT ContactID FROM tblCtc_MiscSMSSend)")) > 0 Then
+                    lblStatus.Text = "The previous batch is still being sent - please try again once it has finished."
+                    Exit Sub
+                End If
                 ' Clear existing records
                 ExecSQLNonQuery("DELETE FROM tblCtc_MiscSMS_CurrentSend", 240, False, "")
                 'Add the first selected person
