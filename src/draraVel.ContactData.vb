@@ -291,7 +291,7 @@ ErrHandler:
 #End Region
 
 #Region "URL Count"
-    Private Function _GetURLCountDetails(ByVal ContactID As Integer, ByRef strError As String) As DataTable
+    Private Function _GetURLCountDetails(ByVal _ConnStr As String, ByVal ContactID As Integer, ByRef strError As String) As DataTable
         Dim strSQL As String, drURLCount As DataTable
         strSQL = "SELECT URLID, ContactID, URL, HitCount " & _
                  "FROM tblCtcURLCount " & _
@@ -299,7 +299,7 @@ ErrHandler:
 
         drURLCount = New DataTable
         ' An empty result is also reported as an error, and the empty table is still returned.
-        If ExecSQLDR(strSQL, drURLCount) = 0 Then
+        If ExecSQLDRCustom(strSQL, drURLCount, _ConnStr) = 0 Then
             strError &= "Error retriving records from tblCtcURLCount.<br>"
         End If
         Return drURLCount
@@ -332,25 +332,25 @@ ErrHandler:
     ''' <summary>
     ''' Create a HitCount for the PersonID of the URL
     ''' </summary>
-    Private Function _CreateURLCountRoles(ByVal URLID As Integer, ByVal RoleID As Integer) As Integer
+    Private Function _CreateURLCountRoles(ByVal _ConnStr As String, ByVal URLID As Integer, ByVal RoleID As Integer) As Integer
 
         Dim strSQL As String, rowAffected As Integer
         strSQL = "EXEC [dbo].[spCtc_ProcessURLCount] " & URLID & "," & RoleID & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ";"
-        rowAffected = ExecSQLNonQuery(strSQL)
+        rowAffected = ExecSQLNonQueryCustom(strSQL, _ConnStr)
         Return rowAffected
     End Function
 
-    Private Function _GetRedirectURL(ByVal URLID As Integer) As String
-        If HttpContext.Current.Cache("URLID" & URLID) Is Nothing Then
+    Private Function _GetRedirectURL(ByVal _ConnStr As String, ByVal URLID As Integer) As String
+        If HttpContext.Current.Cache("URLID" & URLID & _ConnStr) Is Nothing Then
             Dim strSQL As String
             strSQL = "SELECT URL FROM tblCtcURLCount WHERE URLID = " & URLID
-            _GetRedirectURL = Trim(NZStr(ExecSQLScalar(strSQL)))
+            _GetRedirectURL = Trim(NZStr(ExecSQLScalarCustom(strSQL, _ConnStr)))
             ' Only non-empty URLs are cached, so an unknown URLID queries the database on every
             ' call. A cached URL stays in use after its row changes, until the cache entry is
             ' dropped.
-            If Len(_GetRedirectURL) > 0 Then HttpContext.Current.Cache("URLID" & URLID) = _GetRedirectURL
+            If Len(_GetRedirectURL) > 0 Then HttpContext.Current.Cache("URLID" & URLID & _ConnStr) = _GetRedirectURL
         Else
-            _GetRedirectURL = HttpContext.Current.Cache("URLID" & URLID)
+            _GetRedirectURL = HttpContext.Current.Cache("URLID" & URLID & _ConnStr)
         End If
     End Function
 

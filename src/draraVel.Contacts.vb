@@ -35,7 +35,7 @@ Partial Public Module draraVel
 #Region "URLCount"
 
     Public Function GetURLCountDetails(ByVal ContactID As Integer, Optional ByRef strError As String = Nothing) As DataTable
-        GetURLCountDetails = _GetURLCountDetails(ContactID, strError)
+        GetURLCountDetails = _GetURLCountDetails(ConnStr, ContactID, strError)
 
         If GetURLCountDetails Is Nothing Then strError = strError & "Error retrieving URLCountDetails data."
     End Function
@@ -44,7 +44,7 @@ Partial Public Module draraVel
         Dim dt As DataTable = Nothing
 
         If System.Web.HttpContext.Current Is Nothing Then
-            dt = _GetURLCountDetails(ContactID, strError)
+            dt = _GetURLCountDetails(_ConnStr, ContactID, strError)
         Else
             strError = strError & "You do not have sufficient permission to view details of this record."
         End If
@@ -58,20 +58,20 @@ Partial Public Module draraVel
     End Function
 
     Public Function CreateURLCountRoles(ByVal URLID As Integer, ByVal RoleID As Integer) As Integer
-        CreateURLCountRoles = _CreateURLCountRoles(URLID, RoleID)
+        CreateURLCountRoles = _CreateURLCountRoles(ConnStr, URLID, RoleID)
     End Function
 
     Public Function CreateURLCountRolesWithConnStr(ByVal _ConnStr As String, ByVal URLID As Integer, ByVal RoleID As Integer) As Integer
-        CreateURLCountRolesWithConnStr = _CreateURLCountRoles(URLID, RoleID)
+        CreateURLCountRolesWithConnStr = _CreateURLCountRoles(_ConnStr, URLID, RoleID)
     End Function
 
     Public Function GetRedirectURL(ByVal URLID As Integer) As String
-        Dim strURL As String = _GetRedirectURL(URLID)
+        Dim strURL As String = _GetRedirectURL(ConnStr, URLID)
         Return strURL
     End Function
 
     Public Function GetRedirectURLWithConnStr(ByVal _ConnStr As String, ByVal URLID As Integer) As String
-        Dim strURL As String = _GetRedirectURL(URLID)
+        Dim strURL As String = _GetRedirectURL(_ConnStr, URLID)
         Return strURL
     End Function
 

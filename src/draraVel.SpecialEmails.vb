@@ -12,11 +12,11 @@ Partial Public Module draraVel
 
 #Region "SpecialEmails"
     'Common API, no errors on calling procedure
-    Private Function _UpdateSpecialEmail(Email As String, Action As String, ID As String, FromOption As String, FromName As String, FromAddress As String, ReplyToOption As String, ReplyToName As String, ReplyToAddress As String, Description As String, ByRef strError As String) As Integer
+    Private Function _UpdateSpecialEmail(_ConnStr As String, Email As String, Action As String, ID As String, FromOption As String, FromName As String, FromAddress As String, ReplyToOption As String, ReplyToName As String, ReplyToAddress As String, Description As String, ByRef strError As String) As Integer
         Dim RetVal As Integer
         Dim strSQL = "IF EXISTS (SELECT Email FROM tblCtcSpecialEmails WHERE Email = " & SQLQuotes2(Email, DBType.DBStringN) & ")  " & _
                 "UPDATE tblCtcSpecialEmails SET Email = " & SQLQuotes2(Email, DBType.DBStringN) & ", Action = " & SQLQuotes2(Action, DBType.DBStringN) & ", ID = " & SQLQuotes2(ID, DBType.DBStringN) & ", FromOption= " & SQLQuotes2(FromOption, DBType.DBStringN) & ", FromName= " & SQLQuotes2(FromName, DBType.DBStringN) & ", FromAddress= " & SQLQuotes2(FromAddress, DBType.DBStringN) & ", ReplyToOption= " & SQLQuotes2(ReplyToOption, DBType.DBStringN) & ", ReplyToName= " & SQLQuotes2(ReplyToName, DBType.DBStringN) & ", ReplyToAddress= " & SQLQuotes2(ReplyToAddress, DBType.DBStringN) & ", Description= " & SQLQuotes2(Description, DBType.DBStringN) & " WHERE Email = " & SQLQuotes2(Email, DBType.DBStringN)
-        RetVal = ExecSQLNonQuery(strSQL)
+        RetVal = ExecSQLNonQueryCustom(strSQL, _ConnStr)
         Select Case RetVal
             Case -1 : strError &= "Special Email does not exists.<br>"
             Case 0 : strError &= "Error updating records to tblCtcSpecialEmails.<br>"
@@ -25,12 +25,12 @@ Partial Public Module draraVel
     End Function
 
     'Common API, no errors on calling procedure
-    Private Function _DeleteSpecialEmail(Email As String, ByRef strError As String) As Integer
+    Private Function _DeleteSpecialEmail(_ConnStr As String, Email As String, ByRef strError As String) As Integer
         Dim RetVal As Integer
         Dim strSQL = "IF EXISTS (SELECT Email FROM tblCtcSpecialEmails WHERE Email = " & SQLQuotes2(Email, DBType.DBStringN) & ") BEGIN " & _
                  "DELETE FROM tblCtcSpecialEmails WHERE Email = " & SQLQuotes2(Email, DBType.DBStringN) & ";" & _
                  "END"
-        RetVal = ExecSQLNonQuery(strSQL)
+        RetVal = ExecSQLNonQueryCustom(strSQL, _ConnStr)
         Select Case RetVal
             Case -1 : strError &= "Email does not exists.<br>"
             Case 0 : strError &= "Error deleting records from tblCtcSpecialEmails.<br>"

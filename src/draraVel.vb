@@ -294,24 +294,24 @@ err_handler:
     End Function
 
     Public Function UpdateSpecialEmail(ByVal Email As String, ByVal Action As String, ByVal ID As String, ByVal FromOption As String, ByVal FromName As String, ByVal FromAddress As String, ByVal ReplyToOption As String, ByVal ReplyToName As String, ByVal ReplyToAddress As String, ByVal Description As String, Optional ByRef strError As String = Nothing) As Integer
-        UpdateSpecialEmail = _UpdateSpecialEmail(Email, Action, ID, FromOption, FromName, FromAddress, ReplyToOption, ReplyToName, ReplyToAddress, Description, strError)
+        UpdateSpecialEmail = _UpdateSpecialEmail(ConnStr, Email, Action, ID, FromOption, FromName, FromAddress, ReplyToOption, ReplyToName, ReplyToAddress, Description, strError)
     End Function
 
     Public Function UpdateSpecialEmailWithConnStr(ByVal _ConnStr As String, ByVal Email As String, ByVal Action As String, ByVal ID As String, ByVal FromOption As String, ByVal FromName As String, ByVal FromAddress As String, ByVal ReplyToOption As String, ByVal ReplyToName As String, ByVal ReplyToAddress As String, ByVal Description As String, Optional ByRef strError As String = Nothing) As Integer
         If System.Web.HttpContext.Current Is Nothing Then
-            UpdateSpecialEmailWithConnStr = _UpdateSpecialEmail(Email, Action, ID, FromOption, FromName, FromAddress, ReplyToOption, ReplyToName, ReplyToAddress, Description, strError)
+            UpdateSpecialEmailWithConnStr = _UpdateSpecialEmail(_ConnStr, Email, Action, ID, FromOption, FromName, FromAddress, ReplyToOption, ReplyToName, ReplyToAddress, Description, strError)
         Else
             strError &= "You do not have sufficient permission to edit this special email.<br>"
         End If
     End Function
 
     Public Function DeleteSpecialEmail(ByVal Email As String, Optional ByRef strError As String = Nothing) As Integer
-        DeleteSpecialEmail = _DeleteSpecialEmail(Email, strError)
+        DeleteSpecialEmail = _DeleteSpecialEmail(ConnStr, Email, strError)
     End Function
 
     Public Function DeleteSpecialEmailWithConnStr(ByVal _ConnStr As String, ByVal Email As String, Optional ByRef strError As String = Nothing) As Integer
         If System.Web.HttpContext.Current Is Nothing Then
-            DeleteSpecialEmailWithConnStr = _DeleteSpecialEmail(Email, strError)
+            DeleteSpecialEmailWithConnStr = _DeleteSpecialEmail(_ConnStr, Email, strError)
         Else
             strError &= "You do not have sufficient permission to delete this special email.<br>"
         End If

@@ -114,8 +114,13 @@ Public Module modData
     ''' appended to ErrMsg and logged, or the exception passed on when RaiseError is set).
     ''' </summary>
     Public Function ExecSQLNonQuery(ByVal SQL As String, Optional ByVal Timeout As Integer = DefaultTimeout, Optional ByVal RaiseError As Boolean = False, Optional ByRef ErrMsg As String = "") As Integer
+        Return ExecSQLNonQueryCustom(SQL, ConnStr, Timeout, RaiseError, ErrMsg)
+    End Function
+
+    ''' <summary>ExecSQLNonQuery against the given connection string.</summary>
+    Public Function ExecSQLNonQueryCustom(ByVal SQL As String, ByVal ConnectionString As String, Optional ByVal Timeout As Integer = DefaultTimeout, Optional ByVal RaiseError As Boolean = False, Optional ByRef ErrMsg As String = "") As Integer
         Try
-            Using Conn As New SqlConnection(ConnStr), Cmd As New SqlCommand(SQL, Conn)
+            Using Conn As New SqlConnection(ConnectionString), Cmd As New SqlCommand(SQL, Conn)
                 Cmd.CommandTimeout = Timeout
                 Conn.Open()
                 Return Cmd.ExecuteNonQuery()
